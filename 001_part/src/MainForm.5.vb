@@ -1,0 +1,85 @@
+Partial Public Class MainForm
+    Inherits Form
+
+    ''' <summary>
+    ''' Randomizes the order of the Folders
+    ''' </summary>
+    Function ShuffleStrings(cat As String()) As String()
+        ' Empty and single-item arrays come back unchanged; larger ones are shuffled in place.
+        If UBound(cat) <= 0 Then Return cat
+
+        For i As Integer = 0 To UBound(cat) Step +1
+            Dim xx As Integer
+            ' Rnd is below 1, so the product stays under UBound + 0.49 and rounding never gives an
+            ' index past UBound; with UBound 4, indexes run 0 to 4.
+            xx = Convert.ToInt32(Math.Round(Rnd() * (UBound(cat) + 0.49), 0))
+            Dim xcat = cat(xx)
+            cat(xx) = cat(i)
+            cat(i) = xcat
+
+
+        Next i
+        Return cat
+    End Function
+
+    Private Sub FindMatchPosition()
+        Dim load_string As String = Xgl.Xgl_Ver(LastMessage)
+        Dim newindex As Integer
+        If load_string = "" Then Return
+        Dim count As Integer = -1
+        For i As Integer = list_pos + 5 To GameList.Count - 1 Step 1
+            count += 1
+            Dim ss As String = GameList.Item(i).GameName & GameList.Item(i).FileName & GameList.Item(i).LetterCode
+            If Xgl.Xgl_Ver(ss) = load_string Then
+                ' The offset counts from five entries past list_pos; with ProgressStep 10, a match
+                ' at the third scanned entry gives 20.
+                newindex = ProgressStep * count
+                ProgressValue = newindex
+                Return
+            End If
+        Next
+    End Sub
+
+    Private Sub DisposeAndClear(ByRef MySend As DisposableResource)
+        If MySend Is Nothing Then Return
+        ' ByRef lets this clear the caller's variable even when Kill throws.
+        Try
+            MySend.Kill()
+            MySend = Nothing
+        Catch
+            MySend = Nothing
+        End Try
+        Return
+    End Sub
+
+    Private Function IsCreated() As Boolean
+        Return MyBase.Created
+    End Function
+
+    Private Function CloseForm() As Boolean
+        MyBase.Close()
+        Return False
+    End Function
+
+    Public Sub InitializeSession(ByVal vk1 As Integer, ByVal vk2 As Integer)
+        Try
+            RemoveExit()
+            CATVIEW = False
+            Restore_MsgAlert()
+            If Start_Game = True OrElse Wheel_Game = True OrElse Exit_Game = True Then
+                Startlist_Alert = True
+                Try
+                    CloseForm()
+                Catch
+
+                End Try
+
+            End If
+        Catch ex As Exception
+            LogMessage(ex.Message)
+            LogMessage(ex.StackTrace)
+            Throw ex
+        End Try
+    End Sub
+
+End Class

@@ -1,0 +1,1541 @@
+Imports System.IO
+
+Partial Public Class MainForm
+    Inherits System.Windows.Forms.Form
+
+    Private Sub LoadGameList(ByVal sYearFilter As String, ByVal sManufacturerFilter As String, ByVal sCategoryFilter As String, ByVal bFavoritesOnly As Boolean, ByVal bMostPlayed As Boolean, ByVal bRecentlyPlayed As Boolean, ByVal iRatingFilter As Integer, ByVal sSystemSelection As String, ByVal bShowOverlays As Boolean, ByVal bRecentlyAdded As Boolean, ByVal sFilterFile As String)
+
+        ' The previous selection is cleared and every argument is stored in the sLast fields, so
+        ' the same filter set can be applied again later.
+        sFilterSelAlt = ""
+        sFilterSelection = ""
+
+        sLastYearFilter = sYearFilter
+        sLastManufacturerFilter = sManufacturerFilter
+        sLastCategoryFilter = sCategoryFilter
+        bLastFavoritesOnly = bFavoritesOnly
+        bLastMostPlayed = bMostPlayed
+        bLastRecentlyPlayed = bRecentlyPlayed
+        bLastRecentlyAdded = bRecentlyAdded
+        iLastRatingFilter = iRatingFilter
+        sLastSystemSelection = sSystemSelection
+        sLastFilterFile = sFilterFile
+        bFiltersActive = True
+        Dim iYearFrom As Integer = 0
+        ' Without a filter file the year range is 0 to 50000. A filter file missing Year_To uses
+        ' 5000 instead.
+        Dim iYearTo As Integer = 50000
+        Dim lpszFile As String = "*"
+        Dim lpszDescription As String = "*"
+        Dim lpszCategory As String = "*"
+        Dim lpszManufacturer As String = "*"
+        Dim sFilterSystem As String = ""
+        Dim sFilterPlayer As String = ""
+        Dim sFilterRating As String = ""
+        Dim sFilterDateAdded As String = ""
+        ' An empty path skips the filter file, and so does a path whose file does not exist.
+        ' Either way the match-all defaults above stay in force.
+        If TextCompare.Compare(sFilterFile, "", False) <> 0 Then
+            If FileExists(sFilterFile) Then
+                Dim ini As New IniFile(sFilterFile)
+                sFilterSystem = StringHelper2.CleanForINI(ini.GetString("Filter", "System", ""))
+                iYearFrom = ini.GetInt("Filter", "Year_From", 0)
+                iYearTo = ini.GetInt("Filter", "Year_To", 5000)
+                lpszFile = StringHelper2.CleanForINI(ini.GetString("Filter", "File", "*"))
+                lpszDescription = StringHelper2.CleanForINI(ini.GetString("Filter", "Description", "*"))
+                lpszManufacturer = StringHelper2.CleanForINI(ini.GetString("Filter", "Manufacturer", "*"))
+                lpszCategory = StringHelper2.CleanForINI(ini.GetString("Filter", "category", "*"))
+                ' The INI object is released right after reading.
+                ini.Release()
+                ini = Nothing
+            End If
+        End If
+        sDoneSystems = ""
+
+        ' Body images are disposed before the array is discarded, because ReDim alone drops the
+        ' references without releasing them.
+        Dim lllGameListMaxID As Integer = StringHelper2.BackwardsCompatibleArrayBound(gameList)
+        For i As Integer = 0 To lllGameListMaxID
+            DisposeImage(gameList(i).oBodyImage)
+        Next
+        ReDim gameList(-1)
+
+        Dim lpszSystemUnderlayDir As String = AppPaths.BasePath & "\Media\System Underlays\"
+        Dim lpszSystemOverlayDir As String = AppPaths.BasePath & "\Media\System Overlays\"
+
+        ' An empty alSysGameList marks the first load. Only then are the databases read from disk,
+        ' default media resolved and the cache filled. Every other call takes the Else branch and
+        ' filters the cached list.
+        If StringHelper2.BackwardsCompatibleArrayBound(alSysGameList) < 0 Then
+
+            Dim tickcount1 As Integer = Environment.TickCount
+            ' The system table is rebuilt from scratch on each first load, in the order the
+            ' databases are read.
+            ReDim alSystem(-1)
+
+            'check database enabl flags and load
+            If ToBool(ConfigStore.GetString("Zaccaria", "Enabled", "false")) Then
+                If FileExists(AppPaths.BasePath & "\Databases\Zaccaria\Zaccaria.xml") Then
+                    ShowStatus("Loading Database: Zaccaria")
+                    ReadGamelistFromXML(AppPaths.BasePath & "\Databases\Zaccaria\Zaccaria.xml", "Zaccaria", "Zaccaria", False, "", "Zaccaria\Zaccaria", True, False)
+                    ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
+                    Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    alSystem(iSysInit).sPBXDef = "Zaccaria"
+                    alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("Zaccaria")
+
+                    ' The underlay is searched as .gif, then .apng, then .png, and the first file
+                    ' found wins. When none exists, backup_image is left unset. The overlay below
+                    ' follows the same order.
+                    If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    End If
+
+                    If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    End If
+                End If
+            End If
+            If ToBool(ConfigStore.GetString("PinballFX2", "Enabled", "false")) Then
+                If FileExists(AppPaths.BasePath & "\Databases\Pinball FX2\Pinball FX2.xml") Then
+                    ShowStatus("Loading Database: Pinball FX2")
+                    ReadGamelistFromXML(AppPaths.BasePath & "\Databases\Pinball FX2\Pinball FX2.xml", "Pinball FX2", "Pinball FX2", False, "", "Pinball FX2\Pinball FX2", True, False)
+                    ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
+                    Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    alSystem(iSysInit).sPBXDef = "Pinball FX2"
+                    alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("Pinball FX2")
+
+                    If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    End If
+
+                    If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    End If
+                End If
+            End If
+            If ToBool(ConfigStore.GetString("PinballFX3", "Enabled", "false")) Then
+                If FileExists(AppPaths.BasePath & "\Databases\Pinball FX3\Pinball FX3.xml") Then
+                    ShowStatus("Loading Database: Pinball FX3")
+                    ReadGamelistFromXML(AppPaths.BasePath & "\Databases\Pinball FX3\Pinball FX3.xml", "Pinball FX3", "Pinball FX3", False, "", "Pinball FX3\Pinball FX3", True, False)
+                    ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
+                    Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    alSystem(iSysInit).sPBXDef = "Pinball FX3"
+                    alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("Pinball FX3")
+
+                    If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    End If
+
+                    If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    End If
+                End If
+            End If
+            If ToBool(ConfigStore.GetString("PinballArcade", "Enabled", "false")) Then
+                If FileExists(AppPaths.BasePath & "\Databases\Pinball Arcade\Pinball Arcade.xml") Then
+                    ShowStatus("Loading Database: Pinball Arcade")
+                    ReadGamelistFromXML(AppPaths.BasePath & "\Databases\Pinball Arcade\Pinball Arcade.xml", "Pinball Arcade", "Pinball Arcade", False, "", "Pinball Arcade\Pinball Arcade", True, False)
+                    ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
+                    Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    alSystem(iSysInit).sPBXDef = "Pinball Arcade"
+                    alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("Pinball Arcade")
+
+                    If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    End If
+
+                    If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    End If
+                End If
+            End If
+            ' Future Pinball, Visual Pinball and MFME load when their Enabled key is missing.
+            ' Zaccaria and the Pinball FX and Pinball Arcade systems load only when it is set.
+            If ToBool(ConfigStore.GetString("FuturePinball", "Enabled", "true")) Then
+                If FileExists(AppPaths.BasePath & "\Databases\Future Pinball\Future Pinball.xml") Then
+                    ShowStatus("Loading Database: Future Pinball")
+                    ReadGamelistFromKeymapperXML(AppPaths.BasePath & "\Databases\Future Pinball\Future Pinball.xml", "FuturePinball", "Future Pinball", False, "", "Future Pinball\Future Pinball")
+                    ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
+                    Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    alSystem(iSysInit).sPBXDef = "Future Pinball"
+                    ' sPBXDef holds the folder and media name, with a space. sLongName holds the
+                    ' config section name, without a space. Both are kept on every system entry
+                    ' because later code looks things up by each of them.
+                    alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("FuturePinball")
+
+                    If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    End If
+
+                    If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    End If
+                End If
+            End If
+            If ToBool(ConfigStore.GetString("VisualPinball", "Enabled", "true")) Then
+                If FileExists(AppPaths.BasePath & "\Databases\Visual Pinball\Visual Pinball.xml") Then
+                    ShowStatus("Loading Database: Visual Pinball")
+                    ReadGamelistFromKeymapperXML(AppPaths.BasePath & "\Databases\Visual Pinball\Visual Pinball.xml", "VisualPinball", "Visual Pinball", False, "", "Visual Pinball\Visual Pinball")
+                    ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
+                    Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    alSystem(iSysInit).sPBXDef = "Visual Pinball"
+                    alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("VisualPinball")
+
+                    If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    End If
+
+                    If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    End If
+                End If
+            End If
+            If ToBool(ConfigStore.GetString("MFME", "Enabled", "true")) Then
+                If FileExists(AppPaths.BasePath & "\Databases\MFME\MFME.xml") Then
+                    ShowStatus("Loading Database: MFME")
+                    ReadGamelistFromKeymapperXML(AppPaths.BasePath & "\Databases\MFME\MFME.xml", "MFME", "MFME", False, "", "MFME\MFME")
+                    ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
+                    Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    alSystem(iSysInit).sPBXDef = "MFME"
+                    alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("MFME")
+
+                    If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    End If
+
+                    If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    End If
+                End If
+            End If
+
+            '20021006 cycle thru the systems in gamelist.ini
+            For iSysFoo As Integer = 1 To 60 'MaxDBCount
+                If ToBool(ConfigStore.GetValue("System_" & iSysFoo.ToString, "Enabled")) Then
+                    If TextCompare.Compare(ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", ""), "", False) <> 0 Then
+                        If FileExists(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo") & "\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo") & ".xml") Then
+                            ShowStatus("Loading Database: " & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", ""))
+                            ReadGamelistFromKeymapperXML(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "") & "\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "") & ".xml", "System_" & iSysFoo.ToString, ConfigStore.GetValue("System_" & iSysFoo.ToString, "Name"), True, "", ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "") & "\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", ""))
+                            ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
+
+                            Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                            alSystem(iSysInit).sPBXDef = ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "")
+                            ' For numbered systems sLongName is the section name "System_" & N,
+                            ' matching the system name passed to the reader above.
+                            alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("System_" & iSysFoo.ToString)
+
+                            If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                                alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                            ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                                alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                            ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                                alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                            End If
+
+                            If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
+                                alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
+                            ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
+                                alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
+                            ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
+                                alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                            End If
+                        End If
+                    End If
+                End If
+            Next iSysFoo
+
+            ' Default media is resolved once per system, and only systems with a non-empty sPBXDef
+            ' get it.
+            Dim qqq As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+            For iSysFoo As Integer = 0 To qqq
+                If TextCompare.Compare(alSystem(iSysFoo).sPBXDef, "", False) <> 0 Then
+
+                    ' In Visual Basic, Not binds tighter than And, which binds tighter than Or.
+                    ' The horizontal video is used when gbHorizTableImage is set, or when neither
+                    ' desktop mode is on and the first display orientation is 0.
+                    If gbHorizTableImage Or Not (DisplayConfig.DesktopMode Or DisplayConfig.ForceDesktop) And DisplayConfig.FirstDisplayOrientation = 0 Then
+                        alSystem(iSysFoo).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No Table_Horiz", "No Table_Horiz", ".mp4;.f4v", True)
+                    Else
+                        alSystem(iSysFoo).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No Table", "No Table", ".mp4;.f4v", True)
+                    End If
+
+
+                    If TextCompare.Compare(alSystem(iSysFoo).sTableVideo, "", False) = 0 Then
+                        ' The same orientation test as above decides which no-table still image to
+                        ' use when no default video was found. Still images are tried as .apng and
+                        ' then .png.
+                        If gbHorizTableImage Or Not (DisplayConfig.DesktopMode Or DisplayConfig.ForceDesktop) And DisplayConfig.FirstDisplayOrientation = 0 Then
+                            alSystem(iSysFoo).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images", "No Table_Horiz", "No Table_Horiz", ".apng;.png", True)
+                        Else
+                            alSystem(iSysFoo).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No Table", "No Table", ".apng;.png", True)
+                        End If
+                    End If
+
+                    ' Each fallback media field tries a video first, then "Default Images" .apng,
+                    ' then .png. Whichever file is found is stored in the video field, so the
+                    ' field can hold a still image. When nothing is found the field stays empty.
+                    alSystem(iSysFoo).sBackGlassVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No Back Glass", "No Back Glass", ".mp4;.f4v", True)
+                    If TextCompare.Compare(alSystem(iSysFoo).sBackGlassVideo, "", False) = 0 Then
+                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Back Glass.apng") Then
+                            alSystem(iSysFoo).sBackGlassVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Back Glass.apng"
+                        Else
+                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Back Glass.png") Then
+                                alSystem(iSysFoo).sBackGlassVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Back Glass.png"
+                            End If
+                        End If
+                    End If
+
+                    ' sBackGlassImage is set from the .png only, regardless of what the video
+                    ' lookup above found.
+                    If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Back Glass.png") Then
+                        alSystem(iSysFoo).sBackGlassImage = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Back Glass.png"
+                    End If
+
+                    alSystem(iSysFoo).sTopperVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No Topper", "No Topper", ".mp4;.f4v", True)
+                    If TextCompare.Compare(alSystem(iSysFoo).sTopperVideo, "", False) = 0 Then
+                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Topper.apng") Then
+                            alSystem(iSysFoo).sTopperVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Topper.apng"
+                        Else
+                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Topper.png") Then
+                                alSystem(iSysFoo).sTopperVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Topper.png"
+                            End If
+                        End If
+                    End If
+
+                    If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Topper.png") Then
+                        alSystem(iSysFoo).sTopperImage = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Topper.png"
+                    End If
+
+                    alSystem(iSysFoo).sDMDVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No DMD", "No DMD", ".mp4;.f4v", True)
+                    If TextCompare.Compare(alSystem(iSysFoo).sDMDVideo, "", False) = 0 Then
+                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No DMD.apng") Then
+                            alSystem(iSysFoo).sDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No DMD.apng"
+                        Else
+                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No DMD.png") Then
+                                alSystem(iSysFoo).sDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No DMD.png"
+                            End If
+                        End If
+                    End If
+
+                    If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No DMD.png") Then
+                        alSystem(iSysFoo).sDMDImage = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No DMD.png"
+                    End If
+
+                    ' The real DMD media also accepts .avi, unlike the table, backglass, topper
+                    ' and DMD videos.
+                    alSystem(iSysFoo).sRealDMDVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No real dmd", "No real dmd", ".mp4;.f4v;.avi", True)
+                    If TextCompare.Compare(alSystem(iSysFoo).sRealDMDVideo, "", False) = 0 Then
+                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd.apng") Then
+                            alSystem(iSysFoo).sRealDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd.apng"
+                        Else
+                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd.png") Then
+                                alSystem(iSysFoo).sRealDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd.png"
+                            End If
+                        End If
+                    End If
+
+                    alSystem(iSysFoo).sRealDMDColorVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No real dmd color", "No real dmd color", ".mp4;.f4v;.avi", True)
+                    If TextCompare.Compare(alSystem(iSysFoo).sRealDMDColorVideo, "", False) = 0 Then
+                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd color.apng") Then
+                            alSystem(iSysFoo).sRealDMDColorVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd color.apng"
+                        Else
+                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd color.png") Then
+                                alSystem(iSysFoo).sRealDMDColorVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd color.png"
+                            End If
+                        End If
+                    End If
+                End If
+            Next
+
+            ' filtered db
+            Dim cuirrentFilterDatabaseCount As Integer = -1
+            Dim maxFilterDatabases As Integer = 4
+            ' The cap in force is 700. The value of 4 assigned above is replaced before it is
+            ' read.
+            maxFilterDatabases = 700
+            ReDim lpszCustomFilterGameList(-1)
+            Dim sAllSystemsINIPath As String = AppPaths.BasePath & "\Databases\All Systems"
+            If DirExists(sAllSystemsINIPath) Then
+                Dim aCustomFilterFilesAllSystems() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\All Systems", "*.ini")
+                For Each sCustomFilterFile As String In aCustomFilterFilesAllSystems
+                    ' get the ini file name
+                    Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
+                    If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                        Dim iniFilterFile As New IniFile(sCustomFilterFile)
+
+                        ' A filter INI is listed only when its Filter section has a non-empty
+                        ' System value. An INI without one is opened and released but not counted
+                        ' against the cap.
+                        If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
+                            cuirrentFilterDatabaseCount += 1
+                            ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
+                            ShowStatus("Loading Custom Filter Database: " & fileName)
+                            lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
+                        End If
+                        iniFilterFile.Release()
+                        iniFilterFile = Nothing
+                    End If
+                Next
+
+            End If
+
+            Dim sMFMEDBPath As String = AppPaths.BasePath & "\Databases\MFME"
+            If DirExists(sMFMEDBPath) Then
+                If ToBool(ConfigStore.GetString("MFME", "Enabled", "true")) Then
+                    Dim aCustomLoadFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\MFME", "*.xml")
+                    For Each sCustomLoadFile As String In aCustomLoadFiles
+                        ' load the custom gamelist like a system
+                        ' get the xml file name
+                        Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
+                        ' The XML named after the system itself was already loaded as the main
+                        ' database, so it is skipped here. Names are compared after CleanForINI.
+                        If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI("MFME"), False) <> 0 Then
+                            If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                                cuirrentFilterDatabaseCount += 1
+                                ' lpszFilterGameList is written by index with no ReDim here. It
+                                ' must already have room for index maxFilterDatabases before this
+                                ' runs. Filter INIs also advance the counter but never write to
+                                ' this array, so their indices stay Nothing here.
+                                lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                                ShowStatus("Loading Custom Database: " & fileName)
+                                ReadGamelistFromXML(sCustomLoadFile, "MFME", "MFME", False, fileName, "MFME\" & fileName, True, True)
+                            End If
+                        End If
+                    Next
+
+                    Dim aCustomFilterFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\MFME", "*.ini")
+                    For Each sCustomFilterFile As String In aCustomFilterFiles
+                        ' get the ini file name
+                        Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
+                        If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                            Dim iniFilterFile As New IniFile(sCustomFilterFile)
+
+                            If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
+                                cuirrentFilterDatabaseCount += 1
+                                ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
+                                ShowStatus("Loading Custom Filter Database: " & fileName)
+                                lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
+                            End If
+                            iniFilterFile.Release()
+                            iniFilterFile = Nothing
+                        End If
+                    Next
+                End If
+            End If
+
+            Dim sZaccariaDBPath As String = AppPaths.BasePath & "\Databases\Zaccaria"
+            If DirExists(sZaccariaDBPath) Then
+                If ToBool(ConfigStore.GetString("Zaccaria", "Enabled", "false")) Then
+                    Dim aCustomLoadFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\Zaccaria", "*.xml")
+                    For Each sCustomLoadFile As String In aCustomLoadFiles
+                        ' load the custom gamelist like a system
+                        ' get the xml file name
+                        Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
+                        If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI("Zaccaria"), False) <> 0 Then
+                            If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                                cuirrentFilterDatabaseCount += 1
+                                lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                                ShowStatus("Loading Custom Database: " & fileName)
+                                ReadGamelistFromXML(sCustomLoadFile, "Zaccaria", "Zaccaria", False, fileName, "Zaccaria\" & fileName, True, True)
+                            End If
+                        End If
+                    Next
+
+                    Dim aCustomFilterFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\Zaccaria", "*.ini")
+                    For Each sCustomFilterFile As String In aCustomFilterFiles
+                        ' get the ini file name
+                        Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
+                        If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                            Dim iniFilterFile As New IniFile(sCustomFilterFile)
+                            If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
+                                cuirrentFilterDatabaseCount += 1
+                                ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
+                                ShowStatus("Loading Custom Filter Database: " & fileName)
+                                lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
+                            End If
+                            iniFilterFile.Release()
+                            iniFilterFile = Nothing
+                        End If
+                    Next
+                End If
+            End If
+
+            Dim sPinballFX2DBPath As String = AppPaths.BasePath & "\Databases\Pinball FX2"
+            If DirExists(sPinballFX2DBPath) Then
+                If ToBool(ConfigStore.GetString("PinballFX2", "Enabled", "false")) Then
+                    Dim aCustomLoadFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\Pinball FX2", "*.xml")
+                    For Each sCustomLoadFile As String In aCustomLoadFiles
+                        ' load the custom gamelist like a system
+                        ' get the xml file name
+                        Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
+                        If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI("Pinball FX2"), False) <> 0 Then
+                            If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                                cuirrentFilterDatabaseCount += 1
+                                lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                                ShowStatus("Loading Custom Database: " & fileName)
+                                ReadGamelistFromXML(sCustomLoadFile, "Pinball FX2", "Pinball FX2", False, fileName, "Pinball FX2\" & fileName, True, True)
+                            End If
+                        End If
+                    Next
+
+                    Dim aCustomFilterFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\Pinball FX2", "*.ini")
+                    For Each sCustomFilterFile As String In aCustomFilterFiles
+                        ' get the ini file name
+                        Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
+                        If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                            Dim iniFilterFile As New IniFile(sCustomFilterFile)
+                            If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
+                                cuirrentFilterDatabaseCount += 1
+                                ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
+                                ShowStatus("Loading Custom Filter Database: " & fileName)
+                                lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
+                            End If
+                            iniFilterFile.Release()
+                            iniFilterFile = Nothing
+                        End If
+                    Next
+                End If
+            End If
+
+            Dim sPinballFX3DBPath As String = AppPaths.BasePath & "\Databases\Pinball FX3"
+            If DirExists(sPinballFX3DBPath) Then
+                If ToBool(ConfigStore.GetString("PinballFX3", "Enabled", "false")) Then
+                    Dim aCustomLoadFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\Pinball FX3", "*.xml")
+                    For Each sCustomLoadFile As String In aCustomLoadFiles
+                        ' load the custom gamelist like a system
+                        ' get the xml file name
+                        Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
+                        If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI("Pinball FX3"), False) <> 0 Then
+                            If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                                cuirrentFilterDatabaseCount += 1
+                                lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                                ShowStatus("Loading Custom Database: " & fileName)
+                                ReadGamelistFromXML(sCustomLoadFile, "Pinball FX3", "Pinball FX3", False, fileName, "Pinball FX3\" & fileName, True, True)
+                            End If
+                        End If
+                    Next
+
+                    Dim aCustomFilterFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\Pinball FX3", "*.ini")
+                    For Each sCustomFilterFile As String In aCustomFilterFiles
+                        ' get the ini file name
+                        Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
+                        If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                            Dim iniFilterFile As New IniFile(sCustomFilterFile)
+                            If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
+                                cuirrentFilterDatabaseCount += 1
+                                ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
+                                ShowStatus("Loading Custom Filter Database: " & fileName)
+                                lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
+                            End If
+                            iniFilterFile.Release()
+                            iniFilterFile = Nothing
+                        End If
+                    Next
+                End If
+            End If
+
+            If ToBool(ConfigStore.GetString("PinballArcade", "Enabled", "False")) Then
+                Dim sPinballArcadeDBPath As String = AppPaths.BasePath & "\Databases\Pinball Arcade"
+                If DirExists(sPinballArcadeDBPath) Then
+                    Dim aCustomLoadFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\Pinball Arcade", "*.xml")
+                    For Each sCustomLoadFile As String In aCustomLoadFiles
+                        ' load the custom gamelist like a system
+                        ' get the xml file name
+                        Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
+                        If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI("Pinball Arcade"), False) <> 0 Then
+                            If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                                cuirrentFilterDatabaseCount += 1
+                                lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                                ShowStatus("Loading Custom Database: " & fileName)
+                                ReadGamelistFromXML(sCustomLoadFile, "Pinball Arcade", "Pinball Arcade", False, fileName, "Pinball Arcade\" & fileName, True, True)
+                            End If
+                        End If
+                    Next
+
+                    Dim aCustomFilterFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\Pinball Arcade", "*.ini")
+                    For Each sCustomFilterFile As String In aCustomFilterFiles
+                        ' get the ini file name
+                        Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
+                        If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                            Dim iniFilterFile As New IniFile(sCustomFilterFile)
+
+                            If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
+                                cuirrentFilterDatabaseCount += 1
+                                ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
+                                ShowStatus("Loading Custom Filter Database: " & fileName)
+                                lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
+                            End If
+                            iniFilterFile.Release()
+                            iniFilterFile = Nothing
+                        End If
+                    Next
+
+                End If
+            End If
+
+            ' The Future Pinball and Visual Pinball custom lists are read whenever their folder
+            ' exists, without checking the Enabled key.
+            Dim sFuturePinballDBPath As String = AppPaths.BasePath & "\Databases\Future Pinball"
+            If DirExists(sFuturePinballDBPath) Then
+                Dim aCustomLoadFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\Future Pinball", "*.xml")
+                For Each sCustomLoadFile As String In aCustomLoadFiles
+
+                    ' load the custom gamelist like a system
+                    ' get the xml file name
+                    Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
+                    If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI("Future Pinball"), False) <> 0 Then
+                        If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                            cuirrentFilterDatabaseCount += 1
+                            lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                            ShowStatus("Loading Custom Database: " & fileName)
+                            ReadGamelistFromXML(sCustomLoadFile, "FuturePinball", "Future Pinball", False, fileName, "Future Pinball\" & fileName, True, True)
+                        End If
+                    End If
+
+                Next
+
+                Dim aCustomFilterFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\Future Pinball", "*.ini")
+                For Each sCustomFilterFile As String In aCustomFilterFiles
+                    ' get the ini file name
+                    Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
+                    If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                        Dim iniFilterFile As New IniFile(sCustomFilterFile)
+
+                        If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
+                            cuirrentFilterDatabaseCount += 1
+                            ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
+                            ShowStatus("Loading Custom Filter Database: " & fileName)
+                            lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
+                        End If
+                        iniFilterFile.Release()
+                        iniFilterFile = Nothing
+                    End If
+                Next
+
+            End If
+
+            Dim sVisualPinballDBPath As String = AppPaths.BasePath & "\Databases\Visual Pinball"
+            If DirExists(sVisualPinballDBPath) Then
+                Dim aCustomLoadFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\Visual Pinball", "*.xml")
+                For Each sCustomLoadFile As String In aCustomLoadFiles
+
+                    ' load the custom gamelist like a system
+                    ' get the xml file name
+                    Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
+                    If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI("Visual Pinball"), False) <> 0 Then
+                        If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                            cuirrentFilterDatabaseCount += 1
+                            lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                            ShowStatus("Loading Custom Database: " & fileName)
+                            ReadGamelistFromXML(sCustomLoadFile, "VisualPinball", "Visual Pinball", False, fileName, "Visual Pinball\" & fileName, True, True)
+                        End If
+                    End If
+
+                Next
+
+                Dim aCustomFilterFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\Visual Pinball", "*.ini")
+                For Each sCustomFilterFile As String In aCustomFilterFiles
+                    ' get the ini file name
+                    Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
+                    If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                        Dim iniFilterFile As New IniFile(sCustomFilterFile)
+
+                        If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
+                            cuirrentFilterDatabaseCount += 1
+                            ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
+                            ShowStatus("Loading Custom Filter Database: " & fileName)
+                            lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
+                        End If
+                        iniFilterFile.Release()
+                        iniFilterFile = Nothing
+                    End If
+                Next
+            End If
+
+            '20021006 cycle thru the systems in gamelist.ini
+            For iSysFoo As Integer = 1 To 60 'MaxDBCount
+                If ToBool(ConfigStore.GetValue("System_" & iSysFoo.ToString, "Enabled")) Then
+                    If TextCompare.Compare(ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", ""), "", False) <> 0 Then
+                        If FileExists(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo") & "\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo") & ".xml") Then
+
+                            ' load the custom gamelists in the system db folder
+                            Dim aCustomLoadFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo"), "*.xml")
+                            For Each sCustomLoadFile As String In aCustomLoadFiles
+                                ' load the custom gamelist like a system
+                                ' get the xml file name
+                                Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
+
+                                If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI(ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo")), False) <> 0 Then
+                                    If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                                        cuirrentFilterDatabaseCount += 1
+                                        lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                                        ShowStatus("Loading Custom Database: " & fileName)
+                                        Dim bVPOverride As Boolean = False
+                                        Dim bFTOverride As Boolean = False
+                                        ' SystemType is read from the config section named by the
+                                        ' sPBXSystem of gameList(iSelectedGame), not from
+                                        ' System_N. A value of 1 makes the custom list load under
+                                        ' the VisualPinball name, and 2 under the name set on the
+                                        ' next lines. Any other value keeps "System_" & N.
+                                        Select Case ConfigStore.GetInt(gameList(iSelectedGame).sPBXSystem, "SystemType", 0)
+                                            Case 1
+                                                bVPOverride = True
+                                            Case 2
+                                                bFTOverride = True
+                                        End Select
+
+                                        Dim sSysNameForXMLRead As String = "System_" & iSysFoo.ToString
+                                        If bFTOverride Then sSysNameForXMLRead = "FururePinball"
+                                        If bVPOverride Then sSysNameForXMLRead = "VisualPinball"
+
+                                        ReadGamelistFromXML(sCustomLoadFile, sSysNameForXMLRead, ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo"), True, fileName, ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo") & "\" & fileName, True, True)
+                                    End If
+                                End If
+
+                            Next
+
+                            Dim aCustomFilterFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo"), "*.ini")
+                            For Each sCustomFilterFile As String In aCustomFilterFiles
+                                ' get the ini file name
+                                Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
+                                If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                                    Dim iniFilterFile As New IniFile(sCustomFilterFile)
+
+                                    If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
+                                        cuirrentFilterDatabaseCount += 1
+                                        ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
+                                        ShowStatus("Loading Custom Filter Database: " & fileName)
+                                        lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
+                                    End If
+                                    iniFilterFile.Release()
+                                    iniFilterFile = Nothing
+                                End If
+                            Next
+                        End If
+                    End If
+                End If
+            Next iSysFoo
+
+            ' Logs how long the initial database load took, measured in milliseconds with
+            ' Environment.TickCount.
+            ShowStatus("Initial load gamelist took: " & (Environment.TickCount - tickcount1).ToString & "ms")
+            ' This trims lpszFilterGameList to the shared counter. With no custom files the
+            ' counter is still -1 and the array becomes empty. Slots left Nothing by filter INIs
+            ' are kept, and Array.Sort places them first.
+            ReDim Preserve lpszFilterGameList(cuirrentFilterDatabaseCount)
+            Array.Sort(lpszFilterGameList)
+
+            'show filtercats again, so we set the cur filter sel only once
+            ShowFilterCats()
+
+        Else
+            ' On later calls the full list cached in alSysGameList is copied into gameList, and
+            ' every filter below works on that copy. The copy is taken so that shrinking gameList
+            ' never touches the cache.
+            ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(alSysGameList))
+            Array.Copy(alSysGameList, gameList, StringHelper2.BackwardsCompatibleArrayBound(alSysGameList) + 1)
+        End If
+
+        If TextCompare.Compare(sFilterSystem, "", False) <> 0 Then
+            ' Each filter runs only when the list has at least two entries. A single entry is left
+            ' in place unfiltered.
+            If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
+                Dim tmpGameList() As GameEntry
+                ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
+                Dim iFoo As Integer = -1
+                ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                Dim tmpnum As Integer
+                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
+                    tmpnum = 0
+                    ' A year that is not numeric, or fails to parse, counts as 0. It passes the
+                    ' range only when the range includes 0 or both bounds are 0.
+                    If StringHelper2.IsNumber(tmpGameList(i).sYear) Then
+                        Try
+                            tmpnum = Integer.Parse(tmpGameList(i).sYear)
+                        Catch
+                        End Try
+                    End If
+                    ' The filter file's System matches the cleaned sSystemName, or "all systems"
+                    ' passes every system.
+                    If TextCompare.Compare(sFilterSystem, StringHelper2.CleanForINI(tmpGameList(i).sSystemName), False) = 0 OrElse TextCompare.Compare(sFilterSystem, "all systems", False) = 0 Then
+                        ' Both bounds being 0 turns the year check off. This And does not
+                        ' short-circuit.
+                        If (tmpnum >= iYearFrom And tmpnum <= iYearTo) OrElse (iYearFrom = 0 And iYearTo = 0) Then
+                            ' A file, description, category or manufacturer pattern of "*" or
+                            ' empty matches everything. Otherwise SearchItem decides.
+                            If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).sGameFilename), lpszFile) OrElse TextCompare.Compare(lpszFile, "*", False) = 0 OrElse TextCompare.Compare(lpszFile, "", False) = 0 Then
+                                If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).sDescription), lpszDescription) OrElse TextCompare.Compare(lpszDescription, "*", False) = 0 OrElse TextCompare.Compare(lpszDescription, "", False) = 0 Then
+                                    If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).sGenre), lpszCategory) OrElse TextCompare.Compare(lpszCategory, "*", False) = 0 OrElse TextCompare.Compare(lpszCategory, "", False) = 0 Then
+                                        If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).sManu), lpszManufacturer) OrElse TextCompare.Compare(lpszManufacturer, "*", False) = 0 OrElse TextCompare.Compare(lpszManufacturer, "", False) = 0 Then
+                                            iFoo += 1
+                                            gameList(iFoo) = tmpGameList(i)
+                                        End If
+                                    End If
+                                End If
+                            End If
+                        End If
+                    End If
+                Next
+                If iFoo >= 0 Then
+                    ReDim Preserve gameList(iFoo)
+                Else
+                    ReDim gameList(-1)
+                End If
+            End If
+        End If
+
+        If TextCompare.Compare(sYearFilter, "", False) <> 0 Then
+            If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
+                Dim tmpGameList() As GameEntry
+                ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
+                Dim iFoo As Integer = -1
+                ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
+                    ' The year filter matches by prefix, so "198" keeps 1980 to 1989 and "19"
+                    ' keeps the whole century.
+                    If StringHelper2.StringBeginsWith(tmpGameList(i).sYear, sYearFilter) Then
+                        iFoo += 1
+                        gameList(iFoo) = tmpGameList(i)
+                    End If
+                Next
+                If iFoo >= 0 Then
+                    ReDim Preserve gameList(iFoo)
+                Else
+                    ReDim gameList(-1)
+                End If
+            End If
+        End If
+        If TextCompare.Compare(sSystemSelection, "||ALLSYS||", False) = 0 Then
+            If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
+                ' For "||ALLSYS||" the table list is replaced by one entry per system that has a
+                ' non-empty sPBXDef. Fields are set directly on fresh elements after a ReDim
+                ' without Preserve, which needs GameEntry to be a value type.
+                ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(alSystem))
+                Dim iFoo As Integer = -1
+                For n As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    If TextCompare.Compare(alSystem(n).sPBXDef, "", False) <> 0 Then
+                        iFoo += 1
+                        gameList(iFoo).sDescription = alSystem(n).sPBXDef
+                        ' sPBXSystem receives sLongName, which holds the config section name:
+                        ' "VisualPinball", or "System_" & N for numbered systems. sSystemName and
+                        ' sDescription receive sPBXDef, the folder and media name.
+                        gameList(iFoo).sPBXSystem = alSystem(n).sLongName
+                        gameList(iFoo).sSystemName = alSystem(n).sPBXDef
+                        gameList(iFoo).bIsSystem = True
+                        gameList(iFoo).oBodyImage = Nothing
+                        gameList(iFoo).sShortName = gameList(iFoo).sDescription
+                        ' The short name is cut before a "(" or "[" that appears after position 2.
+                        ' For example, "MFME [UK]" finds "[" at 6, keeps characters 1 to 5 and
+                        ' trims them to "MFME".
+                        If StringHelper2.InStrPos(gameList(iFoo).sShortName, "(") > 2 Then
+                            gameList(iFoo).sShortName = StringHelper2.TrimPart(StringHelper2.MidPart(gameList(iFoo).sShortName, 1, StringHelper2.InStrPos(gameList(iFoo).sShortName, "(") - 1))
+                        End If
+                        If StringHelper2.InStrPos(gameList(iFoo).sShortName, "[") > 2 Then
+                            gameList(iFoo).sShortName = StringHelper2.TrimPart(StringHelper2.MidPart(gameList(iFoo).sShortName, 1, StringHelper2.InStrPos(gameList(iFoo).sShortName, "[") - 1))
+                        End If
+
+                        If FileExistsCached(AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).sDescription) & ".gif") Then
+                            gameList(iFoo).sSysLogoMenuImage = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).sDescription) & ".gif"
+                        Else
+                            If FileExistsCached(AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).sDescription) & ".apng") Then
+                                gameList(iFoo).sSysLogoMenuImage = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).sDescription) & ".apng"
+                            Else
+                                If FileExistsCached(AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).sDescription) & ".png") Then
+                                    gameList(iFoo).sSysLogoMenuImage = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).sDescription) & ".png"
+                                End If
+                            End If
+                        End If
+
+                        ' The system audio is searched as .mp3, then .ogg, then .wav, and the
+                        ' first file found wins.
+                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Audio\- system -.mp3") Then
+                            gameList(iFoo).sVideoAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Audio\- system -.mp3"
+                        Else
+                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Audio\- system -.ogg") Then
+                                gameList(iFoo).sVideoAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Audio\- system -.ogg"
+                            Else
+                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Audio\- system -.wav") Then
+                                    gameList(iFoo).sVideoAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Audio\- system -.wav"
+                                End If
+                            End If
+                        End If
+
+                        ' Without gbHorizTableImage, the system video is searched in "Table
+                        ' Videos" in the order .mp4, .f4v, .avi, .apng, then the .png in "Table
+                        ' Images". With it set, the same order is used in the Desktop folders. The
+                        ' first file found wins.
+                        If Not gbHorizTableImage Then
+                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.mp4") Then
+                                gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.mp4"
+                            Else
+                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.f4v") Then
+                                    gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.f4v"
+                                Else
+                                    If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.avi") Then
+                                        gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.avi"
+                                    Else
+                                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.apng") Then
+                                            gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.apng"
+                                        Else
+                                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Images\- system -.png") Then
+                                                gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Images\- system -.png"
+                                            End If
+                                        End If
+                                    End If
+                                End If
+                            End If
+                        Else
+                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.mp4") Then
+                                gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.mp4"
+                            Else
+                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.f4v") Then
+                                    gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.f4v"
+                                Else
+                                    If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.avi") Then
+                                        gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.avi"
+                                    Else
+                                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.apng") Then
+                                            gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.apng"
+                                        Else
+                                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Images Desktop\- system -.png") Then
+                                                gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Images Desktop\- system -.png"
+                                            End If
+                                        End If
+                                    End If
+                                End If
+                            End If
+                        End If
+
+                    End If
+
+                    gameList(iFoo).sTableVideo = StringHelper2.CleanForINI(gameList(iFoo).sTableVideo)
+                    gameList(iFoo).sBackGlassVideo = StringHelper2.CleanForINI(gameList(iFoo).sBackGlassVideo)
+                    gameList(iFoo).sTopperVideo = StringHelper2.CleanForINI(gameList(iFoo).sTopperVideo)
+                    gameList(iFoo).sDMDVideo = StringHelper2.CleanForINI(gameList(iFoo).sDMDVideo)
+                    gameList(iFoo).sVideoAudio = StringHelper2.CleanForINI(gameList(iFoo).sVideoAudio)
+                    gameList(iFoo).sINFO_Instructions = StringHelper2.CleanForINI(gameList(iFoo).sINFO_Instructions)
+                Next
+
+                ' This trims the list to the systems actually added.
+                ReDim Preserve gameList(iFoo)
+            End If
+        Else
+            If TextCompare.Compare(sSystemSelection, "", False) <> 0 Then
+                If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
+                    Dim tmpGameList() As GameEntry
+                    ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                    Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
+                    Dim iFoo As Integer = -1
+                    ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                    For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
+                        ' This filter selects a single system by exact sSystemName.
+                        If TextCompare.Compare(tmpGameList(i).sSystemName, sSystemSelection, False) = 0 Then
+                            iFoo += 1
+                            gameList(iFoo) = tmpGameList(i)
+                        End If
+                    Next
+                    If iFoo >= 0 Then
+                        ReDim Preserve gameList(iFoo)
+                    Else
+                        ReDim gameList(-1)
+                    End If
+                End If
+            End If
+        End If
+
+        ' The favourites filter keeps only entries flagged bIsFavorite.
+        If bFavoritesOnly Then
+            If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
+                Dim tmpGameList() As GameEntry
+                ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
+                Dim iFoo As Integer = -1
+                ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
+                    If tmpGameList(i).bIsFavorite Then
+                        iFoo += 1
+                        gameList(iFoo) = tmpGameList(i)
+                    End If
+                Next
+
+                If iFoo >= 0 Then
+                    ReDim Preserve gameList(iFoo)
+                Else
+                    ReDim gameList(-1)
+                End If
+            End If
+        End If
+
+        ' iRatingFilter -2 keeps unrated entries (iRating 0). Any other non-zero value keeps
+        ' entries with exactly that rating.
+        If iRatingFilter <> 0 Then
+            If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
+                Dim tmpGameList() As GameEntry
+                ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
+                Dim iFoo As Integer = -1
+                ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+
+                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
+                    If tmpGameList(i).iRating = iRatingFilter Then
+                        iFoo += 1
+                        gameList(iFoo) = tmpGameList(i)
+                    Else
+                        If iRatingFilter = -2 AndAlso tmpGameList(i).iRating = 0 Then
+                            iFoo += 1
+                            gameList(iFoo) = tmpGameList(i)
+                        End If
+                    End If
+                Next
+
+                If iFoo >= 0 Then
+                    ReDim Preserve gameList(iFoo)
+                Else
+                    ReDim gameList(-1)
+                End If
+            End If
+        End If
+
+        ' Most played keeps the 20 entries with the highest iPlayTime, counting only entries with
+        ' a play time above 0. Each sort key is the play time left-padded to 10 digits, then three
+        ' spaces, then the entry's index in tmpGameList. A play time of 125 at index 7 becomes
+        ' "0000000125   7". Because of the padding, text order matches numeric order;
+        ' Integer.MaxValue has 10 digits, so no value is cut.
+        If bMostPlayed Then
+            If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
+                Dim tmpGameList() As GameEntry
+                Dim tmpArrayList() As String
+                ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                ReDim tmpArrayList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
+                Dim iFoo As Integer = -1
+                ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
+                    If tmpGameList(i).iPlayTime > 0 Then
+                        iFoo += 1
+                        tmpArrayList(iFoo) = StringHelper2.RightPart("000000000000000000" & tmpGameList(i).iPlayTime.ToString, 10) & "   " & i.ToString
+                    End If
+                Next
+
+                If iFoo >= 0 Then
+                    ReDim Preserve tmpArrayList(iFoo)
+                    ' Sorting ascending and then reversing gives the most played first. Equal play
+                    ' times are ordered by the index text, which is not padded, so "9" sorts after
+                    ' "10".
+                    Array.Sort(tmpArrayList)
+                    Array.Reverse(tmpArrayList)
+                    ' The result is capped at 20 entries (indices 0 to 19). Fewer qualifying
+                    ' entries are kept as they are.
+                    If iFoo > 19 Then
+                        iFoo = 19
+                    End If
+
+                    ReDim gameList(iFoo)
+                    Dim sVals() As String
+
+                    For i As Integer = 0 To iFoo
+                        sVals = StringHelper2.SplitText(tmpArrayList(i), "   ") ' split the value
+                        ' The three-space separator splits each key back into play time and source
+                        ' index. The index picks the element to copy out of tmpGameList.
+                        Array.Copy(tmpGameList, Integer.Parse(sVals(1)), gameList, i, 1)
+                    Next
+
+                Else
+                    ReDim gameList(-1)
+                End If
+            End If
+        End If
+
+        If bRecentlyPlayed Then
+            If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
+                Dim tmpGameList() As GameEntry
+                Dim tmpArrayList() As String
+                ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                ReDim tmpArrayList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
+                Dim iFoo As Integer = -1
+                ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
+                    ' A Date compared with Nothing tests for the default DateTime value. Entries
+                    ' that were never played are left out of the recently played list entirely.
+                    If tmpGameList(i).last_played_dt <> Nothing Then
+                        Dim dtPlayed As Date = tmpGameList(i).last_played_dt
+                        ' The key is the year followed by two-digit month, day, hour, minute and
+                        ' second. Being fixed-width with the year first, it sorts as text in time
+                        ' order. A four-digit year is needed for that to hold.
+                        Dim sPlayedKey As String = dtPlayed.Year.ToString & StringHelper2.RightPart("0" & dtPlayed.Month.ToString, 2) & StringHelper2.RightPart("0" & dtPlayed.Day.ToString, 2) & StringHelper2.RightPart("0" & dtPlayed.Hour.ToString, 2) & StringHelper2.RightPart("0" & dtPlayed.Minute.ToString, 2) & StringHelper2.RightPart("0" & dtPlayed.Second.ToString, 2)
+                        iFoo += 1
+                        tmpArrayList(iFoo) = sPlayedKey & "   " & i.ToString
+                    End If
+                Next
+                If iFoo >= 0 Then
+                    ReDim Preserve tmpArrayList(iFoo)
+                    Array.Sort(tmpArrayList)
+                    Array.Reverse(tmpArrayList)
+                    ' Recently played keeps the 20 newest entries after the descending sort.
+                    If iFoo > 19 Then
+                        iFoo = 19
+                    End If
+
+                    ReDim gameList(iFoo)
+                    Dim sVals() As String
+                    For i As Integer = 0 To iFoo
+                        sVals = StringHelper2.SplitText(tmpArrayList(i), "   ") ' split the value
+                        Array.Copy(tmpGameList, Integer.Parse(sVals(1)), gameList, i, 1)
+                    Next
+
+                Else
+                    ReDim gameList(-1)
+                End If
+            End If
+        End If
+
+        If bRecentlyAdded Then
+            If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
+                Dim tmpGameList() As GameEntry
+                Dim tmpArrayList() As String
+                ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                ReDim tmpArrayList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
+                Dim iFoo As Integer = -1
+                ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
+                    ' Recently added only considers entries with an empty sCategory and a set
+                    ' dtDateAdded. This And does not short-circuit, so both sides are always
+                    ' evaluated.
+                    If tmpGameList(i).dtDateAdded <> Nothing And TextCompare.Compare(tmpGameList(i).sCategory, "", False) = 0 Then
+                        ' The month difference is compared with 1.1, so a whole-number difference
+                        ' of 0 or 1 months in either direction passes.
+                        If Math.Abs(StringHelper2.DateDiffValue(DateInterval.Month, tmpGameList(i).dtDateAdded, StringHelper2.CurrentTime(), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)) < 1.1 Then
+                            Dim szGetTimeAdded As Date = tmpGameList(i).dtDateAdded
+                            Dim sAddedKey As String = szGetTimeAdded.Year.ToString & StringHelper2.RightPart("0" & szGetTimeAdded.Month.ToString, 2) & StringHelper2.RightPart("0" & szGetTimeAdded.Day.ToString, 2) & StringHelper2.RightPart("0" & szGetTimeAdded.Hour.ToString, 2) & StringHelper2.RightPart("0" & szGetTimeAdded.Minute.ToString, 2) & StringHelper2.RightPart("0" & szGetTimeAdded.Second.ToString, 2)
+                            iFoo += 1
+                            tmpArrayList(iFoo) = sAddedKey & "   " & i.ToString
+                        End If
+                    End If
+                Next
+                If iFoo >= 0 Then
+                    ReDim Preserve tmpArrayList(iFoo)
+                    Array.Sort(tmpArrayList)
+                    Array.Reverse(tmpArrayList)
+                    ' Recently added keeps up to 25 entries (indices 0 to 24), newest first.
+                    If iFoo > 24 Then
+                        iFoo = 24
+                    End If
+
+                    ReDim gameList(iFoo)
+                    Dim sVals() As String
+                    For i As Integer = 0 To iFoo
+                        sVals = StringHelper2.SplitText(tmpArrayList(i), "   ") ' split the value
+                        Array.Copy(tmpGameList, Integer.Parse(sVals(1)), gameList, i, 1)
+                    Next
+
+                Else
+                    ReDim gameList(-1)
+                End If
+            End If
+        End If
+
+        'Filter on Manufacturer
+        If TextCompare.Compare(sManufacturerFilter, "", False) <> 0 Then
+            If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
+                Dim tmpGameList() As GameEntry
+                ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
+                Dim iFoo As Integer = -1
+                ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                Dim sLookup As String = StringHelper2.CleanForINI(sManufacturerFilter)
+                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
+                    ' Manufacturer matches by prefix after CleanForINI on both sides, so "Will"
+                    ' keeps every manufacturer that begins with it.
+                    If StringHelper2.StringBeginsWith(StringHelper2.CleanForINI(tmpGameList(i).sManu), sLookup) Then
+                        iFoo += 1
+                        gameList(iFoo) = tmpGameList(i)
+                    End If
+                Next
+
+                If iFoo >= 0 Then
+                    ReDim Preserve gameList(iFoo)
+                Else
+                    ReDim gameList(-1)
+                End If
+            End If
+        End If
+
+        'Filter on Category
+        If TextCompare.Compare(sCategoryFilter, "", False) <> 0 Then
+            If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
+                Dim tmpGameList() As GameEntry
+                ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
+                Dim iFoo As Integer = -1
+                ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                sCategoryFilter = StringHelper2.CleanForINI(sCategoryFilter)
+                Dim lpszCategoryThemeOverrideList As String = ""
+                Dim lpszCategoryToFilterOn As String = ""
+
+                ' Builds the list of the matching top category's subcategories, each wrapped as
+                ' "||name||". Wrapping stops a theme from matching inside a longer name. For
+                ' example, subcategories "Space" and "Sci-Fi" give "||Space||||Sci-Fi||".
+                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(alCategories)
+                    If TextCompare.Compare(StringHelper2.CleanForINI(alCategories(i).sTopCategoryName), sCategoryFilter, False) = 0 Then
+                        For q As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(alCategories(i).sSubCategoryName)
+                            lpszCategoryThemeOverrideList &= "||" & StringHelper2.CleanForINI(alCategories(i).sSubCategoryName(q).sSubCategory) & "||"
+                        Next
+                        Exit For
+                    End If
+                Next
+
+                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
+                    ' An entry passes when its own category equals the filter, or when its theme
+                    ' is one of that category's subcategories.
+                    If TextCompare.Compare(StringHelper2.CleanForINI(tmpGameList(i).sCategory), sCategoryFilter, False) = 0 OrElse StringHelper2.InStrPos(lpszCategoryThemeOverrideList, StringHelper2.CleanForINI("||" & tmpGameList(i).sTheme) & "||") > 0 Then
+                        iFoo += 1
+                        gameList(iFoo) = tmpGameList(i)
+                    End If
+                Next
+
+                If iFoo >= 0 Then
+                    ReDim Preserve gameList(iFoo)
+                Else
+                    ReDim gameList(-1)
+                End If
+            End If
+        End If
+
+        ' initial load
+        If StringHelper2.BackwardsCompatibleArrayBound(alSysGameList) < 0 Then
+
+            bHasBally = False
+            bHasGottlieb = False
+            bHasWilliams = False
+            bHasStern = False
+            For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                ' These manufacturer flags are computed from the list as filtered so far, with BAK
+                ' files ignored. Each loop stops at the first hit.
+                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).sManu), "bally") > 0 AndAlso Not gameList(t).bIsBAKFile Then
+                    bHasBally = True
+                    Exit For
+                End If
+            Next
+            For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).sManu), "gottlieb") > 0 AndAlso Not gameList(t).bIsBAKFile Then
+                    bHasGottlieb = True
+                    Exit For
+                End If
+            Next
+            For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).sManu), "william") > 0 AndAlso Not gameList(t).bIsBAKFile Then
+                    bHasWilliams = True
+                    Exit For
+                End If
+            Next
+            For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).sManu), "stern") > 0 AndAlso Not gameList(t).bIsBAKFile Then
+                    bHasStern = True
+                    Exit For
+                End If
+            Next
+
+
+            bHas70s = False
+            bHas80s = False
+            bHas90s = False
+            bHas2000s = False
+            For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                If StringHelper2.TextLength(gameList(t).sYear) = 4 Then
+                    ' A decade flag is set from the third character of a four-character year:
+                    ' "1978" gives "7", which marks the 70s, and so does any year such as 2075.
+                    ' The 2000s flag checks instead that the first two characters are "20".
+                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).sYear, 3, 1), "7", False) = 0 Then
+                        bHas70s = True
+                        Exit For
+                    End If
+                End If
+            Next
+            For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                If StringHelper2.TextLength(gameList(t).sYear) = 4 Then
+                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).sYear, 3, 1), "8", False) = 0 Then
+                        bHas80s = True
+                        Exit For
+                    End If
+                End If
+            Next
+            For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                If StringHelper2.TextLength(gameList(t).sYear) = 4 Then
+                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).sYear, 3, 1), "9", False) = 0 Then
+                        bHas90s = True
+                        Exit For
+                    End If
+                End If
+            Next
+            For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                If StringHelper2.TextLength(gameList(t).sYear) = 4 Then
+                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).sYear, 1, 2), "20", False) = 0 Then
+                        bHas2000s = True
+                        Exit For
+                    End If
+                End If
+            Next
+
+
+            ReDim strSystemOverlayLogoNamesList(StringHelper2.BackwardsCompatibleArrayBound(alSystem))
+            ReDim imageSystemOverlayLogoList(StringHelper2.BackwardsCompatibleArrayBound(alSystem))
+            Dim lpszSystemOverlayLogoDir As String
+            Dim filesizeSum As Int64 = 0
+            ' Overlay logos are loaded only for wheel art options 1 and 3. In all other cases
+            ' filesizeSum stays 0.
+            If g_iWheelArtOption = 1 Or g_iWheelArtOption = 3 Then
+                For w As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    Dim strCleanName As String = StringHelper2.CleanForINI(alSystem(w).sPBXDef)
+                    strSystemOverlayLogoNamesList(w) = strCleanName
+                    ' The logo arrays are capped at indices 0 to 50. The name for index 51 is
+                    ' written and then trimmed away, and systems beyond that get no overlay logo.
+                    If w > 50 Then
+                        ReDim Preserve strSystemOverlayLogoNamesList(50)
+                        ReDim Preserve imageSystemOverlayLogoList(50)
+                        Exit For
+                    End If
+
+                    lpszSystemOverlayLogoDir = AppPaths.BasePath & "\Media\System Overlay Logos\" & strCleanName & ".png"
+                    If FileExistsCached(lpszSystemOverlayLogoDir) Then
+                        imageSystemOverlayLogoList(w) = LoadBitmap(lpszSystemOverlayLogoDir)
+
+                        Dim fileinfo1 As New IO.FileInfo(lpszSystemOverlayLogoDir)
+                        filesizeSum += fileinfo1.Length
+                    Else
+                        imageSystemOverlayLogoList(w) = Nothing
+                    End If
+                Next
+            End If
+
+            ' The summed byte size of the loaded logos serves as a change marker. When it differs
+            ' from the stored value, every wheel cache match file is deleted and the new sum is
+            ' saved. A file that cannot be deleted is skipped.
+            If filesizeSum <> ConfigStore.GetLong("Internal", "LastWheelCacheMatchSize2", 0L) Then
+                Dim filePaths() As String = GetAllFiles(DirWheelCacheMatchFiles)
+                For Each file2Delete As String In filePaths
+                    Try
+                        File.Delete(file2Delete)
+                    Catch
+                    End Try
+                Next
+                ConfigStore.SetLong("Internal", "LastWheelCacheMatchSize2", filesizeSum)
+            End If
+
+            ' The overlay list is built while the logo bitmaps are loaded, because they are
+            ' disposed immediately after.
+            If bShowOverlays Then CreateOverlayGameList(False)
+
+            ' Each logo bitmap is disposed and its slot cleared, then the array is emptied. After
+            ' this, no logo images stay in memory.
+            If Not imageSystemOverlayLogoList Is Nothing Then
+                For w As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(imageSystemOverlayLogoList)
+                    If Not imageSystemOverlayLogoList(w) Is Nothing Then
+                        imageSystemOverlayLogoList(w).Dispose()
+                        imageSystemOverlayLogoList(w) = Nothing
+                    End If
+                Next
+            End If
+            ReDim imageSystemOverlayLogoList(-1)
+
+
+            If StringHelper2.BackwardsCompatibleArrayBound(gameList) >= 0 Then
+                ' The cache is sized to the current list, and stays empty when the list is empty,
+                ' so the next call loads from disk again.
+                ReDim alSysGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+
+                ShowStatus("Loading Game Statistics and Scores")
+
+                iSaveDataVersion = SaveData.GetInt("General", "Version", 1)
+                ' If the save file has no usable write time, dtSaveDataDate defaults to two years
+                ' before now.
+                dtSaveDataDate = StringHelper2.DateAddValue(DateInterval.Year, -2, StringHelper2.CurrentTime())
+                If FileExists(SaveData.FilePath) Then
+                    Dim tFiled As New IO.FileInfo(SaveData.FilePath)
+                    If tFiled.LastWriteTime <> Nothing Then dtSaveDataDate = tFiled.LastWriteTime
+                End If
+                ' Statistics and scores are filled into gameList before it is copied into the
+                ' cache. That way later calls get them from alSysGameList without reading them
+                ' again.
+                For nnn As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                    GetDatesForGameFromDB(nnn, False, True)
+                Next
+
+                'increase version to cause all favs to removed if requested
+                If iSaveDataVersion < 2 Then
+                    SaveData.SetInt("General", "Version", 2)
+                    SaveData.Save()
+                    SaveData.Load()
+                    SaveData.IsDirty = True
+                    SaveData.Save()
+                    iSaveDataVersion = 2
+                Else
+                    SaveData.Save()
+                End If
+
+                ' The cache receives the list as it stands after the filters of the first call.
+                ' bIsSystem is then cleared on every cached entry.
+                Array.Copy(gameList, alSysGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
+                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                    alSysGameList(i).bIsSystem = False
+                Next
+            End If
+        End If
+
+        ' Without a category filter, only entries with an empty sCategory are kept, so entries
+        ' that carry a category appear only under a category filter. sCategoryFilter was replaced
+        ' with its CleanForINI form above, but only when that branch ran.
+        If TextCompare.Compare(sCategoryFilter, "", False) = 0 Then
+            If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
+                Dim tmpGameList() As GameEntry
+                ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
+                Dim iFoo As Integer = -1
+                ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+
+                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
+                    If TextCompare.Compare(tmpGameList(i).sCategory, "", False) = 0 Then
+                        iFoo += 1
+                        gameList(iFoo) = tmpGameList(i)
+                    End If
+                Next
+
+                If iFoo >= 0 Then
+                    ReDim Preserve gameList(iFoo)
+                Else
+                    ReDim gameList(-1)
+                End If
+            End If
+        End If
+
+        ' While bShowingFavorites is set, entries without a table video are dropped. If none
+        ' remain, iFoo is -1 and the list becomes empty.
+        If bShowingFavorites Then
+            If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
+                Dim tmpGameList() As GameEntry
+                ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
+                Dim iFoo As Integer = -1
+                ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+
+                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
+                    If TextCompare.Compare(tmpGameList(i).sTableVideo, "", False) <> 0 Then
+                        iFoo += 1
+                        gameList(iFoo) = tmpGameList(i)
+                    End If
+                Next
+                ReDim Preserve gameList(iFoo)
+            End If
+        End If
+
+        ' This count is taken before the padding below, so it is the number of real entries. When
+        ' the list is empty it is 0.
+        global_iNumFilesListed = StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1
+        ' A list with exactly one entry advances g_iGLFileLoadIDX by g_iGLFileLoadcount.
+        If global_iNumFilesListed = 1 Then
+            g_iGLFileLoadIDX += g_iGLFileLoadcount
+        End If
+
+        If StringHelper2.BackwardsCompatibleArrayBound(gameList) >= 0 Then
+            Dim apzleen21 As Integer = StringHelper2.BackwardsCompatibleArrayBound(gameList)
+            ' Wheel media is forced to load before the padding. When this call runs, gameList
+            ' holds only the real, unpadded entries.
+            ForceWheelMediaToLoad()
+            ' Pads the wheel by doubling the list until its upper bound reaches 180, then doubles
+            ' once more below. Each pass appends a copy of the whole current list, so entries
+            ' repeat in their original order and index mod the real count maps back to the source
+            ' entry. With 3 entries the bound goes 2, 5, 11, 23, 47, 95, 191, and the extra pass
+            ' makes it 383, which is 384 entries. global_iNumFilesListed was set above, so it
+            ' still holds the real count of 3.
+            While StringHelper2.BackwardsCompatibleArrayBound(gameList) < 180
+                apzleen21 = StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                ' The new upper bound is old bound + 1 + old bound, which doubles the element
+                ' count. The loop below fills the second half from the first half.
+                ReDim Preserve gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1 + StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                For rrt As Integer = 0 To apzleen21
+                    gameList(apzleen21 + rrt + 1) = gameList(rrt)
+                Next
+            End While
+            ' A single extra doubling pass runs after the loop above, so the padded list is always
+            ' more than 180 entries long.
+            For tr As Integer = 1 To 1
+                apzleen21 = StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                ReDim Preserve gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1 + StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                For rrt As Integer = 0 To apzleen21
+                    gameList(apzleen21 + rrt + 1) = gameList(rrt)
+                Next
+            Next
+            ' The padded copies share the same oBodyImage reference as their source element,
+            ' because assigning a structure copies the reference and not the image. Clearing the
+            ' field in every slot leaves no slot pointing at an image, so each one is loaded
+            ' afresh later.
+            For rrt As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                'create new empty
+                gameList(rrt).oBodyImage = Nothing
+            Next
+        End If
+
+        'reinit
+        ReDim smallGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+
+    End Sub
+End Class
