@@ -2,7 +2,7 @@
 ''' Keeps a settings file as lines in memory, with a lower-case key for each line, section headers
 ''' with their offsets, and a cache of values keyed "[section]key".
 ''' </summary>
-Public Class IniFile
+Partial Public Class IniFile
     Public Lines As String() = New String(-1) {}
     Public LineKeys As String() = New String(-1) {}
     Public SectionKeys As String() = New String(-1) {}
@@ -679,7 +679,7 @@ Public Class IniFile
                 ' Pairs above the first header have no section and are not cached.
                 If Not section.Equals("") Then
                     Try
-                        entry = StringHelper.ae(Lines(lineIndex), 1, StringHelper.af(Lines(lineIndex), "=") - 1).ToLower()
+                        entry = StringHelper.ae(Lines(lineIndex), 1, StringHelper.af(Lines(lineIndex), "=") - 1).Trim().ToLower()
                         ' Dictionary.Add throws when the same key repeats within a section. In the
                         ' main settings files the later line is blanked and the file saved, so the
                         ' first value wins.

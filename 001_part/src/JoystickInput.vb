@@ -4,7 +4,7 @@ Imports SharpDX.DirectInput
 ''' Reads DirectInput game controllers and turns the first device with input into entries of
 ''' PressedButtons, with repeat timing for held input.
 ''' </summary>
-Public Class JoystickInput
+Partial Public Class JoystickInput
 
     Public Structure JoystickButtonMap
 

@@ -5,21 +5,9 @@ Imports SharpDX.DirectInput
 ''' array. Indexes 200 and 201 are stick X low and high, and 202 and 203 are stick Y low and high.
 ''' Indexes 300 to 303 are hat left, right, up and down.
 ''' </summary>
-Public Class JoystickInput
+Partial Public Class JoystickInput
 
 #Region "Vars"
-    Public Shared PreviousButtons(303) As Boolean
-    Public Shared Buttons() As Boolean = {}
-    Private _acquired As Boolean = False
-    Public Shared CurrentButtons() As Boolean
-    Public Shared Enabled As Boolean = False
-    Public _devices() As Joystick = {}
-    ''' <summary>
-    ''' Shared across instances and overwritten by every successful PollDevice.
-    ''' </summary>
-    Public Shared _state As New JoystickState
-    Public _selectedDevice As Integer = -1
-    Public Shared _lastDeviceIndex As Integer = -1
 #End Region
 
 #Region "Functions"
@@ -28,17 +16,17 @@ Public Class JoystickInput
     ''' An index outside Buttons returns False instead of throwing.
     ''' </summary>
     Public Function IsPressed(ByVal index As Integer) As Boolean
-        If AppPaths.anu = True And AppPaths.anx = False Then Return Nothing
-        If Buttons Is Nothing = True Then Return Nothing
-        If (index < 0) Or (index > StringHelper2.au(Buttons)) Then Return Nothing
-        If Buttons(index) = True Then
+        If AppPaths.arh = True And AppPaths.ark = False Then Return Nothing
+        If PressedButtons Is Nothing = True Then Return Nothing
+        If (index < 0) Or (index > StringHelper.ax(PressedButtons)) Then Return Nothing
+        If PressedButtons(index) = True Then
             Return True
         End If
         Return Nothing
     End Function
 
     Public Function AnyPressed() As Boolean
-        For Each pressed In Buttons
+        For Each pressed In PressedButtons
             If pressed = True Then Return True
         Next
         Return False
@@ -60,37 +48,36 @@ Public Class JoystickInput
         Dim Plunger As Integer
     End Structure
 
-    Public Bindings As JoyCodeMap
 
     Public Sub LoadBindings()
-        Bindings.Left = 0
-        Bindings.Right = 1
-        Bindings.PageLeft = 4
-        Bindings.PageRight = 5
-        Bindings.[Select] = 2
-        Bindings.Rotate = 17
-        Bindings.Launch = 10
-        Bindings.Quit = 4
-        Bindings.ExitEmulator = 6
-        Bindings.InGame = 1
-        Bindings.Instructions = 11
-        Bindings.Credit = 15
-        Bindings.Plunger = 0
+        ButtonMap.Left = 0
+        ButtonMap.Right = 1
+        ButtonMap.PageLeft = 4
+        ButtonMap.PageRight = 5
+        ButtonMap.[Select] = 2
+        ButtonMap.Rotate = 17
+        ButtonMap.Launch = 10
+        ButtonMap.Quit = 4
+        ButtonMap.ExitEmulator = 6
+        ButtonMap.InGame = 1
+        ButtonMap.Instructions = 11
+        ButtonMap.Credit = 15
+        ButtonMap.Plunger = 0
 
         ' A missing key gives 60.
-        Bindings.Left = q.au.jv.GetInt("JoyCodes", "Left", 60)
-        Bindings.Right = q.au.jv.GetInt("JoyCodes", "Right", 60)
-        Bindings.PageLeft = q.au.jv.GetInt("JoyCodes", "PageLeft", 60)
-        Bindings.PageRight = q.au.jv.GetInt("JoyCodes", "PageRight", 60)
-        Bindings.[Select] = q.au.jv.GetInt("JoyCodes", "Select", 60)
-        Bindings.Launch = q.au.jv.GetInt("JoyCodes", "Launch", 60)
-        Bindings.Quit = q.au.jv.GetInt("JoyCodes", "Quit", 60)
-        Bindings.Rotate = q.au.jv.GetInt("JoyCodes", "Rotate", 60)
-        Bindings.ExitEmulator = q.au.jv.GetInt("JoyCodes", "ExitEmulator", 60)
-        Bindings.InGame = q.au.jv.GetInt("JoyCodes", "InGame", 60)
-        Bindings.Instructions = q.au.jv.GetInt("JoyCodes", "Instructions", 60)
-        Bindings.Credit = q.au.jv.GetInt("JoyCodes", "Credit", 60)
-        Bindings.Plunger = q.au.jv.GetInt("JoyCodes", "Plunger", 60)
+        ButtonMap.Left = AppConstants.MainForm.kw.GetInt("JoyCodes", "Left", 60)
+        ButtonMap.Right = AppConstants.MainForm.kw.GetInt("JoyCodes", "Right", 60)
+        ButtonMap.PageLeft = AppConstants.MainForm.kw.GetInt("JoyCodes", "PageLeft", 60)
+        ButtonMap.PageRight = AppConstants.MainForm.kw.GetInt("JoyCodes", "PageRight", 60)
+        ButtonMap.[Select] = AppConstants.MainForm.kw.GetInt("JoyCodes", "Select", 60)
+        ButtonMap.Launch = AppConstants.MainForm.kw.GetInt("JoyCodes", "Launch", 60)
+        ButtonMap.Quit = AppConstants.MainForm.kw.GetInt("JoyCodes", "Quit", 60)
+        ButtonMap.Rotate = AppConstants.MainForm.kw.GetInt("JoyCodes", "Rotate", 60)
+        ButtonMap.ExitEmulator = AppConstants.MainForm.kw.GetInt("JoyCodes", "ExitEmulator", 60)
+        ButtonMap.InGame = AppConstants.MainForm.kw.GetInt("JoyCodes", "InGame", 60)
+        ButtonMap.Instructions = AppConstants.MainForm.kw.GetInt("JoyCodes", "Instructions", 60)
+        ButtonMap.Credit = AppConstants.MainForm.kw.GetInt("JoyCodes", "Credit", 60)
+        ButtonMap.Plunger = AppConstants.MainForm.kw.GetInt("JoyCodes", "Plunger", 60)
     End Sub
 
     ''' <summary>
@@ -99,29 +86,29 @@ Public Class JoystickInput
     ''' </summary>
     Public Function HasAnyInput() As Boolean
         Try
-            For deviceIndex = 0 To StringHelper2.au(_devices)
+            For deviceIndex = 0 To StringHelper.ax(Devices)
                 If PollDevice(deviceIndex, False) Then
-                    CurrentButtons = _state.Buttons
-                    For buttonIndex = 0 To StringHelper2.au(CurrentButtons)
-                        If CurrentButtons(buttonIndex) = True Then
+                    RawButtons = CurrentState.Buttons
+                    For buttonIndex = 0 To StringHelper.ax(RawButtons)
+                        If RawButtons(buttonIndex) = True Then
                             Return True
                         End If
                     Next
 
                     ' ±500 is half deflection of the -1000 to 1000 range set when acquiring.
-                    If _state.X < -500 Then
+                    If CurrentState.X < -500 Then
                         Return True
                     End If
 
-                    If _state.Y < -500 Then
+                    If CurrentState.Y < -500 Then
                         Return True
                     End If
 
-                    If _state.X > 500 Then
+                    If CurrentState.X > 500 Then
                         Return True
                     End If
 
-                    If _state.Y > 500 Then
+                    If CurrentState.Y > 500 Then
                         Return True
                     End If
                 End If
@@ -141,20 +128,20 @@ Public Class JoystickInput
         Static lastFire As Integer
         Static repeating As Boolean
 
-        If _acquired = False Then Exit Sub
+        If HasDevices = False Then Exit Sub
 
         Dim found As Boolean = False
-        Buttons = New Boolean(-1) {}
-        ReDim PreviousButtons(303)
-        For deviceIndex = 0 To StringHelper2.au(_devices)
+        PressedButtons = New Boolean(-1) {}
+        ReDim LatchedButtons(303)
+        For deviceIndex = 0 To StringHelper.ax(Devices)
             If PollDevice(deviceIndex, False) = True Then
-                CurrentButtons = _state.Buttons
+                RawButtons = CurrentState.Buttons
                 ' Buttons is sized only when a device responds; with no working device it stays
                 ' empty.
-                ReDim Buttons(303)
-                For Each pressed As Boolean In CurrentButtons
+                ReDim PressedButtons(303)
+                For Each pressed As Boolean In RawButtons
                     If pressed = True Then
-                        t.i = True
+                        InputState.i = True
                         found = True
                         Exit For
                     End If
@@ -164,36 +151,36 @@ Public Class JoystickInput
                 If found = True Then Exit For
                 ' From here CurrentButtons holds only the synthetic codes, so real buttons are
                 ' never mixed with them.
-                CurrentButtons = New Boolean(303) {}
+                RawButtons = New Boolean(303) {}
 
-                If _state.PointOfViewControllers IsNot Nothing Then
-                    For povIndex = 0 To StringHelper2.au(_state.PointOfViewControllers)
-                        Dim pov As Integer = _state.PointOfViewControllers(povIndex)
+                If CurrentState.PointOfViewControllers IsNot Nothing Then
+                    For povIndex = 0 To StringHelper.ax(CurrentState.PointOfViewControllers)
+                        Dim pov As Integer = CurrentState.PointOfViewControllers(povIndex)
                         If pov > -1 Then
                             If IsPovUp(pov) = True Then
-                                CurrentButtons(302) = True
-                                t.i = True
+                                RawButtons(302) = True
+                                InputState.i = True
                                 found = True
                                 Exit For
                             End If
 
                             If IsPovDown(pov) Then
-                                CurrentButtons(303) = True
-                                t.i = True
+                                RawButtons(303) = True
+                                InputState.i = True
                                 found = True
                                 Exit For
                             End If
 
                             If IsPovLeft(pov) = True Then
-                                CurrentButtons(300) = True
-                                t.i = True
+                                RawButtons(300) = True
+                                InputState.i = True
                                 found = True
                                 Exit For
                             End If
 
                             If IsPovRight(pov) = True Then
-                                CurrentButtons(301) = True
-                                t.i = True
+                                RawButtons(301) = True
+                                InputState.i = True
                                 found = True
                                 Exit For
                             End If
@@ -204,30 +191,30 @@ Public Class JoystickInput
                 ' The Exit For in the hat loop leaves only that loop; this one leaves the device
                 ' loop.
                 If found = True Then Exit For
-                If _state.Y < -500 Then
-                    CurrentButtons(202) = True
-                    t.i = True
+                If CurrentState.Y < -500 Then
+                    RawButtons(202) = True
+                    InputState.i = True
                     found = True
                     Exit For
                 End If
 
-                If _state.Y > 500 Then
-                    CurrentButtons(203) = True
-                    t.i = True
+                If CurrentState.Y > 500 Then
+                    RawButtons(203) = True
+                    InputState.i = True
                     found = True
                     Exit For
                 End If
 
-                If _state.X < -500 Then
-                    CurrentButtons(200) = True
-                    t.i = True
+                If CurrentState.X < -500 Then
+                    RawButtons(200) = True
+                    InputState.i = True
                     found = True
                     Exit For
                 End If
 
-                If _state.X > 500 Then
-                    CurrentButtons(201) = True
-                    t.i = True
+                If CurrentState.X > 500 Then
+                    RawButtons(201) = True
+                    InputState.i = True
                     found = True
                     Exit For
                 End If
@@ -244,19 +231,19 @@ Public Class JoystickInput
         ' TickCount wraps to negative after about 24.9 days; resetting here keeps the elapsed test
         ' from stalling.
         If System.Environment.TickCount < lastRepeat Then lastRepeat = 0
-        If found = True And (lastRepeat = 0 Or (System.Environment.TickCount - lastRepeat) > q.au.aep) Then
+        If found = True And (lastRepeat = 0 Or (System.Environment.TickCount - lastRepeat) > AppConstants.MainForm.agv) Then
             ' While input is held, lastRepeat stays at the first-press time, so once q.au.aep has
             ' passed only q.au.aeq paces repeats. With AppPaths.anm set, lastRepeat is restamped
             ' on every pass, so the q.au.aep wait applies each time.
-            If (repeating = False) Or (lastRepeat = 0) Or (AppPaths.anm = True) Then lastRepeat = System.Environment.TickCount
+            If (repeating = False) Or (lastRepeat = 0) Or (AppPaths.aqz = True) Then lastRepeat = System.Environment.TickCount
 
-            If lastFire = 0 Or (System.Environment.TickCount - lastFire) > q.au.aeq Then
+            If lastFire = 0 Or (System.Environment.TickCount - lastFire) > AppConstants.MainForm.agw Then
                 lastFire = System.Environment.TickCount
                 repeating = True
-                For buttonIndex = 0 To StringHelper2.au(CurrentButtons)
-                    If CurrentButtons(buttonIndex) Then
-                        Buttons(buttonIndex) = True
-                        PreviousButtons(buttonIndex) = Buttons(buttonIndex)
+                For buttonIndex = 0 To StringHelper.ax(RawButtons)
+                    If RawButtons(buttonIndex) Then
+                        PressedButtons(buttonIndex) = True
+                        LatchedButtons(buttonIndex) = PressedButtons(buttonIndex)
                     End If
                 Next
             End If
@@ -269,49 +256,49 @@ Public Class JoystickInput
     ''' enumeration itself fails; _acquired is True once at least one device has been opened.
     ''' </summary>
     Public Function AcquireDevices() As Boolean
-        _acquired = False
+        HasDevices = False
         Try
-            For deviceIndex = 0 To StringHelper2.au(_devices)
+            For deviceIndex = 0 To StringHelper.ax(Devices)
                 Try
-                    _devices(deviceIndex).Unacquire()
+                    Devices(deviceIndex).Unacquire()
                 Catch
                 End Try
 
                 Try
-                    _devices(deviceIndex).Dispose()
-                    _devices(deviceIndex) = Nothing
+                    Devices(deviceIndex).Dispose()
+                    Devices(deviceIndex) = Nothing
                 Catch
                 End Try
             Next
 
-            ReDim _devices(-1)
+            ReDim Devices(-1)
             Dim lastIndex As Integer = -1
             Dim input As New DirectInput
 
             For Each instance As DeviceInstance In input.GetDevices(DeviceClass.GameControl, DeviceEnumerationFlags.AllDevices)
                 Try
                     lastIndex += 1
-                    ReDim Preserve _devices(lastIndex)
-                    _devices(lastIndex) = Nothing
-                    _devices(lastIndex) = New Joystick(input, instance.InstanceGuid)
+                    ReDim Preserve Devices(lastIndex)
+                    Devices(lastIndex) = Nothing
+                    Devices(lastIndex) = New Joystick(input, instance.InstanceGuid)
                     ' NonExclusive with Background lets the controller be read while the window
                     ' lacks focus and while other programs also use it.
-                    _devices(lastIndex).SetCooperativeLevel(q.au.Handle, CooperativeLevel.NonExclusive Or CooperativeLevel.Background)
-                    _devices(lastIndex).Acquire()
-                    _devices(lastIndex).Properties.Range = New InputRange(-1000, 1000)
-                    _acquired = True
+                    Devices(lastIndex).SetCooperativeLevel(AppConstants.MainForm.Handle, CooperativeLevel.NonExclusive Or CooperativeLevel.Background)
+                    Devices(lastIndex).Acquire()
+                    Devices(lastIndex).Properties.Range = New InputRange(-1000, 1000)
+                    HasDevices = True
                 Catch
                     If lastIndex > 0 Then
                         lastIndex -= 1
-                        ReDim Preserve _devices(lastIndex)
+                        ReDim Preserve Devices(lastIndex)
                     Else
                         lastIndex -= 1
-                        ReDim _devices(lastIndex)
+                        ReDim Devices(lastIndex)
                     End If
                 End Try
             Next
 
-            For deviceIndex = 0 To StringHelper2.au(_devices)
+            For deviceIndex = 0 To StringHelper.ax(Devices)
                 PollDevice(deviceIndex, True)
             Next
 
@@ -320,138 +307,6 @@ Public Class JoystickInput
             Return False
         End Try
     End Function
-
-    ''' <summary>
-    ''' Without skipReacquire the devices are reopened straight away. With it, the slots stay
-    ''' Nothing, and PollDevice returns False for them until AcquireDevices runs.
-    ''' </summary>
-    Public Sub ReleaseDevices(Optional skipReacquire As Boolean = False)
-        For deviceIndex = 0 To StringHelper2.au(_devices)
-            If IsNothing(_devices(deviceIndex)) = False Then
-                Try
-                    _devices(deviceIndex).Unacquire()
-                Catch
-                End Try
-
-                Try
-                    _devices(deviceIndex).Dispose()
-                    Try
-                        _devices(deviceIndex) = Nothing
-                    Catch
-                    End Try
-                Catch
-                End Try
-            End If
-        Next
-
-        If skipReacquire = True Then Exit Sub
-        Try
-            q.au.RunRetryLoop()
-            q.au.RunRetryLoop()
-            AcquireDevices()
-        Catch
-        End Try
-    End Sub
-
-    ''' <summary>
-    ''' An index past the end or an unusable device gives an empty state; unlike PollDevice, this
-    ''' method does not touch _state.
-    ''' </summary>
-    Public Function GetDeviceState(ByVal index As Integer) As JoystickState
-        Dim emptyState As New JoystickState
-        If index > StringHelper2.au(_devices) Then Return emptyState
-        If IsNothing(_devices(index)) = True Then Return emptyState
-
-        Try
-            _devices(index).Acquire()
-            _devices(index).Poll()
-        Catch
-            Return emptyState
-        End Try
-
-        Try
-            Return _devices(index).GetCurrentState()
-        Catch
-            Return emptyState
-        End Try
-    End Function
-
-    ''' <summary>
-    ''' On a failed poll the device is reacquired and its range set again before one retry. True
-    ''' means _state now holds this device's reading.
-    ''' </summary>
-    Public Function PollDevice(ByVal index As Integer, Optional force As Boolean = False) As Boolean
-        Try
-            _devices(index).Poll()
-        Catch
-            Try
-                _devices(index).Acquire()
-                _devices(index).Properties.Range = New InputRange(-1000, 1000)
-                _devices(index).Poll()
-            Catch
-                Return False
-            End Try
-        End Try
-
-        Try
-            _state = _devices(index).GetCurrentState()
-            Return True
-        Catch
-            Return False
-        End Try
-    End Function
-
-    ''' <summary>
-    ''' DirectInput reports hat angles in hundredths of a degree clockwise from north, with -1 for
-    ''' centred. Down covers 13500 to 22500 exclusive.
-    ''' </summary>
-    Public Function IsPovDown(ByVal pov As Integer) As Boolean
-        If pov > 13500 And pov < 22500 Then
-            Return True
-        Else
-            Return Nothing
-        End If
-    End Function
-
-    ''' <summary>
-    ''' The exact diagonals 4500, 13500 and 22500 match no direction, while 31500 counts as up.
-    ''' </summary>
-    Public Function IsPovUp(ByVal pov As Integer) As Boolean
-        If (pov = -1) Then
-            'Is the center position
-            Return Nothing
-        ElseIf (pov = 0) Then
-            'Is north
-            Return Nothing
-        ElseIf (pov < 4500) OrElse Not (pov < 31500) Then
-            Return True
-        Else
-            Return Nothing
-        End If
-    End Function
-
-    Public Function IsPovLeft(ByVal pov As Integer) As Boolean
-        If pov > 22500 And pov < 31500 Then
-            Return True
-        Else
-            Return Nothing
-        End If
-    End Function
-
-    Public Function IsPovRight(ByVal pov As Integer) As Boolean
-        If pov < 13500 And pov > 4500 Then
-            Return True
-        Else
-            Return Nothing
-        End If
-    End Function
-
-#End Region
-
-#Region "Sub New"
-
-    Public Sub New()
-    End Sub
 
 #End Region
 

@@ -1,0 +1,72 @@
+Imports SharpDX.DirectInput
+
+<Collection("MainForm")>
+Public Class JoystickInputTests
+    Private Shared Function FormWithJoyCodes() As MainForm
+        Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & "PinballX.ini")
+        IO.File.WriteAllText(file, "[JoyCodes]" & vbCrLf & "Left=300" & vbCrLf & "Right=201" & vbCrLf & "Select=3" & vbCrLf & "Launch=202" & vbCrLf)
+        Dim form As New MainForm()
+        form.kw = New IniFile(file)
+        form.agv = 300
+        form.agw = 100
+        AppConstants.MainForm = form
+        Return form
+    End Function
+
+    <Fact>
+    Public Sub AttachedControllerIsMappedAndHeldInputRepeats()
+        DirectInput.DetachAll()
+        Dim state As New JoystickState()
+        DirectInput.Attach(state)
+        Using form As MainForm = FormWithJoyCodes()
+            Dim joystick As New JoystickInput()
+            joystick.LoadButtonMappings()
+            Assert.Equal(300, joystick.ButtonMap.Left)
+            Assert.Equal(60, joystick.ButtonMap.Quit)
+            Assert.True(joystick.InitializeDevices())
+
+            state.PointOfViewControllers(0) = 27000
+            joystick.PollInput()
+            Assert.True(joystick.IsButtonPressed(joystick.ButtonMap.Left))
+            Assert.True(InputState.i)
+
+            ' Held: not again before the repeat delay, then again once it has passed.
+            joystick.PollInput()
+            Assert.False(joystick.IsButtonPressed(joystick.ButtonMap.Left))
+            Threading.Thread.Sleep(400)
+            joystick.PollInput()
+            Assert.True(joystick.IsButtonPressed(joystick.ButtonMap.Left))
+
+            ' Released, then the stick and a button, each accepted at once.
+            state.PointOfViewControllers(0) = -1
+            joystick.PollInput()
+            Assert.False(joystick.AnyPressed())
+            Threading.Thread.Sleep(150)
+            state.X = 900
+            joystick.PollInput()
+            Assert.True(joystick.IsButtonPressed(joystick.ButtonMap.Right))
+            state.X = 0
+            state.Buttons(3) = True
+            Threading.Thread.Sleep(150)
+            joystick.UpdateButtons()
+            Assert.True(joystick.IsPressed(joystick.ButtonMap.Select))
+            Assert.False(joystick.IsPressed(joystick.ButtonMap.Right))
+            Assert.True(joystick.AnyInputDetected())
+        End Using
+        DirectInput.DetachAll()
+    End Sub
+
+    <Fact>
+    Public Sub NoControllerReportsNothing()
+        DirectInput.DetachAll()
+        Using form As MainForm = FormWithJoyCodes()
+            Dim joystick As New JoystickInput()
+            joystick.LoadButtonMappings()
+            Assert.True(joystick.InitializeDevices())
+            joystick.PollInput()
+            Assert.False(joystick.IsButtonPressed(joystick.ButtonMap.Left))
+            Assert.False(joystick.AnyInputDetected())
+            Assert.False(joystick.HasAnyInput())
+        End Using
+    End Sub
+End Class
