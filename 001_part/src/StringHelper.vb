@@ -68,4 +68,13 @@ Public NotInheritable Class StringHelper
     Public Shared Function ax(ByVal items As Array) As Integer
         Return UBound(items)
     End Function
+
+    ''' <summary>A font or family name in the form that names are compared in.</summary>
+    Public Shared Function bbx(ByVal name As String) As String
+        Return LCase(name)
+    End Function
+
+    Public Shared Function b(ByVal name As String) As String
+        Return Trim(name)
+    End Function
 End Class

@@ -1,6 +1,6 @@
 Imports System.Drawing.Text
 Imports System.Drawing
-Imports SharpDX
+Imports Direct3D9 = SharpDX.Direct3D9
 
 ''' <summary>
 ''' Clase encargada de la gestión de creacion de fuentes en modo Texto y 2D
