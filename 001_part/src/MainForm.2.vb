@@ -89,10 +89,10 @@ Partial Public Class MainForm
                         End If
 
                         'we assume all global parameters are alike.
-                        GameList(intArr_count).m_vpsystem = vpsystem
-                        GameList(intArr_count).m_romfolder = romfolder
+                        GameList(intArr_count).SystemSection = vpsystem
+                        GameList(intArr_count).SystemName = romfolder
                         GameList(intArr_count).boolAddTable = add
-                        GameList(intArr_count).tablenameshort = GameList(intArr_count).tablename
+                        GameList(intArr_count).AltTableName = GameList(intArr_count).tablename
                         GameList(intArr_count).m_customocmd = menuoption
                         GameList(intArr_count).MatchedTableName = Nothing
                         ' The three hide flags default to True. Only the matching hidedmd,
@@ -105,8 +105,8 @@ Partial Public Class MainForm
                         ' when at least two characters come before it, then trims. "Space Race
                         ' (Acme 1980) [v2]" becomes "Space Race". A name starting with "(" is kept
                         ' whole.
-                        If InStr(GameList(intArr_count).tablenameshort, "(") > 2 Then GameList(intArr_count).tablenameshort = Trim(Mid(GameList(intArr_count).tablenameshort, 1, InStr(GameList(intArr_count).tablenameshort, "(") - 1))
-                        If InStr(GameList(intArr_count).tablenameshort, "[") > 2 Then GameList(intArr_count).tablenameshort = Trim(Mid(GameList(intArr_count).tablenameshort, 1, InStr(GameList(intArr_count).tablenameshort, "[") - 1))
+                        If InStr(GameList(intArr_count).AltTableName, "(") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "(") - 1))
+                        If InStr(GameList(intArr_count).AltTableName, "[") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "[") - 1))
 
                         ' Every new entry starts with an empty ajuseafile array rather than
                         ' Nothing.
@@ -116,18 +116,18 @@ Partial Public Class MainForm
 
                     'description => description
                     If intArr_count >= 0 Then
-                        tmpx = FindMatchIndexWithFilter(xlower, "<description>", GameList(intArr_count).MenuText)
+                        tmpx = FindMatchIndexWithFilter(xlower, "<description>", GameList(intArr_count).Description)
                         If tmpx > 0 Then
                             ' The value is the text between the first ">" after the tag and the
                             ' next "<". An empty element yields an empty string.
                             tmpx = InStr(tmpx, varitem, ">") + 1
                             x = InStr(tmpx, varitem, "<")
-                            GameList(intArr_count).MenuText = convertslashes(Mid(varitem, tmpx, x - tmpx))
-                            GameList(intArr_count).tablenamedesc = GameList(intArr_count).MenuText
+                            GameList(intArr_count).Description = convertslashes(Mid(varitem, tmpx, x - tmpx))
+                            GameList(intArr_count).AltGameName = GameList(intArr_count).Description
                             ' The description gets the same "(" and "[" trimming as
                             ' tablenameshort.
-                            If InStr(GameList(intArr_count).tablenamedesc, "(") > 2 Then GameList(intArr_count).tablenamedesc = Trim(Mid(GameList(intArr_count).tablenamedesc, 1, InStr(GameList(intArr_count).tablenamedesc, "(") - 1))
-                            If InStr(GameList(intArr_count).tablenamedesc, "[") > 2 Then GameList(intArr_count).tablenamedesc = Trim(Mid(GameList(intArr_count).tablenamedesc, 1, InStr(GameList(intArr_count).tablenamedesc, "[") - 1))
+                            If InStr(GameList(intArr_count).AltGameName, "(") > 2 Then GameList(intArr_count).AltGameName = Trim(Mid(GameList(intArr_count).AltGameName, 1, InStr(GameList(intArr_count).AltGameName, "(") - 1))
+                            If InStr(GameList(intArr_count).AltGameName, "[") > 2 Then GameList(intArr_count).AltGameName = Trim(Mid(GameList(intArr_count).AltGameName, 1, InStr(GameList(intArr_count).AltGameName, "[") - 1))
                         End If
 
                         'manufacturer => Manufacturer
@@ -189,11 +189,11 @@ Partial Public Class MainForm
                         End If
 
                         'year => year
-                        tmpx = FindMatchIndexWithFilter(xlower, "<year>", GameList(intArr_count).NumberAgeSort)
+                        tmpx = FindMatchIndexWithFilter(xlower, "<year>", GameList(intArr_count).Year)
                         If tmpx > 0 Then
                             tmpx = InStr(tmpx, varitem, ">") + 1
                             x = InStr(tmpx, varitem, "<")
-                            GameList(intArr_count).NumberAgeSort = Trim(convertslashes(Mid(varitem, tmpx, x - tmpx)))
+                            GameList(intArr_count).Year = Trim(convertslashes(Mid(varitem, tmpx, x - tmpx)))
                         End If
 
                         'hidedmd => Hide Dmd
@@ -391,7 +391,7 @@ Partial Public Class MainForm
                             ' holds the full file path.
                             If HadTable = False Then
                                 intArr_count = intArr_count + 1
-                                GameList(intArr_count).MenuText = leaf
+                                GameList(intArr_count).Description = leaf
                                 GameList(intArr_count).tablename = leaf
                                 GameList(intArr_count).m_manualtablename = fatvar
 
@@ -399,8 +399,8 @@ Partial Public Class MainForm
                                 GameList(intArr_count).NotOnDisk = True
 
                                 GameList(intArr_count).m_menuoption = newgameentry
-                                GameList(intArr_count).m_vpsystem = vpsystem
-                                GameList(intArr_count).m_romfolder = romfolder
+                                GameList(intArr_count).SystemSection = vpsystem
+                                GameList(intArr_count).SystemName = romfolder
                                 GameList(intArr_count).boolAddTable = add
                                 GameList(intArr_count).m_customocmd = menuoption
                                 GameList(intArr_count).MatchedTableName = Nothing
@@ -411,13 +411,13 @@ Partial Public Class MainForm
 
                                 ReDim GameList(intArr_count).ajuseafile(-1)
 
-                                GameList(intArr_count).tablenameshort = GameList(intArr_count).tablename
-                                If InStr(GameList(intArr_count).tablenameshort, "(") > 2 Then GameList(intArr_count).tablenameshort = Trim(Mid(GameList(intArr_count).tablenameshort, 1, InStr(GameList(intArr_count).tablenameshort, "(") - 1))
-                                If InStr(GameList(intArr_count).tablenameshort, "[") > 2 Then GameList(intArr_count).tablenameshort = Trim(Mid(GameList(intArr_count).tablenameshort, 1, InStr(GameList(intArr_count).tablenameshort, "[") - 1))
+                                GameList(intArr_count).AltTableName = GameList(intArr_count).tablename
+                                If InStr(GameList(intArr_count).AltTableName, "(") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "(") - 1))
+                                If InStr(GameList(intArr_count).AltTableName, "[") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "[") - 1))
 
-                                GameList(intArr_count).tablenamedesc = GameList(intArr_count).MenuText
-                                If InStr(GameList(intArr_count).tablenamedesc, "(") > 2 Then GameList(intArr_count).tablenamedesc = Trim(Mid(GameList(intArr_count).tablenamedesc, 1, InStr(GameList(intArr_count).tablenamedesc, "(") - 1))
-                                If InStr(GameList(intArr_count).tablenamedesc, "[") > 2 Then GameList(intArr_count).tablenamedesc = Trim(Mid(GameList(intArr_count).tablenamedesc, 1, InStr(GameList(intArr_count).tablenamedesc, "[") - 1))
+                                GameList(intArr_count).AltGameName = GameList(intArr_count).Description
+                                If InStr(GameList(intArr_count).AltGameName, "(") > 2 Then GameList(intArr_count).AltGameName = Trim(Mid(GameList(intArr_count).AltGameName, 1, InStr(GameList(intArr_count).AltGameName, "(") - 1))
+                                If InStr(GameList(intArr_count).AltGameName, "[") > 2 Then GameList(intArr_count).AltGameName = Trim(Mid(GameList(intArr_count).AltGameName, 1, InStr(GameList(intArr_count).AltGameName, "[") - 1))
 
                                 ' A file name ending in "(Maker Year)" supplies the manufacturer
                                 ' and year. For "Space Race (Acme 1980)", "(" is at 12 so the
@@ -444,7 +444,7 @@ Partial Public Class MainForm
                                                 ' separator is the last space.
                                                 If lastSpace > lastParentheses AndAlso Len(mslangage) = 4 Then
                                                     GameList(intArr_count).Manufacturer = Mid(leaf, lastParentheses, lastSpace - lastParentheses)
-                                                    GameList(intArr_count).NumberAgeSort = mslangage
+                                                    GameList(intArr_count).Year = mslangage
                                                 End If
                                             End If
                                         End If
@@ -498,14 +498,14 @@ Partial Public Class MainForm
                     ' for top-level files.
                     If HadTable = False Then
                         intArr_count = intArr_count + 1
-                        GameList(intArr_count).MenuText = leaf
+                        GameList(intArr_count).Description = leaf
                         GameList(intArr_count).tablename = leaf
 
                         GameList(intArr_count).NotOnDisk = True
 
                         GameList(intArr_count).m_menuoption = newgameentry
-                        GameList(intArr_count).m_vpsystem = vpsystem
-                        GameList(intArr_count).m_romfolder = romfolder
+                        GameList(intArr_count).SystemSection = vpsystem
+                        GameList(intArr_count).SystemName = romfolder
                         GameList(intArr_count).boolAddTable = add
                         GameList(intArr_count).m_customocmd = menuoption
                         GameList(intArr_count).MatchedTableName = Nothing
@@ -516,13 +516,13 @@ Partial Public Class MainForm
 
                         ReDim GameList(intArr_count).ajuseafile(-1)
 
-                        GameList(intArr_count).tablenameshort = GameList(intArr_count).tablename
-                        If InStr(GameList(intArr_count).tablenameshort, "(") > 2 Then GameList(intArr_count).tablenameshort = Trim(Mid(GameList(intArr_count).tablenameshort, 1, InStr(GameList(intArr_count).tablenameshort, "(") - 1))
-                        If InStr(GameList(intArr_count).tablenameshort, "[") > 2 Then GameList(intArr_count).tablenameshort = Trim(Mid(GameList(intArr_count).tablenameshort, 1, InStr(GameList(intArr_count).tablenameshort, "[") - 1))
+                        GameList(intArr_count).AltTableName = GameList(intArr_count).tablename
+                        If InStr(GameList(intArr_count).AltTableName, "(") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "(") - 1))
+                        If InStr(GameList(intArr_count).AltTableName, "[") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "[") - 1))
 
-                        GameList(intArr_count).tablenamedesc = GameList(intArr_count).MenuText
-                        If InStr(GameList(intArr_count).tablenamedesc, "(") > 2 Then GameList(intArr_count).tablenamedesc = Trim(Mid(GameList(intArr_count).tablenamedesc, 1, InStr(GameList(intArr_count).tablenamedesc, "(") - 1))
-                        If InStr(GameList(intArr_count).tablenamedesc, "[") > 2 Then GameList(intArr_count).tablenamedesc = Trim(Mid(GameList(intArr_count).tablenamedesc, 1, InStr(GameList(intArr_count).tablenamedesc, "[") - 1))
+                        GameList(intArr_count).AltGameName = GameList(intArr_count).Description
+                        If InStr(GameList(intArr_count).AltGameName, "(") > 2 Then GameList(intArr_count).AltGameName = Trim(Mid(GameList(intArr_count).AltGameName, 1, InStr(GameList(intArr_count).AltGameName, "(") - 1))
+                        If InStr(GameList(intArr_count).AltGameName, "[") > 2 Then GameList(intArr_count).AltGameName = Trim(Mid(GameList(intArr_count).AltGameName, 1, InStr(GameList(intArr_count).AltGameName, "[") - 1))
 
                         ' Same "(Maker Year)" parsing as in the subfolder pass.
                         If Strings.Right(leaf, 1) = ")" Then
@@ -539,7 +539,7 @@ Partial Public Class MainForm
                                         mslangage = Mid(mslangage, 1, Len(mslangage) - 1)
                                         If lastSpace > lastParentheses AndAlso Len(mslangage) = 4 Then
                                             GameList(intArr_count).Manufacturer = Mid(leaf, lastParentheses, lastSpace - lastParentheses)
-                                            GameList(intArr_count).NumberAgeSort = mslangage
+                                            GameList(intArr_count).Year = mslangage
                                         End If
                                     End If
                                 End If

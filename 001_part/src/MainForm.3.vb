@@ -764,11 +764,11 @@ Partial Public Class MainForm
                         ' Each field passes if the pattern matches the lower-cased field, or if
                         ' the pattern is "*" or empty. The patterns were lower-cased when they
                         ' were read from the filter file.
-                        If MatchesSearchExpression(LCase(TempGamesStats(myI).File), filt_file) OrElse filt_file = "*" OrElse filt_file = "" Then
+                        If MatchesSearchExpression(LCase(TempGamesStats(myI).TableName), filt_file) OrElse filt_file = "*" OrElse filt_file = "" Then
                             If MatchesSearchExpression(LCase(TempGamesStats(myI).Description), filt_desc) OrElse filt_desc = "*" OrElse filt_desc = "" Then
-                                If MatchesSearchExpression(LCase(TempGamesStats(myI).Category), filt_cat) OrElse filt_cat = "*" OrElse filt_cat = "" Then
+                                If MatchesSearchExpression(LCase(TempGamesStats(myI).classification), filt_cat) OrElse filt_cat = "*" OrElse filt_cat = "" Then
                                     If MatchesSearchExpression(LCase(TempGamesStats(myI).Manufacturer), filt_manu) OrElse filt_manu = "*" OrElse filt_manu = "" Then
-                                        If MatchesSearchExpression(LCase(TempGamesStats(myI).Comment), filt_comment) OrElse filt_comment = "*" OrElse filt_comment = "" Then
+                                        If MatchesSearchExpression(LCase(TempGamesStats(myI).GameComment), filt_comment) OrElse filt_comment = "*" OrElse filt_comment = "" Then
                                             If MatchesSearchExpression(LCase(TempGamesStats(myI).Author), filt_author) OrElse filt_author = "*" OrElse filt_author = "" Then
                                                 If MatchesSearchExpression(LCase(TempGamesStats(myI).Theme), filt_theme) OrElse filt_theme = "*" OrElse filt_theme = "" Then
                                                     new_count += 1
@@ -1013,10 +1013,10 @@ Partial Public Class MainForm
             Dim TempCount1 As Integer = -1
             ReDim GameList(UBound(GameList))
             For singleval As Integer = 0 To UBound(myarr)
-                If myarr(singleval).Rotation = rotation Then
+                If myarr(singleval).Rating = rotation Then
                     TempCount1 += 1
                     GameList(TempCount1) = myarr(singleval)
-                ElseIf rotation = -2 AndAlso myarr(singleval).Rotation = 0 Then
+                ElseIf rotation = -2 AndAlso myarr(singleval).Rating = 0 Then
                     TempCount1 += 1
                     GameList(TempCount1) = myarr(singleval)
                 End If

@@ -679,7 +679,7 @@ Partial Public Class MainForm
 
         ' SystemType 1 and 2 count as Visual Pinball and Future Pinball whatever the system name
         ' is.
-        Select Case kw.a(GameList(mm).t, "SystemType", 0)
+        Select Case kw.a(GameList(mm).SystemSection, "SystemType", 0)
 
             Case 1
 
@@ -712,17 +712,17 @@ Partial Public Class MainForm
 
         Dim info As String = ""
 
-        If StringHelper.ah(GameList(mm).t) = "visualpinball" OrElse StringHelper.ah(GameList(mm).t) = "futurepinball" OrElse isVisualPinball = True OrElse isFuturePinball = True Then
+        If StringHelper.ah(GameList(mm).SystemSection) = "visualpinball" OrElse StringHelper.ah(GameList(mm).SystemSection) = "futurepinball" OrElse isVisualPinball = True OrElse isFuturePinball = True Then
 
             Dim scoreFile As String = ""
 
-            If StringHelper.ah(GameList(mm).t) = "visualpinball" OrElse isVisualPinball = True Then
+            If StringHelper.ah(GameList(mm).SystemSection) = "visualpinball" OrElse isVisualPinball = True Then
                 scoreFile = AppPaths.aqv & "\High Scores\Visual Pinball"
             Else
                 scoreFile = AppPaths.aqv & "\High Scores\Future Pinball"
             End If
 
-            scoreFile = scoreFile & "\" & AppPaths.be(GameList(mm).w) & ".txt"
+            scoreFile = scoreFile & "\" & AppPaths.be(GameList(mm).Rom) & ".txt"
 
             ' A missing or unreadable score file leaves the panel without scores.
             Try
@@ -745,13 +745,13 @@ Partial Public Class MainForm
             End Try
         End If
 
-        Dim systemName As String = GameList(mm).t
+        Dim systemName As String = GameList(mm).SystemSection
         ' These three names lose their space; others get underscores from the replacement below,
         ' so "Pinball FX3" gives "PinballFX3", not "Pinball_FX3".
         If StringHelper.ah(systemName) = StringHelper.ah("Pinball FX2") Then systemName = "PinballFX2"
         If StringHelper.ah(systemName) = StringHelper.ah("Pinball FX3") Then systemName = "PinballFX3"
         If StringHelper.ah(systemName) = StringHelper.ah("Pinball Arcade") Then systemName = "PinballArcade"
-        Dim statsKey As String = AppPaths.bf(StringHelper.am(systemName & "_" & GameList(mm).w, " ", "_"))
+        Dim statsKey As String = AppPaths.bf(StringHelper.am(systemName & "_" & GameList(mm).Rom, " ", "_"))
 
         If kx.a(statsKey, "LastPlayed", "") <> "" Then
 
@@ -894,12 +894,12 @@ Partial Public Class MainForm
         End If
 
         ' A rating of -1 shows as 0/5; 0 shows no rating line.
-        If GameList(mm).ar > 0 Then
-            info = GameList(mm).v & StringHelper.aut & "Rated " & GameList(mm).ar.ToString & "/5" & StringHelper.aut & StringHelper.aut & StringHelper.aut & info
-        ElseIf GameList(mm).ar = -1 Then
-            info = GameList(mm).v & StringHelper.aut & "Rated " & 0.ToString & "/5" & StringHelper.aut & StringHelper.aut & StringHelper.aut & info
+        If GameList(mm).Rating > 0 Then
+            info = GameList(mm).Description & StringHelper.aut & "Rated " & GameList(mm).Rating.ToString & "/5" & StringHelper.aut & StringHelper.aut & StringHelper.aut & info
+        ElseIf GameList(mm).Rating = -1 Then
+            info = GameList(mm).Description & StringHelper.aut & "Rated " & 0.ToString & "/5" & StringHelper.aut & StringHelper.aut & StringHelper.aut & info
         Else
-            info = GameList(mm).v & StringHelper.aut & StringHelper.aut & StringHelper.aut & info
+            info = GameList(mm).Description & StringHelper.aut & StringHelper.aut & StringHelper.aut & info
         End If
 
         If DesktopMode Or la.h = 0 And (la.i = False And la.k = False) Then

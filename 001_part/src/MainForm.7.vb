@@ -375,31 +375,31 @@ Partial Public Class MainForm
             Dim iDb As Integer
             For iDb = 0 To StringHelper.UpperBound(Databases)
 
-                Databases(iDb).UnderlayPath = ""
-                Databases(iDb).OverlayPath = ""
+                Databases(iDb).systemunderlay = ""
+                Databases(iDb).systemoverlay = ""
 
                 ' A .gif is preferred over .apng, and .apng over .png. If none exists the path
                 ' stays empty, which later means the default art is used.
-                If FileExists(sPathUnderlays + Databases(iDb).MediaName + ".gif") Then
+                If FileExists(sPathUnderlays + Databases(iDb).systemname + ".gif") Then
 
-                    Databases(iDb).UnderlayPath = sPathUnderlays + Databases(iDb).MediaName + ".gif"
-                ElseIf FileExists(sPathUnderlays + Databases(iDb).MediaName + ".apng") Then
+                    Databases(iDb).systemunderlay = sPathUnderlays + Databases(iDb).systemname + ".gif"
+                ElseIf FileExists(sPathUnderlays + Databases(iDb).systemname + ".apng") Then
 
-                    Databases(iDb).UnderlayPath = sPathUnderlays + Databases(iDb).MediaName + ".apng"
-                ElseIf FileExists(sPathUnderlays + Databases(iDb).MediaName + ".png") Then
+                    Databases(iDb).systemunderlay = sPathUnderlays + Databases(iDb).systemname + ".apng"
+                ElseIf FileExists(sPathUnderlays + Databases(iDb).systemname + ".png") Then
 
-                    Databases(iDb).UnderlayPath = sPathUnderlays + Databases(iDb).MediaName + ".png"
+                    Databases(iDb).systemunderlay = sPathUnderlays + Databases(iDb).systemname + ".png"
                 End If
 
-                If FileExists(sPathOverlays + Databases(iDb).MediaName + ".gif") Then
+                If FileExists(sPathOverlays + Databases(iDb).systemname + ".gif") Then
 
-                    Databases(iDb).OverlayPath = sPathOverlays + Databases(iDb).MediaName + ".gif"
-                ElseIf FileExists(sPathOverlays + Databases(iDb).MediaName + ".apng") Then
+                    Databases(iDb).systemoverlay = sPathOverlays + Databases(iDb).systemname + ".gif"
+                ElseIf FileExists(sPathOverlays + Databases(iDb).systemname + ".apng") Then
 
-                    Databases(iDb).OverlayPath = sPathOverlays + Databases(iDb).MediaName + ".apng"
-                ElseIf FileExists(sPathOverlays + Databases(iDb).MediaName + ".png") Then
+                    Databases(iDb).systemoverlay = sPathOverlays + Databases(iDb).systemname + ".apng"
+                ElseIf FileExists(sPathOverlays + Databases(iDb).systemname + ".png") Then
 
-                    Databases(iDb).OverlayPath = sPathOverlays + Databases(iDb).MediaName + ".png"
+                    Databases(iDb).systemoverlay = sPathOverlays + Databases(iDb).systemname + ".png"
                 End If
             Next
 
@@ -413,7 +413,7 @@ Partial Public Class MainForm
 
         Dim sTable As String
 
-        sTable = StringHelper.TrimText(GameList(SelectedIndex).DatabaseName)
+        sTable = StringHelper.TrimText(GameList(SelectedIndex).SystemSection)
 
         ' A repeat call for the same database does nothing and returns False.
         If sTable = CurrentDatabase Then
@@ -429,7 +429,7 @@ Partial Public Class MainForm
         ' The loop does not stop at a match, so the last database with this name wins.
         For i = 0 To StringHelper.UpperBound(Databases)
 
-            If Databases(i).DatabaseName = sTable Then
+            If Databases(i).sysdescription = sTable Then
 
                 iIndex = i
             End If
@@ -503,7 +503,7 @@ Partial Public Class MainForm
             End If
         End If
 
-        If Databases(iIndex).UnderlayPath = "" Then
+        If Databases(iIndex).systemunderlay = "" Then
 
             Dim sDefaultPath As String
 
@@ -542,21 +542,21 @@ Partial Public Class MainForm
                 End If
             End If
         Else
-            If CurrentUnderlay <> Databases(iIndex).UnderlayPath Then
+            If CurrentUnderlay <> Databases(iIndex).systemunderlay Then
 
                 UnderlayFrame = 0
 
-                CurrentUnderlay = Databases(iIndex).UnderlayPath
+                CurrentUnderlay = Databases(iIndex).systemunderlay
                 Call DisposeAndClear(UnderlayImage)
                 ' Database paths were checked with FileExists during the reset, so they are loaded
                 ' without another check.
-                UnderlayImage = New DisposableResource(Databases(iIndex).UnderlayPath, Device)
+                UnderlayImage = New DisposableResource(Databases(iIndex).systemunderlay, Device)
 
                 bChanged = True
             End If
         End If
 
-        If Databases(iIndex).OverlayPath = "" Then
+        If Databases(iIndex).systemoverlay = "" Then
 
             Dim sDefaultPath As String
 
@@ -589,14 +589,14 @@ Partial Public Class MainForm
                 End If
             End If
         Else
-            If CurrentOverlay <> Databases(iIndex).OverlayPath Then
+            If CurrentOverlay <> Databases(iIndex).systemoverlay Then
 
                 OverlayFrame = 0
 
-                CurrentOverlay = Databases(iIndex).OverlayPath
+                CurrentOverlay = Databases(iIndex).systemoverlay
 
                 Call DisposeAndClear(OverlayImage)
-                OverlayImage = New DisposableResource(Databases(iIndex).OverlayPath, Device)
+                OverlayImage = New DisposableResource(Databases(iIndex).systemoverlay, Device)
                 bChanged = True
             End If
         End If

@@ -39,7 +39,7 @@ Partial Public Class MainForm
                 ' names, with True as the last GetFile argument. Then the same four searches
                 ' repeat with False. The first non-empty result wins, so a True-pass image beats a
                 ' False-pass video.
-                MasterGameList(lnIndex).TableVideo = GetFile(lsSearchFolder, MasterGameList(lnIndex).TableName, MasterGameList(lnIndex).GameName, ".mp4;.f4v", True)
+                MasterGameList(lnIndex).TableVideo = GetFile(lsSearchFolder, MasterGameList(lnIndex).TableName, MasterGameList(lnIndex).Description, ".mp4;.f4v", True)
                 If MasterGameList(lnIndex).TableVideo = "" Then
                     MasterGameList(lnIndex).TableVideo = GetFile(lsSearchFolder, MasterGameList(lnIndex).AltTableName, MasterGameList(lnIndex).AltGameName, ".mp4;.f4v", True)
                 End If
@@ -50,7 +50,7 @@ Partial Public Class MainForm
                         lsSearchFolder = lsMediaFolder & MasterGameList(lnIndex).SystemName & "\Table Images\"
                     End If
                     If MasterGameList(lnIndex).TableVideo = "" Then
-                        MasterGameList(lnIndex).TableVideo = GetFile(lsSearchFolder, MasterGameList(lnIndex).TableName, MasterGameList(lnIndex).GameName, ".apng;.png;.jpg", True)
+                        MasterGameList(lnIndex).TableVideo = GetFile(lsSearchFolder, MasterGameList(lnIndex).TableName, MasterGameList(lnIndex).Description, ".apng;.png;.jpg", True)
                     End If
                     If MasterGameList(lnIndex).TableVideo = "" Then
                         MasterGameList(lnIndex).TableVideo = GetFile(lsSearchFolder, MasterGameList(lnIndex).AltTableName, MasterGameList(lnIndex).AltGameName, ".apng;.png;.jpg", True)
@@ -63,7 +63,7 @@ Partial Public Class MainForm
                     Else
                         lsSearchFolder = lsMediaFolder & MasterGameList(lnIndex).SystemName & "\Table Videos\"
                     End If
-                    MasterGameList(lnIndex).TableVideo = GetFile(lsSearchFolder, MasterGameList(lnIndex).TableName, MasterGameList(lnIndex).GameName, ".mp4;.f4v", False)
+                    MasterGameList(lnIndex).TableVideo = GetFile(lsSearchFolder, MasterGameList(lnIndex).TableName, MasterGameList(lnIndex).Description, ".mp4;.f4v", False)
                     If MasterGameList(lnIndex).TableVideo = "" Then
                         MasterGameList(lnIndex).TableVideo = GetFile(lsSearchFolder, MasterGameList(lnIndex).AltTableName, MasterGameList(lnIndex).AltGameName, ".mp4;.f4v", False)
                     End If
@@ -76,7 +76,7 @@ Partial Public Class MainForm
                         lsSearchFolder = lsMediaFolder & MasterGameList(lnIndex).SystemName & "\Table Images\"
                     End If
                     If MasterGameList(lnIndex).TableVideo = "" Then
-                        MasterGameList(lnIndex).TableVideo = GetFile(lsSearchFolder, MasterGameList(lnIndex).TableName, MasterGameList(lnIndex).GameName, ".apng;.png;.jpg", False)
+                        MasterGameList(lnIndex).TableVideo = GetFile(lsSearchFolder, MasterGameList(lnIndex).TableName, MasterGameList(lnIndex).Description, ".apng;.png;.jpg", False)
                     End If
                     If MasterGameList(lnIndex).TableVideo = "" Then
                         MasterGameList(lnIndex).TableVideo = GetFile(lsSearchFolder, MasterGameList(lnIndex).AltTableName, MasterGameList(lnIndex).AltGameName, ".apng;.png;.jpg", False)
@@ -196,7 +196,7 @@ Partial Public Class MainForm
             End If
             ' This is the same cascade as in the refresh branch; each stage only runs while
             ' TableVideo is still empty.
-            GameList(lnIndex).TableVideo = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.f4v", True)
+            GameList(lnIndex).TableVideo = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.f4v", True)
             If GameList(lnIndex).TableVideo = "" Then
                 GameList(lnIndex).TableVideo = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.f4v", True)
             End If
@@ -208,7 +208,7 @@ Partial Public Class MainForm
                     lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Table Images\"
                 End If
                 If GameList(lnIndex).TableVideo = "" Then
-                    GameList(lnIndex).TableVideo = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg", True)
+                    GameList(lnIndex).TableVideo = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg", True)
                 End If
                 If GameList(lnIndex).TableVideo = "" Then
                     GameList(lnIndex).TableVideo = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg", True)
@@ -221,7 +221,7 @@ Partial Public Class MainForm
                 Else
                     lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Table Videos\"
                 End If
-                GameList(lnIndex).TableVideo = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.f4v", False)
+                GameList(lnIndex).TableVideo = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.f4v", False)
                 If GameList(lnIndex).TableVideo = "" Then
                     GameList(lnIndex).TableVideo = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.f4v", False)
                 End If
@@ -234,7 +234,7 @@ Partial Public Class MainForm
                     lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Table Images\"
                 End If
                 If GameList(lnIndex).TableVideo = "" Then
-                    GameList(lnIndex).TableVideo = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg", False)
+                    GameList(lnIndex).TableVideo = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg", False)
                 End If
                 If GameList(lnIndex).TableVideo = "" Then
                     GameList(lnIndex).TableVideo = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg", False)
@@ -245,14 +245,14 @@ Partial Public Class MainForm
             lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Launch Audio\"
             ' Launch audio, wheels and the shared folders below get one GetFileLoose pass per name
             ' pair, with no True/False stages.
-            GameList(lnIndex).TableAudioLaunch = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp3;.ogg;.wav")
+            GameList(lnIndex).TableAudioLaunch = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp3;.ogg;.wav")
             If GameList(lnIndex).TableAudioLaunch = "" Then
                 GameList(lnIndex).TableAudioLaunch = GetFileLoose(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp3;.ogg;.wav")
             End If
 
             ' check for a wheel image
             lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Wheel Images\"
-            GameList(lnIndex).ImageWheel = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".gif;.apng;.png")
+            GameList(lnIndex).ImageWheel = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".gif;.apng;.png")
             If GameList(lnIndex).ImageWheel = "" Then
                 GameList(lnIndex).ImageWheel = GetFileLoose(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".gif;.apng;.png")
             End If
@@ -564,7 +564,7 @@ Partial Public Class MainForm
             ' Unlike the other fields, TableAudio is only searched when empty, so a value set
             ' before this method is kept.
             If GameList(lnIndex).TableAudio = "" Then
-                GameList(lnIndex).TableAudio = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp3;.ogg;.wav")
+                GameList(lnIndex).TableAudio = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp3;.ogg;.wav")
             End If
             If GameList(lnIndex).TableAudio = "" Then
                 GameList(lnIndex).TableAudio = GetFileLoose(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp3;.ogg;.wav")
@@ -572,7 +572,7 @@ Partial Public Class MainForm
 
             ' check for instruction cards
             lsSearchFolder = AppPaths.BaseDirectory & "\Media\Instruction Cards\"
-            GameList(lnIndex).ImageInstructionCards = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".swf;.png")
+            GameList(lnIndex).ImageInstructionCards = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".swf;.png")
             If GameList(lnIndex).ImageInstructionCards = "" Then
                 GameList(lnIndex).ImageInstructionCards = GetFileLoose(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".swf;.png")
             End If
@@ -583,21 +583,21 @@ Partial Public Class MainForm
             ' get Gameplay video option
             lsSearchFolder = AppPaths.BaseDirectory & "\Media\Gameplay Videos\"
             ' ".url" lets the entry be an internet shortcut instead of a local video.
-            GameList(lnIndex).VideoGameplay = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.m4v;.url")
+            GameList(lnIndex).VideoGameplay = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.m4v;.url")
             If GameList(lnIndex).VideoGameplay = "" Then
                 GameList(lnIndex).VideoGameplay = GetFileLoose(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.m4v;.url")
             End If
 
             ' get Tutorial video option 
             lsSearchFolder = AppPaths.BaseDirectory & "\Media\Tutorial Videos\"
-            GameList(lnIndex).VideoTutorial = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.m4v;.url")
+            GameList(lnIndex).VideoTutorial = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.m4v;.url")
             If GameList(lnIndex).VideoTutorial = "" Then
                 GameList(lnIndex).VideoTutorial = GetFileLoose(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.m4v;.url")
             End If
 
             ' get Promo video option
             lsSearchFolder = AppPaths.BaseDirectory & "\Media\Promo Videos\"
-            GameList(lnIndex).VideoPromo = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.m4v;.url")
+            GameList(lnIndex).VideoPromo = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.m4v;.url")
             If GameList(lnIndex).VideoPromo = "" Then
                 GameList(lnIndex).VideoPromo = GetFileLoose(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.m4v;.url")
             End If
@@ -614,7 +614,7 @@ Partial Public Class MainForm
                 End If
                 lsSearchFolder = lsTablePath
                 ' The table path search only uses the False pass.
-                GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".directb2s", False)
+                GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".directb2s", False)
                 If GameList(lnIndex).ImageBackglass = "" Then
                     GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".directb2s", False)
                 End If
@@ -633,28 +633,28 @@ Partial Public Class MainForm
                 ' This search only runs while ImageBackglass is empty, so a value present before
                 ' this method is kept when the table path search is off.
                 lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Backglass Videos\"
-                GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.m4v;.f4v;.flv", True)
+                GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.m4v;.f4v;.flv", True)
                 If GameList(lnIndex).ImageBackglass = "" Then
                     GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.m4v;.f4v;.flv", True)
                 End If
             End If
             If GameList(lnIndex).ImageBackglass = "" Then
                 lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Backglass Images\"
-                GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg", True)
+                GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg", True)
                 If GameList(lnIndex).ImageBackglass = "" Then
                     GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg", True)
                 End If
             End If
             If GameList(lnIndex).ImageBackglass = "" Then
                 lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Backglass Videos\"
-                GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.m4v;.f4v;.flv", False)
+                GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.m4v;.f4v;.flv", False)
                 If GameList(lnIndex).ImageBackglass = "" Then
                     GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.m4v;.f4v;.flv", False)
                 End If
             End If
             If GameList(lnIndex).ImageBackglass = "" Then
                 lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Backglass Images\"
-                GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg", False)
+                GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg", False)
                 If GameList(lnIndex).ImageBackglass = "" Then
                     GameList(lnIndex).ImageBackglass = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg", False)
                 End If
@@ -664,34 +664,34 @@ Partial Public Class MainForm
             lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Backglass Images\"
             ' This is found independently of ImageBackglass by a loose search, so it can name the
             ' same file.
-            GameList(lnIndex).ImageDefaultBackglassPossible = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg")
+            GameList(lnIndex).ImageDefaultBackglassPossible = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg")
             If GameList(lnIndex).ImageDefaultBackglassPossible = "" Then
                 GameList(lnIndex).ImageDefaultBackglassPossible = GetFileLoose(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg")
             End If
 
             ' check for DMD (videos first, then images)
             lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\DMD Videos\"
-            GameList(lnIndex).ImageDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.m4v;.f4v;.flv", True)
+            GameList(lnIndex).ImageDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.m4v;.f4v;.flv", True)
             If GameList(lnIndex).ImageDMD = "" Then
                 GameList(lnIndex).ImageDMD = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.m4v;.f4v;.flv", True)
             End If
             If GameList(lnIndex).ImageDMD = "" Then
                 lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\DMD Images\"
-                GameList(lnIndex).ImageDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg", True)
+                GameList(lnIndex).ImageDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg", True)
                 If GameList(lnIndex).ImageDMD = "" Then
                     GameList(lnIndex).ImageDMD = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg", True)
                 End If
             End If
             If GameList(lnIndex).ImageDMD = "" Then
                 lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\DMD Videos\"
-                GameList(lnIndex).ImageDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.m4v;.f4v;.flv", False)
+                GameList(lnIndex).ImageDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.m4v;.f4v;.flv", False)
                 If GameList(lnIndex).ImageDMD = "" Then
                     GameList(lnIndex).ImageDMD = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.m4v;.f4v;.flv", False)
                 End If
             End If
             If GameList(lnIndex).ImageDMD = "" Then
                 lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\DMD Images\"
-                GameList(lnIndex).ImageDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg", False)
+                GameList(lnIndex).ImageDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg", False)
                 If GameList(lnIndex).ImageDMD = "" Then
                     GameList(lnIndex).ImageDMD = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg", False)
                 End If
@@ -699,34 +699,34 @@ Partial Public Class MainForm
 
             ' check for default DMD image
             lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\DMD Images\"
-            GameList(lnIndex).ImageDefaultDMD = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg")
+            GameList(lnIndex).ImageDefaultDMD = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg")
             If GameList(lnIndex).ImageDefaultDMD = "" Then
                 GameList(lnIndex).ImageDefaultDMD = GetFileLoose(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg")
             End If
 
             ' check for full DMD (videos first, then images)
             lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\FullDMD Videos\"
-            GameList(lnIndex).ImageFullDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.m4v;.f4v;.flv", True)
+            GameList(lnIndex).ImageFullDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.m4v;.f4v;.flv", True)
             If GameList(lnIndex).ImageFullDMD = "" Then
                 GameList(lnIndex).ImageFullDMD = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.m4v;.f4v;.flv", True)
             End If
             If GameList(lnIndex).ImageFullDMD = "" Then
                 lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\FullDMD Images\"
-                GameList(lnIndex).ImageFullDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg", True)
+                GameList(lnIndex).ImageFullDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg", True)
                 If GameList(lnIndex).ImageFullDMD = "" Then
                     GameList(lnIndex).ImageFullDMD = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg", True)
                 End If
             End If
             If GameList(lnIndex).ImageFullDMD = "" Then
                 lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\FullDMD Videos\"
-                GameList(lnIndex).ImageFullDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.m4v;.f4v;.flv", False)
+                GameList(lnIndex).ImageFullDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.m4v;.f4v;.flv", False)
                 If GameList(lnIndex).ImageFullDMD = "" Then
                     GameList(lnIndex).ImageFullDMD = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.m4v;.f4v;.flv", False)
                 End If
             End If
             If GameList(lnIndex).ImageFullDMD = "" Then
                 lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\FullDMD Images\"
-                GameList(lnIndex).ImageFullDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg", False)
+                GameList(lnIndex).ImageFullDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg", False)
                 If GameList(lnIndex).ImageFullDMD = "" Then
                     GameList(lnIndex).ImageFullDMD = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg", False)
                 End If
@@ -734,27 +734,27 @@ Partial Public Class MainForm
 
             ' check for topper (videos first, then images)
             lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Topper Videos\"
-            GameList(lnIndex).ImageTopper = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.m4v;.f4v;.flv", True)
+            GameList(lnIndex).ImageTopper = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.m4v;.f4v;.flv", True)
             If GameList(lnIndex).ImageTopper = "" Then
                 GameList(lnIndex).ImageTopper = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.m4v;.f4v;.flv", True)
             End If
             If GameList(lnIndex).ImageTopper = "" Then
                 lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Topper Images\"
-                GameList(lnIndex).ImageTopper = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg", True)
+                GameList(lnIndex).ImageTopper = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg", True)
                 If GameList(lnIndex).ImageTopper = "" Then
                     GameList(lnIndex).ImageTopper = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg", True)
                 End If
             End If
             If GameList(lnIndex).ImageTopper = "" Then
                 lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Topper Videos\"
-                GameList(lnIndex).ImageTopper = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.m4v;.f4v;.flv", False)
+                GameList(lnIndex).ImageTopper = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.m4v;.f4v;.flv", False)
                 If GameList(lnIndex).ImageTopper = "" Then
                     GameList(lnIndex).ImageTopper = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.m4v;.f4v;.flv", False)
                 End If
             End If
             If GameList(lnIndex).ImageTopper = "" Then
                 lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Topper Images\"
-                GameList(lnIndex).ImageTopper = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg", False)
+                GameList(lnIndex).ImageTopper = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg", False)
                 If GameList(lnIndex).ImageTopper = "" Then
                     GameList(lnIndex).ImageTopper = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg", False)
                 End If
@@ -762,7 +762,7 @@ Partial Public Class MainForm
 
             ' check for default topper image
             lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Topper Images\"
-            GameList(lnIndex).ImageDefaultTopper = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg")
+            GameList(lnIndex).ImageDefaultTopper = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg")
             If GameList(lnIndex).ImageDefaultTopper = "" Then
                 GameList(lnIndex).ImageDefaultTopper = GetFileLoose(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg")
             End If
@@ -775,7 +775,7 @@ Partial Public Class MainForm
             Else
                 lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Real DMD Videos\"
             End If
-            GameList(lnIndex).ImageRealDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.m4v;.f4v;.flv;.avi", True)
+            GameList(lnIndex).ImageRealDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.m4v;.f4v;.flv;.avi", True)
             If GameList(lnIndex).ImageRealDMD = "" Then
                 GameList(lnIndex).ImageRealDMD = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.m4v;.f4v;.flv;.avi", True)
             End If
@@ -785,7 +785,7 @@ Partial Public Class MainForm
                 Else
                     lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Real DMD Images\"
                 End If
-                GameList(lnIndex).ImageRealDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg", True)
+                GameList(lnIndex).ImageRealDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg", True)
                 If GameList(lnIndex).ImageRealDMD = "" Then
                     GameList(lnIndex).ImageRealDMD = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg", True)
                 End If
@@ -796,7 +796,7 @@ Partial Public Class MainForm
                 Else
                     lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Real DMD Videos\"
                 End If
-                GameList(lnIndex).ImageRealDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".mp4;.m4v;.f4v;.flv;.avi", False)
+                GameList(lnIndex).ImageRealDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".mp4;.m4v;.f4v;.flv;.avi", False)
                 If GameList(lnIndex).ImageRealDMD = "" Then
                     GameList(lnIndex).ImageRealDMD = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".mp4;.m4v;.f4v;.flv;.avi", False)
                 End If
@@ -807,7 +807,7 @@ Partial Public Class MainForm
                 Else
                     lsSearchFolder = lsMediaFolder & GameList(lnIndex).SystemName & "\Real DMD Images\"
                 End If
-                GameList(lnIndex).ImageRealDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg", False)
+                GameList(lnIndex).ImageRealDMD = GetFile(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg", False)
                 If GameList(lnIndex).ImageRealDMD = "" Then
                     GameList(lnIndex).ImageRealDMD = GetFile(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg", False)
                 End If
@@ -815,7 +815,7 @@ Partial Public Class MainForm
 
             ' check for flyer images in all flyer folders
             For Each lsSearchFolder In alColorWheelOverrideFolders
-                lsFlyerImage = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).GameName, ".apng;.png;.jpg")
+                lsFlyerImage = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg")
                 If lsFlyerImage = "" Then
                     lsFlyerImage = GetFileLoose(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg")
                 End If
@@ -835,16 +835,16 @@ Partial Public Class MainForm
             ' are still empty. Wheels, audio, flyers and the default images are never filled here.
             ' The first database whose name equals the system name, ignoring case, is used.
             For lnIndexB As Integer = 0 To UBound(Databases)
-                If LCase(Databases(lnIndexB).Name) = LCase(GameList(lnIndex).SystemName) Then
-                    If GameList(lnIndex).TableVideo = "" Then GameList(lnIndex).TableVideo = Databases(lnIndexB).TableVideo
-                    If GameList(lnIndex).ImageBackglass = "" Then GameList(lnIndex).ImageBackglass = Databases(lnIndexB).ImageBackglass
-                    If GameList(lnIndex).ImageTopper = "" Then GameList(lnIndex).ImageTopper = Databases(lnIndexB).ImageTopper
-                    If GameList(lnIndex).ImageDMD = "" Then GameList(lnIndex).ImageDMD = Databases(lnIndexB).ImageDMD
+                If LCase(Databases(lnIndexB).systemname) = LCase(GameList(lnIndex).SystemName) Then
+                    If GameList(lnIndex).TableVideo = "" Then GameList(lnIndex).TableVideo = Databases(lnIndexB).sysdefaultvideotable
+                    If GameList(lnIndex).ImageBackglass = "" Then GameList(lnIndex).ImageBackglass = Databases(lnIndexB).sysdefaultimagebg
+                    If GameList(lnIndex).ImageTopper = "" Then GameList(lnIndex).ImageTopper = Databases(lnIndexB).sysdefaultimagetopper
+                    If GameList(lnIndex).ImageDMD = "" Then GameList(lnIndex).ImageDMD = Databases(lnIndexB).sysdefaultimagedmd
                     If GameList(lnIndex).ImageRealDMD = "" Then
                         If RealDmdColor = True Then
-                            GameList(lnIndex).ImageRealDMD = Databases(lnIndexB).ImageRealDMDColor
+                            GameList(lnIndex).ImageRealDMD = Databases(lnIndexB).sysdefaultvideodmdrealc
                         Else
-                            GameList(lnIndex).ImageRealDMD = Databases(lnIndexB).ImageRealDMD
+                            GameList(lnIndex).ImageRealDMD = Databases(lnIndexB).sysdefaultvideodmdreal
                         End If
                     End If
 

@@ -580,12 +580,12 @@ Partial Public Class MainForm
         Dim intBackUp As Integer = CurrentGameIndex
         CurrentGameIndex = 0
         ReDim GameList(0)
-        GameList(0).FileName = "App_" & HiddenAppKey
-        Dim strURL As String = GameList(0).FileName
+        GameList(0).TableName = "App_" & HiddenAppKey
+        Dim strURL As String = GameList(0).TableName
         GameList(0).Description = AppConfig.ReadSetting(strURL, "name", "")
         ' The "true" default hides media unless the setting says otherwise.
         If ParseBoolean(AppConfig.ReadSetting(strURL, "hidemedia", "true")) Then
-            GameList(0).HideTopper = True
+            GameList(0).HideHead = True
             GameList(0).HideBackglass = True
             GameList(0).HideDmd = True
         End If
@@ -623,7 +623,7 @@ Partial Public Class MainForm
 
         If MainHost.Current.TopperHost Is Nothing OrElse MainHost.Current.TopperWindow.Created = False OrElse MainHost.Current.TopperWindow.Visible = False Then Exit Sub
 
-        If GameList(CurrentGameIndex).HideTopper Then
+        If GameList(CurrentGameIndex).HideHead Then
             AppPaths.SetWindowPos(MainHost.Current.TopperWindow.Handle, New IntPtr(1), 0, 0, 0, 0, 19)
 
             RedrawScreen()

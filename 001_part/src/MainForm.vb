@@ -47,7 +47,7 @@ Partial Public Class MainForm
                 bInt_Counter_Favorite = bInt_Counter_Favorite + 1
 
                 If bInt_Counter_Favorite = aInt Then
-                    bStrGame = I.Title
+                    bStrGame = I.Description
                     Exit For
                 End If
             End If
@@ -62,7 +62,7 @@ Partial Public Class MainForm
                     bInt_Counter_Favorite = bInt_Counter_Favorite + 1
 
                     If bInt_Counter_Favorite = aInt Then
-                        bStrGame = I.Title
+                        bStrGame = I.Description
                         Exit For
                     End If
                 End If
@@ -95,7 +95,7 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
 
                 If (I.FavoriteGroup = "") Then
                     ' -- first search only in general and then in favorites			
-                    If (I.FileName = bStrVolume) And (I.Manufacturer = bStrMFN) And (I.Title = bStrSortby) Then
+                    If (I.TableName = bStrVolume) And (I.Manufacturer = bStrMFN) And (I.Description = bStrSortby) Then
                         I_Counter = I_gg
                         Exit For
                     End If
@@ -112,7 +112,7 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
 
                     If (I.FavoriteGroup <> "") Then
                         ' -- search only in favorites	
-                        If (I.FileName = bStrVolume) And (I.Manufacturer = bStrMFN) And (I.Title = bStrSortby) Then
+                        If (I.TableName = bStrVolume) And (I.Manufacturer = bStrMFN) And (I.Description = bStrSortby) Then
                             I_Counter = I_gg
                             Exit For
                         End If
@@ -361,7 +361,7 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
 
         For I = 0 To aInt_Last
             ' Putting a space in front before trimming gives an empty key for a Nothing file name.
-            aArrStr_Keys(I) = (" " & GameList(I).FileName).Trim() & "  ||--||" & I.ToString()
+            aArrStr_Keys(I) = (" " & GameList(I).TableName).Trim() & "  ||--||" & I.ToString()
         Next
 
         Array.Sort(aArrStr_Keys)

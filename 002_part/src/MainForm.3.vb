@@ -9,17 +9,17 @@ Partial Public Class MainForm
     ''' uses the table's own file.
     ''' </summary>
     Private Sub LoadInstructionImage(preload As Boolean)
-        If GameList(SelectedGameSelection).path = "" Then Return
-        Dim TargetPath As String = Path.GetDirectoryName(GameList(SelectedGameSelection).path)
+        If GameList(SelectedGameSelection).ImageInstructions = "" Then Return
+        Dim TargetPath As String = Path.GetDirectoryName(GameList(SelectedGameSelection).ImageInstructions)
         If (Strings.Right(TargetPath, 1) <> "\") Then
             TargetPath &= "\"
         End If
         ' For example, C:\Tables\card.png with number 2 gives C:\Tables\card 2.png.
-        Dim TargetFileName As String = TargetPath & Path.GetFileNameWithoutExtension(GameList(SelectedGameSelection).path) & " " & ForceImageNumber.ToString() & Path.GetExtension(GameList(SelectedGameSelection).path)
+        Dim TargetFileName As String = TargetPath & Path.GetFileNameWithoutExtension(GameList(SelectedGameSelection).ImageInstructions) & " " & ForceImageNumber.ToString() & Path.GetExtension(GameList(SelectedGameSelection).ImageInstructions)
         If FileExists(TargetFileName) = False Then
-            TargetFileName = TargetPath & Path.GetFileNameWithoutExtension(GameList(SelectedGameSelection).path) & ForceImageNumber.ToString() & Path.GetExtension(GameList(SelectedGameSelection).path)
+            TargetFileName = TargetPath & Path.GetFileNameWithoutExtension(GameList(SelectedGameSelection).ImageInstructions) & ForceImageNumber.ToString() & Path.GetExtension(GameList(SelectedGameSelection).ImageInstructions)
             If FileExists(TargetFileName) = False Then
-                TargetFileName = GameList(SelectedGameSelection).path
+                TargetFileName = GameList(SelectedGameSelection).ImageInstructions
                 ' Keeps the counter in step with the file actually shown.
                 ForceImageNumber = 0
             End If

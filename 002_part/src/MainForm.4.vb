@@ -9,8 +9,8 @@ Partial Public Class MainForm
 
         Dim EmuTypeSpecialOverride As Boolean = False
         Dim EmuTypeSpecialOverride2 As Boolean = False
-        If ConfigStore.GetValueInteger(Games(CurrentSystem).System, "SystemType", 0) = 1 Then EmuTypeSpecialOverride = True ' override specifically for Visual Pinball and Future Pinball
-        If ConfigStore.GetValueInteger(Games(CurrentSystem).System, "SystemType", 0) = 2 Then EmuTypeSpecialOverride2 = True ' override specifically for Pinball X games
+        If ConfigStore.GetValueInteger(Games(CurrentSystem).SystemSection, "SystemType", 0) = 1 Then EmuTypeSpecialOverride = True ' override specifically for Visual Pinball and Future Pinball
+        If ConfigStore.GetValueInteger(Games(CurrentSystem).SystemSection, "SystemType", 0) = 2 Then EmuTypeSpecialOverride2 = True ' override specifically for Pinball X games
 
         Dim OV As Font = Nothing
 
@@ -36,12 +36,12 @@ Partial Public Class MainForm
 
         ' The high score summary is read for Visual Pinball and Future Pinball system names, or
         ' for SystemType 1 or 2.
-        If (StringHelper2.GetWOE(Games(CurrentSystem).System) = "visualpinball" OrElse StringHelper2.GetWOE(Games(CurrentSystem).System) = "futurepinball" OrElse EmuTypeSpecialOverride = True) = True OrElse EmuTypeSpecialOverride2 = True Then
+        If (StringHelper2.GetWOE(Games(CurrentSystem).SystemSection) = "visualpinball" OrElse StringHelper2.GetWOE(Games(CurrentSystem).SystemSection) = "futurepinball" OrElse EmuTypeSpecialOverride = True) = True OrElse EmuTypeSpecialOverride2 = True Then
             FLST = ""
 
             ' SystemType 2 reads from the Future Pinball folder unless the system name is
             ' visualpinball.
-            If StringHelper2.GetWOE(Games(CurrentSystem).System) = "visualpinball" OrElse EmuTypeSpecialOverride = True Then
+            If StringHelper2.GetWOE(Games(CurrentSystem).SystemSection) = "visualpinball" OrElse EmuTypeSpecialOverride = True Then
                 FLST = AppPaths.aePath & "\High Scores\Visual Pinball"
             Else
                 FLST = AppPaths.aePath & "\High Scores\Future Pinball"
@@ -72,7 +72,7 @@ Partial Public Class MainForm
             End Try
         End If
 
-        Dim ST As String = Games(CurrentSystem).System
+        Dim ST As String = Games(CurrentSystem).SystemSection
         If StringHelper2.GetWOE(ST) = StringHelper2.GetWOE("Pinball FX2") Then ST = "PinballFX2"
         If StringHelper2.GetWOE(ST) = StringHelper2.GetWOE("Pinball FX3") Then ST = "PinballFX3"
         If StringHelper2.GetWOE(ST) = StringHelper2.GetWOE("Pinball Arcade") Then ST = "PinballArcade"
@@ -254,7 +254,7 @@ Partial Public Class MainForm
 
         Dim TE As Bitmap
         Try
-            TE = New Bitmap(Games(CurrentSystem).CustomArt(TypeAddition))
+            TE = New Bitmap(Games(CurrentSystem).MediaPaths(TypeAddition))
         Catch
             ' If the art fails to load, this returns before anything is drawn, so the existing
             ' popup texture is left as it is.
@@ -416,7 +416,7 @@ Partial Public Class MainForm
 
         Dim Max3 As Integer = UBound(Games)
         For QQ As Integer = 0 To Max3
-            ReleaseImage(Games(QQ).Texture)
+            ReleaseImage(Games(QQ).Thumbnail)
         Next
 
         ' Only this array is checked for Nothing before UBound is called.
@@ -457,30 +457,30 @@ Partial Public Class MainForm
             ' For each system the lookup order is gif, then apng, then png. If none exists, the
             ' path stays empty and the defaults are used instead.
             For QZ = 0 To UBound(SystemsDB)
-                SystemsDB(QZ).UnderlayFile = ""
-                SystemsDB(QZ).OverlayFile = ""
+                SystemsDB(QZ).systemunderlay = ""
+                SystemsDB(QZ).systemoverlay = ""
                 ' handle loading background underlay image
-                If File_Exists(SRC & SystemsDB(QZ).wheelImage & ".gif") = True Then
-                    SystemsDB(QZ).UnderlayFile = SRC & SystemsDB(QZ).wheelImage & ".gif"
+                If File_Exists(SRC & SystemsDB(QZ).systemname & ".gif") = True Then
+                    SystemsDB(QZ).systemunderlay = SRC & SystemsDB(QZ).systemname & ".gif"
                 Else
-                    If File_Exists(SRC & SystemsDB(QZ).wheelImage & ".apng") = True Then
-                        SystemsDB(QZ).UnderlayFile = SRC & SystemsDB(QZ).wheelImage & ".apng"
+                    If File_Exists(SRC & SystemsDB(QZ).systemname & ".apng") = True Then
+                        SystemsDB(QZ).systemunderlay = SRC & SystemsDB(QZ).systemname & ".apng"
                     Else
-                        If File_Exists(SRC & SystemsDB(QZ).wheelImage & ".png") = True Then
-                            SystemsDB(QZ).UnderlayFile = SRC & SystemsDB(QZ).wheelImage & ".png"
+                        If File_Exists(SRC & SystemsDB(QZ).systemname & ".png") = True Then
+                            SystemsDB(QZ).systemunderlay = SRC & SystemsDB(QZ).systemname & ".png"
                         End If
                     End If
                 End If
 
                 ' handle loading background overlay image
-                If File_Exists(SRC2 & SystemsDB(QZ).wheelImage & ".gif") = True Then
-                    SystemsDB(QZ).OverlayFile = SRC2 & SystemsDB(QZ).wheelImage & ".gif"
+                If File_Exists(SRC2 & SystemsDB(QZ).systemname & ".gif") = True Then
+                    SystemsDB(QZ).systemoverlay = SRC2 & SystemsDB(QZ).systemname & ".gif"
                 Else
-                    If File_Exists(SRC2 & SystemsDB(QZ).wheelImage & ".apng") = True Then
-                        SystemsDB(QZ).OverlayFile = SRC2 & SystemsDB(QZ).wheelImage & ".apng"
+                    If File_Exists(SRC2 & SystemsDB(QZ).systemname & ".apng") = True Then
+                        SystemsDB(QZ).systemoverlay = SRC2 & SystemsDB(QZ).systemname & ".apng"
                     Else
-                        If File_Exists(SRC2 & SystemsDB(QZ).wheelImage & ".png") = True Then
-                            SystemsDB(QZ).OverlayFile = SRC2 & SystemsDB(QZ).wheelImage & ".png"
+                        If File_Exists(SRC2 & SystemsDB(QZ).systemname & ".png") = True Then
+                            SystemsDB(QZ).systemoverlay = SRC2 & SystemsDB(QZ).systemname & ".png"
                         End If
                     End If
                 End If
@@ -495,7 +495,7 @@ Partial Public Class MainForm
                 Return False ' no valid game selected
             End If
 
-            SB_SB = StringHelper2.GetWOE(Games(CurrentSystem).System)
+            SB_SB = StringHelper2.GetWOE(Games(CurrentSystem).SystemSection)
 
             If SB_SB = TEXTURE_BACKGROUND_LOADED Then
                 Return False ' already showing that music or image, we are done and don't need to reload anything
@@ -504,7 +504,7 @@ Partial Public Class MainForm
             Dim GetPlatformIndexID As Integer = -1
             ' There is no early exit, so if several SystemsDB entries match, the last one wins.
             For QZ = 0 To UBound(SystemsDB)
-                If SystemsDB(QZ).System = SB_SB Then
+                If SystemsDB(QZ).sysdescription = SB_SB Then
                     GetPlatformIndexID = QZ
                 End If
             Next
@@ -567,7 +567,7 @@ Partial Public Class MainForm
                 End If
             End If
 
-            If SystemsDB(GetPlatformIndexID).UnderlayFile = "" Then
+            If SystemsDB(GetPlatformIndexID).systemunderlay = "" Then
                 Dim VerticalBackgroundFileNow As String = UNDERLAY_DEFAULT
                 If DesktopMode = True Or (Not (DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) And DisplayConfig.ScreenRotate = 0) Then VerticalBackgroundFileNow = UNDERLAY_DEFAULT_HORIZ
                 ' The underlay goes into MUSIC_BACKGROUND and is tracked by
@@ -590,16 +590,16 @@ Partial Public Class MainForm
                     End If
                 End If
             Else
-                If Not TEXTURE_BACKGROUND_LOADED_VERTICAL = SystemsDB(GetPlatformIndexID).UnderlayFile Then
+                If Not TEXTURE_BACKGROUND_LOADED_VERTICAL = SystemsDB(GetPlatformIndexID).systemunderlay Then
                     BGFadeCounter_Music = 0
-                    TEXTURE_BACKGROUND_LOADED_VERTICAL = SystemsDB(GetPlatformIndexID).UnderlayFile
+                    TEXTURE_BACKGROUND_LOADED_VERTICAL = SystemsDB(GetPlatformIndexID).systemunderlay
                     ReleaseImage(MUSIC_BACKGROUND)
-                    MUSIC_BACKGROUND = New AnimatedLayer(SystemsDB(GetPlatformIndexID).UnderlayFile, FadeSpeed)
+                    MUSIC_BACKGROUND = New AnimatedLayer(SystemsDB(GetPlatformIndexID).systemunderlay, FadeSpeed)
                     ReturnValue = True
                 End If
             End If
 
-            If SystemsDB(GetPlatformIndexID).OverlayFile = "" Then
+            If SystemsDB(GetPlatformIndexID).systemoverlay = "" Then
                 Dim HoriBackgroundFileNow As String = OVERLAY_DEFAULT
                 If DesktopMode = True Or (Not (DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) And DisplayConfig.ScreenRotate = 0) Then HoriBackgroundFileNow = OVERLAY_DEFAULT_HORIZ
                 ' The overlay goes into MUSIC_BACKGROUND_Horiz and is tracked by
@@ -619,11 +619,11 @@ Partial Public Class MainForm
                     End If
                 End If
             Else
-                If Not TEXTURE_BACKGROUND_LOADED_HORIZ = SystemsDB(GetPlatformIndexID).OverlayFile Then
+                If Not TEXTURE_BACKGROUND_LOADED_HORIZ = SystemsDB(GetPlatformIndexID).systemoverlay Then
                     BGFadeCounter_Music_Horiz = 0
-                    TEXTURE_BACKGROUND_LOADED_HORIZ = SystemsDB(GetPlatformIndexID).OverlayFile
+                    TEXTURE_BACKGROUND_LOADED_HORIZ = SystemsDB(GetPlatformIndexID).systemoverlay
                     ReleaseImage(MUSIC_BACKGROUND_Horiz)
-                    MUSIC_BACKGROUND_Horiz = New AnimatedLayer(SystemsDB(GetPlatformIndexID).OverlayFile, FadeSpeed)
+                    MUSIC_BACKGROUND_Horiz = New AnimatedLayer(SystemsDB(GetPlatformIndexID).systemoverlay, FadeSpeed)
                     ReturnValue = True
                 End If
             End If
