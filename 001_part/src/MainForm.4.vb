@@ -1,6 +1,5 @@
 Imports System.IO
 
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class MainForm
     Inherits Form
 
@@ -204,7 +203,7 @@ Partial Public Class MainForm
     ''' <summary>
     ''' Three entries, indexed 0 to 2, paired by index with DisplaySizes and Thumbnails.
     ''' </summary>
-    Private DisplayResources As DisposableResource() = New DisposableResource(2) {}
+    Private DisplayResources As AnimatedLayer() = New AnimatedLayer(2) {}
     Private DisplaySizes As Size() = New Size(2) {}
     Private ActiveDisplay As Integer = 0
     Private IsDisplayReady As Boolean = False

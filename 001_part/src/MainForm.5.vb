@@ -40,7 +40,7 @@ Partial Public Class MainForm
         Next
     End Sub
 
-    Private Sub DisposeAndClear(ByRef MySend As DisposableResource)
+    Private Sub DisposeAndClear(ByRef MySend As AnimatedLayer)
         If MySend Is Nothing Then Return
         ' ByRef lets this clear the caller's variable even when Kill throws.
         Try

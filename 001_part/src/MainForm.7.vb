@@ -536,7 +536,7 @@ Partial Public Class MainForm
 
                     UnderlayFrame = 0
 
-                    UnderlayImage = New DisposableResource(sDefaultPath, Device)
+                    UnderlayImage = New AnimatedLayer(sDefaultPath, Device)
 
                     bChanged = True
                 End If
@@ -550,7 +550,7 @@ Partial Public Class MainForm
                 Call DisposeAndClear(UnderlayImage)
                 ' Database paths were checked with FileExists during the reset, so they are loaded
                 ' without another check.
-                UnderlayImage = New DisposableResource(Databases(iIndex).systemunderlay, Device)
+                UnderlayImage = New AnimatedLayer(Databases(iIndex).systemunderlay, Device)
 
                 bChanged = True
             End If
@@ -583,7 +583,7 @@ Partial Public Class MainForm
 
                     OverlayFrame = 0
 
-                    OverlayImage = New DisposableResource(sDefaultPath, Device)
+                    OverlayImage = New AnimatedLayer(sDefaultPath, Device)
 
                     bChanged = True
                 End If
@@ -596,7 +596,7 @@ Partial Public Class MainForm
                 CurrentOverlay = Databases(iIndex).systemoverlay
 
                 Call DisposeAndClear(OverlayImage)
-                OverlayImage = New DisposableResource(Databases(iIndex).systemoverlay, Device)
+                OverlayImage = New AnimatedLayer(Databases(iIndex).systemoverlay, Device)
                 bChanged = True
             End If
         End If
@@ -748,7 +748,7 @@ Partial Public Class MainForm
 
                     Try
 
-                        StillImages(StillIndex) = New DisposableResource(sPath, Device)
+                        StillImages(StillIndex) = New AnimatedLayer(sPath, Device)
 
                         ' FrameSizes is indexed by StillIndex for stills and by FrameSlot for
                         ' video frames, so both rings share one size array.
@@ -834,7 +834,7 @@ Partial Public Class MainForm
 
                     Try
 
-                        StillImages(StillIndex) = New DisposableResource(sPath, Device)
+                        StillImages(StillIndex) = New AnimatedLayer(sPath, Device)
 
                         FrameSizes(StillIndex) = New Size(StillImages(StillIndex).Source.GetWidth(), StillImages(StillIndex).Source.GetHeight())
                     Catch
@@ -924,7 +924,7 @@ Partial Public Class MainForm
                             bmpTest2.Reset()
                             bmpTest2.SetWidth(Player.VideoWidth())
                             bmpTest2.SetHeight(Player.StringTools())
-                            VideoFrames(0) = New DisposableResource(bmpTest2, Device, False, True)
+                            VideoFrames(0) = New AnimatedLayer(bmpTest2, Device, False, True)
 
 
                             FrameSizes(0) = Player.VideoSize
@@ -941,7 +941,7 @@ Partial Public Class MainForm
                             bmpTest2.Reset()
                             bmpTest2.SetWidth(Player.VideoWidth())
                             bmpTest2.SetHeight(Player.StringTools())
-                            VideoFrames(1) = New DisposableResource(bmpTest2, Device, False, True)
+                            VideoFrames(1) = New AnimatedLayer(bmpTest2, Device, False, True)
 
 
                             FrameSizes(1) = Player.VideoSize
@@ -958,7 +958,7 @@ Partial Public Class MainForm
                             bmpTest2.Reset()
                             bmpTest2.SetWidth(Player.VideoWidth())
                             bmpTest2.SetHeight(Player.StringTools())
-                            VideoFrames(2) = New DisposableResource(bmpTest2, Device, False, True)
+                            VideoFrames(2) = New AnimatedLayer(bmpTest2, Device, False, True)
 
 
                             FrameSizes(2) = Player.VideoSize

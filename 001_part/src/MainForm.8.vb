@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Drawing.Imaging
 Imports System.Drawing.Drawing2D
 
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class MainForm
     Inherits Form
 

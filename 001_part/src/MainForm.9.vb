@@ -1,6 +1,5 @@
 Imports System.IO
 
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form
 

@@ -14,7 +14,7 @@ Imports NetVideoPlayer
 Public Class MediaPlayer
   Implements IDisposable
 
-  Private MFPlayer As MediaFoundationPlayer = Nothing
+  Private MFPlayer As VideoPlayer = Nothing
   Private SyncPlayer As Object = New Object
   ''' <summary>
   ''' These probe results are Shared and so apply to every player in the process.
@@ -33,7 +33,7 @@ Public Class MediaPlayer
   Private ColorConvertFilter As IBaseFilter = Nothing
   Private DmoWrapper As IDMOWrapperFilter = Nothing
   Public CapturePlayer As CaptureVideoPlayer = Nothing
-  Public FrameTarget As DisposableResource = Nothing
+  Public FrameTarget As AnimatedLayer = Nothing
   Public SeekThread As Thread = Nothing
   Public Quality As Int32
   Public IsRunning As Boolean = False
@@ -63,12 +63,12 @@ Public Class MediaPlayer
   Private basicAudio As IBasicAudio = Nothing
   Private BasicVideo As IBasicVideo2 = Nothing
   Private videoWindow As IVideoWindow = Nothing
-  Private vmr9 As VmrPresenter = Nothing
+  Private vmr9 As Vmr9SurfacePresenter = Nothing
   Private MediaCtrl As IMediaControl = Nothing
   Private MediaSeek As IMediaSeeking = Nothing
   Private MediaPos As IMediaPosition = Nothing
   Private d3dDevice As SharpDX.Direct3D9.Device = Nothing
-  Private currentThreadUserSettings As VideoSource = Nothing
+  Private currentThreadUserSettings As RenderContext = Nothing
   Private currentThreadSettings_SelectedScreen As Int32 = 0
   Private desiredVMR9FileName As String
   Private videoTextureReady As Boolean
@@ -104,7 +104,7 @@ Public Class MediaPlayer
 
   End Sub
 
-  Public Function Open(ByVal mainFormp As Form, ByVal us As VideoSource, ByVal nr As Int32, ByVal desiredFileName As String,
+  Public Function Open(ByVal mainFormp As Form, ByVal us As RenderContext, ByVal nr As Int32, ByVal desiredFileName As String,
                        ByVal localVid As Boolean, ByVal mp4Handler As Boolean) As Boolean
     ' The checks below run in order, so later ones win. A set `as` always forces ar on and at off.
     ' at is also dropped in favour of ar when IsModernWindows is False.
@@ -200,7 +200,7 @@ Public Class MediaPlayer
     Try
       If AppConstants.at AndAlso MFPlayer Is Nothing Then
         Try
-          MFPlayer = New MediaFoundationPlayer(us)
+          MFPlayer = New VideoPlayer(us)
         Catch ex As Exception
           Try
             MFPlayer.j()
@@ -376,7 +376,7 @@ Public Class MediaPlayer
   ''' the capture and VMR branches also return True, while the Media Foundation branch returns False
   ''' when throttled or not ready.
   ''' </summary>
-  Public Function UpdateFrame(ByRef dest As DisposableResource, ByVal freeOldData As Boolean) As Boolean
+  Public Function UpdateFrame(ByRef dest As AnimatedLayer, ByVal freeOldData As Boolean) As Boolean
     If CapturePlayer IsNot Nothing Then
       If VideoWidth() > 5 AndAlso StringTools() > 5 AndAlso IsRendererReady() _
         AndAlso IsRunning AndAlso dest IsNot Nothing Then
@@ -692,7 +692,7 @@ Public Class MediaPlayer
   Public Function StartPresenter() As Boolean
     Try
       vmr9Notify = DirectCast(m_vmr9Filter, IVMRSurfaceAllocatorNotify9)
-      vmr9 = New VmrPresenter(d3dDevice, currentThreadUserSettings, currentThreadSettings_SelectedScreen)
+      vmr9 = New Vmr9SurfacePresenter(d3dDevice, currentThreadUserSettings, currentThreadSettings_SelectedScreen)
       DsError.ThrowExceptionForHR(vmr9Notify.AdviseSurfaceAllocator(IntPtr.Zero, DirectCast(vmr9, IVMRSurfaceAllocator9)))
       DsError.ThrowExceptionForHR(vmr9.AdviseNotify(vmr9Notify))
       Return True
@@ -723,7 +723,7 @@ Public Class MediaPlayer
     SyncLock _vmrLock
       Try
         vmr9Notify = DirectCast(m_vmr9Filter, IVMRSurfaceAllocatorNotify9)
-        If vmr9 Is Nothing Then vmr9 = New VmrPresenter(d3dDevice, currentThreadUserSettings, currentThreadSettings_SelectedScreen)
+        If vmr9 Is Nothing Then vmr9 = New Vmr9SurfacePresenter(d3dDevice, currentThreadUserSettings, currentThreadSettings_SelectedScreen)
         DsError.ThrowExceptionForHR(vmr9Notify.AdviseSurfaceAllocator(IntPtr.Zero, DirectCast(vmr9, IVMRSurfaceAllocator9)))
         DsError.ThrowExceptionForHR(vmr9.AdviseNotify(vmr9Notify))
         Return True
@@ -1638,7 +1638,7 @@ Public Class MediaPlayer
     currentThreadSettings_SelectedScreen = screen
     ' The new presenter is not advised to the renderer here. That is done by
     ' AttachSurfaceAllocator, StartPresenter or SetDevice.
-    vmr9 = New VmrPresenter(d3dDevice, currentThreadUserSettings, currentThreadSettings_SelectedScreen)
+    vmr9 = New Vmr9SurfacePresenter(d3dDevice, currentThreadUserSettings, currentThreadSettings_SelectedScreen)
     Return 0
   End Function
 

@@ -21,10 +21,10 @@ Partial Public Class PinballDmdForm
     ''' </summary>
     Public Loading As Boolean
     Public StopAtEnd As Boolean
-    Dim logoRenderer As DisposableResource = Nothing
+    Dim logoRenderer As AnimatedLayer = Nothing
     Dim overlay As xd = Nothing
-    Dim mediaRenderer As DisposableResource = Nothing
-    Dim renderDevice As bx = Nothing
+    Dim mediaRenderer As AnimatedLayer = Nothing
+    Dim renderDevice As RenderContext = Nothing
     Public Frame As New FrameBuffer
     Dim playerOption As Boolean
     Dim showingImage As Boolean
@@ -178,7 +178,7 @@ Partial Public Class PinballDmdForm
                         Frame.b(player.StringTools())
                         Try
                             DisposeRenderer(mediaRenderer)
-                            mediaRenderer = New DisposableResource(Frame, renderDevice, False, True)
+                            mediaRenderer = New AnimatedLayer(Frame, renderDevice, False, True)
                             Dim Milliseconds As Integer = 40
                             Dim MilliSecondsSleep As Integer
                             Dim MillisecondStart As Integer
@@ -310,7 +310,7 @@ Partial Public Class PinballDmdForm
                                 Case renderDevice Is Nothing
                                     Try
                                         DisposeRenderer(mediaRenderer)
-                                        mediaRenderer = New DisposableResource(mediaPath, renderDevice, False, True)
+                                        mediaRenderer = New AnimatedLayer(mediaPath, renderDevice, False, True)
 
                                         Select Case False
                                             Case Not DisplayBox.Visible
@@ -585,7 +585,7 @@ Line2311:
     ''' ByRef clears the caller's field, so repeated calls on the same field are harmless and
     ''' Nothing is skipped.
     ''' </summary>
-    Public Sub DisposeRenderer(ByRef a As DisposableResource)
+    Public Sub DisposeRenderer(ByRef a As AnimatedLayer)
         If a IsNot Nothing Then
             a.c()
             a = Nothing
