@@ -3,10 +3,11 @@ Imports SharpDX.DirectInput
 <Collection("MainForm")>
 Public Class JoystickInputTests
     Private Shared Function FormWithJoyCodes() As MainForm
-        Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & "PinballX.ini")
-        IO.File.WriteAllText(file, "[JoyCodes]" & vbCrLf & "Left=300" & vbCrLf & "Right=201" & vbCrLf & "Select=3" & vbCrLf & "Launch=202" & vbCrLf)
         Dim form As New MainForm()
-        form.kw = New IniFile(file)
+        form.ConfigReader.WriteInt("JoyCodes", "Left", 300)
+        form.ConfigReader.WriteInt("JoyCodes", "Right", 201)
+        form.ConfigReader.WriteInt("JoyCodes", "Select", 3)
+        form.ConfigReader.WriteInt("JoyCodes", "Launch", 202)
         form.agv = 300
         form.agw = 100
         AppConstants.MainForm = form

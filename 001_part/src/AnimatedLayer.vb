@@ -15,7 +15,11 @@ Public Class AnimatedLayer
 
     Private ReadOnly _context As RenderContext
     Private ReadOnly _state As RenderState
-    Private ReadOnly _surface As New LayerSurface()
+    Private ReadOnly _surface As LayerSurface = New LayerSurface(Me)
+    ''' <summary>The frames of an animated picture, their textures and their display times in ms.</summary>
+    Private ReadOnly _frames As New List(Of SharpDX.Direct3D9.Texture)
+    Private ReadOnly _frameDelays As New List(Of Integer)
+    Private ReadOnly _animationClock As Stopwatch = Stopwatch.StartNew()
     Private _sprite As SharpDX.Direct3D9.Sprite
     Private _batchDepth As Integer
     Private _lockedTexture As SharpDX.Direct3D9.Texture
@@ -23,12 +27,32 @@ Public Class AnimatedLayer
     Private _lockedPitch As Integer
 
     ''' <summary>
-    ''' The flags the drawing and the video copy keep on the layer. IsFilled is the one the
-    ''' sample-grabber copy sets before every frame; the other half of the program uses the same
-    ''' flag to turn a picture upside down, and a() draws the layer upside down while it is set.
+    ''' The flags the drawing and the video copy keep on the layer, and its size. While e is set
+    ''' a() draws the layer upside down (the sample-grabber copy sets it before every frame, its
+    ''' frames arriving bottom-up); while f is set a() mirrors it left to right. c asks the caller
+    ''' to invert e for a single draw. a and b are the layer's width and height.
     ''' </summary>
     Public NotInheritable Class LayerSurface
-        Public Property IsFilled As Boolean
+        Private ReadOnly _layer As AnimatedLayer
+        Public c As Boolean
+        Public e As Boolean
+        Public f As Boolean
+
+        Friend Sub New(ByVal layer As AnimatedLayer)
+            _layer = layer
+        End Sub
+
+        Public ReadOnly Property a As Integer
+            Get
+                Return _layer.State.GetOffsetX()
+            End Get
+        End Property
+
+        Public ReadOnly Property b As Integer
+            Get
+                Return _layer.State.GetOffsetY()
+            End Get
+        End Property
     End Class
 
 #Region " Constructors "
@@ -52,6 +76,71 @@ Public Class AnimatedLayer
             m_Surface = New SharpDX.Direct3D9.Texture(context.Device, image.Width, image.Height, 1, SharpDX.Direct3D9.Usage.None, SharpDX.Direct3D9.Format.A8R8G8B8, SharpDX.Direct3D9.Pool.Managed)
             CopyFromBitmap(image)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' A layer holding the picture in the image file, its texture made as for a blank layer (see
+    ''' below). An animated picture (a GIF of several frames) keeps every frame: bbs is then set
+    ''' and each draw shows the frame due at that moment, looping.
+    ''' </summary>
+    Public Sub New(ByVal path As String, ByVal context As RenderContext, ByVal mipmaps As Boolean, ByVal renderTarget As Boolean)
+        If String.IsNullOrEmpty(path) Then Throw New ArgumentNullException(NameOf(path))
+        _context = CheckContext(context)
+        Dim usage As SharpDX.Direct3D9.Usage = If(renderTarget, SharpDX.Direct3D9.Usage.RenderTarget, SharpDX.Direct3D9.Usage.None)
+        Dim pool As SharpDX.Direct3D9.Pool = If(renderTarget, SharpDX.Direct3D9.Pool.Default, SharpDX.Direct3D9.Pool.Managed)
+        Using stream As New IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite), image As New Bitmap(stream)
+            _state = StateOfSize(image.Width, image.Height)
+            Dim count As Integer = 1
+            If Array.IndexOf(image.FrameDimensionsList, FrameDimension.Time.Guid) >= 0 Then count = Math.Max(1, image.GetFrameCount(FrameDimension.Time))
+            For index As Integer = 0 To count - 1
+                If count > 1 Then image.SelectActiveFrame(FrameDimension.Time, index)
+                m_Surface = New SharpDX.Direct3D9.Texture(context.Device, image.Width, image.Height, If(mipmaps, 0, 1), usage, SharpDX.Direct3D9.Format.A8R8G8B8, pool)
+                CopyFromBitmap(image)
+                _frames.Add(m_Surface)
+                _frameDelays.Add(FrameDelay(image, index))
+            Next
+            m_Surface = _frames(0)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The display time in ms of frame index of an animated picture, from its frame delay tag
+    ''' (hundredths of a second per frame); 100 ms where the tag is missing or zero.
+    ''' </summary>
+    Private Shared Function FrameDelay(ByVal image As Bitmap, ByVal index As Integer) As Integer
+        Try
+            Dim delays As Byte() = image.GetPropertyItem(&H5100).Value
+            If delays IsNot Nothing AndAlso delays.Length >= (index + 1) * 4 Then
+                Dim hundredths As Integer = BitConverter.ToInt32(delays, index * 4)
+                If hundredths > 0 Then Return hundredths * 10
+            End If
+        Catch
+        End Try
+        Return 100
+    End Function
+
+    ''' <summary>True when the layer holds an animated picture of several frames.</summary>
+    Public ReadOnly Property bbs As Boolean
+        Get
+            Return _frames.Count > 1
+        End Get
+    End Property
+
+    ''' <summary>Makes the frame of an animated picture that is due now the texture drawn.</summary>
+    Private Sub SelectDueFrame()
+        If _frames.Count < 2 Then Return
+        Dim total As Long = 0
+        For Each delay As Integer In _frameDelays
+            total += delay
+        Next
+        Dim due As Long = _animationClock.ElapsedMilliseconds Mod total
+        For index As Integer = 0 To _frames.Count - 1
+            due -= _frameDelays(index)
+            If due < 0 Then
+                m_Surface = _frames(index)
+                Return
+            End If
+        Next
     End Sub
 
     ''' <summary>
@@ -134,8 +223,8 @@ Public Class AnimatedLayer
         End Get
     End Property
 
-    ''' <summary>The flags kept on the layer; see LayerSurface.</summary>
-    Public ReadOnly Property Surface As LayerSurface
+    ''' <summary>The flags and the size kept on the layer; see LayerSurface.</summary>
+    Public ReadOnly Property u As LayerSurface
         Get
             Return _surface
         End Get
@@ -233,6 +322,7 @@ Public Class AnimatedLayer
         If dst.Width <= 0 OrElse dst.Height <= 0 Then Return
         f()
         Try
+            SelectDueFrame()
             Dim visible As Rectangle = RenderContext.VisibleSource(m_Surface, src, _state)
             If visible.Width <= 0 OrElse visible.Height <= 0 Then Return
             Dim opacity As Integer = ToByte(alpha)
@@ -241,12 +331,22 @@ Public Class AnimatedLayer
             Dim size As New SizeF(dst.Width, dst.Height)
             Dim center As New PointF(visible.Width / 2.0F, visible.Height / 2.0F)
             Dim turn As Double = (angle + _context.aa()) * Math.PI / 180.0
-            _sprite.Transform = _context.BuildTransform(New SizeF(visible.Width, visible.Height), _context.ax(size), center, CSng(turn), _context.az(dst.Location, size), _surface.IsFilled)
+            _sprite.Transform = _context.BuildTransform(New SizeF(visible.Width, visible.Height), _context.ax(size), center, CSng(turn), _context.az(dst.Location, size), _surface.e, _surface.f)
             _sprite.Draw(m_Surface, _context.ai(tint), New RawRectangle(visible.Left, visible.Top, visible.Right, visible.Bottom), Nothing, Nothing)
             _context.avp = True
         Finally
             g()
         End Try
+    End Sub
+
+    ''' <summary>Draws the whole layer scaled into dst at alpha (0 to 255), as the u flags say.</summary>
+    Public Sub a(ByVal dst As Rectangle, ByVal alpha As Integer)
+        a(New RectangleF(dst.X, dst.Y, dst.Width, dst.Height), New Rectangle(0, 0, _surface.a, _surface.b), alpha)
+    End Sub
+
+    ''' <summary>Draws the src part of the layer scaled into dst at alpha (0 to 255), untinted.</summary>
+    Public Sub a(ByVal dst As RectangleF, ByVal src As Rectangle, ByVal alpha As Integer)
+        a(dst, src, alpha, 255, 255, 255, 0.0, False)
     End Sub
 
     Private Shared Function ToByte(ByVal value As Integer) As Integer
@@ -266,10 +366,19 @@ Public Class AnimatedLayer
             _sprite.Dispose()
             _sprite = Nothing
         End If
+        For Each frame As SharpDX.Direct3D9.Texture In _frames
+            frame.Dispose()
+        Next
+        _frames.Clear()
+        _frameDelays.Clear()
         If m_Surface IsNot Nothing Then
             m_Surface.Dispose()
             m_Surface = Nothing
         End If
+    End Sub
+
+    Public Sub Kill()
+        Release()
     End Sub
 
     Public Sub c()

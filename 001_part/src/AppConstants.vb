@@ -1,10 +1,20 @@
 ''' <summary>
-''' The running main window and the path conventions of the program.
+''' The running main window, the video playback switches and the path conventions of the program.
 ''' </summary>
 Public NotInheritable Class AppConstants
     Public Shared MainForm As MainForm
     ''' <summary>The directory separator that replaces "\" in the paths the program builds.</summary>
     Public Shared ReadOnly an As String = IO.Path.DirectorySeparatorChar
+    Public Shared ReadOnly PathSeparator As String = IO.Path.DirectorySeparatorChar
+
+    ''' <summary>Videos play through Media Foundation; cleared where Windows is too old for it.</summary>
+    Public Shared at As Boolean
+    ''' <summary>Videos play through the sample grabber (CapturePlayer).</summary>
+    Public Shared ar As Boolean
+    ''' <summary>The sample grabber is used whatever at says.</summary>
+    Public Shared [as] As Boolean
+    ''' <summary>Set once the playback mode has been written to the log.</summary>
+    Public Shared av As Boolean
 
     Public Shared Function b(ByVal path As String) As String
         Return path

@@ -22,4 +22,110 @@ Public Structure DatabaseEntry
     Public sysdefaultvideodmdreal As String
     ''' <summary>Default media for a real colour DMD.</summary>
     Public sysdefaultvideodmdrealc As String
+
+    ''' <summary>The names the repeat LoadGameList (002 MainForm.vb) uses for the fields above.</summary>
+    Public Property sPBXDef As String
+        Get
+            Return systemname
+        End Get
+        Set(value As String)
+            systemname = value
+        End Set
+    End Property
+    Public Property sLongName As String
+        Get
+            Return sysdescription
+        End Get
+        Set(value As String)
+            sysdescription = value
+        End Set
+    End Property
+    Public Property backup_image As String
+        Get
+            Return systemunderlay
+        End Get
+        Set(value As String)
+            systemunderlay = value
+        End Set
+    End Property
+    Public Property overlay_image As String
+        Get
+            Return systemoverlay
+        End Get
+        Set(value As String)
+            systemoverlay = value
+        End Set
+    End Property
+    Public Property sTableVideo As String
+        Get
+            Return sysdefaultvideotable
+        End Get
+        Set(value As String)
+            sysdefaultvideotable = value
+        End Set
+    End Property
+    Public Property sBackGlassVideo As String
+        Get
+            Return sysdefaultvideobg
+        End Get
+        Set(value As String)
+            sysdefaultvideobg = value
+        End Set
+    End Property
+    Public Property sBackGlassImage As String
+        Get
+            Return sysdefaultimagebg
+        End Get
+        Set(value As String)
+            sysdefaultimagebg = value
+        End Set
+    End Property
+    Public Property sTopperVideo As String
+        Get
+            Return sysdefaultvideotopper
+        End Get
+        Set(value As String)
+            sysdefaultvideotopper = value
+        End Set
+    End Property
+    Public Property sTopperImage As String
+        Get
+            Return sysdefaultimagetopper
+        End Get
+        Set(value As String)
+            sysdefaultimagetopper = value
+        End Set
+    End Property
+    Public Property sDMDVideo As String
+        Get
+            Return sysdefaultvideodmd
+        End Get
+        Set(value As String)
+            sysdefaultvideodmd = value
+        End Set
+    End Property
+    Public Property sDMDImage As String
+        Get
+            Return sysdefaultimagedmd
+        End Get
+        Set(value As String)
+            sysdefaultimagedmd = value
+        End Set
+    End Property
+    Public Property sRealDMDVideo As String
+        Get
+            Return sysdefaultvideodmdreal
+        End Get
+        Set(value As String)
+            sysdefaultvideodmdreal = value
+        End Set
+    End Property
+    Public Property sRealDMDColorVideo As String
+        Get
+            Return sysdefaultvideodmdrealc
+        End Get
+        Set(value As String)
+            sysdefaultvideodmdrealc = value
+        End Set
+    End Property
 End Structure

@@ -162,19 +162,19 @@ Partial Public Class JoystickInput
 
         ' The fixed codes above are replaced by the JoyCodes values, with 60 as the fallback for
         ' each.
-        ButtonMap.Left = AppConstants.MainForm.kw.ReadInt("JoyCodes", "Left", 60)
-        ButtonMap.Right = AppConstants.MainForm.kw.ReadInt("JoyCodes", "Right", 60)
-        ButtonMap.PageLeft = AppConstants.MainForm.kw.ReadInt("JoyCodes", "PageLeft", 60)
-        ButtonMap.PageRight = AppConstants.MainForm.kw.ReadInt("JoyCodes", "PageRight", 60)
-        ButtonMap.[Select] = AppConstants.MainForm.kw.ReadInt("JoyCodes", "Select", 60)
-        ButtonMap.Launch = AppConstants.MainForm.kw.ReadInt("JoyCodes", "Launch", 60)
-        ButtonMap.Quit = AppConstants.MainForm.kw.ReadInt("JoyCodes", "Quit", 60)
-        ButtonMap.Rotate = AppConstants.MainForm.kw.ReadInt("JoyCodes", "Rotate", 60)
-        ButtonMap.ExitEmulator = AppConstants.MainForm.kw.ReadInt("JoyCodes", "ExitEmulator", 60)
-        ButtonMap.InGame = AppConstants.MainForm.kw.ReadInt("JoyCodes", "InGame", 60)
-        ButtonMap.Instructions = AppConstants.MainForm.kw.ReadInt("JoyCodes", "Instructions", 60)
-        ButtonMap.Credit = AppConstants.MainForm.kw.ReadInt("JoyCodes", "Credit", 60)
-        ButtonMap.Plunger = AppConstants.MainForm.kw.ReadInt("JoyCodes", "Plunger", 60)
+        ButtonMap.Left = AppConstants.MainForm.ConfigReader.ReadInt("JoyCodes", "Left", 60)
+        ButtonMap.Right = AppConstants.MainForm.ConfigReader.ReadInt("JoyCodes", "Right", 60)
+        ButtonMap.PageLeft = AppConstants.MainForm.ConfigReader.ReadInt("JoyCodes", "PageLeft", 60)
+        ButtonMap.PageRight = AppConstants.MainForm.ConfigReader.ReadInt("JoyCodes", "PageRight", 60)
+        ButtonMap.[Select] = AppConstants.MainForm.ConfigReader.ReadInt("JoyCodes", "Select", 60)
+        ButtonMap.Launch = AppConstants.MainForm.ConfigReader.ReadInt("JoyCodes", "Launch", 60)
+        ButtonMap.Quit = AppConstants.MainForm.ConfigReader.ReadInt("JoyCodes", "Quit", 60)
+        ButtonMap.Rotate = AppConstants.MainForm.ConfigReader.ReadInt("JoyCodes", "Rotate", 60)
+        ButtonMap.ExitEmulator = AppConstants.MainForm.ConfigReader.ReadInt("JoyCodes", "ExitEmulator", 60)
+        ButtonMap.InGame = AppConstants.MainForm.ConfigReader.ReadInt("JoyCodes", "InGame", 60)
+        ButtonMap.Instructions = AppConstants.MainForm.ConfigReader.ReadInt("JoyCodes", "Instructions", 60)
+        ButtonMap.Credit = AppConstants.MainForm.ConfigReader.ReadInt("JoyCodes", "Credit", 60)
+        ButtonMap.Plunger = AppConstants.MainForm.ConfigReader.ReadInt("JoyCodes", "Plunger", 60)
     End Sub
 
     Public Function AnyInputDetected() As Boolean

@@ -1,9 +1,5 @@
 Partial Public Class MainForm
     ''' <summary>
-    ''' The main settings file, Config\PinballX.ini.
-    ''' </summary>
-    Friend kw As IniFile
-    ''' <summary>
     ''' Held controller input repeats after agv milliseconds, at most once every agw milliseconds.
     ''' </summary>
     Friend agv As Integer

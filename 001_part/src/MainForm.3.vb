@@ -417,7 +417,7 @@ Partial Public Class MainForm
             If IsAccessibleDirectory(tmp_db_folder) Then
                 ' Filter files in "All Systems" are collected even when no system is enabled. The
                 ' system folders below add theirs only when that system's own scan runs.
-                Dim ini_files() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\All Systems", "*.ini")
+                Dim ini_files() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\All Systems", "*.ini")
                 For Each ini_file As String In ini_files
                     Dim filedisplay As String = IO.Path.GetFileNameWithoutExtension(ini_file)
                     If w < numcounter Then
@@ -439,7 +439,7 @@ Partial Public Class MainForm
             tmp_db_folder = AppPaths.AppPath & "\Databases\MFME"
             If IsAccessibleDirectory(tmp_db_folder) Then
                 If ParseBoolean(ConfigReader.ReadString("MFME", "Enabled", "true")) Then
-                    Dim MFMEdatabases() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\MFME", "*.xml")
+                    Dim MFMEdatabases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\MFME", "*.xml")
                     For Each xml_file As String In MFMEdatabases
                         Dim filedisplaymfme As String = IO.Path.GetFileNameWithoutExtension(xml_file)
                         ' The system's main XML is skipped here because it was already loaded
@@ -457,7 +457,7 @@ Partial Public Class MainForm
                     Next
 
                     'INI files - custom filter files
-                    Dim inis() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\MFME", "*.ini")
+                    Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\MFME", "*.ini")
                     For Each ini_file As String In inis
                         Dim fdmf As String = IO.Path.GetFileNameWithoutExtension(ini_file)
                         If w < numcounter Then
@@ -477,7 +477,7 @@ Partial Public Class MainForm
             tmp_db_folder = AppPaths.AppPath & "\Databases\Zaccaria"
             If IsAccessibleDirectory(tmp_db_folder) Then
                 If ParseBoolean(ConfigReader.ReadString("Zaccaria", "Enabled", "false")) Then
-                    Dim zaccariadatabases() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\Zaccaria", "*.xml")
+                    Dim zaccariadatabases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Zaccaria", "*.xml")
                     For Each xml_file As String In zaccariadatabases
                         Dim filedisplayz As String = IO.Path.GetFileNameWithoutExtension(xml_file)
                         If LCase(filedisplayz) <> LCase("Zaccaria") AndAlso w < numcounter Then
@@ -489,7 +489,7 @@ Partial Public Class MainForm
                     Next
 
                     'INI files - custom filter files
-                    Dim inis() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\Zaccaria", "*.ini")
+                    Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Zaccaria", "*.ini")
                     For Each ini_file As String In inis
                         Dim fdz As String = IO.Path.GetFileNameWithoutExtension(ini_file)
                         If w < numcounter Then
@@ -509,7 +509,7 @@ Partial Public Class MainForm
             tmp_db_folder = AppPaths.AppPath & "\Databases\Pinball FX2"
             If IsAccessibleDirectory(tmp_db_folder) Then
                 If ParseBoolean(ConfigReader.ReadString("PinballFX2", "Enabled", "false")) Then
-                    Dim PinballFX2databases() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\Pinball FX2", "*.xml")
+                    Dim PinballFX2databases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Pinball FX2", "*.xml")
                     For Each xml_file As String In PinballFX2databases
                         Dim filedisplayz As String = IO.Path.GetFileNameWithoutExtension(xml_file)
                         If LCase(filedisplayz) <> LCase("Pinball FX2") AndAlso w < numcounter Then
@@ -520,7 +520,7 @@ Partial Public Class MainForm
                         End If
                     Next
                     'INI files - custom filter files
-                    Dim inis() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\Pinball FX2", "*.ini")
+                    Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Pinball FX2", "*.ini")
                     For Each ini_file As String In inis
                         Dim fdpfx2 As String = IO.Path.GetFileNameWithoutExtension(ini_file)
                         If w < numcounter Then
@@ -540,7 +540,7 @@ Partial Public Class MainForm
             tmp_db_folder = AppPaths.AppPath & "\Databases\Pinball FX3"
             If IsAccessibleDirectory(tmp_db_folder) Then
                 If ParseBoolean(ConfigReader.ReadString("PinballFX3", "Enabled", "false")) Then
-                    Dim PinballFX3databases() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\Pinball FX3", "*.xml")
+                    Dim PinballFX3databases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Pinball FX3", "*.xml")
                     For Each xml_file As String In PinballFX3databases
                         Dim filedisplayz As String = IO.Path.GetFileNameWithoutExtension(xml_file)
                         If LCase(filedisplayz) <> LCase("Pinball FX3") AndAlso w < numcounter Then
@@ -551,7 +551,7 @@ Partial Public Class MainForm
                         End If
                     Next
                     'INI files - custom filter files
-                    Dim inis() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\Pinball FX3", "*.ini")
+                    Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Pinball FX3", "*.ini")
                     For Each ini_file As String In inis
                         Dim fdpfx3 As String = IO.Path.GetFileNameWithoutExtension(ini_file)
                         If w < numcounter Then
@@ -571,7 +571,7 @@ Partial Public Class MainForm
             If ParseBoolean(ConfigReader.ReadString("PinballArcade", "Enabled", "False")) Then
                 tmp_db_folder = AppPaths.AppPath & "\Databases\Pinball Arcade"
                 If IsAccessibleDirectory(tmp_db_folder) Then
-                    Dim PinballArcadedatabases() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\Pinball Arcade", "*.xml")
+                    Dim PinballArcadedatabases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Pinball Arcade", "*.xml")
                     For Each xml_file As String In PinballArcadedatabases
                         Dim filedisplayz As String = IO.Path.GetFileNameWithoutExtension(xml_file)
                         If LCase(filedisplayz) <> LCase("Pinball Arcade") AndAlso w < numcounter Then
@@ -582,7 +582,7 @@ Partial Public Class MainForm
                         End If
                     Next
                     'INI files - custom filter files
-                    Dim inis() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\Pinball Arcade", "*.ini")
+                    Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Pinball Arcade", "*.ini")
                     For Each ini_file As String In inis
                         Dim fdpa As String = IO.Path.GetFileNameWithoutExtension(ini_file)
                         If w < numcounter Then
@@ -604,7 +604,7 @@ Partial Public Class MainForm
             ' above check the flag first.
             tmp_db_folder = AppPaths.AppPath & "\Databases\Future Pinball"
             If IsAccessibleDirectory(tmp_db_folder) Then
-                Dim fpdatabases() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\Future Pinball", "*.xml")
+                Dim fpdatabases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Future Pinball", "*.xml")
                 For Each xml_file As String In fpdatabases
                     Dim filedisplayz As String = IO.Path.GetFileNameWithoutExtension(xml_file)
                     If LCase(filedisplayz) <> LCase("Future Pinball") AndAlso w < numcounter Then
@@ -615,7 +615,7 @@ Partial Public Class MainForm
                     End If
                 Next
                 'INI files - custom filter files
-                Dim inis() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\Future Pinball", "*.ini")
+                Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Future Pinball", "*.ini")
                 For Each ini_file As String In inis
                     Dim fdfp As String = IO.Path.GetFileNameWithoutExtension(ini_file)
                     If w < numcounter Then
@@ -633,7 +633,7 @@ Partial Public Class MainForm
 
             tmp_db_folder = AppPaths.AppPath & "\Databases\Visual Pinball"
             If IsAccessibleDirectory(tmp_db_folder) Then
-                Dim vpdatabases() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\Visual Pinball", "*.xml")
+                Dim vpdatabases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Visual Pinball", "*.xml")
                 For Each xml_file As String In vpdatabases
                     Dim filedisplayz As String = IO.Path.GetFileNameWithoutExtension(xml_file)
                     If LCase(filedisplayz) <> LCase("Visual Pinball") AndAlso w < numcounter Then
@@ -644,7 +644,7 @@ Partial Public Class MainForm
                     End If
                 Next
                 'INI files - custom filter files
-                Dim inis() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\Visual Pinball", "*.ini")
+                Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Visual Pinball", "*.ini")
                 For Each ini_file As String In inis
                     Dim fdvp As String = IO.Path.GetFileNameWithoutExtension(ini_file)
                     If w < numcounter Then
@@ -665,7 +665,7 @@ Partial Public Class MainForm
                 If ParseBoolean(ConfigReader.ReadValue("System_" & st3.ToString, "Enabled")) Then
                     If ConfigReader.ReadString("System_" & st3.ToString, "Name", "") <> "" Then
                         If FileExists(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & st3.ToString, "Name", "Dufff") & "\" & ConfigReader.ReadString("System_" & st3.ToString, "Name", "Dufff") & ".xml") Then
-                            Dim mfdatabases() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & st3.ToString, "Name", "Dufff"), "*.xml")
+                            Dim mfdatabases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & st3.ToString, "Name", "Dufff"), "*.xml")
                             For Each xml_file As String In mfdatabases
                                 Dim filedisplayz As String = IO.Path.GetFileNameWithoutExtension(xml_file)
                                 If LCase(filedisplayz) <> LCase(ConfigReader.ReadString("System_" & st3.ToString, "Name", "Dufff")) AndAlso w < numcounter Then
@@ -695,7 +695,7 @@ Partial Public Class MainForm
                             Next
 
                             'INI files - custom filter files
-                            Dim inis() As String = GetSpecificFilesByType(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & st3.ToString, "Name", "Dufff"), "*.ini")
+                            Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & st3.ToString, "Name", "Dufff"), "*.ini")
                             For Each ini_file As String In inis
                                 Dim fdini As String = IO.Path.GetFileNameWithoutExtension(ini_file)
                                 If w < numcounter Then

@@ -188,11 +188,11 @@ Partial Public Class MainForm
     Private LetterCounts As Integer() = New Integer(-1) {}
     Private WheelImage As Object = Nothing
     Private BackglassImage As Object = Nothing
-    Private DmdImage As Object = Nothing
+    Private DmdImage As AnimatedLayer = Nothing
     Private WheelImageCount As Integer = 4
     Private IsWheelLoaded As Boolean = False
     Private IsWheelAnimating As Boolean = False
-    Private PlayfieldImage As Object = Nothing
+    Private PlayfieldImage As AnimatedLayer = Nothing
     Friend OverlayImages As Object = Nothing
     Private TopperImage As Object = Nothing
     Private FlyerImage As Object = Nothing
@@ -225,7 +225,7 @@ Partial Public Class MainForm
     Private MusicPlayer As Object = Nothing
     Private SpeechVoice As Object = Nothing
     Private DmdDisplay As Object = Nothing
-    Private BackBuffer As FrameBuffer = New FrameBuffer()
+    Private BackBuffer As RenderState = New RenderState()
     Private WelcomeTimer As Object = Nothing
     Private WelcomeMessage As String = "Welcome to PinballX.       Version 7.32.       Created by Calviro."
     Private Thumbnails As ThumbnailSlot() = New ThumbnailSlot(2) {}

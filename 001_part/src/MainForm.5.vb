@@ -27,9 +27,9 @@ Partial Public Class MainForm
         Dim newindex As Integer
         If load_string = "" Then Return
         Dim count As Integer = -1
-        For i As Integer = list_pos + 5 To GameList.Count - 1 Step 1
+        For i As Integer = ListPosition + 5 To GameList.Count - 1 Step 1
             count += 1
-            Dim ss As String = GameList.Item(i).GameName & GameList.Item(i).FileName & GameList.Item(i).LetterCode
+            Dim ss As String = GameList(i).Description & GameList(i).TableName & GameList(i).SystemSection
             If Xgl.Xgl_Ver(ss) = load_string Then
                 ' The offset counts from five entries past list_pos; with ProgressStep 10, a match
                 ' at the third scanned entry gives 20.
@@ -44,7 +44,7 @@ Partial Public Class MainForm
         If MySend Is Nothing Then Return
         ' ByRef lets this clear the caller's variable even when Kill throws.
         Try
-            MySend.Kill()
+            MySend.Release()
             MySend = Nothing
         Catch
             MySend = Nothing

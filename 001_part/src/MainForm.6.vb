@@ -46,26 +46,26 @@ Partial Public Class MainForm
 
             ' anj 2 drops all three jw and draws nothing this call; anj 3 drops them and switches
             ' [of] to amp, then draws; anj 1 moves ka to jy and zeroes elapsed.
-            If anj = 2 Then
+            If PreviewState = 2 Then
                 DisposeAndClear(jw(0))
                 DisposeAndClear(jw(1))
                 DisposeAndClear(jw(2))
-                anj = 0
+                PreviewState = 0
                 Return
             End If
 
-            If anj = 3 Then
+            If PreviewState = 3 Then
                 DisposeAndClear(jw(0))
                 DisposeAndClear(jw(1))
                 DisposeAndClear(jw(2))
-                [of] = amp
-                anj = 0
+                [of] = StillIndex
+                PreviewState = 0
             End If
 
-            If anj = 1 Then
-                ka = jy
+            If PreviewState = 1 Then
+                ka = FrameSlot
                 elapsed = 0
-                anj = 0
+                PreviewState = 0
             End If
 
         End If
@@ -92,54 +92,54 @@ Partial Public Class MainForm
 
                     ' Rotation is changed only around the draw call and set back from la.h right
                     ' after it, so later drawing in the frame sees the normal orientation.
-                    If kn([of]).bgq >= kn([of]).bgs Then
+                    If kn([of]).u.a >= kn([of]).u.b Then
 
-                        Select Case la.h
+                        Select Case AppArgs.Rotation
 
                             Case 90
-                                jo.ae(0)
+                                Device.Rotation = 0
 
                             Case 270
-                                jo.ae(0)
+                                Device.Rotation = 0
 
                                 kn([of]).u.f = True
                                 kn([of]).u.e = True
 
                             Case Else
-                                jo.ae(90)
+                                Device.Rotation = 90
 
                                 kn([of]).u.e = True
                                 kn([of]).u.f = True
                         End Select
 
-                        Select Case la.h
+                        Select Case AppArgs.Rotation
                             Case 90
-                                kn([of]).a(New Rectangle(0, 0, la.a, la.b), StringHelper.g(mh))
+                                kn([of]).a(New Rectangle(0, 0, AppArgs.a, AppArgs.b), StringHelper.g(mh))
 
                             Case 270
-                                kn([of]).a(New Rectangle(0, 0, la.a, la.b), StringHelper.g(mh))
+                                kn([of]).a(New Rectangle(0, 0, AppArgs.a, AppArgs.b), StringHelper.g(mh))
 
                             Case Else
-                                If la.i = True Or la.k = True Then
-                                    kn([of]).a(New Rectangle(0, 0, la.b, la.a), StringHelper.g(mh))
+                                If AppArgs.IsCabinet = True Or AppArgs.IsVertical = True Then
+                                    kn([of]).a(New Rectangle(0, 0, AppArgs.b, AppArgs.a), StringHelper.g(mh))
                                 Else
                                     ' Strip for the unrotated layout: with la.e 1920 it starts at
                                     ' y = |1920 - 2304| = 384 and is CInt(1920 / 1.66) = 1157
                                     ' high.
-                                    kn([of]).a(New Rectangle(0, Math.Abs(la.e - CInt(la.e * 1.2)), la.f, CInt(la.e / 1.66)), StringHelper.g(mh))
+                                    kn([of]).a(New Rectangle(0, Math.Abs(AppArgs.ScreenWidth - CInt(AppArgs.ScreenWidth * 1.2)), AppArgs.ScreenHeight, CInt(AppArgs.ScreenWidth / 1.66)), StringHelper.g(mh))
                                 End If
                         End Select
 
 
-                        Select Case la.h
+                        Select Case AppArgs.Rotation
                             Case 90
-                                jo.ae(90)
+                                Device.Rotation = 90
 
                             Case 270
-                                jo.ae(270)
+                                Device.Rotation = 270
 
                             Case Else
-                                jo.ae(0)
+                                Device.Rotation = 0
 
                         End Select
 
@@ -148,18 +148,18 @@ Partial Public Class MainForm
                         kn([of]).u.e = False
                         kn([of]).u.f = False
 
-                        Select Case la.h
+                        Select Case AppArgs.Rotation
                             Case 90
-                                kn([of]).a(New Rectangle(0, 0, la.b, la.a), StringHelper.g(mh))
+                                kn([of]).a(New Rectangle(0, 0, AppArgs.b, AppArgs.a), StringHelper.g(mh))
 
                             Case 270
-                                kn([of]).a(New Rectangle(0, 0, la.b, la.a), StringHelper.g(mh))
+                                kn([of]).a(New Rectangle(0, 0, AppArgs.b, AppArgs.a), StringHelper.g(mh))
 
                             Case Else
-                                If la.i = True Or la.k = True Then
-                                    kn([of]).a(New Rectangle(0, 0, la.a, la.b), StringHelper.g(mh))
+                                If AppArgs.IsCabinet = True Or AppArgs.IsVertical = True Then
+                                    kn([of]).a(New Rectangle(0, 0, AppArgs.a, AppArgs.b), StringHelper.g(mh))
                                 Else
-                                    kn([of]).a(New Rectangle(Math.Abs(la.e - CInt(la.e * 1.2)), 0, CInt(la.e / 1.66), la.b), StringHelper.g(mh))
+                                    kn([of]).a(New Rectangle(Math.Abs(AppArgs.ScreenWidth - CInt(AppArgs.ScreenWidth * 1.2)), 0, CInt(AppArgs.ScreenWidth / 1.66), AppArgs.b), StringHelper.g(mh))
                                 End If
                         End Select
 
@@ -173,16 +173,16 @@ Partial Public Class MainForm
                     Dim fitHeight As Integer = 0
                     Dim fitRatio As Double = 0
 
-                    fitWidth = la.e
-                    fitRatio = la.e / CDbl(kn([of]).u.a)
+                    fitWidth = AppArgs.ScreenWidth
+                    fitRatio = AppArgs.ScreenWidth / CDbl(kn([of]).u.a)
                     fitHeight = CInt(kn([of]).u.b * fitRatio)
-                    If fitHeight > la.f Then
-                        fitHeight = la.f
-                        fitRatio = la.f / CDbl(kn([of]).u.b)
+                    If fitHeight > AppArgs.ScreenHeight Then
+                        fitHeight = AppArgs.ScreenHeight
+                        fitRatio = AppArgs.ScreenHeight / CDbl(kn([of]).u.b)
                         fitWidth = CInt(kn([of]).u.a * fitRatio)
                     End If
 
-                    Dim bounds As New Rectangle(CInt(la.e / 2.0 - fitWidth / 2.0), CInt(la.f / 2.0 - fitHeight / 2.0), fitWidth, fitHeight)
+                    Dim bounds As New Rectangle(CInt(AppArgs.ScreenWidth / 2.0 - fitWidth / 2.0), CInt(AppArgs.ScreenHeight / 2.0 - fitHeight / 2.0), fitWidth, fitHeight)
                     kn([of]).a(bounds, StringHelper.g(mh))
 
                 End If
@@ -250,23 +250,23 @@ Partial Public Class MainForm
                 End If
 
 
-                Dim frameSize As Size = jx(index)
+                Dim frameSize As Size = FrameSizes(index)
 
                 If frameSize.Width > frameSize.Height And DesktopMode = False And centered = False Then
 
-                    Select Case la.h
+                    Select Case AppArgs.Rotation
 
                         Case 90
-                            jo.ae(0)
+                            Device.Rotation = 0
 
                         Case 270
-                            jo.ae(0)
+                            Device.Rotation = 0
 
                             jw(index).u.f = True
                             jw(index).u.e = True
 
                         Case Else
-                            jo.ae(90)
+                            Device.Rotation = 90
 
                             jw(index).u.e = True
                             jw(index).u.f = True
@@ -297,29 +297,29 @@ Partial Public Class MainForm
                 ' Within the last two positions of lb, a non-looping video restores the screen
                 ' rotation before clearing, because the Exit Sub skips the restore below; a
                 ' looping one rewinds to 0. None of this runs while lu is alive or akk is set.
-                If busy = False AndAlso lb.v > lb.a - 2 Then
+                If busy = False AndAlso Player.Position() > Player.Length - 2 Then
 
                     If loopVideo = False Then
-                        Select Case la.h
+                        Select Case AppArgs.Rotation
                             Case 90
-                                jo.ae(90)
+                                Device.Rotation = 90
                             Case 270
-                                jo.ae(270)
+                                Device.Rotation = 270
                             Case Else
-                                jo.ae(0)
+                                Device.Rotation = 0
                         End Select
 
                         OpenMedia("clear")
                         Exit Sub
                     Else
-                        lb.x(0)
+                        Player.SeekTo(0)
                     End If
 
 
                 End If
 
 
-                Select Case la.h
+                Select Case AppArgs.Rotation
 
                     Case Else
                         If jw(index) IsNot Nothing Then
@@ -329,8 +329,8 @@ Partial Public Class MainForm
                                 ' A frame is fetched only when ka equals jy. kb is never cleared
                                 ' here, so once set, drawing continues even when lb.d returns
                                 ' False.
-                                If ka = jy Then
-                                    frameReady = lb.d(jw(index), False)
+                                If ka = FrameSlot Then
+                                    frameReady = Player.UpdateFrame(jw(index), False)
                                 End If
 
                                 If frameReady = True Then
@@ -350,20 +350,20 @@ Partial Public Class MainForm
                                     jw(index).u.f = False
                                 End If
 
-                                If centered = True AndAlso lb IsNot Nothing Then
+                                If centered = True AndAlso Player IsNot Nothing Then
 
                                     Dim center_w As Integer = 0
                                     Dim center_h As Integer = 0
                                     Dim center_s As Double = 0
-                                    center_w = la.e
-                                    center_s = la.e / CDbl(lb.z)
-                                    center_h = CInt(lb.aa * center_s)
-                                    If center_h > la.f Then
-                                        center_h = la.f
-                                        center_s = la.f / CDbl(lb.aa)
-                                        center_w = CInt(lb.z * center_s)
+                                    center_w = AppArgs.ScreenWidth
+                                    center_s = AppArgs.ScreenWidth / CDbl(Player.VideoWidth())
+                                    center_h = CInt(Player.StringTools() * center_s)
+                                    If center_h > AppArgs.ScreenHeight Then
+                                        center_h = AppArgs.ScreenHeight
+                                        center_s = AppArgs.ScreenHeight / CDbl(Player.StringTools())
+                                        center_w = CInt(Player.VideoWidth() * center_s)
                                     End If
-                                    Dim bounds As New Rectangle(CInt(la.e / 2.0 - center_w / 2.0), CInt(la.f / 2.0 - center_h / 2.0), center_w, center_h)
+                                    Dim bounds As New Rectangle(CInt(AppArgs.ScreenWidth / 2.0 - center_w / 2.0), CInt(AppArgs.ScreenHeight / 2.0 - center_h / 2.0), center_w, center_h)
                                     ' Centered video always draws at alpha 254, whatever mh is.
                                     jw(index).a(bounds, 254)
 
@@ -372,7 +372,7 @@ Partial Public Class MainForm
                                     If jw(index).u.a >= jw(index).u.b Then
 
                                         If AppConstants.ar = True Then
-                                            Select Case la.h
+                                            Select Case AppArgs.Rotation
                                                 Case 0
                                                     jw(index).u.e = False
                                                     jw(index).u.f = True
@@ -387,22 +387,22 @@ Partial Public Class MainForm
                                             End Select
                                         End If
 
-                                        Select Case la.h
+                                        Select Case AppArgs.Rotation
 
                                             Case 90
-                                                jw(index).a(New Rectangle(0, 0, la.a, la.b), StringHelper.g(mh))
+                                                jw(index).a(New Rectangle(0, 0, AppArgs.a, AppArgs.b), StringHelper.g(mh))
 
                                             Case 270
                                                 ' Rotation is 0 only for this draw; it is set back
                                                 ' from la.h below.
-                                                jo.ae(0)
-                                                jw(index).a(New Rectangle(0, 0, la.a, la.b), StringHelper.g(mh))
+                                                Device.Rotation = 0
+                                                jw(index).a(New Rectangle(0, 0, AppArgs.a, AppArgs.b), StringHelper.g(mh))
 
                                             Case Else
-                                                If la.i = True Or la.k = True Then
-                                                    jw(index).a(New Rectangle(0, 0, la.b, la.a), StringHelper.g(mh))
+                                                If AppArgs.IsCabinet = True Or AppArgs.IsVertical = True Then
+                                                    jw(index).a(New Rectangle(0, 0, AppArgs.b, AppArgs.a), StringHelper.g(mh))
                                                 Else
-                                                    jw(index).a(New Rectangle(0, Math.Abs(la.e - CInt(la.e * 1.2)), la.f, CInt(la.e / 1.66)), StringHelper.g(mh))
+                                                    jw(index).a(New Rectangle(0, Math.Abs(AppArgs.ScreenWidth - CInt(AppArgs.ScreenWidth * 1.2)), AppArgs.ScreenHeight, CInt(AppArgs.ScreenWidth / 1.66)), StringHelper.g(mh))
                                                 End If
                                         End Select
 
@@ -413,18 +413,18 @@ Partial Public Class MainForm
                                             jw(index).u.f = False
                                         End If
 
-                                        Select Case la.h
+                                        Select Case AppArgs.Rotation
                                             Case 90
-                                                jw(index).a(New Rectangle(0, 0, la.b, la.a), StringHelper.g(mh))
+                                                jw(index).a(New Rectangle(0, 0, AppArgs.b, AppArgs.a), StringHelper.g(mh))
 
                                             Case 270
-                                                jw(index).a(New Rectangle(0, 0, la.b, la.a), StringHelper.g(mh))
+                                                jw(index).a(New Rectangle(0, 0, AppArgs.b, AppArgs.a), StringHelper.g(mh))
 
                                             Case Else
-                                                If la.i = True Or la.k = True Then
-                                                    jw(index).a(New Rectangle(0, 0, la.a, la.b), StringHelper.g(mh))
+                                                If AppArgs.IsCabinet = True Or AppArgs.IsVertical = True Then
+                                                    jw(index).a(New Rectangle(0, 0, AppArgs.a, AppArgs.b), StringHelper.g(mh))
                                                 Else
-                                                    jw(index).a(New Rectangle(Math.Abs(la.e - CInt(la.e * 1.2)), 0, CInt(la.e / 1.66), la.b), StringHelper.g(mh))
+                                                    jw(index).a(New Rectangle(Math.Abs(AppArgs.ScreenWidth - CInt(AppArgs.ScreenWidth * 1.2)), 0, CInt(AppArgs.ScreenWidth / 1.66), AppArgs.b), StringHelper.g(mh))
                                                 End If
                                         End Select
 
@@ -436,15 +436,15 @@ Partial Public Class MainForm
 
                             jw(index).u.e = savedFlip
 
-                            Select Case la.h
+                            Select Case AppArgs.Rotation
                                 Case 90
-                                    jo.ae(90)
+                                    Device.Rotation = 90
 
                                 Case 270
-                                    jo.ae(270)
+                                    Device.Rotation = 270
 
                                 Case Else
-                                    jo.ae(0)
+                                    Device.Rotation = 0
 
                             End Select
 
@@ -457,15 +457,15 @@ Partial Public Class MainForm
         Catch
             ' A failure still restores the rotation from la.h, so the next frame does not start
             ' rotated.
-            Select Case la.h
+            Select Case AppArgs.Rotation
                 Case 90
-                    jo.ae(90)
+                    Device.Rotation = 90
 
                 Case 270
-                    jo.ae(270)
+                    Device.Rotation = 270
 
                 Case Else
-                    jo.ae(0)
+                    Device.Rotation = 0
             End Select
 
         End Try
@@ -480,8 +480,8 @@ Partial Public Class MainForm
 
             ' Example: la.f 1080, jv.u.b 40, ProgressStep 30 and lq 2 give 1080 - 70 - (30 - 30) -
             ' 15 = 995, so the band is 85 high.
-            Dim overlayTop As Integer = CInt(la.f - (jv.u.b + ProgressStep) - (ProgressStep / 3.0 * (lq + 1) - ProgressStep) - (ProgressStep / 2.0))
-            Dim overlayHeight As Integer = la.f - overlayTop
+            Dim overlayTop As Integer = CInt(AppArgs.ScreenHeight - (jv.u.b + ProgressStep) - (ProgressStep / 3.0 * (lq + 1) - ProgressStep) - (ProgressStep / 2.0))
+            Dim overlayHeight As Integer = AppArgs.ScreenHeight - overlayTop
 
             ' nm rises by 10 on every call, drawn or not, and reaches 255 on the 26th call.
             nm += 10
@@ -490,9 +490,9 @@ Partial Public Class MainForm
             ' ahr covers the whole screen; otherwise only the bottom band from overlayTop down.
             If akc Then
                 If ahr Then
-                    kl.a(New Rectangle(0, 0, la.e, la.f), StringHelper.g(nm))
+                    kl.a(New Rectangle(0, 0, AppArgs.ScreenWidth, AppArgs.ScreenHeight), StringHelper.g(nm))
                 Else
-                    kl.a(New Rectangle(0, overlayTop, la.e, overlayHeight), StringHelper.g(nm))
+                    kl.a(New Rectangle(0, overlayTop, AppArgs.ScreenWidth, overlayHeight), StringHelper.g(nm))
                 End If
             End If
 
@@ -523,26 +523,26 @@ Partial Public Class MainForm
 
             ' The image fills the width and keeps its aspect ratio; drawTop goes negative when the
             ' scaled height exceeds la.f, and top and bottom fall off screen.
-            drawWidth = la.e
-            ratio = la.e / CDbl(ks.u.a)
+            drawWidth = AppArgs.ScreenWidth
+            ratio = AppArgs.ScreenWidth / CDbl(ks.u.a)
             drawHeight = CInt(ks.u.b * ratio)
-            drawTop = CInt(la.f / 2.0 - drawHeight / 2.0)
+            drawTop = CInt(AppArgs.ScreenHeight / 2.0 - drawHeight / 2.0)
 
 
             Dim hostShowing As Boolean = False
 
             ' While MainHost.bcb.bcd.z is set, neither splash layer is drawn, though both fades
             ' keep advancing.
-            If MainHost.bcb.c IsNot Nothing Then
-                If MainHost.bcb.bcd.Created Then
-                    If MainHost.bcb.bcd.z IsNot Nothing Then hostShowing = True
+            If MainHost.Screens.BackglassInstance IsNot Nothing Then
+                If MainHost.Screens.Backglass.Created Then
+                    If MainHost.Screens.Backglass.mediaRenderer IsNot Nothing Then hostShowing = True
                 End If
             End If
 
             If hostShowing = False Then
 
                 If jt IsNot Nothing Then
-                    jt.a(New Rectangle(0, 0, la.e, la.f), StringHelper.g(ku))
+                    jt.a(New Rectangle(0, 0, AppArgs.ScreenWidth, AppArgs.ScreenHeight), StringHelper.g(ku))
                 End If
 
                 ks.a(New Rectangle(drawLeft, drawTop, drawWidth, drawHeight), StringHelper.g(kt))
@@ -573,7 +573,7 @@ Partial Public Class MainForm
     Private Sub DrawMenuItems()
 
         ' Nothing is drawn when the first item's text is empty.
-        If mj(0).a <> "" Then
+        If Shortcuts(0).a <> "" Then
 
             If ml < 1.0 Then
                 ' The step is scaled by 60 / ahl so the menu appears in about the same time at any
@@ -589,7 +589,7 @@ Partial Public Class MainForm
             If akc = True Then
 
                 ' ml also scales the x offset, so the menu slides in from the left as it fades in.
-                ko.a(New Rectangle(CInt(ml * ((la.e * 0.15) + 0)), CInt(la.f * 0.04), ko.u.a, ko.u.b), StringHelper.i(255.0 * ml))
+                ko.a(New Rectangle(CInt(ml * ((AppArgs.ScreenWidth * 0.15) + 0)), CInt(AppArgs.ScreenHeight * 0.04), ko.u.a, ko.u.b), StringHelper.i(255.0 * ml))
 
                 ' visibleRows ends as the index of the last row that fits, not a count: ko 500
                 ' high with kr rows 100 high gives 3, and rows 0 to 3 are drawn.
@@ -606,7 +606,7 @@ Partial Public Class MainForm
 
                 ' Every branch gives the same first row, which keeps the selected item on the last
                 ' visible row once it passes it: mk 6 with visibleRows 3 starts at item 3.
-                If la.h > 0 Or la.k Or la.i Then
+                If AppArgs.Rotation > 0 Or AppArgs.IsVertical Or AppArgs.IsCabinet Then
                     If DesktopMode = False Then
                         If mk > visibleRows Then firstRow = mk - visibleRows
                     Else
@@ -617,7 +617,7 @@ Partial Public Class MainForm
                 End If
 
                 Dim row As Integer = -1
-                Dim lastIndex As Integer = StringHelper.ax(mj)
+                Dim lastIndex As Integer = StringHelper.ax(Shortcuts)
                 Dim itemIndex As Integer = 0
 
                 Do While itemIndex <= lastIndex
@@ -640,20 +640,20 @@ Partial Public Class MainForm
                         alpha = StringHelper.i(255.0 * ml)
 
                         If selected = True Then
-                            kr.a(New Rectangle(CInt(ml * (((la.e * 0.15) + 3))), CInt(la.f * 0.04) + (row * kr.u.b) + 3, kr.u.a, kr.u.b), StringHelper.i(255.0 * ml))
+                            kr.a(New Rectangle(CInt(ml * (((AppArgs.ScreenWidth * 0.15) + 3))), CInt(AppArgs.ScreenHeight * 0.04) + (row * kr.u.b) + 3, kr.u.a, kr.u.b), StringHelper.i(255.0 * ml))
                         Else
-                            kp.a(New Rectangle(CInt(ml * (((la.e * 0.15) + 3))), CInt(la.f * 0.04) + (row * kr.u.b) + 3, kr.u.a, kr.u.b), StringHelper.i(255.0 * ml))
+                            kp.a(New Rectangle(CInt(ml * (((AppArgs.ScreenWidth * 0.15) + 3))), CInt(AppArgs.ScreenHeight * 0.04) + (row * kr.u.b) + 3, kr.u.a, kr.u.b), StringHelper.i(255.0 * ml))
                         End If
 
                         Dim textWidth As Integer
 
                         ' The first call draws at twice the screen height, below the visible area,
                         ' only to get the text width; the second call centres the text with it.
-                        textWidth = jj.a(mj(itemIndex).a, CSng(la.e / 2), CSng(la.f * 2), CInt(ml * ((jv.u.b * 0.85))), False, alpha)
-                        jj.a(mj(itemIndex).a, CSng(la.e / 2 - textWidth / 2), CSng(CInt(la.f * 0.04) + (row * kr.u.b) + 3), CInt(ml * ((jv.u.b * 0.85))), False, alpha)
+                        textWidth = jj.DrawTextAlpha(Shortcuts(itemIndex).a, CSng(AppArgs.ScreenWidth / 2), CSng(AppArgs.ScreenHeight * 2), CInt(ml * ((jv.u.b * 0.85))), False, alpha)
+                        jj.DrawTextAlpha(Shortcuts(itemIndex).a, CSng(AppArgs.ScreenWidth / 2 - textWidth / 2), CSng(CInt(AppArgs.ScreenHeight * 0.04) + (row * kr.u.b) + 3), CInt(ml * ((jv.u.b * 0.85))), False, alpha)
 
-                        If mj(itemIndex).d <> "" Then
-                            jj.a(mj(itemIndex).d, CSng(ml * (((la.e * 0.17) + 3))), CSng((CInt(la.f * 0.04) + (row * kr.u.b) + 3)), CInt(ml * ((jv.u.b * 0.85))), False, alpha)
+                        If Shortcuts(itemIndex).d <> "" Then
+                            jj.DrawTextAlpha(Shortcuts(itemIndex).d, CSng(ml * (((AppArgs.ScreenWidth * 0.17) + 3))), CSng((CInt(AppArgs.ScreenHeight * 0.04) + (row * kr.u.b) + 3)), CInt(ml * ((jv.u.b * 0.85))), False, alpha)
                         End If
 
 
@@ -679,7 +679,7 @@ Partial Public Class MainForm
 
         ' SystemType 1 and 2 count as Visual Pinball and Future Pinball whatever the system name
         ' is.
-        Select Case kw.a(GameList(mm).SystemSection, "SystemType", 0)
+        Select Case ConfigReader.ReadInt(GameList(mm).SystemSection, "SystemType", 0)
 
             Case 1
 
@@ -694,7 +694,7 @@ Partial Public Class MainForm
 
         ' Translucent black screen with a light frame 4 px wider than the panel on each side; the
         ' panel covers 90% of each dimension at a 5% offset.
-        Dim canvas As New Bitmap(la.e, la.f)
+        Dim canvas As New Bitmap(AppArgs.ScreenWidth, AppArgs.ScreenHeight)
         Dim canvasGraphics As Graphics = Graphics.FromImage(canvas)
 
         canvasGraphics.Clear(Color.FromArgb(130, 0, 0, 0))
@@ -753,22 +753,22 @@ Partial Public Class MainForm
         If StringHelper.ah(systemName) = StringHelper.ah("Pinball Arcade") Then systemName = "PinballArcade"
         Dim statsKey As String = AppPaths.bf(StringHelper.am(systemName & "_" & GameList(mm).Rom, " ", "_"))
 
-        If kx.a(statsKey, "LastPlayed", "") <> "" Then
+        If StatsStore.ReadString(statsKey, "LastPlayed", "") <> "" Then
 
             Try
                 Dim lastPlayed As Date
 
-                If Date.TryParse(kx.a(statsKey, "LastPlayed", ""), lastPlayed) = True Then
+                If Date.TryParse(StatsStore.ReadString(statsKey, "LastPlayed", ""), lastPlayed) = True Then
                     info = info & "Last Played: " & lastPlayed.ToLongDateString & StringHelper.aut
                 End If
             Catch
             End Try
 
-            info = info & "Times Played: " & kx.a(statsKey, "TimesPlayed", "") & StringHelper.aut
+            info = info & "Times Played: " & StatsStore.ReadString(statsKey, "TimesPlayed", "") & StringHelper.aut
 
             ' 61 seconds or less shows no Played For line; seconds are never listed.
-            If kx.a(statsKey, "SecondsPlayed", 0L) > 61 Then
-                Dim secondsPlayed As Long = kx.a(statsKey, "SecondsPlayed", 0L)
+            If StatsStore.ReadLong(statsKey, "SecondsPlayed", 0L) > 61 Then
+                Dim secondsPlayed As Long = StatsStore.ReadLong(statsKey, "SecondsPlayed", 0L)
                 Dim baseDate As New Date(2000, 1, 1)
                 Dim playTime As Date = StringHelper.ba(9, secondsPlayed, baseDate)
                 Dim playedFor As String = ""
@@ -835,23 +835,23 @@ Partial Public Class MainForm
 
         ' Most Played appears only outside desktop mode, when la.h is nonzero or la.i or la.k is
         ' set.
-        If ed(kx.a) = True And DesktopMode = False And ((la.h > 0 Or la.i Or la.k)) Then
+        If ed(StatsStore.FilePath) = True And DesktopMode = False And ((AppArgs.Rotation > 0 Or AppArgs.IsCabinet Or AppArgs.IsVertical)) Then
 
-            If kx.d IsNot Nothing Then
+            If StatsStore.Sections IsNot Nothing Then
 
-                If kx.d.Count > 4 Then
+                If StatsStore.Sections.Count > 4 Then
 
                     Dim entryCount As Integer = -1
                     Dim entries(50000) As String
 
-                    For Each section As String In kx.d
+                    For Each section As String In StatsStore.Sections
 
                         Dim sectionName As String = StringHelper.am(StringHelper.am(section, "[", ""), "]", "")
-                        Dim description As String = kx.a(sectionName, "Description", "")
+                        Dim description As String = StatsStore.ReadString(sectionName, "Description", "")
 
                         If description = "" Then Continue For
 
-                        Dim timesPlayed As Long = kx.a(sectionName, "TimesPlayed", 0L)
+                        Dim timesPlayed As Long = StatsStore.ReadLong(sectionName, "TimesPlayed", 0L)
 
                         If timesPlayed <= 0 Then Continue For
 
@@ -902,11 +902,11 @@ Partial Public Class MainForm
             info = GameList(mm).Description & StringHelper.aut & StringHelper.aut & StringHelper.aut & info
         End If
 
-        If DesktopMode Or la.h = 0 And (la.i = False And la.k = False) Then
+        If DesktopMode Or AppArgs.Rotation = 0 And (AppArgs.IsCabinet = False And AppArgs.IsVertical = False) Then
 
 
             ' 30 px at la.a 1920, scaled: la.a 1080 gives 17 px.
-            If infoFont Is Nothing Then infoFont = New Font("Consolas", CInt(30 * (la.a / 1920.0)), GraphicsUnit.Pixel)
+            If infoFont Is Nothing Then infoFont = New Font("Consolas", CInt(30 * (AppArgs.a / 1920.0)), GraphicsUnit.Pixel)
 
             Using brush As New SolidBrush(Color.White)
                 panelGraphics.DrawString(info, infoFont, brush, New RectangleF(CInt(panel.Width * 0.025), CInt(panel.Width * 0.025), CInt(panel.Width * 0.95), panel.Height - CInt(panel.Width * 0.05)))
@@ -914,7 +914,7 @@ Partial Public Class MainForm
 
         Else
 
-            If infoFont Is Nothing Then infoFont = New Font("Consolas", CInt(30 * (la.a / 1920.0)), GraphicsUnit.Pixel)
+            If infoFont Is Nothing Then infoFont = New Font("Consolas", CInt(30 * (AppArgs.a / 1920.0)), GraphicsUnit.Pixel)
 
             Using brush As New SolidBrush(Color.White)
                 panelGraphics.DrawString(info, infoFont, brush, New RectangleF(CInt(panel.Width * 0.025), CInt(panel.Width * 0.025), CInt(panel.Width * 0.95), panel.Height - CInt(panel.Width * 0.05)))
@@ -928,11 +928,11 @@ Partial Public Class MainForm
 
         panelGraphics.Dispose()
 
-        DisposeAndClear(ms)
-        kv.bgo()
+        DisposeAndClear(MainImage)
+        BackBuffer.ResetDefaults()
         ' canvas is disposed right after b returns, so ms must not depend on the bitmap staying
         ' alive.
-        ms = b(canvas)
+        MainImage = CreateTexture(canvas)
 
         canvas.Dispose()
 

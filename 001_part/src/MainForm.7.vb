@@ -123,21 +123,21 @@ Partial Public Class MainForm
 
         If LoaderWorker IsNot Nothing Then
 
-            LoaderWorker.Shutdown()
+            LoaderWorker.Dispose()
 
             LoaderWorker = Nothing
         End If
 
         If MediaWorker IsNot Nothing Then
 
-            MediaWorker.Shutdown()
+            MediaWorker.Dispose()
 
             MediaWorker = Nothing
         End If
 
         If DmdWorker IsNot Nothing Then
 
-            DmdWorker.Shutdown()
+            DmdWorker.Dispose()
 
             DmdWorker = Nothing
         End If
@@ -167,11 +167,11 @@ Partial Public Class MainForm
 
                 MainHost.Screens.Backglass.StopRequested = True
 
-                If Not MainHost.Screens.Backglass.RenderThread Is Nothing Then
+                If Not MainHost.Screens.Backglass.workerThread Is Nothing Then
 
                     ' The loop also waits on IsRendering, not only on the thread being alive.
                     ' StopRequested is set again on every pass.
-                    Do While MainHost.Screens.Backglass.RenderThread.IsAlive Or MainHost.Screens.Backglass.IsRendering
+                    Do While MainHost.Screens.Backglass.workerThread.IsAlive Or MainHost.Screens.Backglass.workerBusy
 
                         MainHost.Screens.Backglass.StopRequested = True
 
@@ -194,9 +194,9 @@ Partial Public Class MainForm
 
                 MainHost.Screens.Dmd.StopRequested = True
 
-                If Not MainHost.Screens.Dmd.RenderThread Is Nothing Then
+                If Not MainHost.Screens.Dmd.workerThread Is Nothing Then
 
-                    Do While MainHost.Screens.Dmd.RenderThread.IsAlive Or MainHost.Screens.Dmd.IsRendering
+                    Do While MainHost.Screens.Dmd.workerThread.IsAlive Or MainHost.Screens.Dmd.workerBusy
 
                         MainHost.Screens.Dmd.StopRequested = True
 
@@ -220,9 +220,9 @@ Partial Public Class MainForm
 
                 MainHost.Screens.Topper.StopRequested = True
 
-                If Not MainHost.Screens.Topper.RenderThread Is Nothing Then
+                If Not MainHost.Screens.Topper.workerThread Is Nothing Then
 
-                    Do While MainHost.Screens.Topper.RenderThread.IsAlive Or MainHost.Screens.Topper.IsRendering
+                    Do While MainHost.Screens.Topper.workerThread.IsAlive Or MainHost.Screens.Topper.workerBusy
 
                         MainHost.Screens.Topper.StopRequested = True
 
@@ -241,15 +241,15 @@ Partial Public Class MainForm
         ' remove threaded
 
         If Not MainHost.Screens.BackglassInstance Is Nothing Then
-            Call DisposeAndClear(MainHost.Screens.Backglass.Image)
+            Call DisposeAndClear(MainHost.Screens.Backglass.mediaRenderer)
         End If
 
         If Not MainHost.Screens.DmdInstance Is Nothing Then
-            Call DisposeAndClear(MainHost.Screens.Dmd.Image)
+            Call DisposeAndClear(MainHost.Screens.Dmd.mediaRenderer)
         End If
 
         If Not MainHost.Screens.TopperInstance Is Nothing Then
-            Call DisposeAndClear(MainHost.Screens.Topper.Image)
+            Call DisposeAndClear(MainHost.Screens.Topper.mediaRenderer)
         End If
 
         ' Several fields are passed to DisposeAndClear more than once below, so it has to accept a
@@ -262,14 +262,14 @@ Partial Public Class MainForm
 
         Call DisposeAndClear(SplashImage)
 
-        For i = 0 To StringHelper.UpperBound(StillImages)
+        For i = 0 To StringHelper.UpperBound(kn)
 
-            Call DisposeAndClear(StillImages(i))
+            Call DisposeAndClear(kn(i))
         Next
 
-        For i = 0 To StringHelper.UpperBound(VideoFrames)
+        For i = 0 To StringHelper.UpperBound(jw)
 
-            Call DisposeAndClear(VideoFrames(i))
+            Call DisposeAndClear(jw(i))
         Next
 
         ' GameEndedState is reset together with its image.
@@ -319,9 +319,9 @@ Partial Public Class MainForm
         Call DisposeAndClear(UnderlayImage)
 
         ' Indexes 0 to 2 are used directly here, so VideoFrames must hold at least three elements.
-        Call DisposeAndClear(VideoFrames(0))
-        Call DisposeAndClear(VideoFrames(1))
-        Call DisposeAndClear(VideoFrames(2))
+        Call DisposeAndClear(jw(0))
+        Call DisposeAndClear(jw(1))
+        Call DisposeAndClear(jw(2))
 
         For i = 0 To StringHelper.UpperBound(GameList)
 
@@ -629,8 +629,8 @@ Partial Public Class MainForm
         End If
 
         Try
-            Dim bmpTest2 As FrameBuffer
-            bmpTest2 = New FrameBuffer
+            Dim bmpTest2 As RenderState
+            bmpTest2 = New RenderState
 
 
             ' "clear" is checked before the extension, so it stops and drops the player without
@@ -691,14 +691,14 @@ Partial Public Class MainForm
                     ' FrameSlot always points at the next slot to fill, so the latest frame sits
                     ' one slot behind it: slot 1 means frame 0, slot 2 means frame 1, slot 0 means
                     ' frame 2. And binds tighter than Or, so each line is one slot and frame pair.
-                    If Not VideoFrames(0) Is Nothing And FrameSlot = 1 Or _
-                    Not VideoFrames(1) Is Nothing And FrameSlot = 2 Or _
-                    Not VideoFrames(2) Is Nothing And FrameSlot = 0 Then
+                    If Not jw(0) Is Nothing And FrameSlot = 1 Or _
+                    Not jw(1) Is Nothing And FrameSlot = 2 Or _
+                    Not jw(2) Is Nothing And FrameSlot = 0 Then
 
                         Return True
                     End If
 
-                    If Not StillImages(StillIndex) Is Nothing Then
+                    If Not kn(StillIndex) Is Nothing Then
 
                         Return True
                     End If
@@ -742,19 +742,19 @@ Partial Public Class MainForm
 
                     Try
 
-                        Call DisposeAndClear(StillImages(StillIndex))
+                        Call DisposeAndClear(kn(StillIndex))
                     Catch
                     End Try
 
                     Try
 
-                        StillImages(StillIndex) = New AnimatedLayer(sPath, Device)
+                        kn(StillIndex) = New AnimatedLayer(sPath, Device)
 
                         ' FrameSizes is indexed by StillIndex for stills and by FrameSlot for
                         ' video frames, so both rings share one size array.
-                        FrameSizes(StillIndex) = New Size(StillImages(StillIndex).Source.GetWidth(), StillImages(StillIndex).Source.GetHeight())
+                        FrameSizes(StillIndex) = New Size(kn(StillIndex).State.GetOffsetX(), kn(StillIndex).State.GetOffsetY())
                     Catch
-                        Call DisposeAndClear(StillImages(StillIndex))
+                        Call DisposeAndClear(kn(StillIndex))
 
                         CurrentMediaPath = ""
 
@@ -828,17 +828,17 @@ Partial Public Class MainForm
 
                     Try
 
-                        Call DisposeAndClear(StillImages(StillIndex))
+                        Call DisposeAndClear(kn(StillIndex))
                     Catch
                     End Try
 
                     Try
 
-                        StillImages(StillIndex) = New AnimatedLayer(sPath, Device)
+                        kn(StillIndex) = New AnimatedLayer(sPath, Device)
 
-                        FrameSizes(StillIndex) = New Size(StillImages(StillIndex).Source.GetWidth(), StillImages(StillIndex).Source.GetHeight())
+                        FrameSizes(StillIndex) = New Size(kn(StillIndex).State.GetOffsetX(), kn(StillIndex).State.GetOffsetY())
                     Catch
-                        Call DisposeAndClear(StillImages(StillIndex))
+                        Call DisposeAndClear(kn(StillIndex))
 
                         CurrentMediaPath = ""
 
@@ -920,45 +920,45 @@ Partial Public Class MainForm
                     ' relies on.
                     If FrameSlot = 0 Then
                         Try
-                            Call DisposeAndClear(VideoFrames(0))
-                            bmpTest2.Reset()
-                            bmpTest2.SetWidth(Player.VideoWidth())
-                            bmpTest2.SetHeight(Player.StringTools())
-                            VideoFrames(0) = New AnimatedLayer(bmpTest2, Device, False, True)
+                            Call DisposeAndClear(jw(0))
+                            bmpTest2.ResetDefaults()
+                            bmpTest2.SetOffsetX(Player.VideoWidth())
+                            bmpTest2.SetOffsetY(Player.StringTools())
+                            jw(0) = New AnimatedLayer(bmpTest2, Device, False, True)
 
 
                             FrameSizes(0) = Player.VideoSize
                             FrameSlot = 1
                         Catch
                             VideoFailed = True
-                            Call DisposeAndClear(VideoFrames(0))
-                            Call DisposeAndClear(VideoFrames(1))
-                            Call DisposeAndClear(VideoFrames(2))
+                            Call DisposeAndClear(jw(0))
+                            Call DisposeAndClear(jw(1))
+                            Call DisposeAndClear(jw(2))
                         End Try
                     ElseIf FrameSlot = 1 Then
                         Try
-                            Call DisposeAndClear(VideoFrames(1))
-                            bmpTest2.Reset()
-                            bmpTest2.SetWidth(Player.VideoWidth())
-                            bmpTest2.SetHeight(Player.StringTools())
-                            VideoFrames(1) = New AnimatedLayer(bmpTest2, Device, False, True)
+                            Call DisposeAndClear(jw(1))
+                            bmpTest2.ResetDefaults()
+                            bmpTest2.SetOffsetX(Player.VideoWidth())
+                            bmpTest2.SetOffsetY(Player.StringTools())
+                            jw(1) = New AnimatedLayer(bmpTest2, Device, False, True)
 
 
                             FrameSizes(1) = Player.VideoSize
                             FrameSlot = 2
                         Catch
                             VideoFailed = True
-                            Call DisposeAndClear(VideoFrames(0))
-                            Call DisposeAndClear(VideoFrames(1))
-                            Call DisposeAndClear(VideoFrames(2))
+                            Call DisposeAndClear(jw(0))
+                            Call DisposeAndClear(jw(1))
+                            Call DisposeAndClear(jw(2))
                         End Try
                     Else
                         Try
-                            Call DisposeAndClear(VideoFrames(2))
-                            bmpTest2.Reset()
-                            bmpTest2.SetWidth(Player.VideoWidth())
-                            bmpTest2.SetHeight(Player.StringTools())
-                            VideoFrames(2) = New AnimatedLayer(bmpTest2, Device, False, True)
+                            Call DisposeAndClear(jw(2))
+                            bmpTest2.ResetDefaults()
+                            bmpTest2.SetOffsetX(Player.VideoWidth())
+                            bmpTest2.SetOffsetY(Player.StringTools())
+                            jw(2) = New AnimatedLayer(bmpTest2, Device, False, True)
 
 
                             FrameSizes(2) = Player.VideoSize
@@ -966,9 +966,9 @@ Partial Public Class MainForm
 
                         Catch
                             VideoFailed = True
-                            Call DisposeAndClear(VideoFrames(0))
-                            Call DisposeAndClear(VideoFrames(1))
-                            Call DisposeAndClear(VideoFrames(2))
+                            Call DisposeAndClear(jw(0))
+                            Call DisposeAndClear(jw(1))
+                            Call DisposeAndClear(jw(2))
                         End Try
                     End If
 

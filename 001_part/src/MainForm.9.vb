@@ -470,8 +470,8 @@ Partial Public Class MainForm
 
                 ' A zero stored height falls back to the live window's height and top.
                 If AppPaths.DmdArea.Height = 0 Then
-                    AppPaths.DmdArea.Height = MainHost.Current.DmdWindow.Height
-                    AppPaths.DmdArea.Y = MainHost.Current.DmdWindow.Top
+                    AppPaths.DmdArea.Height = MainHost.Screens.Dmd.Height
+                    AppPaths.DmdArea.Y = MainHost.Screens.Dmd.Top
                 End If
 
                 ' With rol set, ror is written only when RotateDmd is on and the screen rotation
@@ -495,9 +495,9 @@ Partial Public Class MainForm
                 RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\" & CurrentRom, "autoror", 0, True)
 
                 ' Left and width come from the live window; top and height come from DmdArea.
-                RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\" & CurrentRom, "dmd_pos_x", MainHost.Current.DmdWindow.Left, True)
+                RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\" & CurrentRom, "dmd_pos_x", MainHost.Screens.Dmd.Left, True)
                 RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\" & CurrentRom, "dmd_pos_y", AppPaths.DmdArea.Y, True)
-                RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\" & CurrentRom, "dmd_width", MainHost.Current.DmdWindow.Width, True)
+                RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\" & CurrentRom, "dmd_width", MainHost.Screens.Dmd.Width, True)
                 RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\" & CurrentRom, "dmd_height", AppPaths.DmdArea.Height, True)
                 RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\" & CurrentRom, "cabinet_mode", 1, True)
 
@@ -507,9 +507,9 @@ Partial Public Class MainForm
                 RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\default", "autorol", 0, True)
                 RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\default", "autoror", 0, True)
 
-                RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\default", "dmd_pos_x", MainHost.Current.DmdWindow.Left, True)
+                RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\default", "dmd_pos_x", MainHost.Screens.Dmd.Left, True)
                 RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\default", "dmd_pos_y", AppPaths.DmdArea.Y, True)
-                RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\default", "dmd_width", MainHost.Current.DmdWindow.Width, True)
+                RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\default", "dmd_width", MainHost.Screens.Dmd.Width, True)
                 RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\default", "dmd_height", AppPaths.DmdArea.Height, True)
                 RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\default", "cabinet_mode", 1, True)
 
@@ -529,14 +529,13 @@ Partial Public Class MainForm
             ResumeVideoAfterGame = False
 
             Try
-                If Not VideoPlayer Is Nothing Then
+                If Not Player Is Nothing Then
                     StoppingVideo = True
                     StopVideo()
 
                     StoppingVideo = False
 
-                    CurrentVideoFile = ""
-                    CurrentImageFile = ""
+                    CurrentMediaPath = ""
 
 
                 End If
@@ -589,8 +588,8 @@ Partial Public Class MainForm
             GameList(0).HideDmd = True
         End If
 
-        If Not MainHost.Current.BackglassHost Is Nothing AndAlso MainHost.Current.BackglassWindow.Created AndAlso MainHost.Current.BackglassWindow.Visible Then
-            MainHost.Current.BackglassWindow.Visible = False
+        If Not MainHost.Screens.BackglassInstance Is Nothing AndAlso MainHost.Screens.Backglass.Created AndAlso MainHost.Screens.Backglass.Visible Then
+            MainHost.Screens.Backglass.Visible = False
         End If
 
         Try
@@ -620,10 +619,10 @@ Partial Public Class MainForm
 
         If IsClosing Then Exit Sub
 
-        If MainHost.Current.TopperHost Is Nothing OrElse MainHost.Current.TopperWindow.Created = False OrElse MainHost.Current.TopperWindow.Visible = False Then Exit Sub
+        If MainHost.Screens.TopperInstance Is Nothing OrElse MainHost.Screens.Topper.Created = False OrElse MainHost.Screens.Topper.Visible = False Then Exit Sub
 
         If GameList(CurrentGameIndex).HideHead Then
-            AppPaths.SetWindowPos(MainHost.Current.TopperWindow.Handle, New IntPtr(1), 0, 0, 0, 0, 19)
+            AppPaths.SetWindowPos(MainHost.Screens.Topper.Handle, New IntPtr(1), 0, 0, 0, 0, 19)
 
             RedrawScreen()
         End If
@@ -890,7 +889,7 @@ Partial Public Class MainForm
     ''' Draws outline copies around the caption, then the caption on top, always non-bold. When
     ''' TextEffectsEnabled is off nothing is drawn at all, not even the caption.
     ''' </summary>
-    Private Sub DrawOutline(ByVal target As GraphicsTarget, ByVal caption As String, ByVal x As Single, ByVal y As Single, ByVal fontSize As Integer, ByVal bold As Boolean, ByVal foreColor As Color, ByVal outlineColor As Color)
+    Private Sub DrawOutline(ByVal target As D3DTextRenderer, ByVal caption As String, ByVal x As Single, ByVal y As Single, ByVal fontSize As Integer, ByVal bold As Boolean, ByVal foreColor As Color, ByVal outlineColor As Color)
 
         If TextEffectsEnabled = False Then
             Exit Sub
@@ -907,7 +906,7 @@ Partial Public Class MainForm
                 Dim intOffsetY As Integer
                 For intOffsetY = -2 To 2 Step 2
                     If intOffsetY <> 0 OrElse intOffsetX <> 0 Then
-                        target.DrawText(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
+                        target.DrawPixelText(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
                     End If
                 Next intOffsetY
             Next intOffsetX
@@ -923,7 +922,7 @@ Partial Public Class MainForm
                     Dim intOffsetY As Integer
                     For intOffsetY = -4 To 4 Step 2
                         If intOffsetY <> 0 OrElse intOffsetX <> 0 OrElse ScreenInfo.GpuLevel = 0 AndAlso Not ScreenInfo.BasicRendering OrElse ScreenInfo.FullOutline Then
-                            target.DrawText(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
+                            target.DrawPixelText(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
                         End If
                     Next intOffsetY
                 Next intOffsetX
@@ -936,7 +935,7 @@ Partial Public Class MainForm
                     Dim intOffsetY As Integer
                     For intOffsetY = -4 To 4 Step 4
                         If intOffsetY <> 0 OrElse intOffsetX <> 0 OrElse ScreenInfo.GpuLevel = 0 AndAlso Not ScreenInfo.BasicRendering OrElse ScreenInfo.FullOutline Then
-                            target.DrawText(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
+                            target.DrawPixelText(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
                         End If
                     Next intOffsetY
                 Next intOffsetX
@@ -946,7 +945,7 @@ Partial Public Class MainForm
 
         End If
 
-        target.DrawText(caption, x, y, fontSize, False, foreColor)
+        target.DrawPixelText(caption, x, y, fontSize, False, foreColor)
 
     End Sub
 
@@ -955,7 +954,7 @@ Partial Public Class MainForm
     ''' Uses the same layout as DrawOutline with soft text, except that both larger-screen branches
     ''' use step 2: 25 copies in the first and 24, without the centre, in the second.
     ''' </summary>
-    Private Sub DrawShadow(ByVal target As GraphicsTarget, ByVal caption As String, ByVal x As Single, ByVal y As Single, ByVal fontSize As Integer, ByVal bold As Boolean, ByVal foreColor As Color, ByVal outlineColor As Color)
+    Private Sub DrawShadow(ByVal target As D3DTextRenderer, ByVal caption As String, ByVal x As Single, ByVal y As Single, ByVal fontSize As Integer, ByVal bold As Boolean, ByVal foreColor As Color, ByVal outlineColor As Color)
 
         If TextEffectsEnabled = False Then
             Exit Sub
@@ -971,7 +970,7 @@ Partial Public Class MainForm
                 Dim intOffsetY As Integer
                 For intOffsetY = -2 To 2 Step 2
                     If intOffsetY <> 0 OrElse intOffsetX <> 0 Then
-                        target.DrawSoftText(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
+                        target.DrawPixelTextAligned(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
                     End If
                 Next intOffsetY
             Next intOffsetX
@@ -984,7 +983,7 @@ Partial Public Class MainForm
                     Dim intOffsetY As Integer
                     For intOffsetY = -4 To 4 Step 2
                         If intOffsetY <> 0 OrElse intOffsetX <> 0 OrElse ScreenInfo.GpuLevel = 0 AndAlso Not ScreenInfo.BasicRendering OrElse ScreenInfo.FullOutline Then
-                            target.DrawSoftText(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
+                            target.DrawPixelTextAligned(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
                         End If
                     Next intOffsetY
                 Next intOffsetX
@@ -995,7 +994,7 @@ Partial Public Class MainForm
                     Dim intOffsetY As Integer
                     For intOffsetY = -4 To 4 Step 2
                         If intOffsetY <> 0 OrElse intOffsetX <> 0 OrElse ScreenInfo.GpuLevel = 0 AndAlso Not ScreenInfo.BasicRendering OrElse ScreenInfo.FullOutline Then
-                            target.DrawSoftText(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
+                            target.DrawPixelTextAligned(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
                         End If
                     Next intOffsetY
                 Next intOffsetX
@@ -1003,7 +1002,7 @@ Partial Public Class MainForm
             End If
         End If
 
-        target.DrawText(caption, x, y, fontSize, False, foreColor)
+        target.DrawPixelText(caption, x, y, fontSize, False, foreColor)
 
     End Sub
 

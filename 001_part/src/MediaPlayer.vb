@@ -108,8 +108,8 @@ Public Class MediaPlayer
                        ByVal localVid As Boolean, ByVal mp4Handler As Boolean) As Boolean
     ' The checks below run in order, so later ones win. A set `as` always forces ar on and at off.
     ' at is also dropped in favour of ar when IsModernWindows is False.
-    If us.h() Then
-      If us.aze Is Nothing Then
+    If us.IsDeviceValid() Then
+      If us.SharedDevice Is Nothing Then
         AppConstants.ar = True
       Else
         AppConstants.ar = False
@@ -120,7 +120,7 @@ Public Class MediaPlayer
         End If
       End If
     End If
-    If us.aze IsNot Nothing Then
+    If us.SharedDevice IsNot Nothing Then
       AppConstants.ar = False
     End If
     If AppConstants.[as] Then
@@ -136,11 +136,11 @@ Public Class MediaPlayer
     If Not AppConstants.av Then
       AppConstants.av = True
       If AppConstants.at Then
-        AppConstants.MainForm.dj("Using Media Foundation video playback")
+        AppConstants.MainForm.LogMessage("Using Media Foundation video playback")
       ElseIf Not AppConstants.ar Then
-        AppConstants.MainForm.dj("Using VMR 9 video playback")
+        AppConstants.MainForm.LogMessage("Using VMR 9 video playback")
       Else
-        AppConstants.MainForm.dj("Using sample grabber playback")
+        AppConstants.MainForm.LogMessage("Using sample grabber playback")
       End If
     End If
 
@@ -203,7 +203,7 @@ Public Class MediaPlayer
           MFPlayer = New VideoPlayer(us)
         Catch ex As Exception
           Try
-            MFPlayer.j()
+            MFPlayer.Dispose2()
           Catch
           End Try
           Try
@@ -214,12 +214,12 @@ Public Class MediaPlayer
           Return False
         End Try
         Try
-          MFPlayer.a(FileName, sMP4Handler, 0.0#)
+          MFPlayer.Open(FileName, sMP4Handler, 0.0#)
 
           Dim numTick As Int32 = Environment.TickCount
           ' This waits up to 20 seconds for the Media Foundation player to finish opening.
           ' Sleep(0) only yields, so the loop keeps one core busy.
-          While Not MFPlayer.a()
+          While Not MFPlayer.IsLoaded()
             Thread.Sleep(0)
             If Environment.TickCount - numTick > 20000 Then
               Try
@@ -231,7 +231,7 @@ Public Class MediaPlayer
           End While
         Catch
           Try
-            MFPlayer.j()
+            MFPlayer.Dispose2()
           Catch
           End Try
           Try
@@ -262,6 +262,8 @@ Public Class MediaPlayer
         Catch
           Return False
         End Try
+        currentVideoWidth = CapturePlayer.VideoWidth()
+        currentVideoHeight = CapturePlayer.VideoHeight()
         ' In capture mode, Open fails unless the first sample can be grabbed and the player
         ' reports a non-zero size.
         If CapturePlayer.VideoWidth() > 0 And CapturePlayer.VideoHeight() > 0 Then
@@ -280,16 +282,16 @@ Public Class MediaPlayer
         If hasVideoMixingRenderer9 = False Then
           Try
             If Not AppConstants.ar AndAlso AppConstants.MainForm.ed(desiredFileName) Then
-              If us.aze Is Nothing Then
+              If us.SharedDevice Is Nothing Then
                 AppConstants.ar = True
-                AppConstants.MainForm.dj("Detected no VMR 9. Switching to sample grabber")
+                AppConstants.MainForm.LogMessage("Detected no VMR 9. Switching to sample grabber")
               Else
                 AppConstants.at = True
                 If AppConstants.[as] Then
                   AppConstants.ar = True
                   AppConstants.at = False
                 End If
-                AppConstants.MainForm.dj("Detected no VMR 9. Switching to Media Foundation")
+                AppConstants.MainForm.LogMessage("Detected no VMR 9. Switching to Media Foundation")
               End If
 
               ' The retry happens only while ar is clear. Each fallback sets ar, or sets at when
@@ -338,16 +340,16 @@ Public Class MediaPlayer
       If hasVideoMixingRenderer9 = False Then
         Try
           If Not AppConstants.ar AndAlso AppConstants.MainForm.ed(desiredFileName) Then
-            If us.aze IsNot Nothing Then
+            If us.SharedDevice IsNot Nothing Then
               AppConstants.at = True
               If AppConstants.[as] Then
                 AppConstants.ar = True
                 AppConstants.at = False
               End If
-              AppConstants.MainForm.dj("Detected no VMR 9. Switching to Media Foundation")
+              AppConstants.MainForm.LogMessage("Detected no VMR 9. Switching to Media Foundation")
             Else
               AppConstants.ar = True
-              AppConstants.MainForm.dj("Detected no VMR 9. Switching to sample grabber")
+              AppConstants.MainForm.LogMessage("Detected no VMR 9. Switching to sample grabber")
             End If
             Return Open(mainFormp, us, nr, desiredFileName, localVid, mp4Handler)
           End If
@@ -396,19 +398,19 @@ Public Class MediaPlayer
           If Environment.TickCount - lastVideoTickCount < 29 Then Return True
         End If
         lastVideoTickCount = Environment.TickCount
-        Dim res As MemoryBlock = Nothing
+        Dim res As FrameBuffer = Nothing
         Try
-          res = dest.bgp()
+          res = dest.LockBuffer()
           If Not dest.u.e Then dest.u.e = True
           Try
-            CapturePlayer.GrabSampleToMemory(res.a, Convert.ToInt32(res.b))
+            CapturePlayer.GrabSampleToMemory(res.Pointer, Convert.ToInt32(res.Length))
           Catch
           End Try
 
-          dest.a()
+          dest.UnlockBuffer()
         Catch
           Try
-            If res.a <> Nothing And res.a <> IntPtr.Zero Then Try : dest.a() : Catch : End Try
+            If res.Pointer <> Nothing And res.Pointer <> IntPtr.Zero Then Try : dest.UnlockBuffer() : Catch : End Try
           Catch
 
           End Try
@@ -418,7 +420,7 @@ Public Class MediaPlayer
     ElseIf AppConstants.at Then
       If MFPlayer IsNot Nothing Then
         If VideoWidth() < 6 Then Return False
-        If Not MFPlayer.c() Or Not MFPlayer.d() Then
+        If Not MFPlayer.CanPlay() Or Not MFPlayer.IsPlaying() Then
           ' Restarting the tick here means the 15 ms spacing counts from when Media Foundation
           ' became ready, not from an earlier frame.
           lastVideoTickCount = Environment.TickCount
@@ -426,9 +428,9 @@ Public Class MediaPlayer
         End If
         If VideoWidth() > 5 AndAlso IsRendererReady() AndAlso IsRunning Then
           If Environment.TickCount - lastVideoTickCount < 15 Then Return False
-          If Not MFPlayer.c() Or Not MFPlayer.d() Then Return False
+          If Not MFPlayer.CanPlay() Or Not MFPlayer.IsPlaying() Then Return False
           lastVideoTickCount = Environment.TickCount
-          Return MFPlayer.a(dest)
+          Return MFPlayer.CopyFrameTo(dest)
         End If
         lastVideoTickCount = Environment.TickCount
       End If
@@ -441,7 +443,7 @@ Public Class MediaPlayer
         Return True
       ElseIf VideoWidth() > 5 AndAlso IsRendererReady() AndAlso IsRunning Then
         lastVideoTickCount = Environment.TickCount
-        Return vmr9.a(dest, freeOldData)
+        Return vmr9.RenderSurface(dest, freeOldData)
       End If
     End If
     Return False
@@ -463,7 +465,7 @@ Public Class MediaPlayer
         ' is never looked up again, while a found one is added to every new graph.
         If Not VideoDecoderProbed OrElse VideoDecoderFound Then
           Try
-            LAVFilter = j.b(DirectCast(grFilterGraph, IGraphBuilder), FilterCategory.LegacyAmFilterCategory, "LAV Video Decoder")
+            LAVFilter = GraphTools.AddFilterByName(DirectCast(grFilterGraph, IGraphBuilder), FilterCategory.LegacyAmFilterCategory, "LAV Video Decoder")
             If LAVFilter IsNot Nothing Then
               VideoDecoderFound = True
             End If
@@ -473,7 +475,7 @@ Public Class MediaPlayer
         End If
         If Not AudioDecoderProbed OrElse AudioDecoderFound Then
           Try
-            LAVFilter2 = j.b(DirectCast(grFilterGraph, IGraphBuilder), FilterCategory.LegacyAmFilterCategory, "LAV Audio Decoder")
+            LAVFilter2 = GraphTools.AddFilterByName(DirectCast(grFilterGraph, IGraphBuilder), FilterCategory.LegacyAmFilterCategory, "LAV Audio Decoder")
             If LAVFilter2 IsNot Nothing Then
               AudioDecoderFound = True
             End If
@@ -534,9 +536,9 @@ Public Class MediaPlayer
       If vmr9 IsNot Nothing Then
         ' The renderer is detached from the presenter before the presenter is disposed, so it no
         ' longer holds a reference to it.
-        If vmr9.awe IsNot Nothing Then
+        If vmr9.AllocatorNotify IsNot Nothing Then
           Try
-            vmr9.awe.AdviseSurfaceAllocator(IntPtr.Zero, Nothing)
+            vmr9.AllocatorNotify.AdviseSurfaceAllocator(IntPtr.Zero, Nothing)
           Catch
           End Try
         End If
@@ -710,9 +712,9 @@ Public Class MediaPlayer
   Public ReadOnly Property TextureSurface As SharpDX.Direct3D9.Texture
     Get
       If AppConstants.at And Not IsVmrMode Then
-        Return MFPlayer.bfx()
+        Return MFPlayer.GetFrameTexture()
       Else
-        Return vmr9.a
+        Return vmr9.Texture
       End If
     End Get
   End Property
@@ -757,7 +759,7 @@ Public Class MediaPlayer
     If AppConstants.at And Not IsVmrMode Then
       If IsRunning Then Return False
       Try
-        If Not MFPlayer.bgg() Then
+        If Not MFPlayer.TryPlay() Then
           Try : Dispose() : Catch : End Try
           Return False
         End If
@@ -765,7 +767,7 @@ Public Class MediaPlayer
 
         ' Media Foundation gets up to 6 seconds to report ready with a positive width before
         ' start-up is treated as failed and the player is disposed.
-        While Not MFPlayer.d() Or Not MFPlayer.c() Or MFPlayer.bga().Width <= 0 Or Not MFPlayer.b()
+        While Not MFPlayer.IsPlaying() Or Not MFPlayer.CanPlay() Or MFPlayer.VideoSize().Width <= 0 Or Not MFPlayer.HasEnded()
           Thread.Sleep(0)
           If Environment.TickCount - numTick > 6000 Then
             Try : Dispose() : Catch : End Try
@@ -820,7 +822,7 @@ Public Class MediaPlayer
           Catch
 
           End Try
-          If vmr9 IsNot Nothing Then vmr9.j = False
+          If vmr9 IsNot Nothing Then vmr9.IsSuspended = False
           IsRunning = True
           IsPaused = False
         Catch ex As Exception
@@ -850,7 +852,7 @@ Public Class MediaPlayer
     If (AppConstants.at And Not IsVmrMode) AndAlso MFPlayer IsNot Nothing Then
       Try
         If IsRunning Or IsPaused Then
-          MFPlayer.bgb()
+          MFPlayer.Stop()
         End If
       Catch
       End Try
@@ -891,7 +893,7 @@ Public Class MediaPlayer
       Catch
       End Try
       ' Clearing vmr9.p turns off the 25 s and 5 s checks in Ended and EndedWMP.
-      If vmr9 IsNot Nothing Then vmr9.p = 0
+      If vmr9 IsNot Nothing Then vmr9.LastPresentTick = 0
       LastPosition = 0L
 
       IsRunning = False
@@ -915,7 +917,7 @@ Public Class MediaPlayer
         If Not IsRunning Then Exit Sub
         IsRunning = False
         IsPaused = True
-        MFPlayer.bfw()
+        MFPlayer.Pause2()
       End If
       SyncLock _vmrLock
         If MediaCtrl Is Nothing Then Exit Sub
@@ -927,7 +929,7 @@ Public Class MediaPlayer
         IsPaused = True
         If MediaCtrl IsNot Nothing And (vmr9 IsNot Nothing Or IsVmrMode) Then
           MediaCtrl.Pause()
-          If vmr9 IsNot Nothing Then vmr9.j = True
+          If vmr9 IsNot Nothing Then vmr9.IsSuspended = True
         End If
       End SyncLock
     End If
@@ -963,7 +965,7 @@ Public Class MediaPlayer
         MediaCtrl.Pause()
         Dim state As FilterState
         MediaCtrl.GetState(20000, state)
-        vmr9.j = True
+        vmr9.IsSuspended = True
         vmr9.StopPresenting(IntPtr.Zero)
       End SyncLock
     End If
@@ -1067,7 +1069,7 @@ Public Class MediaPlayer
           ' 125,000,000. A cached 0 makes the next call query again.
           Return Convert.ToInt64(Math.Truncate(CachedDuration * 10000000.0#))
         Else
-          CachedDuration = MFPlayer.bfu()
+          CachedDuration = MFPlayer.GetDuration()
           Return Convert.ToInt64(Math.Truncate(CachedDuration * 10000000.0#))
         End If
       ElseIf Not IsVmrMode AndAlso vmr9 Is Nothing Then
@@ -1121,11 +1123,11 @@ Public Class MediaPlayer
       End If
       If Not IsVmrMode Then
         If vmr9 IsNot Nothing Then
-          If vmr9.p <> 0 Then
+          If vmr9.LastPresentTick <> 0 Then
             If MediaPos IsNot Nothing And MediaCtrl IsNot Nothing Then
               ' The 25 s window is measured in Environment.TickCount milliseconds. EndedWMP
               ' applies the same check with 5 s.
-              If Environment.TickCount - vmr9.p > 25000 Then Return True
+              If Environment.TickCount - vmr9.LastPresentTick > 25000 Then Return True
             End If
           End If
         End If
@@ -1165,9 +1167,9 @@ Public Class MediaPlayer
 
       If Not IsVmrMode Then
         If vmr9 IsNot Nothing Then
-          If vmr9.p <> 0 Then
+          If vmr9.LastPresentTick <> 0 Then
             If MediaPos IsNot Nothing And MediaCtrl IsNot Nothing Then
-              If Environment.TickCount - vmr9.p > 5000 Then Return True
+              If Environment.TickCount - vmr9.LastPresentTick > 5000 Then Return True
             End If
           End If
         End If
@@ -1192,7 +1194,7 @@ Public Class MediaPlayer
     ElseIf vmr9 Is Nothing Then
       Return False
     Else
-      Return vmr9.n
+      Return vmr9.NeedsRedraw
     End If
   End Function
 
@@ -1228,7 +1230,7 @@ Public Class MediaPlayer
     Dim ert As Long = 0
 
     If AppConstants.at And Not IsVmrMode Then
-      ert = CLng(Math.Truncate(MFPlayer.bfz() * 10000000.0#))
+      ert = CLng(Math.Truncate(MFPlayer.GetPosition() * 10000000.0#))
     Else
       MediaSeek.GetCurrentPosition(ert)
     End If
@@ -1269,7 +1271,7 @@ Public Class MediaPlayer
         ' rejected, but a failing seek still returns True.
         res = targetTime / 10000000.0#
         If res >= 0.0# Then
-          MFPlayer.a(res)
+          MFPlayer.Seek(res)
           LastPosition = targetTime
         End If
       Catch
@@ -1359,7 +1361,7 @@ Public Class MediaPlayer
       ' The frame rate comes from the capture player, then Media Foundation, then the value
       ' PlayInternal computed. That last value stays 0 until the graph has run once.
       If (AppConstants.at And Not IsVmrMode) AndAlso Not IsVmrMode Then
-        Return MFPlayer.e()
+        Return MFPlayer.GetFrameRate()
       End If
       Return _videoFPS
     End Get
@@ -1372,14 +1374,14 @@ Public Class MediaPlayer
         Return New Size(VideoWidth(), StringTools())
       End If
       If AppConstants.at And Not IsVmrMode Then
-        Return New Size(MFPlayer.bga().Width, MFPlayer.bga().Height)
+        Return New Size(MFPlayer.VideoSize().Width, MFPlayer.VideoSize().Height)
       ElseIf Not IsVmrMode Then
         If vmr9 Is Nothing Then
           Return New Size(0, 0)
-        ElseIf vmr9.c.Width = 0 Then
-          Return vmr9.b
+        ElseIf vmr9.NativeVideoSize.Width = 0 Then
+          Return vmr9.SourceSize
         Else
-          Return vmr9.c
+          Return vmr9.NativeVideoSize
         End If
       ElseIf BasicVideo Is Nothing Then
         Return New Size(2, 2)
@@ -1413,20 +1415,20 @@ Public Class MediaPlayer
       ElseIf AppConstants.at And Not IsVmrMode Then
         If MFPlayer Is Nothing Then
           Return New Size(0, 0)
-        ElseIf MFPlayer.f() = 0.0# Then
+        ElseIf MFPlayer.AspectRatio() = 0.0# Then
           Return New Size(VideoWidth(), StringTools())
         Else
           ' The height is the width divided by MFPlayer.f(), so a width of 1280 with f() = 2.0
           ' gives 640.
-          Return New Size(VideoWidth(), CInt(VideoWidth() / MFPlayer.f()))
+          Return New Size(VideoWidth(), CInt(VideoWidth() / MFPlayer.AspectRatio()))
         End If
       ElseIf Not IsVmrMode Then
         If vmr9 Is Nothing Then
           Return New Size(0, 0)
-        ElseIf vmr9.d.Width = 0 Then
-          Return vmr9.b
+        ElseIf vmr9.ARRatio.Width = 0 Then
+          Return vmr9.SourceSize
         Else
-          Return vmr9.d
+          Return vmr9.ARRatio
         End If
       ElseIf BasicVideo Is Nothing Then
         Return New Size(2, 2)
@@ -1457,22 +1459,22 @@ Public Class MediaPlayer
       ElseIf AppConstants.at And Not IsVmrMode Then
         If MFPlayer Is Nothing Then
           Return New Size(0, 0)
-        ElseIf MFPlayer.bge() = 0.0# Then
+        ElseIf MFPlayer.GetAspectRatio() = 0.0# Then
           Return New Size(VideoWidth(), StringTools())
         Else
-          Return New Size(VideoWidth(), CInt(VideoWidth() / MFPlayer.f()))
+          Return New Size(VideoWidth(), CInt(VideoWidth() / MFPlayer.AspectRatio()))
         End If
       ElseIf Not IsVmrMode Then
         If vmr9 Is Nothing Then
           Return New Size(0, 0)
-        ElseIf vmr9.d.Width = 0 Then
-          Return vmr9.b
-        ElseIf vmr9.d.Width < 20 And vmr9.d.Height < 20 Then
+        ElseIf vmr9.ARRatio.Width = 0 Then
+          Return vmr9.SourceSize
+        ElseIf vmr9.ARRatio.Width < 20 And vmr9.ARRatio.Height < 20 Then
           ' Small values of vmr9.d are used as a ratio against vmr9.b. With b = 720x480 and d =
           ' 16x9 the width becomes 720 * (1.778 / 1.5), about 853, and the height stays 480.
-          Return New Size(Convert.ToInt32(vmr9.b.Width * (vmr9.d.Width / vmr9.d.Height / (vmr9.b.Width / vmr9.b.Height))), vmr9.b.Height)
+          Return New Size(Convert.ToInt32(vmr9.SourceSize.Width * (vmr9.ARRatio.Width / vmr9.ARRatio.Height / (vmr9.SourceSize.Width / vmr9.SourceSize.Height))), vmr9.SourceSize.Height)
         Else
-          Return vmr9.d
+          Return vmr9.ARRatio
         End If
       Else
         BasicVideo.GetVideoSize(videoW, videoH)
@@ -1488,16 +1490,16 @@ Public Class MediaPlayer
     End If
     If AppConstants.at And Not IsVmrMode Then
       If MFPlayer Is Nothing Then Return 0
-      Return MFPlayer.bga().Width
+      Return MFPlayer.VideoSize().Width
     ElseIf Not IsVmrMode Then
       If vmr9 Is Nothing Then
         Return 0
-      ElseIf vmr9.b = New Size() Then
+      ElseIf vmr9.SourceSize = New Size() Then
         Return 0
-      ElseIf vmr9.b.Width = 0 Then
+      ElseIf vmr9.SourceSize.Width = 0 Then
         Return 0
       Else
-        Return vmr9.b.Width
+        Return vmr9.SourceSize.Width
       End If
     Else
       Dim videoW As Integer
@@ -1512,16 +1514,16 @@ Public Class MediaPlayer
     End If
     If AppConstants.at And Not IsVmrMode Then
       If MFPlayer Is Nothing Then Return 0
-      Return MFPlayer.bga().Height
+      Return MFPlayer.VideoSize().Height
     ElseIf Not IsVmrMode Then
       If vmr9 Is Nothing Then
         Return 0
-      ElseIf vmr9.b = New Size() Then
+      ElseIf vmr9.SourceSize = New Size() Then
         Return 0
-      ElseIf vmr9.b.Height = 0 Then
+      ElseIf vmr9.SourceSize.Height = 0 Then
         Return 0
       Else
-        Return vmr9.b.Height
+        Return vmr9.SourceSize.Height
       End If
     Else
       Dim videoH As Integer
@@ -1546,7 +1548,7 @@ Public Class MediaPlayer
     ElseIf vmr9 Is Nothing Then
       Return False
     Else
-      Return vmr9.k
+      Return vmr9.FrameRequested
     End If
   End Function
 
@@ -1562,7 +1564,7 @@ Public Class MediaPlayer
     ElseIf vmr9 Is Nothing Then
       Return False
     Else
-      Return vmr9.l
+      Return vmr9.IsRenderTargetSet
     End If
   End Function
 
@@ -1584,13 +1586,13 @@ Public Class MediaPlayer
     ElseIf vmr9 Is Nothing Then
       Return False
     Else
-      Return vmr9.m
+      Return vmr9.IsPresentPending
     End If
   End Function
 
   Public Sub ResetFrameReady()
     If Not IsVmrMode AndAlso vmr9 IsNot Nothing Then
-      vmr9.k = False
+      vmr9.FrameRequested = False
     End If
   End Sub
 
@@ -1598,7 +1600,7 @@ Public Class MediaPlayer
   End Sub
 
   Public Sub RefreshPresenter()
-    vmr9.b()
+    vmr9.ReleaseSurfaces()
   End Sub
 
   Public Function GetPlaybackState(ByVal queryGraph As Boolean) As FilterState
@@ -1715,7 +1717,7 @@ Public Class MediaPlayer
     If AppConstants.at And Not IsVmrMode Then
       If MFPlayer IsNot Nothing Then
         Try
-          MFPlayer.j()
+          MFPlayer.Dispose2()
         Catch
         End Try
         Try
@@ -1737,7 +1739,7 @@ Public Class MediaPlayer
     If AppConstants.at And Not IsVmrMode Then
       If MFPlayer IsNot Nothing Then
         Try
-          MFPlayer.j()
+          MFPlayer.Dispose2()
         Catch
         End Try
         Try
@@ -1824,7 +1826,7 @@ Public Class MediaPlayer
     ElseIf vmr9 Is Nothing Then
       Return False
     Else
-      Return vmr9.awd
+      Return vmr9.IsReady
     End If
   End Function
 
@@ -1840,7 +1842,7 @@ Public Class MediaPlayer
     ElseIf vmr9 Is Nothing Then
       Return False
     Else
-      Return vmr9.e
+      Return vmr9.HasFailed
     End If
   End Function
 

@@ -7,9 +7,9 @@ Partial Public Class PinballDmdForm
     Dim canvasGraphics As Graphics = Nothing
     Dim canvasBitmap As Bitmap = Nothing
     Dim frameReady As Boolean = False
-    Dim workerBusy As Boolean = False
+    Friend workerBusy As Boolean = False
     Dim outOfMemoryCount As Integer
-    Dim workerThread As Thread = Nothing
+    Friend workerThread As Thread = Nothing
     Dim keepAspect As Boolean = True
     Dim player As MediaPlayer = Nothing
     ''' <summary>
@@ -22,10 +22,10 @@ Partial Public Class PinballDmdForm
     Public Loading As Boolean
     Public StopAtEnd As Boolean
     Dim logoRenderer As AnimatedLayer = Nothing
-    Dim overlay As xd = Nothing
-    Dim mediaRenderer As AnimatedLayer = Nothing
+    Dim overlay As AnimatedLayer = Nothing
+    Friend mediaRenderer As AnimatedLayer = Nothing
     Dim renderDevice As RenderContext = Nothing
-    Public Frame As New FrameBuffer
+    Public Frame As New RenderState
     Dim playerOption As Boolean
     Dim showingImage As Boolean
     ''' <summary>
@@ -66,7 +66,7 @@ Partial Public Class PinballDmdForm
             workerThread.Start()
         Catch ex As Exception
             workerBusy = False
-            AppConstants.MainForm.dj(ex.Message & StringHelper.aut & ex.StackTrace)
+            AppConstants.MainForm.LogMessage(ex.Message & StringHelper.aut & ex.StackTrace)
             Loading = False
         End Try
     End Sub
@@ -90,7 +90,7 @@ Partial Public Class PinballDmdForm
             workerThread.Start()
         Catch ex As Exception
             workerBusy = False
-            AppConstants.MainForm.dj(ex.Message & StringHelper.aut & ex.StackTrace)
+            AppConstants.MainForm.LogMessage(ex.Message & StringHelper.aut & ex.StackTrace)
             Loading = False
         End Try
     End Sub
@@ -173,9 +173,9 @@ Partial Public Class PinballDmdForm
                         End Select
                         DisposeRenderer(mediaRenderer)
                         If DisplayBox.Visible Then DisplayBox.Visible = False
-                        Frame.bgo()
-                        Frame.a(player.VideoWidth())
-                        Frame.b(player.StringTools())
+                        Frame.ResetDefaults()
+                        Frame.SetOffsetX(player.VideoWidth())
+                        Frame.SetOffsetY(player.StringTools())
                         Try
                             DisposeRenderer(mediaRenderer)
                             mediaRenderer = New AnimatedLayer(Frame, renderDevice, False, True)
@@ -206,13 +206,13 @@ Partial Public Class PinballDmdForm
                                             Select Case False
                                                 ' This matches once Position() reaches a - 2 or
                                                 ' more.
-                                                Case Not player.Position() >= player.a - 2L
+                                                Case Not player.Position() >= player.Length - 2L
                                                     Select Case False
                                                         ' StopAtEnd ends playback at the clip's end instead
                                                         ' of looping.
                                                         Case Not StopAtEnd
                                                             Exit While
-                                                        Case Not (AppConstants.MainForm.aik AndAlso AppConstants.MainForm.aoq AndAlso AppConstants.MainForm.lm(AppConstants.MainForm.mm).ao <> "")
+                                                        Case Not (AppConstants.MainForm.aik AndAlso AppConstants.MainForm.aoq AndAlso AppConstants.MainForm.GameList(AppConstants.MainForm.mm).Manufacturer <> "")
                                                             ' The logo scroll runs on this thread, so no video
                                                             ' frames are drawn until it finishes or a stop is
                                                             ' requested. The clip then restarts from 0.
@@ -390,7 +390,7 @@ Partial Public Class PinballDmdForm
                                             ' so the gap is counted from the end of the last
                                             ' scroll.
                                             Select Case False
-                                                Case AppConstants.MainForm.aoq AndAlso AppConstants.MainForm.aik AndAlso AppConstants.MainForm.lm(AppConstants.MainForm.mm).ao <> ""
+                                                Case AppConstants.MainForm.aoq AndAlso AppConstants.MainForm.aik AndAlso AppConstants.MainForm.GameList(AppConstants.MainForm.mm).Manufacturer <> ""
                                                 Case System.Environment.TickCount - AppConstants.MainForm.aij > 8000
                                                 Case Else
                                                     AppConstants.MainForm.aij = Environment.TickCount
@@ -619,7 +619,7 @@ Line2311:
             alfx = 0
             Dim llpos As Double
             llpos = DisplayBox.Height
-            logoRenderer = a(logoImage)
+            logoRenderer = New AnimatedLayer(logoImage, renderDevice)
             Loading = False
             While Not StopRequested
 
@@ -651,7 +651,7 @@ Line2311:
         Catch ex As Exception
 
 
-            AppConstants.MainForm.dj(ex.Message & StringHelper.aut & ex.StackTrace)
+            AppConstants.MainForm.LogMessage(ex.Message & StringHelper.aut & ex.StackTrace)
 
         End Try
         Try

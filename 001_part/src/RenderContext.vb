@@ -253,9 +253,10 @@ Public Class RenderContext
     ''' <summary>
     ''' The sprite transform that takes a source of srcSize (its top-left corner at the origin) to
     ''' the device box at position with size dstSize, turned with the screen, further rotated about
-    ''' center by what angle adds to the screen's turn, and upside down when flipVertical is set.
+    ''' center by what angle adds to the screen's turn, upside down when flipVertical is set and
+    ''' mirrored left to right when flipHorizontal is set.
     ''' </summary>
-    Friend Function BuildTransform(ByVal srcSize As SizeF, ByVal dstSize As SizeF, ByVal center As PointF, ByVal angle As Single, ByVal position As PointF, ByVal flipVertical As Boolean) As RawMatrix
+    Friend Function BuildTransform(ByVal srcSize As SizeF, ByVal dstSize As SizeF, ByVal center As PointF, ByVal angle As Single, ByVal position As PointF, ByVal flipVertical As Boolean, Optional ByVal flipHorizontal As Boolean = False) As RawMatrix
         ' The box's own size, along the source's axes.
         Dim boxSize As SizeF = ax(dstSize)
         Dim sx As Double = boxSize.Width / srcSize.Width
@@ -293,10 +294,18 @@ Public Class RenderContext
             ty += cos * sy * srcSize.Height
         End If
 
+        ' Mirrored: q.x becomes srcWidth - q.x before scaling.
+        Dim fx As Double = sx
+        If flipHorizontal Then
+            fx = -sx
+            tx += cos * sx * srcSize.Width
+            ty += sin * sx * srcSize.Width
+        End If
+
         ' Row vectors, as Direct3D uses them: x' = x * M11 + y * M21 + M41, y' = x * M12 + y * M22 + M42.
         Dim m As New RawMatrix()
-        m.M11 = CSng(cos * sx)
-        m.M12 = CSng(sin * sx)
+        m.M11 = CSng(cos * fx)
+        m.M12 = CSng(sin * fx)
         m.M21 = CSng(-sin * fy)
         m.M22 = CSng(cos * fy)
         m.M33 = 1.0F
@@ -330,6 +339,23 @@ Public Class RenderContext
         End If
         Return Math.Sin(radians)
     End Function
+
+    ''' <summary>
+    ''' Begins a frame on the device, first filling the back buffer with black when clear is set.
+    ''' Every ah is matched by an an(), which ends the frame and presents it.
+    ''' </summary>
+    Public Sub ah(ByVal clear As Boolean)
+        If Not IsDeviceValid() Then Throw New ObjectDisposedException(NameOf(RenderContext))
+        If clear Then _device.Clear(SharpDX.Direct3D9.ClearFlags.Target, New RawColorBGRA(0, 0, 0, 255), 1.0F, 0)
+        _device.BeginScene()
+    End Sub
+
+    ''' <summary>Ends the frame ah began and presents the back buffer in the window.</summary>
+    Public Sub an()
+        If Not IsDeviceValid() Then Throw New ObjectDisposedException(NameOf(RenderContext))
+        _device.EndScene()
+        _device.Present()
+    End Sub
 
 #End Region
 

@@ -5,4 +5,8 @@ Public NotInheritable Class TextCompare
     Public Shared Function a(ByVal left As String, ByVal right As String, ByVal textCompare As Boolean) As Integer
         Return CompilerServices.Operators.CompareString(left, right, textCompare)
     End Function
+
+    Public Shared Function Compare(ByVal left As String, ByVal right As String, ByVal textCompare As Boolean) As Integer
+        Return CompilerServices.Operators.CompareString(left, right, textCompare)
+    End Function
 End Class

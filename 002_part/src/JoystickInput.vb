@@ -65,19 +65,19 @@ Partial Public Class JoystickInput
         ButtonMap.Plunger = 0
 
         ' A missing key gives 60.
-        ButtonMap.Left = AppConstants.MainForm.kw.GetInt("JoyCodes", "Left", 60)
-        ButtonMap.Right = AppConstants.MainForm.kw.GetInt("JoyCodes", "Right", 60)
-        ButtonMap.PageLeft = AppConstants.MainForm.kw.GetInt("JoyCodes", "PageLeft", 60)
-        ButtonMap.PageRight = AppConstants.MainForm.kw.GetInt("JoyCodes", "PageRight", 60)
-        ButtonMap.[Select] = AppConstants.MainForm.kw.GetInt("JoyCodes", "Select", 60)
-        ButtonMap.Launch = AppConstants.MainForm.kw.GetInt("JoyCodes", "Launch", 60)
-        ButtonMap.Quit = AppConstants.MainForm.kw.GetInt("JoyCodes", "Quit", 60)
-        ButtonMap.Rotate = AppConstants.MainForm.kw.GetInt("JoyCodes", "Rotate", 60)
-        ButtonMap.ExitEmulator = AppConstants.MainForm.kw.GetInt("JoyCodes", "ExitEmulator", 60)
-        ButtonMap.InGame = AppConstants.MainForm.kw.GetInt("JoyCodes", "InGame", 60)
-        ButtonMap.Instructions = AppConstants.MainForm.kw.GetInt("JoyCodes", "Instructions", 60)
-        ButtonMap.Credit = AppConstants.MainForm.kw.GetInt("JoyCodes", "Credit", 60)
-        ButtonMap.Plunger = AppConstants.MainForm.kw.GetInt("JoyCodes", "Plunger", 60)
+        ButtonMap.Left = AppConstants.MainForm.ConfigReader.GetInt("JoyCodes", "Left", 60)
+        ButtonMap.Right = AppConstants.MainForm.ConfigReader.GetInt("JoyCodes", "Right", 60)
+        ButtonMap.PageLeft = AppConstants.MainForm.ConfigReader.GetInt("JoyCodes", "PageLeft", 60)
+        ButtonMap.PageRight = AppConstants.MainForm.ConfigReader.GetInt("JoyCodes", "PageRight", 60)
+        ButtonMap.[Select] = AppConstants.MainForm.ConfigReader.GetInt("JoyCodes", "Select", 60)
+        ButtonMap.Launch = AppConstants.MainForm.ConfigReader.GetInt("JoyCodes", "Launch", 60)
+        ButtonMap.Quit = AppConstants.MainForm.ConfigReader.GetInt("JoyCodes", "Quit", 60)
+        ButtonMap.Rotate = AppConstants.MainForm.ConfigReader.GetInt("JoyCodes", "Rotate", 60)
+        ButtonMap.ExitEmulator = AppConstants.MainForm.ConfigReader.GetInt("JoyCodes", "ExitEmulator", 60)
+        ButtonMap.InGame = AppConstants.MainForm.ConfigReader.GetInt("JoyCodes", "InGame", 60)
+        ButtonMap.Instructions = AppConstants.MainForm.ConfigReader.GetInt("JoyCodes", "Instructions", 60)
+        ButtonMap.Credit = AppConstants.MainForm.ConfigReader.GetInt("JoyCodes", "Credit", 60)
+        ButtonMap.Plunger = AppConstants.MainForm.ConfigReader.GetInt("JoyCodes", "Plunger", 60)
     End Sub
 
     ''' <summary>

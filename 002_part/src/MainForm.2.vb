@@ -10,8 +10,8 @@ Partial Public Class MainForm
     ''' </summary>
     Public Sub ReleaseImages()
         If Not pGameVideo Is Nothing Then
-            DisposePicTexture(pGameVideo)
-            DisposePicTexture(pStillImage)
+            DisposeAndClear(pGameVideo)
+            DisposeAndClear(pStillImage)
         End If
     End Sub
 
@@ -20,22 +20,22 @@ Partial Public Class MainForm
 #Region "Display Functions"
 
     Private Sub SetFullScreenMode(fullScreen As Boolean)
-        UpdateDisplay(False, False, False, fullScreen, False, False, False)
+        UpdateDisplayFrame(False, False, False, fullScreen)
     End Sub
 
     Private Sub ResetDisplay()
         ' All seven flags are False.
-        UpdateDisplay(False, False, False, False, False, False, False)
+        UpdateDisplayFrame(False, False, False, False)
     End Sub
 
     Private Sub ApplyDisplayOptions(firstOption As Boolean, secondOption As Boolean, thirdOption As Boolean, fullScreen As Boolean)
-        UpdateDisplay(firstOption, secondOption, thirdOption, fullScreen, False, False, False)
+        UpdateDisplayFrame(firstOption, secondOption, thirdOption, fullScreen)
     End Sub
 
     ''' <summary>
     ''' Lists only the folder's top level. Directory.GetFiles throws if the folder does not exist.
     ''' </summary>
-    Private Function GetFilesMatching(folder As String, pattern As String) As String()
+    Private Function GetSpecificFilesByType(folder As String, pattern As String) As String()
         Return Directory.GetFiles(folder, pattern)
     End Function
 

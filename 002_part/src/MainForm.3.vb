@@ -29,24 +29,24 @@ Partial Public Class MainForm
         Dim FileType As String = LCase(Replace(Path.GetExtension(TargetFileName), ".", ""))
         Select Case FileType
             Case "png"
-                DisposePicTexture(pGameVideo)
-                Renderer.ClearVideo()
-                pGameVideo = New AnimatedLayer(TargetFileName, appWindow)
+                DisposeAndClear(pGameVideo)
+                BackBuffer.ResetDefaults()
+                pGameVideo = New AnimatedLayer(TargetFileName, Device)
                 Dim newimg As New Bitmap(DisplayConfig.RENDERWIDTH, DisplayConfig.RENDERHEIGHT)
                 Dim NewGraphics As Graphics = Graphics.FromImage(newimg)
                 ' A black layer at alpha 120 covering the full render size dims whatever lies
                 ' under the card.
                 NewGraphics.Clear(Color.FromArgb(120, 0, 0, 0))
-                DisposePicTexture(pStillImage)
+                DisposeAndClear(pStillImage)
                 pStillImage = StillImage(newimg)
                 newimg.Dispose()
                 NewGraphics.Dispose()
                 LastTableIndexLoaded = SelectedGameSelection
-                pGameVideo = New AnimatedLayer(TargetFileName, appWindow)
+                pGameVideo = New AnimatedLayer(TargetFileName, Device)
                 Exit Sub
             Case "swf"
                 Dim UseFlash As Boolean = True
-                DisposePicTexture(pGameVideo)
+                DisposeAndClear(pGameVideo)
                 If UseFlash Then
                     If Not SWFPlayer Is Nothing Then
                         ' bFlashReseted is True only after the previous load released the
@@ -113,7 +113,7 @@ Partial Public Class MainForm
                         imgNew.Save(Path.GetTempPath() & "\tmp_instructions.png", System.Drawing.Imaging.ImageFormat.Png)
                         TargetFileName = Path.GetTempPath() & "\tmp_instructions.png"
                         LastTableIndexLoaded = SelectedGameSelection
-                        DisposePicTexture(pGameVideo)
+                        DisposeAndClear(pGameVideo)
                         pGameVideo = StillImage(imgNew)
                         imgNew.Dispose()
                         imgNew = Nothing
@@ -123,7 +123,7 @@ Partial Public Class MainForm
                         Dim newimg As New Bitmap(DisplayConfig.RENDERWIDTH, DisplayConfig.RENDERHEIGHT)
                         Dim NewGraphics As Graphics = Graphics.FromImage(newimg)
                         NewGraphics.Clear(Color.FromArgb(120, 0, 0, 0))
-                        DisposePicTexture(pStillImage)
+                        DisposeAndClear(pStillImage)
                         pStillImage = StillImage(newimg)
                         newimg.Dispose()
                         NewGraphics.Dispose()
@@ -150,12 +150,12 @@ Partial Public Class MainForm
             LastWndState = 0
             DisplayConfig.Windowed = False
             Me.WindowState = FormWindowState.Normal
-            ConfigStore.WriteValue("Display", "Windowed", False)
+            ConfigReader.WriteValue("Display", "Windowed", False)
             ResetDisplay()
             SetupDX()
         Else
             ' Not binds tighter than Or, so any change in width or height counts.
-            If DisplayConfig.Windowed And (Not Me.Width = DisplayConfig.SCREENWIDTH Or Me.Height <> DisplayConfig.SCREENHEIGHT) And Me.WindowState = FormWindowState.Normal Then
+            If DisplayConfig.Windowed And (Not Me.Width = AppArgs.ScreenWidth Or Me.Height <> AppArgs.ScreenHeight) And Me.WindowState = FormWindowState.Normal Then
                 'change resolution windowed
                 LastWndState = 0
                 ResetDisplay()
@@ -168,11 +168,11 @@ Partial Public Class MainForm
     Private Sub SaveWindowBounds()
         ' Only a normal windowed size is stored, so maximized or full-screen bounds never
         ' overwrite it.
-        If Not appWindow Is Nothing And DisplayConfig.Windowed And Me.WindowState = FormWindowState.Normal Then
-            ConfigStore.WriteNumber("Display", "WindowWidth", Me.Width)
-            ConfigStore.WriteNumber("Display", "WindowHeight", Me.Height)
-            ConfigStore.WriteNumber("Display", "WindowX", Me.Left)
-            ConfigStore.WriteNumber("Display", "WindowY", Me.Top)
+        If Not Device Is Nothing And DisplayConfig.Windowed And Me.WindowState = FormWindowState.Normal Then
+            ConfigReader.WriteInt("Display", "WindowWidth", Me.Width)
+            ConfigReader.WriteInt("Display", "WindowHeight", Me.Height)
+            ConfigReader.WriteInt("Display", "WindowX", Me.Left)
+            ConfigReader.WriteInt("Display", "WindowY", Me.Top)
         End If
     End Sub
 

@@ -9,8 +9,8 @@ Partial Public Class MainForm
 
         Dim EmuTypeSpecialOverride As Boolean = False
         Dim EmuTypeSpecialOverride2 As Boolean = False
-        If ConfigStore.GetValueInteger(Games(CurrentSystem).SystemSection, "SystemType", 0) = 1 Then EmuTypeSpecialOverride = True ' override specifically for Visual Pinball and Future Pinball
-        If ConfigStore.GetValueInteger(Games(CurrentSystem).SystemSection, "SystemType", 0) = 2 Then EmuTypeSpecialOverride2 = True ' override specifically for Pinball X games
+        If ConfigStore.GetInt(Games(CurrentSystem).SystemSection, "SystemType", 0) = 1 Then EmuTypeSpecialOverride = True ' override specifically for Visual Pinball and Future Pinball
+        If ConfigStore.GetInt(Games(CurrentSystem).SystemSection, "SystemType", 0) = 2 Then EmuTypeSpecialOverride2 = True ' override specifically for Pinball X games
 
         Dim OV As Font = Nothing
 
@@ -83,21 +83,21 @@ Partial Public Class MainForm
 
         ' Play statistics are shown only when LastPlayed is set. A game with TimesPlayed but no
         ' LastPlayed shows none of them.
-        If Not SaveData.DBStr(UN, "LastPlayed", "") = "" Then
+        If Not SaveData.GetString(UN, "LastPlayed", "") = "" Then
             Dim DT As DateTime
             Try
-                If DateTime.TryParse(SaveData.DBStr(UN, "LastPlayed", ""), DT) = True Then
+                If DateTime.TryParse(SaveData.GetString(UN, "LastPlayed", ""), DT) = True Then
                     OV2 &= "Last Played: " & DT.ToLongDateString & vbNewLine
                 End If
             Catch
                 ' just dont add that part if something goes wrong
             End Try
 
-            OV2 &= "Times Played: " & SaveData.DBStr(UN, "TimesPlayed", "") & vbNewLine
+            OV2 &= "Times Played: " & SaveData.GetString(UN, "TimesPlayed", "") & vbNewLine
 
             ' The whole "Played For" line is skipped for 61 seconds or less.
-            If SaveData.DBLng(UN, "SecondsPlayed", 0) > 61 Then
-                Dim TP As Long = SaveData.DBLng(UN, "SecondsPlayed", 0)
+            If SaveData.GetLong(UN, "SecondsPlayed", 0) > 61 Then
+                Dim TP As Long = SaveData.GetLong(UN, "SecondsPlayed", 0)
                 Dim Fix As New DateTime(2000, 1, 1)
                 ' Play time is added as seconds to 1 Jan 2000, and the calendar fields are then
                 ' read back as a duration. Month and day start at 1, so one is subtracted from
@@ -142,21 +142,21 @@ Partial Public Class MainForm
         If OV2 = "" Then OV2 = "This game has not been played." & vbNewLine & vbNewLine & vbNewLine
 
         ' The most played list is shown only in vertical or list layouts, outside desktop mode.
-        If File_Exists(SaveData.FPlayDB) = True And DesktopMode = False And (DisplayConfig.ScreenRotate > 0 Or DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) Then
+        If File_Exists(SaveData.FilePath) = True And DesktopMode = False And (DisplayConfig.ScreenRotate > 0 Or DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) Then
             ' don't add most played list if the play database is not found or running in desktop mode.
-            If Not SaveData.FPlayDB_DATA Is Nothing Then
-                If SaveData.FPlayDB_DATA.Count > 4 Then ' only show most played games if there are at least 5 games in the database
+            If Not SaveData.Sections Is Nothing Then
+                If SaveData.Sections.Count > 4 Then ' only show most played games if there are at least 5 games in the database
                     ' most played games
                     Dim MPC As Integer = -1
                     Dim MPL(50000) As String
 
-                    For Each DBLine As String In SaveData.FPlayDB_DATA
+                    For Each DBLine As String In SaveData.Sections
                         Dim LineENT As String = DBLine
                         Dim LineIteM As String = Replace(Replace(LineENT, "[", ""), "]", "")
-                        Dim LP As String = SaveData.DBStr(LineIteM, "Description", "")
+                        Dim LP As String = SaveData.GetString(LineIteM, "Description", "")
 
                         If Not LP = "" Then
-                            Dim TP As Long = SaveData.DBLng(LineIteM, "TimesPlayed", 0)
+                            Dim TP As Long = SaveData.GetLong(LineIteM, "TimesPlayed", 0)
 
                             If TP > 0 Then ' don't include games that have not been played yet
                                 MPC += 1
@@ -230,7 +230,7 @@ Partial Public Class MainForm
         ' The previous popup texture is released before it is replaced, so it is not left
         ' orphaned.
         ReleaseImage(IMG_Popup)
-        Renderer.SoundUnload()
+        BackBuffer.ResetDefaults()
 
         ' convert bitmap to texture
         IMG_Popup = Image_Convert(img)

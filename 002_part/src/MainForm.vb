@@ -56,7 +56,7 @@ Partial Public Class MainForm
         ' references without releasing them.
         Dim lllGameListMaxID As Integer = StringHelper2.BackwardsCompatibleArrayBound(gameList)
         For i As Integer = 0 To lllGameListMaxID
-            DisposeImage(gameList(i).oBodyImage)
+            DisposeImage(gameList(i).WheelBitmap)
         Next
         ReDim gameList(-1)
 
@@ -733,7 +733,7 @@ Partial Public Class MainForm
                                         ' System_N. A value of 1 makes the custom list load under
                                         ' the VisualPinball name, and 2 under the name set on the
                                         ' next lines. Any other value keeps "System_" & N.
-                                        Select Case ConfigStore.GetInt(gameList(iSelectedGame).sPBXSystem, "SystemType", 0)
+                                        Select Case ConfigStore.GetInt(gameList(iSelectedGame).SystemSection, "SystemType", 0)
                                             Case 1
                                                 bVPOverride = True
                                             Case 2
@@ -806,24 +806,24 @@ Partial Public Class MainForm
                     tmpnum = 0
                     ' A year that is not numeric, or fails to parse, counts as 0. It passes the
                     ' range only when the range includes 0 or both bounds are 0.
-                    If StringHelper2.IsNumber(tmpGameList(i).sYear) Then
+                    If StringHelper2.IsNumber(tmpGameList(i).Year) Then
                         Try
-                            tmpnum = Integer.Parse(tmpGameList(i).sYear)
+                            tmpnum = Integer.Parse(tmpGameList(i).Year)
                         Catch
                         End Try
                     End If
                     ' The filter file's System matches the cleaned sSystemName, or "all systems"
                     ' passes every system.
-                    If TextCompare.Compare(sFilterSystem, StringHelper2.CleanForINI(tmpGameList(i).sSystemName), False) = 0 OrElse TextCompare.Compare(sFilterSystem, "all systems", False) = 0 Then
+                    If TextCompare.Compare(sFilterSystem, StringHelper2.CleanForINI(tmpGameList(i).SystemName), False) = 0 OrElse TextCompare.Compare(sFilterSystem, "all systems", False) = 0 Then
                         ' Both bounds being 0 turns the year check off. This And does not
                         ' short-circuit.
                         If (tmpnum >= iYearFrom And tmpnum <= iYearTo) OrElse (iYearFrom = 0 And iYearTo = 0) Then
                             ' A file, description, category or manufacturer pattern of "*" or
                             ' empty matches everything. Otherwise SearchItem decides.
-                            If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).sGameFilename), lpszFile) OrElse TextCompare.Compare(lpszFile, "*", False) = 0 OrElse TextCompare.Compare(lpszFile, "", False) = 0 Then
-                                If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).sDescription), lpszDescription) OrElse TextCompare.Compare(lpszDescription, "*", False) = 0 OrElse TextCompare.Compare(lpszDescription, "", False) = 0 Then
-                                    If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).sGenre), lpszCategory) OrElse TextCompare.Compare(lpszCategory, "*", False) = 0 OrElse TextCompare.Compare(lpszCategory, "", False) = 0 Then
-                                        If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).sManu), lpszManufacturer) OrElse TextCompare.Compare(lpszManufacturer, "*", False) = 0 OrElse TextCompare.Compare(lpszManufacturer, "", False) = 0 Then
+                            If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).TableName), lpszFile) OrElse TextCompare.Compare(lpszFile, "*", False) = 0 OrElse TextCompare.Compare(lpszFile, "", False) = 0 Then
+                                If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).Description), lpszDescription) OrElse TextCompare.Compare(lpszDescription, "*", False) = 0 OrElse TextCompare.Compare(lpszDescription, "", False) = 0 Then
+                                    If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).classification), lpszCategory) OrElse TextCompare.Compare(lpszCategory, "*", False) = 0 OrElse TextCompare.Compare(lpszCategory, "", False) = 0 Then
+                                        If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).Manufacturer), lpszManufacturer) OrElse TextCompare.Compare(lpszManufacturer, "*", False) = 0 OrElse TextCompare.Compare(lpszManufacturer, "", False) = 0 Then
                                             iFoo += 1
                                             gameList(iFoo) = tmpGameList(i)
                                         End If
@@ -851,7 +851,7 @@ Partial Public Class MainForm
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                     ' The year filter matches by prefix, so "198" keeps 1980 to 1989 and "19"
                     ' keeps the whole century.
-                    If StringHelper2.StringBeginsWith(tmpGameList(i).sYear, sYearFilter) Then
+                    If StringHelper2.StringBeginsWith(tmpGameList(i).Year, sYearFilter) Then
                         iFoo += 1
                         gameList(iFoo) = tmpGameList(i)
                     End If
@@ -873,47 +873,47 @@ Partial Public Class MainForm
                 For n As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(alSystem)
                     If TextCompare.Compare(alSystem(n).sPBXDef, "", False) <> 0 Then
                         iFoo += 1
-                        gameList(iFoo).sDescription = alSystem(n).sPBXDef
+                        gameList(iFoo).Description = alSystem(n).sPBXDef
                         ' sPBXSystem receives sLongName, which holds the config section name:
                         ' "VisualPinball", or "System_" & N for numbered systems. sSystemName and
                         ' sDescription receive sPBXDef, the folder and media name.
-                        gameList(iFoo).sPBXSystem = alSystem(n).sLongName
-                        gameList(iFoo).sSystemName = alSystem(n).sPBXDef
-                        gameList(iFoo).bIsSystem = True
-                        gameList(iFoo).oBodyImage = Nothing
-                        gameList(iFoo).sShortName = gameList(iFoo).sDescription
+                        gameList(iFoo).SystemSection = alSystem(n).sLongName
+                        gameList(iFoo).SystemName = alSystem(n).sPBXDef
+                        gameList(iFoo).IsSystem = True
+                        gameList(iFoo).WheelBitmap = Nothing
+                        gameList(iFoo).ShortName = gameList(iFoo).Description
                         ' The short name is cut before a "(" or "[" that appears after position 2.
                         ' For example, "MFME [UK]" finds "[" at 6, keeps characters 1 to 5 and
                         ' trims them to "MFME".
-                        If StringHelper2.InStrPos(gameList(iFoo).sShortName, "(") > 2 Then
-                            gameList(iFoo).sShortName = StringHelper2.TrimPart(StringHelper2.MidPart(gameList(iFoo).sShortName, 1, StringHelper2.InStrPos(gameList(iFoo).sShortName, "(") - 1))
+                        If StringHelper2.InStrPos(gameList(iFoo).ShortName, "(") > 2 Then
+                            gameList(iFoo).ShortName = StringHelper2.TrimPart(StringHelper2.MidPart(gameList(iFoo).ShortName, 1, StringHelper2.InStrPos(gameList(iFoo).ShortName, "(") - 1))
                         End If
-                        If StringHelper2.InStrPos(gameList(iFoo).sShortName, "[") > 2 Then
-                            gameList(iFoo).sShortName = StringHelper2.TrimPart(StringHelper2.MidPart(gameList(iFoo).sShortName, 1, StringHelper2.InStrPos(gameList(iFoo).sShortName, "[") - 1))
+                        If StringHelper2.InStrPos(gameList(iFoo).ShortName, "[") > 2 Then
+                            gameList(iFoo).ShortName = StringHelper2.TrimPart(StringHelper2.MidPart(gameList(iFoo).ShortName, 1, StringHelper2.InStrPos(gameList(iFoo).ShortName, "[") - 1))
                         End If
 
-                        If FileExistsCached(AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).sDescription) & ".gif") Then
-                            gameList(iFoo).sSysLogoMenuImage = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).sDescription) & ".gif"
+                        If FileExistsCached(AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".gif") Then
+                            gameList(iFoo).WheelFile = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".gif"
                         Else
-                            If FileExistsCached(AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).sDescription) & ".apng") Then
-                                gameList(iFoo).sSysLogoMenuImage = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).sDescription) & ".apng"
+                            If FileExistsCached(AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".apng") Then
+                                gameList(iFoo).WheelFile = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".apng"
                             Else
-                                If FileExistsCached(AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).sDescription) & ".png") Then
-                                    gameList(iFoo).sSysLogoMenuImage = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).sDescription) & ".png"
+                                If FileExistsCached(AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".png") Then
+                                    gameList(iFoo).WheelFile = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".png"
                                 End If
                             End If
                         End If
 
                         ' The system audio is searched as .mp3, then .ogg, then .wav, and the
                         ' first file found wins.
-                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Audio\- system -.mp3") Then
-                            gameList(iFoo).sVideoAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Audio\- system -.mp3"
+                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Audio\- system -.mp3") Then
+                            gameList(iFoo).TableAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Audio\- system -.mp3"
                         Else
-                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Audio\- system -.ogg") Then
-                                gameList(iFoo).sVideoAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Audio\- system -.ogg"
+                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Audio\- system -.ogg") Then
+                                gameList(iFoo).TableAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Audio\- system -.ogg"
                             Else
-                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Audio\- system -.wav") Then
-                                    gameList(iFoo).sVideoAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Audio\- system -.wav"
+                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Audio\- system -.wav") Then
+                                    gameList(iFoo).TableAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Audio\- system -.wav"
                                 End If
                             End If
                         End If
@@ -923,40 +923,40 @@ Partial Public Class MainForm
                         ' Images". With it set, the same order is used in the Desktop folders. The
                         ' first file found wins.
                         If Not gbHorizTableImage Then
-                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.mp4") Then
-                                gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.mp4"
+                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.mp4") Then
+                                gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.mp4"
                             Else
-                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.f4v") Then
-                                    gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.f4v"
+                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.f4v") Then
+                                    gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.f4v"
                                 Else
-                                    If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.avi") Then
-                                        gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.avi"
+                                    If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.avi") Then
+                                        gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.avi"
                                     Else
-                                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.apng") Then
-                                            gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos\- system -.apng"
+                                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.apng") Then
+                                            gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.apng"
                                         Else
-                                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Images\- system -.png") Then
-                                                gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Images\- system -.png"
+                                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Images\- system -.png") Then
+                                                gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Images\- system -.png"
                                             End If
                                         End If
                                     End If
                                 End If
                             End If
                         Else
-                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.mp4") Then
-                                gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.mp4"
+                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.mp4") Then
+                                gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.mp4"
                             Else
-                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.f4v") Then
-                                    gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.f4v"
+                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.f4v") Then
+                                    gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.f4v"
                                 Else
-                                    If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.avi") Then
-                                        gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.avi"
+                                    If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.avi") Then
+                                        gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.avi"
                                     Else
-                                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.apng") Then
-                                            gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Videos Desktop\- system -.apng"
+                                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.apng") Then
+                                            gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.apng"
                                         Else
-                                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Images Desktop\- system -.png") Then
-                                                gameList(iFoo).sTableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).sDescription) & "\Table Images Desktop\- system -.png"
+                                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Images Desktop\- system -.png") Then
+                                                gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Images Desktop\- system -.png"
                                             End If
                                         End If
                                     End If
@@ -966,11 +966,11 @@ Partial Public Class MainForm
 
                     End If
 
-                    gameList(iFoo).sTableVideo = StringHelper2.CleanForINI(gameList(iFoo).sTableVideo)
-                    gameList(iFoo).sBackGlassVideo = StringHelper2.CleanForINI(gameList(iFoo).sBackGlassVideo)
-                    gameList(iFoo).sTopperVideo = StringHelper2.CleanForINI(gameList(iFoo).sTopperVideo)
-                    gameList(iFoo).sDMDVideo = StringHelper2.CleanForINI(gameList(iFoo).sDMDVideo)
-                    gameList(iFoo).sVideoAudio = StringHelper2.CleanForINI(gameList(iFoo).sVideoAudio)
+                    gameList(iFoo).TableVideo = StringHelper2.CleanForINI(gameList(iFoo).TableVideo)
+                    gameList(iFoo).BackglassVideo = StringHelper2.CleanForINI(gameList(iFoo).BackglassVideo)
+                    gameList(iFoo).TopperVideo = StringHelper2.CleanForINI(gameList(iFoo).TopperVideo)
+                    gameList(iFoo).DmdVideo = StringHelper2.CleanForINI(gameList(iFoo).DmdVideo)
+                    gameList(iFoo).TableAudio = StringHelper2.CleanForINI(gameList(iFoo).TableAudio)
                     gameList(iFoo).sINFO_Instructions = StringHelper2.CleanForINI(gameList(iFoo).sINFO_Instructions)
                 Next
 
@@ -987,7 +987,7 @@ Partial Public Class MainForm
                     ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                     For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                         ' This filter selects a single system by exact sSystemName.
-                        If TextCompare.Compare(tmpGameList(i).sSystemName, sSystemSelection, False) = 0 Then
+                        If TextCompare.Compare(tmpGameList(i).SystemName, sSystemSelection, False) = 0 Then
                             iFoo += 1
                             gameList(iFoo) = tmpGameList(i)
                         End If
@@ -1010,7 +1010,7 @@ Partial Public Class MainForm
                 Dim iFoo As Integer = -1
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
-                    If tmpGameList(i).bIsFavorite Then
+                    If tmpGameList(i).Added Then
                         iFoo += 1
                         gameList(iFoo) = tmpGameList(i)
                     End If
@@ -1035,11 +1035,11 @@ Partial Public Class MainForm
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
 
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
-                    If tmpGameList(i).iRating = iRatingFilter Then
+                    If tmpGameList(i).Rating = iRatingFilter Then
                         iFoo += 1
                         gameList(iFoo) = tmpGameList(i)
                     Else
-                        If iRatingFilter = -2 AndAlso tmpGameList(i).iRating = 0 Then
+                        If iRatingFilter = -2 AndAlso tmpGameList(i).Rating = 0 Then
                             iFoo += 1
                             gameList(iFoo) = tmpGameList(i)
                         End If
@@ -1069,9 +1069,9 @@ Partial Public Class MainForm
                 Dim iFoo As Integer = -1
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
-                    If tmpGameList(i).iPlayTime > 0 Then
+                    If tmpGameList(i).TimesPlayed > 0 Then
                         iFoo += 1
-                        tmpArrayList(iFoo) = StringHelper2.RightPart("000000000000000000" & tmpGameList(i).iPlayTime.ToString, 10) & "   " & i.ToString
+                        tmpArrayList(iFoo) = StringHelper2.RightPart("000000000000000000" & tmpGameList(i).TimesPlayed.ToString, 10) & "   " & i.ToString
                     End If
                 Next
 
@@ -1116,8 +1116,8 @@ Partial Public Class MainForm
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                     ' A Date compared with Nothing tests for the default DateTime value. Entries
                     ' that were never played are left out of the recently played list entirely.
-                    If tmpGameList(i).last_played_dt <> Nothing Then
-                        Dim dtPlayed As Date = tmpGameList(i).last_played_dt
+                    If tmpGameList(i).LastPlayed <> Nothing Then
+                        Dim dtPlayed As Date = tmpGameList(i).LastPlayed
                         ' The key is the year followed by two-digit month, day, hour, minute and
                         ' second. Being fixed-width with the year first, it sorts as text in time
                         ' order. A four-digit year is needed for that to hold.
@@ -1161,11 +1161,11 @@ Partial Public Class MainForm
                     ' Recently added only considers entries with an empty sCategory and a set
                     ' dtDateAdded. This And does not short-circuit, so both sides are always
                     ' evaluated.
-                    If tmpGameList(i).dtDateAdded <> Nothing And TextCompare.Compare(tmpGameList(i).sCategory, "", False) = 0 Then
+                    If tmpGameList(i).DateModified <> Nothing And TextCompare.Compare(tmpGameList(i).Group, "", False) = 0 Then
                         ' The month difference is compared with 1.1, so a whole-number difference
                         ' of 0 or 1 months in either direction passes.
-                        If Math.Abs(StringHelper2.DateDiffValue(DateInterval.Month, tmpGameList(i).dtDateAdded, StringHelper2.CurrentTime(), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)) < 1.1 Then
-                            Dim szGetTimeAdded As Date = tmpGameList(i).dtDateAdded
+                        If Math.Abs(StringHelper2.DateDiffValue(DateInterval.Month, tmpGameList(i).DateModified, StringHelper2.CurrentTime(), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)) < 1.1 Then
+                            Dim szGetTimeAdded As Date = tmpGameList(i).DateModified
                             Dim sAddedKey As String = szGetTimeAdded.Year.ToString & StringHelper2.RightPart("0" & szGetTimeAdded.Month.ToString, 2) & StringHelper2.RightPart("0" & szGetTimeAdded.Day.ToString, 2) & StringHelper2.RightPart("0" & szGetTimeAdded.Hour.ToString, 2) & StringHelper2.RightPart("0" & szGetTimeAdded.Minute.ToString, 2) & StringHelper2.RightPart("0" & szGetTimeAdded.Second.ToString, 2)
                             iFoo += 1
                             tmpArrayList(iFoo) = sAddedKey & "   " & i.ToString
@@ -1206,7 +1206,7 @@ Partial Public Class MainForm
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                     ' Manufacturer matches by prefix after CleanForINI on both sides, so "Will"
                     ' keeps every manufacturer that begins with it.
-                    If StringHelper2.StringBeginsWith(StringHelper2.CleanForINI(tmpGameList(i).sManu), sLookup) Then
+                    If StringHelper2.StringBeginsWith(StringHelper2.CleanForINI(tmpGameList(i).Manufacturer), sLookup) Then
                         iFoo += 1
                         gameList(iFoo) = tmpGameList(i)
                     End If
@@ -1235,10 +1235,10 @@ Partial Public Class MainForm
                 ' Builds the list of the matching top category's subcategories, each wrapped as
                 ' "||name||". Wrapping stops a theme from matching inside a longer name. For
                 ' example, subcategories "Space" and "Sci-Fi" give "||Space||||Sci-Fi||".
-                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(alCategories)
-                    If TextCompare.Compare(StringHelper2.CleanForINI(alCategories(i).sTopCategoryName), sCategoryFilter, False) = 0 Then
-                        For q As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(alCategories(i).sSubCategoryName)
-                            lpszCategoryThemeOverrideList &= "||" & StringHelper2.CleanForINI(alCategories(i).sSubCategoryName(q).sSubCategory) & "||"
+                For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(Categories)
+                    If TextCompare.Compare(StringHelper2.CleanForINI(Categories(i).Name), sCategoryFilter, False) = 0 Then
+                        For q As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(Categories(i).Games)
+                            lpszCategoryThemeOverrideList &= "||" & StringHelper2.CleanForINI(Categories(i).Games(q).Name) & "||"
                         Next
                         Exit For
                     End If
@@ -1247,7 +1247,7 @@ Partial Public Class MainForm
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                     ' An entry passes when its own category equals the filter, or when its theme
                     ' is one of that category's subcategories.
-                    If TextCompare.Compare(StringHelper2.CleanForINI(tmpGameList(i).sCategory), sCategoryFilter, False) = 0 OrElse StringHelper2.InStrPos(lpszCategoryThemeOverrideList, StringHelper2.CleanForINI("||" & tmpGameList(i).sTheme) & "||") > 0 Then
+                    If TextCompare.Compare(StringHelper2.CleanForINI(tmpGameList(i).Group), sCategoryFilter, False) = 0 OrElse StringHelper2.InStrPos(lpszCategoryThemeOverrideList, StringHelper2.CleanForINI("||" & tmpGameList(i).Name) & "||") > 0 Then
                         iFoo += 1
                         gameList(iFoo) = tmpGameList(i)
                     End If
@@ -1271,25 +1271,25 @@ Partial Public Class MainForm
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 ' These manufacturer flags are computed from the list as filtered so far, with BAK
                 ' files ignored. Each loop stops at the first hit.
-                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).sManu), "bally") > 0 AndAlso Not gameList(t).bIsBAKFile Then
+                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).Manufacturer), "bally") > 0 AndAlso Not gameList(t).Excluded Then
                     bHasBally = True
                     Exit For
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).sManu), "gottlieb") > 0 AndAlso Not gameList(t).bIsBAKFile Then
+                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).Manufacturer), "gottlieb") > 0 AndAlso Not gameList(t).Excluded Then
                     bHasGottlieb = True
                     Exit For
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).sManu), "william") > 0 AndAlso Not gameList(t).bIsBAKFile Then
+                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).Manufacturer), "william") > 0 AndAlso Not gameList(t).Excluded Then
                     bHasWilliams = True
                     Exit For
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).sManu), "stern") > 0 AndAlso Not gameList(t).bIsBAKFile Then
+                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).Manufacturer), "stern") > 0 AndAlso Not gameList(t).Excluded Then
                     bHasStern = True
                     Exit For
                 End If
@@ -1301,35 +1301,35 @@ Partial Public Class MainForm
             bHas90s = False
             bHas2000s = False
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.TextLength(gameList(t).sYear) = 4 Then
+                If StringHelper2.TextLength(gameList(t).Year) = 4 Then
                     ' A decade flag is set from the third character of a four-character year:
                     ' "1978" gives "7", which marks the 70s, and so does any year such as 2075.
                     ' The 2000s flag checks instead that the first two characters are "20".
-                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).sYear, 3, 1), "7", False) = 0 Then
+                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 3, 1), "7", False) = 0 Then
                         bHas70s = True
                         Exit For
                     End If
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.TextLength(gameList(t).sYear) = 4 Then
-                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).sYear, 3, 1), "8", False) = 0 Then
+                If StringHelper2.TextLength(gameList(t).Year) = 4 Then
+                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 3, 1), "8", False) = 0 Then
                         bHas80s = True
                         Exit For
                     End If
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.TextLength(gameList(t).sYear) = 4 Then
-                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).sYear, 3, 1), "9", False) = 0 Then
+                If StringHelper2.TextLength(gameList(t).Year) = 4 Then
+                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 3, 1), "9", False) = 0 Then
                         bHas90s = True
                         Exit For
                     End If
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.TextLength(gameList(t).sYear) = 4 Then
-                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).sYear, 1, 2), "20", False) = 0 Then
+                If StringHelper2.TextLength(gameList(t).Year) = 4 Then
+                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 1, 2), "20", False) = 0 Then
                         bHas2000s = True
                         Exit For
                     End If
@@ -1436,7 +1436,7 @@ Partial Public Class MainForm
                 ' bIsSystem is then cleared on every cached entry.
                 Array.Copy(gameList, alSysGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                    alSysGameList(i).bIsSystem = False
+                    alSysGameList(i).IsSystem = False
                 Next
             End If
         End If
@@ -1453,7 +1453,7 @@ Partial Public Class MainForm
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
 
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
-                    If TextCompare.Compare(tmpGameList(i).sCategory, "", False) = 0 Then
+                    If TextCompare.Compare(tmpGameList(i).Group, "", False) = 0 Then
                         iFoo += 1
                         gameList(iFoo) = tmpGameList(i)
                     End If
@@ -1478,7 +1478,7 @@ Partial Public Class MainForm
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
 
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
-                    If TextCompare.Compare(tmpGameList(i).sTableVideo, "", False) <> 0 Then
+                    If TextCompare.Compare(tmpGameList(i).TableVideo, "", False) <> 0 Then
                         iFoo += 1
                         gameList(iFoo) = tmpGameList(i)
                     End If
@@ -1530,7 +1530,7 @@ Partial Public Class MainForm
             ' afresh later.
             For rrt As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 'create new empty
-                gameList(rrt).oBodyImage = Nothing
+                gameList(rrt).WheelBitmap = Nothing
             Next
         End If
 

@@ -123,11 +123,11 @@ Public Class VideoPlaybackController
         If Not Globals.PlaybackModeLogged Then
             Globals.PlaybackModeLogged = True
             If Globals.UseMediaFoundation Then
-                Globals.Frontend.Log("Using Media Foundation video playback")
+                Globals.Frontend.LogMessage("Using Media Foundation video playback")
             ElseIf Not Globals.UseSampleGrabber Then
-                Globals.Frontend.Log("Using VMR 9 video playback")
+                Globals.Frontend.LogMessage("Using VMR 9 video playback")
             Else
-                Globals.Frontend.Log("Using sample grabber playback")
+                Globals.Frontend.LogMessage("Using sample grabber playback")
             End If
         End If
         ' These values are kept for the Media Foundation open below, which reads them after
@@ -245,6 +245,8 @@ Public Class VideoPlaybackController
                 Catch
                     Return False
                 End Try
+                _sampleWidth = _samplePlayer.VideoWidth()
+                _sampleHeight = _samplePlayer.VideoHeight()
                 If _samplePlayer.VideoWidth() > 0 And _samplePlayer.VideoHeight() > 0 Then Return True
                 Return False
             End If
@@ -260,17 +262,17 @@ Public Class VideoPlaybackController
                 If Not _graphBuilt Then
                     Try
                         If Not Globals.UseSampleGrabber Then
-                            If Globals.Frontend.CanPlayFile(file) Then
+                            If Globals.Frontend.ed(file) Then
                                 If context.SharedDevice Is Nothing Then
                                     Globals.UseSampleGrabber = True
-                                    Globals.Frontend.Log("Detected no VMR 9. Switching to sample grabber")
+                                    Globals.Frontend.LogMessage("Detected no VMR 9. Switching to sample grabber")
                                 Else
                                     Globals.UseMediaFoundation = True
                                     If Globals.ForceSampleGrabber Then
                                         Globals.UseSampleGrabber = True
                                         Globals.UseMediaFoundation = False
                                     End If
-                                    Globals.Frontend.Log("Detected no VMR 9. Switching to Media Foundation")
+                                    Globals.Frontend.LogMessage("Detected no VMR 9. Switching to Media Foundation")
                                 End If
                                 ' The retry runs with the switched mode flags. It is reached only
                                 ' outside sample-grabber mode and only when the frontend reports
@@ -315,17 +317,17 @@ Public Class VideoPlaybackController
             If Not _graphBuilt Then
                 Try
                     If Not Globals.UseSampleGrabber Then
-                        If Globals.Frontend.CanPlayFile(file) Then
+                        If Globals.Frontend.ed(file) Then
                             If context.SharedDevice IsNot Nothing Then
                                 Globals.UseMediaFoundation = True
                                 If Globals.ForceSampleGrabber Then
                                     Globals.UseSampleGrabber = True
                                     Globals.UseMediaFoundation = False
                                 End If
-                                Globals.Frontend.Log("Detected no VMR 9. Switching to Media Foundation")
+                                Globals.Frontend.LogMessage("Detected no VMR 9. Switching to Media Foundation")
                             Else
                                 Globals.UseSampleGrabber = True
-                                Globals.Frontend.Log("Detected no VMR 9. Switching to sample grabber")
+                                Globals.Frontend.LogMessage("Detected no VMR 9. Switching to sample grabber")
                             End If
                             Return Open(owner, context, displayIndex, file, flag, withAudio)
                         End If
@@ -375,8 +377,8 @@ Public Class VideoPlaybackController
                 buffer = Nothing
                 Try
                     buffer = frame.LockBuffer()
-                    If Not frame.Surface.IsFilled Then
-                        frame.Surface.IsFilled = True
+                    If Not frame.u.e Then
+                        frame.u.e = True
                     End If
                     ' A failed grab is swallowed so the buffer below is still unlocked.
                     Try
@@ -1382,7 +1384,7 @@ Public Class VideoPlaybackController
                                 ' Frontend.ProcessEvents runs every fourth hop, so a long stepped
                                 ' seek does not hold it off for the whole loop.
                                 If pumpCounter = 4 Then
-                                    Globals.Frontend.ProcessEvents()
+                                    Globals.Frontend.hk()
                                     pumpCounter = 0
                                 End If
                             Loop

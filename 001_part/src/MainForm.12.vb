@@ -1,0 +1,397 @@
+Partial Public Class MainForm
+
+#Region "Start"
+    ' The start: written with the next issue.
+    Private Sub ac()
+        InitializeComponent()
+        AppConstants.MainForm = Me
+    End Sub
+#End Region
+
+#Region "DMD window"
+    ''' <summary>The option every DMD player is opened with (read by PinballDmdForm when it loads).</summary>
+    Friend amq As Boolean
+    ''' <summary>The DMD scrolls the selected game's manufacturer logo only while both aik and aoq are set.</summary>
+    Friend aik As Boolean
+    Friend aoq As Boolean
+    ''' <summary>Tick count at the end of the last logo scroll.</summary>
+    Friend aij As Integer
+
+    ''' <summary>The logo key of the selected game: its manufacturer.</summary>
+    Friend ReadOnly Property ale As String
+        Get
+            If mm < 0 OrElse mm > UBound(GameList) Then Return ""
+            Return GameList(mm).Manufacturer
+        End Get
+    End Property
+
+    ''' <summary>The logo picture for a key, from Media\Company Logos; Nothing when there is none.</summary>
+    Friend Function gu(ByVal key As String) As Bitmap
+        For Each extension As String In New String() {".png", ".gif", ".jpg"}
+            Dim file As String = AppPaths.BaseDirectory & "\Media\Company Logos\" & key & extension
+            If key <> "" AndAlso FileExists(file) Then Return LoadBitmapFile(file)
+        Next
+        Return Nothing
+    End Function
+#End Region
+
+#Region "Main screen drawing"
+    ''' <summary>The render context every layer of the main screen is made on and drawn through.</summary>
+    Friend Device As RenderContext
+    ''' <summary>True once the render device is ready; nothing is drawn before.</summary>
+    Friend akc As Boolean
+    Private WindowReady As Boolean
+    Private PaintEnabled As Boolean
+    ''' <summary>Selected position in GameList.</summary>
+    Friend mm As Integer
+    ''' <summary>The table video; also the player that feeds the jw slots.</summary>
+    Private Player As MediaPlayer
+    Private LoaderWorker As MediaPlayer
+    Private MediaWorker As MediaPlayer
+    Private DmdWorker As MediaPlayer
+    Private LoadThread As Threading.Thread
+    ''' <summary>Loader thread; while it runs, fades wait and centred drawing is skipped.</summary>
+    Private lu As Threading.Thread
+    Private akk As Boolean
+    ''' <summary>The three video frame slots and their frame sizes (also used for stills).</summary>
+    Private jw As AnimatedLayer() = New AnimatedLayer(2) {}
+    Private FrameSizes As Size() = New Size(2) {}
+    ''' <summary>Next video slot to fill (OpenMedia); ka is the slot drawn, in the same terms.</summary>
+    Private FrameSlot As Integer
+    Private ka As Integer
+    ''' <summary>The ring of three stills; StillIndex is the last loaded, [of] the one drawn.</summary>
+    Private kn As AnimatedLayer() = New AnimatedLayer(2) {}
+    Private StillIndex As Integer
+    Private [of] As Integer
+    ''' <summary>What OpenMedia left for the next frame: 1 a video, 2 cleared, 3 a still, 0 nothing.</summary>
+    Private PreviewState As Integer
+    Private CurrentMediaPath As String = ""
+    Private VideoFailed As Boolean
+    Private FadeStep As Integer
+    Private FadeDone As Boolean
+    Private jz As Boolean
+    Private kb As Boolean
+    Private oe As Integer
+    ''' <summary>The fade alpha of the main picture and the alpha it fades to.</summary>
+    Private mh As Integer
+    Private apa As Integer = 255
+    Private NoLoop As Boolean
+    Private AttractMode As Boolean
+    Private AttractLoop As Boolean
+    Private MediaIndex As Integer
+    Private MainImage As AnimatedLayer
+
+    ''' <summary>The bottom fade band (kl), its alpha (nm), and the layout values it is placed by.</summary>
+    Private kl As AnimatedLayer
+    Private jv As AnimatedLayer
+    Private lq As Integer
+    Private nm As Integer
+    Private ahr As Boolean
+    ''' <summary>The splash layers, their alphas, and the entry they belong to.</summary>
+    Private ks As AnimatedLayer
+    Private jt As AnimatedLayer
+    Private kt As Integer
+    Private ku As Integer
+    Private mr As Integer
+    ''' <summary>The popup menu: background, selected and normal row, selected item, fade, text.</summary>
+    Private ko As AnimatedLayer
+    Private kr As AnimatedLayer
+    Private kp As AnimatedLayer
+    Private mk As Integer
+    Private ml As Double
+    ''' <summary>Frames per second of the drawing loop.</summary>
+    Private ahl As Integer = 60
+    Private jj As D3DTextRenderer
+    Private TextEffectsEnabled As Boolean = True
+    Private PrivateFonts As System.Drawing.Text.PrivateFontCollection
+
+    Private MusicImage As AnimatedLayer
+    Private LauncherImage As AnimatedLayer
+    Private PowerImage As AnimatedLayer
+    Private SplashImage As AnimatedLayer
+    Private GameEndedState As Integer
+    Private GameEndedImage As AnimatedLayer
+    Private JoyLabel As AnimatedLayer
+    Private JoyLabel2 As AnimatedLayer
+    Private JoyLabelBack As AnimatedLayer
+    Private JoyLabelBack2 As AnimatedLayer
+    Private JoyLabelBack3 As AnimatedLayer
+    Private JoyLabelBackRed As AnimatedLayer
+    Private JoyLabelBackYellow As AnimatedLayer
+    Private NotesImage As AnimatedLayer
+    Private DmdPicture As AnimatedLayer
+    Private TableImage As AnimatedLayer
+    Private InstructionsImage As AnimatedLayer
+    Private TurnImage As AnimatedLayer
+    Private EffectImages As AnimatedLayer()
+
+    ''' <summary>System art around the playfield (RefreshOverlays).</summary>
+    Private UnderlayImage As AnimatedLayer
+    Private OverlayImage As AnimatedLayer
+    Private CurrentDatabase As String = ""
+    Private CurrentUnderlay As String = ""
+    Private CurrentOverlay As String = ""
+    Private DefaultUnderlay As String = ""
+    Private DefaultOverlay As String = ""
+    Private DefaultUnderlayHoriz As String = ""
+    Private DefaultOverlayHoriz As String = ""
+    Private UnderlayChecked As Boolean
+    Private UnderlayExists As Boolean
+    Private OverlayChecked As Boolean
+    Private OverlayExists As Boolean
+    Private UnderlayFrame As Integer
+    Private OverlayFrame As Integer
+
+    Private Function CreateTexture(ByVal image As Bitmap) As AnimatedLayer
+        Return New AnimatedLayer(image, Device)
+    End Function
+
+    ''' <summary>Brightness of the main screen, 0 to 255: the global alpha of the render context.</summary>
+    Private Function GetBrightness() As Integer
+        Return Device.GlobalAlpha
+    End Function
+
+    Private Sub SetBrightness(ByVal value As Integer)
+        Device.GlobalAlpha = value
+    End Sub
+
+    ''' <summary>Takes [Display] Rotate from the settings into AppArgs.Rotation and the render context.</summary>
+    Private Sub ApplyRotation()
+        Dim rotation As Integer = ConfigReader.ReadInt("Display", "Rotate", 0)
+        If rotation <> 90 AndAlso rotation <> 270 Then rotation = 0
+        AppArgs.Rotation = rotation
+        ScreenInfo.Rotation = rotation
+        If Device IsNot Nothing Then Device.Rotation = rotation
+    End Sub
+
+    ''' <summary>Puts the cabinet window back over the whole screen it is on.</summary>
+    Private Sub RestoreWindow()
+        FormBorderStyle = FormBorderStyle.None
+        Bounds = Screen.FromControl(Me).Bounds
+        BringToFront()
+    End Sub
+
+    Private Sub RedrawScreen()
+        Invalidate()
+    End Sub
+
+    Private Sub StopVideo()
+        If Player IsNot Nothing Then Player.Stop()
+    End Sub
+#End Region
+
+#Region "Input"
+    Private LastInputTick As Integer
+    Private ProgressPosition As Integer
+    Private ExitKeyCode As Integer
+    Private InputDelay As Integer
+
+    ''' <summary>Marks user activity; with leaveAttract, attract mode ends too.</summary>
+    Private Sub ResetIdleTimer(ByVal leaveAttract As Boolean)
+        LastInputTick = Environment.TickCount
+        If leaveAttract Then AttractMode = False
+    End Sub
+
+    Private Function JoyLeft() As Boolean
+        Return Joystick.IsButtonPressed(Joystick.ButtonMap.Left) OrElse Joystick.IsPovLeft(Joystick.GetJoystickState(0).PointOfViewControllers(0))
+    End Function
+
+    Private Function JoyRight() As Boolean
+        Return Joystick.IsButtonPressed(Joystick.ButtonMap.Right) OrElse Joystick.IsPovRight(Joystick.GetJoystickState(0).PointOfViewControllers(0))
+    End Function
+
+    Private Function JoyUp() As Boolean
+        Return Joystick.IsPovUp(Joystick.GetJoystickState(0).PointOfViewControllers(0))
+    End Function
+
+    Private Function JoyDown() As Boolean
+        Return Joystick.IsPovDown(Joystick.GetJoystickState(0).PointOfViewControllers(0))
+    End Function
+#End Region
+
+#Region "Audio"
+    Private AudioAvailable As Boolean
+    Private AudioInitialized As Boolean
+    Private StreamVolume As Integer
+    Private SampleVolume As Integer
+    Private CurrentStreamVolume As Integer
+    Private LastSoundTick As Integer
+    Private LastSoundCode As Integer
+    Private SelectChannel As Integer
+    Private SelectSample As Integer
+    Private LeftFlipperChannel As Integer
+    Private LeftFlipperSample As Integer
+    Private RightFlipperChannel As Integer
+    Private RightFlipperSample As Integer
+    Private LaunchChannel As Integer
+    Private LaunchSample As Integer
+    Private LoginChannel As Integer
+    Private LoginSample As Integer
+    Private MusicChannel As Integer
+    Private IntroChannel As Integer
+    Private AttractChannel As Integer
+    Private IntroPlaying As Boolean
+    Private ChannelLocked As Boolean
+    Private IsBusy As Boolean
+    ''' <summary>Music volume now and the volume the fade moves it to.</summary>
+    Private CurrentVolume As Integer
+    Private TargetVolume As Integer
+    Private FadingOut As Boolean
+    ''' <summary>Music entries, "file||tag"; a "startup" tag plays once.</summary>
+    Private Playlist As ArrayList = New ArrayList()
+    Private PlaylistIndex As Integer
+    Private CurrentStream As Integer
+    Private PreviousStream As Integer
+    Private StartupState As Integer
+
+    ''' <summary>
+    ''' Loads the sound whose file is basePath with the first audio extension found, and takes a
+    ''' channel for it; both handles stay 0 when there is none.
+    ''' </summary>
+    Private Function LoadSound(ByVal basePath As String, ByRef channel As Integer, ByRef sample As Integer) As Boolean
+        channel = 0
+        sample = 0
+        For Each extension As String In New String() {".wav", ".mp3", ".ogg"}
+            If IO.File.Exists(basePath & extension) Then
+                sample = OutputDevice.LoadSample(basePath & extension)
+                If sample <> 0 Then channel = OutputDevice.SampleGetChannel(sample)
+                Exit For
+            End If
+        Next
+        Return channel <> 0
+    End Function
+
+    Private Sub FreeSound(ByRef sample As Integer, ByRef channel As Integer)
+        If sample <> 0 Then OutputDevice.FreeSample(sample)
+        sample = 0
+        channel = 0
+    End Sub
+
+    Private Sub PlayChannel(ByVal channel As Integer)
+        OutputDevice.ChannelPlay(channel, False)
+    End Sub
+
+    Private Sub PauseChannel(ByVal channel As Integer)
+        OutputDevice.ChannelPause(channel)
+    End Sub
+
+    Private Sub ResumeChannel(ByVal channel As Integer)
+        OutputDevice.ChannelPlay(channel, False)
+    End Sub
+
+    Private Sub PlayStream(ByVal stream As Integer, ByVal restart As Integer)
+        OutputDevice.ChannelPlay(stream, restart <> 0)
+    End Sub
+
+    Private Function GetChannelState(ByVal channel As Integer) As OutputDevice.DeviceKind
+        Return OutputDevice.ChannelState(channel)
+    End Function
+
+    Private Function GetStreamState(ByVal stream As Integer) As OutputDevice.DeviceKind
+        Return OutputDevice.ChannelState(stream)
+    End Function
+
+    Private Sub WaitForChannel(ByVal milliseconds As Integer)
+        Threading.Thread.Sleep(milliseconds)
+    End Sub
+
+    Private Sub WaitBriefly(ByVal milliseconds As Integer)
+        Threading.Thread.Sleep(milliseconds)
+    End Sub
+#End Region
+
+#Region "Commands, files and launching"
+    Private CommandQueue As List(Of PendingCommand) = New List(Of PendingCommand)()
+    ''' <summary>4 while the program shuts down; no command is queued then.</summary>
+    Private RunState As Integer
+    Private ConfigChanged As Boolean
+
+    Private LogWriter As IO.StreamWriter
+    Private LogLock As Object = New Object()
+
+    ''' <summary>The folder caches of TryFindFile and TryLoadDirectoryIndex.</summary>
+    Private DirectoryKeys As String() = New String(-1) {}
+    Private DirectoryKeyOrder As String() = New String(-1) {}
+    Private DirectoryOrder As Integer() = New Integer(-1) {}
+    Private DirectoryEntries As String() = New String(-1) {}
+    Private DirectoryKeyList As ArrayList = New ArrayList()
+    Private DirectoryFileLists As ArrayList = New ArrayList()
+    Private DirectorySearchLists As ArrayList = New ArrayList()
+    Private LastDirectoryIndex As Integer = -1
+    Private LastDirectory As String = ""
+    Private IndexedDirectories As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)()
+    Private IndexedFiles As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)()
+    Private IndexedEntries As String() = New String(-1) {}
+    Private LastCheckedDirectory As String
+    Private LastDirectoryAccessible As Boolean
+    Private TriedDrives As String = ""
+
+    Private Function ListFiles(ByVal folder As String) As String()
+        Return IO.Directory.GetFiles(folder)
+    End Function
+
+    ''' <summary>A title reduced to its lower-case letters and digits, for the file search.</summary>
+    Private Function CleanTitle(ByVal title As String) As String
+        Dim result As New System.Text.StringBuilder()
+        For Each c As Char In LCase(title)
+            If Char.IsLetterOrDigit(c) Then result.Append(c)
+        Next
+        Return result.ToString()
+    End Function
+
+    Private HiddenAppKey As String = ""
+    Private SessionStarted As Boolean
+    Private SessionPaused As Boolean
+    Private ResumeVideoAfterGame As Boolean
+    Private StoppingVideo As Boolean
+    Private GameRunning As Boolean
+    Private SavedPriorityClass As ProcessPriorityClass
+    Private SavedPriorityBoost As Boolean
+    ''' <summary>After a launch, write the DMD window's placement for CurrentRom.</summary>
+    Private UpdateDmdSettings As Boolean
+    Private RotateDmd As Boolean
+    Private CurrentRom As String = ""
+
+    ''' <summary>
+    ''' Runs the program of the selected game's system ([System] WorkingPath, Executable,
+    ''' Parameters; for an "App_" entry its own section) and waits until it exits.
+    ''' </summary>
+    Private Sub LaunchSelected()
+        Dim entry As GameEntry = GameList(CurrentGameIndex)
+        Dim section As String = entry.SystemSection
+        Dim workingPath As String
+        Dim executable As String
+        Dim parameters As String
+        If StringHelper.LowerText(entry.TableName).StartsWith("app_") Then
+            workingPath = AppConfig.ReadSetting(entry.TableName, "WorkingPath", "")
+            executable = AppConfig.ReadSetting(entry.TableName, "Executable", "")
+            parameters = AppConfig.ReadSetting(entry.TableName, "Parameters", "")
+        Else
+            workingPath = ConfigReader.ReadString(section, "WorkingPath", "")
+            executable = ConfigReader.ReadString(section, "Executable", "")
+            parameters = ConfigReader.ReadString(section, "Parameters", "")
+            parameters = Replace(Replace(parameters, "[TABLEPATH]", ConfigReader.ReadString(section, "tablepath", "")), "[TABLEFILE]", entry.TableName)
+        End If
+        CurrentRom = entry.Rom
+        GameRunning = True
+        LaunchProcess(workingPath, executable, False, parameters, True)
+        GameRunning = False
+    End Sub
+
+    Public Enum Eventlog_ENUM
+        Information
+    End Enum
+
+    ''' <summary>Writes a start entry of the given kind to the application event log.</summary>
+    Private Shared Sub WriteEventLog(ByVal kind As Eventlog_ENUM)
+        EventLog.WriteEntry(Application.ProductName, "Started", EventLogEntryType.Information)
+    End Sub
+#End Region
+
+End Class
+
+Public Class Launcher
+    ' The start: written with the next issue.
+    Public Shared Sub b()
+    End Sub
+End Class

@@ -1,0 +1,8 @@
+''' <summary>
+''' One item of the popup menu that DrawMenuItems draws: a is the caption drawn centred, d the
+''' optional text drawn at the left. A Structure, so an unfilled slot reads as empty text.
+''' </summary>
+Public Structure ShortcutSlot
+    Public a As String
+    Public d As String
+End Structure
