@@ -9,7 +9,7 @@ Public Class IniFileTests
 
     <Fact>
     Public Sub ReadsWritesSavesAndReadsBack()
-        Dim file As String = TempFile("PinballX.ini", "[Display]" & vbLf & "  Width = 800 " & vbLf & "Rotate=abc" & vbLf & vbLf & "[Audio]" & vbLf & "StreamVolume=70" & vbLf)
+        Dim file As String = TempFile("Settings.ini", "[Display]" & vbLf & "  Width = 800 " & vbLf & "Rotate=abc" & vbLf & vbLf & "[Audio]" & vbLf & "StreamVolume=70" & vbLf)
         Dim ini As New IniFile(file)
 
         Assert.Equal("800", ini.ReadString(" display ", "WIDTH ", ""))

@@ -2,24 +2,15 @@ Imports SharpDX.DirectInput
 
 <Collection("MainForm")>
 Public Class JoystickInputTests
-    Private Shared Function FormWithJoyCodes() As MainForm
-        Dim form As New MainForm()
-        form.ConfigReader.WriteInt("JoyCodes", "Left", 300)
-        form.ConfigReader.WriteInt("JoyCodes", "Right", 201)
-        form.ConfigReader.WriteInt("JoyCodes", "Select", 3)
-        form.ConfigReader.WriteInt("JoyCodes", "Launch", 202)
-        form.agv = 300
-        form.agw = 100
-        AppConstants.MainForm = form
-        Return form
-    End Function
-
     <Fact>
     Public Sub AttachedControllerIsMappedAndHeldInputRepeats()
         DirectInput.DetachAll()
         Dim state As New JoystickState()
         DirectInput.Attach(state)
-        Using form As MainForm = FormWithJoyCodes()
+        WriteBaseFolder("[JoyCodes]" & vbLf & "Left=300" & vbLf & "Right=201" & vbLf & "Select=3" & vbLf & "Launch=202" & vbLf)
+        Run(Sub(form)
+            form.agv = 300
+            form.agw = 100
             Dim joystick As New JoystickInput()
             joystick.LoadButtonMappings()
             Assert.Equal(300, joystick.ButtonMap.Left)
@@ -53,14 +44,15 @@ Public Class JoystickInputTests
             Assert.True(joystick.IsPressed(joystick.ButtonMap.Select))
             Assert.False(joystick.IsPressed(joystick.ButtonMap.Right))
             Assert.True(joystick.AnyInputDetected())
-        End Using
+            End Sub)
         DirectInput.DetachAll()
     End Sub
 
     <Fact>
     Public Sub NoControllerReportsNothing()
         DirectInput.DetachAll()
-        Using form As MainForm = FormWithJoyCodes()
+        WriteBaseFolder("")
+        Run(Sub(form)
             Dim joystick As New JoystickInput()
             joystick.LoadButtonMappings()
             Assert.True(joystick.InitializeDevices())
@@ -68,6 +60,6 @@ Public Class JoystickInputTests
             Assert.False(joystick.IsButtonPressed(joystick.ButtonMap.Left))
             Assert.False(joystick.AnyInputDetected())
             Assert.False(joystick.HasAnyInput())
-        End Using
+            End Sub)
     End Sub
 End Class

@@ -1,10 +1,63 @@
 Partial Public Class MainForm
 
 #Region "Start"
-    ' The start: written with the next issue.
+    ''' <summary>The watcher that raises ConfigChanged when the settings change.</summary>
+    Private SettingsWatcher As IO.FileSystemWatcher
+
+    ''' <summary>
+    ''' The program's run: sets up the window, the render context, the game list, the selected game's
+    ''' table video and DMD window, audio, input and the handlers, then draws and pumps the window's
+    ''' messages until it is closed.
+    ''' </summary>
     Private Sub ac()
         InitializeComponent()
         AppConstants.MainForm = Me
+        EnsureDirectory(AppPaths.AppDirectory & "\LOG")
+        LogMessage("Starting")
+        AppArgs.ScreenWidth = ClientSize.Width
+        AppArgs.ScreenHeight = ClientSize.Height
+        Device = New RenderContext(Me)
+        ApplyRotation()
+
+        Dim started As Date = Now
+        AddGame(NameFilter, ManufacturerFilter, CategoryFilter)
+        LogMessage(GameCount & " games loaded in " & CInt((Now - started).TotalMilliseconds) & " ms")
+        mm = 0
+        If GameCount > 0 Then
+            OpenMedia(GameList(mm).TableVideo)
+            MainHost.Screens.Dmd.Show()
+            MainHost.Screens.Dmd.PlayMedia(If(GameList(mm).DmdVideo <> "", GameList(mm).DmdVideo, GameList(mm).ImageDMD))
+        End If
+
+        InitAudio(False)
+        Joystick.LoadButtonMappings()
+        Joystick.InitializeDevices()
+        AddHandler InputTimer.Tick, AddressOf OnInputTick
+        AddHandler AudioEngine.Tick, AddressOf AdvancePlaylist
+        AddHandler AudioEngine.Tick, AddressOf OnAnimationTick
+        AddHandler Resize, AddressOf OnFormResized
+        SettingsWatcher = New IO.FileSystemWatcher(StringHelper.ReplaceText(AppPaths.AppDirectory & "\Config", "\", AppConstants.PathSeparator), "*.ini")
+        AddHandler SettingsWatcher.Changed, AddressOf OnConfigChanged
+        SettingsWatcher.EnableRaisingEvents = True
+
+        Show()
+        WindowReady = True
+        PaintEnabled = True
+        akc = True
+        InputTimer.Enabled = True
+        Do While Visible
+            UpdateDisplayFrame(True, False, False)
+            Application.DoEvents()
+            Threading.Thread.Sleep(1000 \ ahl)
+        Loop
+        LogMessage("Closing")
+        StopBackgroundWork()
+    End Sub
+
+    ''' <summary>Each InputTimer tick reads the controllers, then the shortcut and navigation keys.</summary>
+    Private Sub OnInputTick(ByVal sender As Object, ByVal e As EventArgs)
+        Joystick.PollInput()
+        HandleShortcutKeys()
     End Sub
 #End Region
 
@@ -390,8 +443,14 @@ Partial Public Class MainForm
 
 End Class
 
-Public Class Launcher
-    ' The start: written with the next issue.
+Public NotInheritable Class Launcher
+    ''' <summary>
+    ''' Runs once the front end has closed: where an exit program is set in [ExitProgram], the
+    ''' program is started again with -launchonexit, which waits for this copy to end and runs it.
+    ''' </summary>
     Public Shared Sub b()
+        Dim settings As New ConfigStore()
+        If settings.ReadString("ExitProgram", "Executable", "") = "" Then Return
+        Process.Start(GetType(Launcher).Assembly.Location, "-launchonexit")
     End Sub
 End Class
