@@ -72,6 +72,24 @@ Public NotInheritable Class AppPaths
 #Region " Names under the program folder "
 
     ''' <summary>
+    ''' The folder part of a path, as Path.GetDirectoryName gives it on Windows. A path that begins
+    ''' with two separators (a share, or the program folder in its "\\" form) keeps that form with
+    ''' backslashes, which the folder check accepts and MONO_IOMAP=all maps back; Mono's own
+    ''' GetDirectoryName would turn it into a name no file call can open.
+    ''' </summary>
+    Public Shared Function DirectoryName(ByVal path As String) As String
+        If Len(path) > 2 AndAlso InStr("\/", Mid(path, 1, 1)) > 0 AndAlso InStr("\/", Mid(path, 2, 1)) > 0 Then
+            path = Replace(path, "/", "\")
+            Dim cut As Integer = InStrRev(path, "\")
+            Do While cut > 3 AndAlso Mid(path, cut - 1, 1) = "\"
+                cut -= 1
+            Loop
+            If cut > 2 Then Return Mid(path, 1, cut - 1)
+        End If
+        Return IO.Path.GetDirectoryName(path)
+    End Function
+
+    ''' <summary>
     ''' A description or system name as the file or folder name it has under Media: the characters
     ''' Windows does not allow in a name are removed.
     ''' </summary>

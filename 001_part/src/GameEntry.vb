@@ -49,7 +49,6 @@ Public Structure GameEntry
     ''' <summary>True for an entry added by the folder scan without a database line.</summary>
     Public NotOnDisk As Boolean
     Public MatchedTableName As String
-    Public ajuseafile As String()
     Public ShortName As String
     ''' <summary>True for the entry that stands for a whole system in the all-systems list.</summary>
     Public IsSystem As Boolean

@@ -170,7 +170,7 @@ Partial Public Class MainForm
         Dim watchers As New List(Of IO.FileSystemWatcher)
         For Each folder As String In folders
             Try
-                Dim watcher As New IO.FileSystemWatcher(folder, "*.xml")
+                Dim watcher As New IO.FileSystemWatcher(StringHelper.ReplaceText(folder, "\", AppConstants.PathSeparator), "*.xml")
                 watcher.NotifyFilter = IO.NotifyFilters.LastWrite Or IO.NotifyFilters.FileName
                 AddHandler watcher.Changed, AddressOf OnConfigChanged
                 AddHandler watcher.Created, AddressOf OnConfigChanged
@@ -211,11 +211,24 @@ Partial Public Class MainForm
                     found = bareFolder & "\" & AppPaths.CleanFileName(name) & extension
                     If FileExists(found) Then Return found
                 ElseIf TryFindFile(bareFolder, name, extension, found) Then
-                    Return found
+                    Return FileNameAsOnDisk(found)
                 End If
             Next
         Next
         Return ""
+    End Function
+
+    ''' <summary>
+    ''' A path found through the folder index (which holds names in lower case) with the file name
+    ''' spelled as it is on disk, so that it also opens where file names are case-sensitive.
+    ''' </summary>
+    Private Function FileNameAsOnDisk(ByVal path As String) As String
+        Dim folder As String = AppPaths.DirectoryName(path)
+        Dim name As String = IO.Path.GetFileName(Replace(path, "\", "/"))
+        For Each file As String In IO.Directory.GetFiles(folder)
+            If LCase(IO.Path.GetFileName(file)) = LCase(name) Then Return folder & "\" & IO.Path.GetFileName(file)
+        Next
+        Return path
     End Function
 
     ''' <summary>GetFile without the exact-name requirement.</summary>
@@ -241,6 +254,16 @@ Partial Public Class MainForm
             Return New Bitmap(image)
         End Using
     End Function
+
+    ''' <summary>
+    ''' Writes an image to a file as PNG through a stream, so that the paths GDI+ cannot open by
+    ''' name (the program folder in its "\\" form) are written where the name says.
+    ''' </summary>
+    Private Sub SaveBitmapFile(ByVal image As Bitmap, ByVal path As String, ByVal format As Imaging.ImageFormat)
+        Using stream As IO.Stream = IO.File.Create(path)
+            image.Save(stream, format)
+        End Using
+    End Sub
 
     ''' <summary>A wheel image, loaded and shrunk to fit 512 x 512 for the wheel cache.</summary>
     Private Function ResizeImageBmp(ByVal path As String) As Bitmap

@@ -16,14 +16,21 @@ Partial Public Class MainForm
         LogMessage("Starting")
         AppArgs.ScreenWidth = ClientSize.Width
         AppArgs.ScreenHeight = ClientSize.Height
+        ' The screen size the drawing scales by, unless the second constructor gave one.
+        If AppArgs.a = 0 Then AppArgs.a = ClientSize.Width
+        If AppArgs.b = 0 Then AppArgs.b = ClientSize.Height
         Device = New RenderContext(Me)
         ApplyRotation()
+        jj = New D3DTextRenderer(Font.Name, Device, Me, Font.Name, Font.Height, False, FontStyle.Regular)
 
         Dim started As Date = Now
         AddGame(NameFilter, ManufacturerFilter, CategoryFilter)
         LogMessage(GameCount & " games loaded in " & CInt((Now - started).TotalMilliseconds) & " ms")
+        RefreshOverlays(True)
         mm = 0
         If GameCount > 0 Then
+            SelectedIndex = mm
+            RefreshOverlays(False)
             OpenMedia(GameList(mm).TableVideo)
             MainHost.Screens.Dmd.Show()
             MainHost.Screens.Dmd.PlayMedia(If(GameList(mm).DmdVideo <> "", GameList(mm).DmdVideo, GameList(mm).ImageDMD))
@@ -36,22 +43,37 @@ Partial Public Class MainForm
         AddHandler AudioEngine.Tick, AddressOf AdvancePlaylist
         AddHandler AudioEngine.Tick, AddressOf OnAnimationTick
         AddHandler Resize, AddressOf OnFormResized
+        DisplayConfig.Windowed = ParseBoolean(ConfigReader.ReadString("Display", "Windowed", "False"))
+        AddHandler Resize, Sub() HandleWindowStateChanged()
+        AddHandler FormClosing, Sub() SaveWindowBounds()
         SettingsWatcher = New IO.FileSystemWatcher(StringHelper.ReplaceText(AppPaths.AppDirectory & "\Config", "\", AppConstants.PathSeparator), "*.ini")
         AddHandler SettingsWatcher.Changed, AddressOf OnConfigChanged
         SettingsWatcher.EnableRaisingEvents = True
 
+        SetTaskbar(False)
         Show()
         WindowReady = True
         PaintEnabled = True
         akc = True
         InputTimer.Enabled = True
+        If AppPaths.LaunchMode Then LaunchFromCommandLine()
         Do While Visible
+            If ConfigChanged Then ReloadGames()
             UpdateDisplayFrame(True, False, False)
+            DrawSplashImage()
+            DrawFadeOverlay()
             Application.DoEvents()
             Threading.Thread.Sleep(1000 \ ahl)
         Loop
+        ' The closed window's timers stop with the run, so they no longer act on keys and sounds.
+        InputTimer.Enabled = False
+        AudioEngine.Enabled = False
         LogMessage("Closing")
+        SetTaskbar(True)
         StopBackgroundWork()
+        StopWatchers()
+        ' What the run wrote to the settings ([Display] Rotate, ...) goes to the settings file.
+        ConfigReader.SaveToFile()
     End Sub
 
     ''' <summary>Each InputTimer tick reads the controllers, then the shortcut and navigation keys.</summary>
@@ -236,7 +258,12 @@ Partial Public Class MainForm
 #Region "Input"
     Private LastInputTick As Integer
     Private ProgressPosition As Integer
-    Private ExitKeyCode As Integer
+    ''' <summary>The sound a direction plays (SendKeyCode): the channel of the select sound.</summary>
+    Private ReadOnly Property ExitKeyCode As Integer
+        Get
+            Return SelectChannel
+        End Get
+    End Property
     Private InputDelay As Integer
 
     ''' <summary>Marks user activity; with leaveAttract, attract mode ends too.</summary>
@@ -292,7 +319,8 @@ Partial Public Class MainForm
     Private FadingOut As Boolean
     ''' <summary>Music entries, "file||tag"; a "startup" tag plays once.</summary>
     Private Playlist As ArrayList = New ArrayList()
-    Private PlaylistIndex As Integer
+    ''' <summary>The entry playing; AdvancePlaylist steps it before it plays, so the first entry plays first.</summary>
+    Private PlaylistIndex As Integer = -1
     Private CurrentStream As Integer
     Private PreviousStream As Integer
     Private StartupState As Integer
@@ -379,8 +407,16 @@ Partial Public Class MainForm
     Private LastDirectoryAccessible As Boolean
     Private TriedDrives As String = ""
 
+    ''' <summary>
+    ''' The files directly in folder, each as the folder as given, a backslash and the file name:
+    ''' the form the folder index looks files up by, whatever spelling the platform returns.
+    ''' </summary>
     Private Function ListFiles(ByVal folder As String) As String()
-        Return IO.Directory.GetFiles(folder)
+        Dim files As String() = IO.Directory.GetFiles(folder)
+        For index As Integer = 0 To UBound(files)
+            files(index) = folder.TrimEnd("\"c, "/"c) & "\" & IO.Path.GetFileName(files(index))
+        Next
+        Return files
     End Function
 
     ''' <summary>A title reduced to its lower-case letters and digits, for the file search.</summary>
@@ -406,29 +442,91 @@ Partial Public Class MainForm
     Private CurrentRom As String = ""
 
     ''' <summary>
-    ''' Runs the program of the selected game's system ([System] WorkingPath, Executable,
-    ''' Parameters; for an "App_" entry its own section) and waits until it exits.
+    ''' Runs the program of the selected game and waits until it exits. The program is given by the
+    ''' keys [ExitProgram] has (WorkingPath, Executable, Parameters, HideWindow), read from the
+    ''' game's system section; the game's AlternateEXE replaces Executable, and the table file, in
+    ''' quotes, follows the Parameters. An "App_" entry (RunHiddenSession) runs the program of its
+    ''' own section as given. A game with a ROM has its DMD placement written afterwards.
     ''' </summary>
     Private Sub LaunchSelected()
         Dim entry As GameEntry = GameList(CurrentGameIndex)
         Dim section As String = entry.SystemSection
-        Dim workingPath As String
-        Dim executable As String
-        Dim parameters As String
-        If StringHelper.LowerText(entry.TableName).StartsWith("app_") Then
-            workingPath = AppConfig.ReadSetting(entry.TableName, "WorkingPath", "")
-            executable = AppConfig.ReadSetting(entry.TableName, "Executable", "")
-            parameters = AppConfig.ReadSetting(entry.TableName, "Parameters", "")
-        Else
-            workingPath = ConfigReader.ReadString(section, "WorkingPath", "")
-            executable = ConfigReader.ReadString(section, "Executable", "")
-            parameters = ConfigReader.ReadString(section, "Parameters", "")
-            parameters = Replace(Replace(parameters, "[TABLEPATH]", ConfigReader.ReadString(section, "tablepath", "")), "[TABLEFILE]", entry.TableName)
+        If StringHelper.LowerText(entry.TableName).StartsWith("app_") Then section = entry.TableName
+        Dim executable As String = ConfigReader.ReadString(section, "Executable", "")
+        Dim parameters As String = ConfigReader.ReadString(section, "Parameters", "")
+        If section = entry.SystemSection Then
+            If entry.AlternateEXE <> "" Then executable = entry.AlternateEXE
+            parameters = Trim(parameters & " " & Chr(34) & TableFile(entry) & Chr(34))
         End If
         CurrentRom = entry.Rom
+        UpdateDmdSettings = CurrentRom <> ""
         GameRunning = True
-        LaunchProcess(workingPath, executable, False, parameters, True)
+        LaunchProcess(ConfigReader.ReadString(section, "WorkingPath", ""), executable, ParseBoolean(ConfigReader.ReadString(section, "HideWindow", "False")), parameters, True)
         GameRunning = False
+    End Sub
+
+    ''' <summary>
+    ''' The table file of a game: the full path its database name or the folder scan gave, or else
+    ''' its name in the system's tablepath, with the first of the table extensions the folder scan
+    ''' knows (.vpt, .vpx, .fpt) under which a file exists where the bare name is none.
+    ''' </summary>
+    Private Function TableFile(ByVal entry As GameEntry) As String
+        If entry.m_manualtablename <> "" Then Return entry.m_manualtablename
+        Dim file As String = ConfigReader.ReadString(entry.SystemSection, "tablepath", "") & "\" & entry.TableName
+        For Each extension As String In New String() {".vpt", ".vpx", ".fpt"}
+            If Not IO.File.Exists(file) AndAlso IO.File.Exists(file & extension) Then Return file & extension
+        Next
+        Return file
+    End Function
+
+    ''' <summary>
+    ''' -launch: the game whose table name is AppPaths.TableName, or whose description is
+    ''' AppPaths.GameName, is selected and launched (SaveDisplaySettings); the front end then runs
+    ''' on. When no game matches, nothing is launched.
+    ''' </summary>
+    Private Sub LaunchFromCommandLine()
+        For i As Integer = 0 To GameCount - 1
+            If StrComp(GameList(i).TableName, AppPaths.TableName, CompareMethod.Text) = 0 OrElse StrComp(GameList(i).Description, AppPaths.GameName, CompareMethod.Text) = 0 Then
+                CurrentGameIndex = i
+                SaveDisplaySettings()
+                Return
+            End If
+        Next
+        LogMessage("No game to launch: " & AppPaths.TableName & " " & AppPaths.GameName)
+    End Sub
+
+    ''' <summary>After a change to a settings or database file: the settings are read again and the list is loaded anew from the files.</summary>
+    Private Sub ReloadGames()
+        ConfigChanged = False
+        ConfigReader.Load()
+        ReDim MasterGameList(-1)
+        AddGame(NameFilter, ManufacturerFilter, CategoryFilter)
+        LogMessage(GameCount & " games loaded after a change")
+    End Sub
+
+    ''' <summary>At the end of the run the settings and database watchers stop.</summary>
+    Private Sub StopWatchers()
+        SettingsWatcher.Dispose()
+        For Each watcher As IO.FileSystemWatcher In FolderWatchers
+            watcher.Dispose()
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Where HideTaskbar is set, the Windows taskbar is hidden while the front end runs and shown
+    ''' again at its end. A failing call is logged and the run goes on.
+    ''' </summary>
+    Private Sub SetTaskbar(ByVal visible As Boolean)
+        If Not HideTaskbar Then Return
+        Try
+            If visible Then
+                ShellInterop.TaskbarControl.ShowTaskbar()
+            Else
+                ShellInterop.TaskbarControl.HideTaskbar()
+            End If
+        Catch ex As Exception
+            LogMessage("Taskbar: " & ex.Message)
+        End Try
     End Sub
 
     Public Enum Eventlog_ENUM

@@ -108,9 +108,9 @@ Partial Public Class MainForm
                         If InStr(GameList(intArr_count).AltTableName, "(") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "(") - 1))
                         If InStr(GameList(intArr_count).AltTableName, "[") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "[") - 1))
 
-                        ' Every new entry starts with an empty ajuseafile array rather than
+                        ' Every new entry starts with an empty ImageFlyers array rather than
                         ' Nothing.
-                        ReDim GameList(intArr_count).ajuseafile(-1)
+                        ReDim GameList(intArr_count).ImageFlyers(-1)
 
                     End If
 
@@ -409,7 +409,7 @@ Partial Public Class MainForm
                                 GameList(intArr_count).HideDMD = True
                                 GameList(intArr_count).HideHead = True
 
-                                ReDim GameList(intArr_count).ajuseafile(-1)
+                                ReDim GameList(intArr_count).ImageFlyers(-1)
 
                                 GameList(intArr_count).AltTableName = GameList(intArr_count).tablename
                                 If InStr(GameList(intArr_count).AltTableName, "(") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "(") - 1))
@@ -514,7 +514,7 @@ Partial Public Class MainForm
                         GameList(intArr_count).HideDMD = True
                         GameList(intArr_count).HideHead = True
 
-                        ReDim GameList(intArr_count).ajuseafile(-1)
+                        ReDim GameList(intArr_count).ImageFlyers(-1)
 
                         GameList(intArr_count).AltTableName = GameList(intArr_count).tablename
                         If InStr(GameList(intArr_count).AltTableName, "(") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "(") - 1))

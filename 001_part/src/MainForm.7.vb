@@ -429,7 +429,7 @@ Partial Public Class MainForm
         ' The loop does not stop at a match, so the last database with this name wins.
         For i = 0 To StringHelper.UpperBound(Databases)
 
-            If Databases(i).sysdescription = sTable Then
+            If Databases(i).sysdescription = StringHelper.ah(sTable) Then
 
                 iIndex = i
             End If

@@ -308,7 +308,7 @@ Partial Public Class MainForm
                                 End If
                                 Dim platformWheelImage As Bitmap
                                 platformWheelImage = ResizeImageBmp(GameList(lnIndex).ImageWheel)
-                                platformWheelImage.Save(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png", ImageFormat.Png)
+                                SaveBitmapFile(platformWheelImage, GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png", ImageFormat.Png)
                                 platformWheelImage.Dispose()
                                 platformWheelImage = Nothing
 
@@ -358,12 +358,12 @@ Partial Public Class MainForm
                                         If LCase(Path.GetExtension(GameList(lnIndex).ImageManufacturerLogo)) = ".gif" Or LCase(Path.GetExtension(GameList(lnIndex).ImageManufacturerLogo)) = ".apng" Then
                                             ' for animated logos use a png of the same name if there is one
                                             If TryLoadDirectoryIndex(AppPaths.BaseDirectory & "\Media\Company Logos\" & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageManufacturerLogo) & ".png") Then
-                                                cachedPlatformLogoForBannerRibbons = ResizeCompanyImageBmp(New Bitmap(AppPaths.BaseDirectory & "\Media\Company Logos\" & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageManufacturerLogo) & ".png"))
+                                                cachedPlatformLogoForBannerRibbons = ResizeCompanyImageBmp(LoadBitmapFile(AppPaths.BaseDirectory & "\Media\Company Logos\" & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageManufacturerLogo) & ".png"))
                                             Else
-                                                cachedPlatformLogoForBannerRibbons = ResizeCompanyImageBmp(New Bitmap(AppPaths.BaseDirectory & "\Media\Company Logos\" & GameList(lnIndex).ImageManufacturerLogo))
+                                                cachedPlatformLogoForBannerRibbons = ResizeCompanyImageBmp(LoadBitmapFile(AppPaths.BaseDirectory & "\Media\Company Logos\" & GameList(lnIndex).ImageManufacturerLogo))
                                             End If
                                         Else
-                                            cachedPlatformLogoForBannerRibbons = ResizeCompanyImageBmp(New Bitmap(AppPaths.BaseDirectory & "\Media\Company Logos\" & GameList(lnIndex).ImageManufacturerLogo))
+                                            cachedPlatformLogoForBannerRibbons = ResizeCompanyImageBmp(LoadBitmapFile(AppPaths.BaseDirectory & "\Media\Company Logos\" & GameList(lnIndex).ImageManufacturerLogo))
                                         End If
                                     End If
 
@@ -404,7 +404,7 @@ Partial Public Class MainForm
                                         End If
                                         Dim platformWheelImage As Bitmap
                                         platformWheelImage = ResizeImageBmp(GameList(lnIndex).ImageWheel)
-                                        platformWheelImage.Save(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png", ImageFormat.Png)
+                                        SaveBitmapFile(platformWheelImage, GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png", ImageFormat.Png)
                                         platformWheelImage.Dispose()
                                         platformWheelImage = Nothing
 
@@ -430,7 +430,7 @@ Partial Public Class MainForm
                                         ' full-size wheel.
                                         platformWheelImage = ResizeImageBmp(GameList(lnIndex).ImageWheel)
                                     Else
-                                        platformWheelImage = New Bitmap(GameList(lnIndex).ImageWheel)
+                                        platformWheelImage = LoadBitmapFile(GameList(lnIndex).ImageWheel)
                                     End If
 
                                     ' scale the logo to 1/4 of the wheel width
@@ -530,7 +530,7 @@ Partial Public Class MainForm
                                         G.DrawImage(cachedPlatformLogoForPlatformLogos, 0, 0, Convert.ToInt32(cachedPlatformLogoForPlatformLogos.Width * playfieldRibbonSizer), Convert.ToInt32(cachedPlatformLogoForPlatformLogos.Height * playfieldRibbonSizer))
                                     End If
 
-                                    bm.Save(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png", ImageFormat.Png)
+                                    SaveBitmapFile(bm, GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png", ImageFormat.Png)
 
                                     Dim cfn As New FileInfo(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png")
                                     Dim new_wfi As FileInfo

@@ -17,9 +17,9 @@ Partial Public Class MainForm
 
         ' strDisplayPath keeps the caller's casing for the returned path; the lowered folder is
         ' used only as the cache key.
-        Dim strDisplayPath As String = Path.GetDirectoryName(folder & AppConstants.PathSeparator & "test.test")
+        Dim strDisplayPath As String = AppPaths.DirectoryName(folder & AppConstants.PathSeparator & "test.test")
 
-        folder = Path.GetDirectoryName(folder.ToLower & AppConstants.PathSeparator & "test.test")
+        folder = AppPaths.DirectoryName(folder.ToLower & AppConstants.PathSeparator & "test.test")
         Dim intPathCheck As Integer = Array.BinarySearch(DirectoryKeys, folder & "|")
 
 
@@ -156,9 +156,9 @@ Partial Public Class MainForm
     ''' </summary>
     Private Function TryLoadDirectoryIndex(ByVal filePath As String) As Boolean
 
-        Dim bakPath As String = Path.GetDirectoryName(filePath)
+        Dim bakPath As String = AppPaths.DirectoryName(filePath)
 
-        Dim strFileDirectory As String = Path.GetDirectoryName(filePath).ToLower
+        Dim strFileDirectory As String = AppPaths.DirectoryName(filePath).ToLower
 
         Dim intPathCheck As Integer = 0
 
@@ -168,8 +168,6 @@ Partial Public Class MainForm
         If IndexedDirectories.TryGetValue(strFileDirectory & "|", intPathCheck) Then
             Return IndexedFiles.TryGetValue(StringHelper.LowerText(StringHelper.TrimText(filePath)), intPathCheck)
         End If
-
-        filePath = AppPaths.CleanFileName(Path.GetFileName(filePath))
 
         Dim intCtr1 As Integer
         'Check if this folder is indexed

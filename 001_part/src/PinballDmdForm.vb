@@ -74,6 +74,7 @@ Partial Public Class PinballDmdForm
         Try
             If Me.Visible = False Then Exit Sub
             Loading = True
+            If renderDevice Is Nothing Then renderDevice = New RenderContext(Me)
             If workerThread IsNot Nothing AndAlso (workerThread.IsAlive Or workerBusy) Then
                 StopRequested = True
                 While workerThread.IsAlive Or workerBusy
@@ -135,6 +136,7 @@ Partial Public Class PinballDmdForm
                 Select Case epp
                     Case "flv", "m4v", "mp4", "f4v"
                         showingImage = False
+                        If renderDevice Is Nothing Then renderDevice = New RenderContext(Me)
                         If player Is Nothing Then
                             player = New MediaPlayer
                         Else
@@ -521,6 +523,7 @@ Partial Public Class PinballDmdForm
                             ' A visible box needs only its own refresh. A hidden one is made
                             ' visible first and the whole form is refreshed. frameReady stays
                             ' False during either refresh.
+                            DisplayBox.Image = canvasBitmap
                             Select Case False
                                 Case Not DisplayBox.Visible
                                     frameReady = False
@@ -676,6 +679,7 @@ Line2311:
         Catch
         End Try
         Loading = False
+        workerBusy = False
     End Sub
     Public Sub LoadImage(a As String)
         Try
