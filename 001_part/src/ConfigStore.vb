@@ -13,12 +13,4 @@ Public Class ConfigStore
     Public Function GetSystemValue(ByVal section As String, ByVal key As String) As String
         Return ReadString(section, key, "")
     End Function
-
-    Public Function GetValueInteger(ByVal section As String, ByVal key As String, ByVal defaultValue As Integer) As Integer
-        Return ReadInt(section, key, defaultValue)
-    End Function
-
-    Public Function WriteNumber(ByVal section As String, ByVal key As String, ByVal value As Integer) As Boolean
-        Return WriteInt(section, key, value)
-    End Function
 End Class

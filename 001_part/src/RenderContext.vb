@@ -61,13 +61,6 @@ Public Class RenderContext
 
 #Region " Devices "
 
-    ''' <summary>The control whose client area the device covers.</summary>
-    Public ReadOnly Property Owner As Control
-        Get
-            Return _owner
-        End Get
-    End Property
-
     ''' <summary>The Direct3D9 device, or Nothing when none could be made or after Dispose.</summary>
     Public ReadOnly Property Device As SharpDX.Direct3D9.Device
         Get
@@ -328,16 +321,9 @@ Public Class RenderContext
         Return Math.Cos(radians)
     End Function
 
+    ''' <summary>Sine, exact at whole quarter turns like ExactCos (a quarter turn before it).</summary>
     Private Shared Function ExactSin(ByVal radians As Double) As Double
-        Dim quarters As Double = radians / (Math.PI / 2.0)
-        If Math.Abs(quarters - Math.Round(quarters)) < 0.000001 Then
-            Select Case ((CLng(Math.Round(quarters)) Mod 4) + 4) Mod 4
-                Case 1 : Return 1.0
-                Case 3 : Return -1.0
-                Case Else : Return 0.0
-            End Select
-        End If
-        Return Math.Sin(radians)
+        Return ExactCos(radians - Math.PI / 2.0)
     End Function
 
     ''' <summary>
