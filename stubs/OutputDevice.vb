@@ -62,14 +62,6 @@ Public NotInheritable Class OutputDevice
         End SyncLock
     End Function
 
-    Public Shared ReadOnly Property Initialized As Boolean
-        Get
-            SyncLock Gate
-                Return IsOpen
-            End SyncLock
-        End Get
-    End Property
-
     ' Closes the device and frees every stream, sample and channel. Settings and volumes stay.
     Public Shared Function Free() As Boolean
         SyncLock Gate
@@ -189,16 +181,6 @@ Public NotInheritable Class OutputDevice
         End SyncLock
     End Function
 
-    ' Stops a stream or channel; a stream made with AutoFree is freed.
-    Public Shared Function ChannelStop(ByVal handle As Integer) As Boolean
-        SyncLock Gate
-            Dim e As Entry = Playable(handle)
-            If e Is Nothing Then Return False
-            Finish(handle, e)
-            Return True
-        End SyncLock
-    End Function
-
     ' Test hook: a playing stream or channel reaches its end (Stopped; freed when AutoFree).
     Public Shared Function EndChannel(ByVal handle As Integer) As Boolean
         SyncLock Gate
@@ -224,15 +206,6 @@ Public NotInheritable Class OutputDevice
             If e Is Nothing OrElse position < 0 Then Return False
             e.Position = position
             Return True
-        End SyncLock
-    End Function
-
-    ' The position last set, or -1 for an unknown handle.
-    Public Shared Function ChannelPosition(ByVal handle As Integer) As Long
-        SyncLock Gate
-            Dim e As Entry = Playable(handle)
-            If e Is Nothing Then Return -1
-            Return e.Position
         End SyncLock
     End Function
 

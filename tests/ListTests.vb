@@ -58,6 +58,21 @@ Public Class ListTests
     End Sub
 
     <Fact>
+    Public Sub CustomSystemsExtraListsLoadUnderTheSectionTheirSystemTypeNames()
+        WriteBaseFolder(VisualPinballOnly & "[System_1]" & vbLf & "Enabled=true" & vbLf & "Name=Retro" & vbLf & "SystemType=1" & vbLf &
+                        "[System_2]" & vbLf & "Enabled=true" & vbLf & "Name=Future" & vbLf & "SystemType=2" & vbLf)
+        For Each name As String In {"Retro", "Future"}
+            WriteFile("Databases/" & name & "/" & name & ".xml", "<menu>" & vbLf & "</menu>" & vbLf)
+            WriteFile("Databases/" & name & "/" & name & " Extras.xml", "<menu>" & vbLf & "<game name=""" & name & " Bounce"">" & vbLf & "<description>" & name & " Bounce</description>" & vbLf & "</game>" & vbLf & "</menu>" & vbLf)
+        Next
+        Run(Sub(form)
+                Dim section = Function(table As String) form.GameList.Take(form.GameCount).Single(Function(g) g.TableName = table).SystemSection
+                Assert.Equal("VisualPinball", section("Retro Bounce"))
+                Assert.Equal("FuturePinball", section("Future Bounce"))
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub MediaAreFoundByNameAltNameLooseMatchAndSystemDefaults()
         WriteTwoSystems("")
         WriteFile("Media/Visual Pinball/Table Images/Space Race (Acme 1980).png", "x")

@@ -377,10 +377,6 @@ Public Class AnimatedLayer
         End If
     End Sub
 
-    Public Sub Kill()
-        Release()
-    End Sub
-
     Public Sub c()
         Release()
     End Sub

@@ -1,5 +1,6 @@
 ''' <summary>
-''' The display layout the drawing and media code follows, as read from the settings at the start.
+''' The display layout the drawing and media code follows. At the start Rotation is read from the
+''' settings and the screen size from the window; nothing sets the cabinet and vertical flags.
 ''' </summary>
 Public NotInheritable Class AppArgs
     ''' <summary>The screen rotation in degrees: 0, 90 or 270.</summary>

@@ -677,7 +677,7 @@ Partial Public Class MainForm
                                     ' System_N.
                                     Dim tmp_uses_folder As Boolean = False
                                     Dim use_video_orientation_folder As Boolean = False
-                                    Select Case ConfigReader.ReadInt(GameList(CurrentGameIndex).SystemSection, "SystemType", 0)
+                                    Select Case ConfigReader.ReadInt("System_" & st3.ToString, "SystemType", 0)
                                         Case 1
                                             tmp_uses_folder = True
                                         Case 2
@@ -685,7 +685,7 @@ Partial Public Class MainForm
                                     End Select
                                     Dim system_name As String = "System_" & st3.ToString
                                     If use_video_orientation_folder Then
-                                        system_name = "FururePinball"
+                                        system_name = "FuturePinball"
                                     End If
                                     If tmp_uses_folder Then
                                         system_name = "VisualPinball"

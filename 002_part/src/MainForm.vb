@@ -728,12 +728,10 @@ Partial Public Class MainForm
                                         ShowStatus("Loading Custom Database: " & fileName)
                                         Dim bVPOverride As Boolean = False
                                         Dim bFTOverride As Boolean = False
-                                        ' SystemType is read from the config section named by the
-                                        ' sPBXSystem of gameList(iSelectedGame), not from
-                                        ' System_N. A value of 1 makes the custom list load under
-                                        ' the VisualPinball name, and 2 under the name set on the
-                                        ' next lines. Any other value keeps "System_" & N.
-                                        Select Case ConfigStore.GetInt(gameList(iSelectedGame).SystemSection, "SystemType", 0)
+                                        ' SystemType of System_N: 1 makes the custom list load under
+                                        ' the VisualPinball name, 2 under FuturePinball. Any other
+                                        ' value keeps "System_" & N.
+                                        Select Case ConfigStore.GetInt("System_" & iSysFoo.ToString, "SystemType", 0)
                                             Case 1
                                                 bVPOverride = True
                                             Case 2
@@ -741,7 +739,7 @@ Partial Public Class MainForm
                                         End Select
 
                                         Dim sSysNameForXMLRead As String = "System_" & iSysFoo.ToString
-                                        If bFTOverride Then sSysNameForXMLRead = "FururePinball"
+                                        If bFTOverride Then sSysNameForXMLRead = "FuturePinball"
                                         If bVPOverride Then sSysNameForXMLRead = "VisualPinball"
 
                                         ReadGamelistFromXML(sCustomLoadFile, sSysNameForXMLRead, ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo"), True, fileName, ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo") & "\" & fileName, True, True)
