@@ -1465,10 +1465,10 @@ Public Class VideoPlaybackController
                         If _presenter Is Nothing Then
                             Return New Size(0, 0)
                         Else
-                            If _presenter.ScaledSize.Width = 0 Then
-                                Return _presenter.SurfaceSize
+                            If _presenter.NativeVideoSize.Width = 0 Then
+                                Return _presenter.SourceSize
                             Else
-                                Return _presenter.ScaledSize
+                                Return _presenter.NativeVideoSize
                             End If
                         End If
                     Else
@@ -1519,10 +1519,10 @@ Public Class VideoPlaybackController
                         If _presenter Is Nothing Then
                             Return New Size(0, 0)
                         Else
-                            If _presenter.AspectRatioSize.Width = 0 Then
-                                Return _presenter.SurfaceSize
+                            If _presenter.ARRatio.Width = 0 Then
+                                Return _presenter.SourceSize
                             Else
-                                Return _presenter.AspectRatioSize
+                                Return _presenter.ARRatio
                             End If
                         End If
                     Else
@@ -1571,17 +1571,17 @@ Public Class VideoPlaybackController
                         If _presenter Is Nothing Then
                             Return New Size(0, 0)
                         Else
-                            If _presenter.AspectRatioSize.Width = 0 Then
-                                Return _presenter.SurfaceSize
+                            If _presenter.ARRatio.Width = 0 Then
+                                Return _presenter.SourceSize
                             Else
                                 ' An AspectRatioSize under 20 on both sides is taken as a ratio
                                 ' such as 16:9, not as pixels. The surface width is stretched to
                                 ' that ratio at the surface height. 720 × 576 with 16:9 gives 720
                                 ' × (1.778 / 1.25) = 1024 × 576.
-                                If _presenter.AspectRatioSize.Width < 20 And _presenter.AspectRatioSize.Height < 20 Then
-                                    Return New Size(Convert.ToInt32(_presenter.SurfaceSize.Width * (_presenter.AspectRatioSize.Width / _presenter.AspectRatioSize.Height / (_presenter.SurfaceSize.Width / _presenter.SurfaceSize.Height))), _presenter.SurfaceSize.Height)
+                                If _presenter.ARRatio.Width < 20 And _presenter.ARRatio.Height < 20 Then
+                                    Return New Size(Convert.ToInt32(_presenter.SourceSize.Width * (_presenter.ARRatio.Width / _presenter.ARRatio.Height / (_presenter.SourceSize.Width / _presenter.SourceSize.Height))), _presenter.SourceSize.Height)
                                 Else
-                                    Return _presenter.AspectRatioSize
+                                    Return _presenter.ARRatio
                                 End If
                             End If
                         End If
@@ -1614,13 +1614,13 @@ Public Class VideoPlaybackController
                     If _presenter Is Nothing Then
                         Return 0
                     Else
-                        If _presenter.SurfaceSize = New Size(0, 0) Then
+                        If _presenter.SourceSize = New Size(0, 0) Then
                             Return 0
                         Else
-                            If _presenter.SurfaceSize.Width = 0 Then
+                            If _presenter.SourceSize.Width = 0 Then
                                 Return 0
                             Else
-                                Return _presenter.SurfaceSize.Width
+                                Return _presenter.SourceSize.Width
                             End If
                         End If
                     End If
@@ -1648,13 +1648,13 @@ Public Class VideoPlaybackController
                     If _presenter Is Nothing Then
                         Return 0
                     Else
-                        If _presenter.SurfaceSize = New Size(0, 0) Then
+                        If _presenter.SourceSize = New Size(0, 0) Then
                             Return 0
                         Else
-                            If _presenter.SurfaceSize.Height = 0 Then
+                            If _presenter.SourceSize.Height = 0 Then
                                 Return 0
                             Else
-                                Return _presenter.SurfaceSize.Height
+                                Return _presenter.SourceSize.Height
                             End If
                         End If
                     End If

@@ -8,27 +8,6 @@ Partial Public Class Vmr9SurfacePresenter
   Private m_VideoSizeNative As System.Drawing.Size
   Private m_VideoArRatio As System.Drawing.Size
 
-  ''' <summary>The size of the surfaces the VMR9 renders into (SourceSize); 0x0 before InitializeDevice and after Dispose.</summary>
-  Public ReadOnly Property SurfaceSize() As System.Drawing.Size
-    Get
-      Return m_SourceVideoSize
-    End Get
-  End Property
-
-  ''' <summary>The native size of the video as the VMR9 reports it (NativeVideoSize).</summary>
-  Public ReadOnly Property ScaledSize() As System.Drawing.Size
-    Get
-      Return m_VideoSizeNative
-    End Get
-  End Property
-
-  ''' <summary>The aspect ratio the VMR9 reports (ARRatio): small values are a ratio, large ones a size.</summary>
-  Public ReadOnly Property AspectRatioSize() As System.Drawing.Size
-    Get
-      Return m_VideoArRatio
-    End Get
-  End Property
-
   ''' <summary>
   ''' Hands the VMR9 the surface it renders the next frame into, and marks that slot allocated.
   ''' </summary>
