@@ -224,12 +224,21 @@ Partial Public Class MainForm
     ''' </summary>
     Private Function FileNameAsOnDisk(ByVal path As String) As String
         Dim folder As String = AppPaths.DirectoryName(path)
-        Dim name As String = IO.Path.GetFileName(Replace(path, "\", "/"))
-        For Each file As String In IO.Directory.GetFiles(folder)
-            If LCase(IO.Path.GetFileName(file)) = LCase(name) Then Return folder & "\" & IO.Path.GetFileName(file)
-        Next
+        Dim names As Dictionary(Of String, String) = Nothing
+        If Not DiskNames.TryGetValue(folder, names) Then
+            names = New Dictionary(Of String, String)()
+            For Each file As String In IO.Directory.GetFiles(folder)
+                If Not names.ContainsKey(LCase(IO.Path.GetFileName(file))) Then names.Add(LCase(IO.Path.GetFileName(file)), IO.Path.GetFileName(file))
+            Next
+            DiskNames.Add(folder, names)
+        End If
+        Dim name As String = Nothing
+        If names.TryGetValue(LCase(IO.Path.GetFileName(Replace(path, "\", "/"))), name) Then Return folder & "\" & name
         Return path
     End Function
+
+    ''' <summary>The file names of each folder FileNameAsOnDisk has listed, by their lower-case form; kept for the run, like the folder index.</summary>
+    Private DiskNames As New Dictionary(Of String, Dictionary(Of String, String))()
 
     ''' <summary>GetFile without the exact-name requirement.</summary>
     Private Function GetFileLoose(ByVal folder As String, ByVal tableName As String, ByVal gameName As String, ByVal extensions As String) As String

@@ -235,7 +235,6 @@ Partial Public Class MainForm
         Dim rotation As Integer = ConfigReader.ReadInt("Display", "Rotate", 0)
         If rotation <> 90 AndAlso rotation <> 270 Then rotation = 0
         AppArgs.Rotation = rotation
-        ScreenInfo.Rotation = rotation
         If Device IsNot Nothing Then Device.Rotation = rotation
     End Sub
 
@@ -256,7 +255,6 @@ Partial Public Class MainForm
 #End Region
 
 #Region "Input"
-    Private LastInputTick As Integer
     Private ProgressPosition As Integer
     ''' <summary>The sound a direction plays (SendKeyCode): the channel of the select sound.</summary>
     Private ReadOnly Property ExitKeyCode As Integer
@@ -266,9 +264,8 @@ Partial Public Class MainForm
     End Property
     Private InputDelay As Integer
 
-    ''' <summary>Marks user activity; with leaveAttract, attract mode ends too.</summary>
+    ''' <summary>On user activity: with leaveAttract, attract mode ends.</summary>
     Private Sub ResetIdleTimer(ByVal leaveAttract As Boolean)
-        LastInputTick = Environment.TickCount
         If leaveAttract Then AttractMode = False
     End Sub
 
@@ -460,9 +457,7 @@ Partial Public Class MainForm
         End If
         CurrentRom = entry.Rom
         UpdateDmdSettings = CurrentRom <> ""
-        GameRunning = True
         LaunchProcess(ConfigReader.ReadString(section, "WorkingPath", ""), executable, ParseBoolean(ConfigReader.ReadString(section, "HideWindow", "False")), parameters, True)
-        GameRunning = False
     End Sub
 
     ''' <summary>

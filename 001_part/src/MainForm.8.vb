@@ -275,7 +275,7 @@ Partial Public Class MainForm
                     ' nor the time check includes bResizeWheelImages or the logo files, so
                     ' changing either keeps reusing the existing file until the source wheel's
                     ' write time changes.
-                    If TryLoadDirectoryIndex(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png") Then
+                    If FileExistsCached(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png") Then
                         Dim PXcfn As New FileInfo(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png")
                         Dim PXnew_wfi As FileInfo
                         PXnew_wfi = New FileInfo(GameList(lnIndex).ImageWheel)

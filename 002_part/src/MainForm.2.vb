@@ -35,7 +35,7 @@ Partial Public Class MainForm
     ''' <summary>
     ''' Lists only the folder's top level. Directory.GetFiles throws if the folder does not exist.
     ''' </summary>
-    Private Function GetSpecificFilesByType(folder As String, pattern As String) As String()
+    Private Function GetFilesMatching(folder As String, pattern As String) As String()
         Return Directory.GetFiles(folder, pattern)
     End Function
 

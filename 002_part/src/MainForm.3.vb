@@ -150,7 +150,7 @@ Partial Public Class MainForm
             LastWndState = 0
             DisplayConfig.Windowed = False
             Me.WindowState = FormWindowState.Normal
-            ConfigReader.WriteValue("Display", "Windowed", False)
+            ConfigStore.WriteValue("Display", "Windowed", False)
             ResetDisplay()
             SetupDX()
         Else

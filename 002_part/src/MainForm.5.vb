@@ -172,15 +172,6 @@ Partial Public Class MainForm
         End Set
     End Property
 
-    Private Property iSelectedGame As Integer
-        Get
-            Return CurrentGameIndex
-        End Get
-        Set(value As Integer)
-            CurrentGameIndex = value
-        End Set
-    End Property
-
     Private Property gbHorizTableImage As Boolean
         Get
             Return DesktopMode
@@ -846,10 +837,6 @@ Partial Public Class MainForm
         Return IsAccessibleDirectory(folderPath)
     End Function
 
-    Private Function GetFilesMatching(ByVal folder As String, ByVal pattern As String) As String()
-        Return GetSpecificFilesByType(folder, pattern)
-    End Function
-
     Private Function SearchItem(ByVal text As String, ByVal expression As String) As Boolean
         Return MatchesSearchExpression(text, expression)
     End Function
@@ -930,7 +917,7 @@ Partial Public Class MainForm
 
     ''' <summary>A layer holding a copy of the bitmap, made on the form's device.</summary>
     Private Function StillImage(ByVal image As Bitmap) As AnimatedLayer
-        Return New AnimatedLayer(image, Device)
+        Return CreateTexture(image)
     End Function
 
     ''' <summary>Makes the render context again for the window's present size and rotation.</summary>
