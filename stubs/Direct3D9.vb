@@ -31,7 +31,6 @@ Namespace SharpDX.Direct3D9
     Public Enum LockFlags As Integer
         None = 0
         [ReadOnly] = 16
-        Discard = 8192
     End Enum
 
     <Flags()>

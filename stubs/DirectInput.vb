@@ -13,9 +13,7 @@ Namespace SharpDX.DirectInput
 
     <Flags()>
     Public Enum CooperativeLevel
-        Exclusive = 1
         NonExclusive = 2
-        Foreground = 4
         Background = 8
     End Enum
 

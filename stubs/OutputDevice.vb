@@ -39,7 +39,6 @@ Public NotInheritable Class OutputDevice
         Public Path As String
         Public AutoFree As Boolean
         Public State As DeviceKind = DeviceKind.Stopped
-        Public Position As Long
         Public Starts As Integer
     End Class
 
@@ -160,12 +159,11 @@ Public NotInheritable Class OutputDevice
         End SyncLock
     End Function
 
-    ' Starts (or resumes) a stream or channel; restart rewinds it first.
+    ' Starts (or resumes) a stream or channel.
     Public Shared Function ChannelPlay(ByVal handle As Integer, ByVal restart As Boolean) As Boolean
         SyncLock Gate
             Dim e As Entry = Playable(handle)
             If e Is Nothing Then Return False
-            If restart Then e.Position = 0
             e.State = DeviceKind.Playing
             e.Starts += 1
             Return True
@@ -204,7 +202,6 @@ Public NotInheritable Class OutputDevice
         SyncLock Gate
             Dim e As Entry = Playable(handle)
             If e Is Nothing OrElse position < 0 Then Return False
-            e.Position = position
             Return True
         End SyncLock
     End Function

@@ -62,7 +62,7 @@ Public Class AnimatedLayer
         If bitmap Is Nothing Then Throw New ArgumentNullException(NameOf(bitmap))
         _context = CheckContext(context)
         _state = StateOfSize(bitmap.Width, bitmap.Height)
-        m_Surface = New SharpDX.Direct3D9.Texture(context.Device, bitmap.Width, bitmap.Height, 1, SharpDX.Direct3D9.Usage.None, SharpDX.Direct3D9.Format.A8R8G8B8, SharpDX.Direct3D9.Pool.Managed)
+        m_Surface = NewTexture(context, bitmap.Width, bitmap.Height, False, False)
         CopyFromBitmap(bitmap)
     End Sub
 
@@ -73,7 +73,7 @@ Public Class AnimatedLayer
         ' The file is read through a stream, so it is not held open once the layer is made.
         Using stream As New IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite), image As New Bitmap(stream)
             _state = StateOfSize(image.Width, image.Height)
-            m_Surface = New SharpDX.Direct3D9.Texture(context.Device, image.Width, image.Height, 1, SharpDX.Direct3D9.Usage.None, SharpDX.Direct3D9.Format.A8R8G8B8, SharpDX.Direct3D9.Pool.Managed)
+            m_Surface = NewTexture(context, image.Width, image.Height, False, False)
             CopyFromBitmap(image)
         End Using
     End Sub
@@ -86,15 +86,13 @@ Public Class AnimatedLayer
     Public Sub New(ByVal path As String, ByVal context As RenderContext, ByVal mipmaps As Boolean, ByVal renderTarget As Boolean)
         If String.IsNullOrEmpty(path) Then Throw New ArgumentNullException(NameOf(path))
         _context = CheckContext(context)
-        Dim usage As SharpDX.Direct3D9.Usage = If(renderTarget, SharpDX.Direct3D9.Usage.RenderTarget, SharpDX.Direct3D9.Usage.None)
-        Dim pool As SharpDX.Direct3D9.Pool = If(renderTarget, SharpDX.Direct3D9.Pool.Default, SharpDX.Direct3D9.Pool.Managed)
         Using stream As New IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite), image As New Bitmap(stream)
             _state = StateOfSize(image.Width, image.Height)
             Dim count As Integer = 1
             If Array.IndexOf(image.FrameDimensionsList, FrameDimension.Time.Guid) >= 0 Then count = Math.Max(1, image.GetFrameCount(FrameDimension.Time))
             For index As Integer = 0 To count - 1
                 If count > 1 Then image.SelectActiveFrame(FrameDimension.Time, index)
-                m_Surface = New SharpDX.Direct3D9.Texture(context.Device, image.Width, image.Height, If(mipmaps, 0, 1), usage, SharpDX.Direct3D9.Format.A8R8G8B8, pool)
+                m_Surface = NewTexture(context, image.Width, image.Height, mipmaps, renderTarget)
                 CopyFromBitmap(image)
                 _frames.Add(m_Surface)
                 _frameDelays.Add(FrameDelay(image, index))
@@ -152,10 +150,13 @@ Public Class AnimatedLayer
         If state Is Nothing Then Throw New ArgumentNullException(NameOf(state))
         _context = CheckContext(context)
         _state = state
-        Dim usage As SharpDX.Direct3D9.Usage = If(renderTarget, SharpDX.Direct3D9.Usage.RenderTarget, SharpDX.Direct3D9.Usage.None)
-        Dim pool As SharpDX.Direct3D9.Pool = If(renderTarget, SharpDX.Direct3D9.Pool.Default, SharpDX.Direct3D9.Pool.Managed)
-        m_Surface = New SharpDX.Direct3D9.Texture(context.Device, state.GetOffsetX(), state.GetOffsetY(), If(mipmaps, 0, 1), usage, SharpDX.Direct3D9.Format.A8R8G8B8, pool)
+        m_Surface = NewTexture(context, state.GetOffsetX(), state.GetOffsetY(), mipmaps, renderTarget)
     End Sub
+
+    ''' <summary>A 32-bit ARGB texture; mipmaps gives it its full chain of smaller levels, renderTarget makes it a render target.</summary>
+    Private Shared Function NewTexture(ByVal context As RenderContext, ByVal width As Integer, ByVal height As Integer, ByVal mipmaps As Boolean, ByVal renderTarget As Boolean) As SharpDX.Direct3D9.Texture
+        Return New SharpDX.Direct3D9.Texture(context.Device, width, height, If(mipmaps, 0, 1), If(renderTarget, SharpDX.Direct3D9.Usage.RenderTarget, SharpDX.Direct3D9.Usage.None), SharpDX.Direct3D9.Format.A8R8G8B8, If(renderTarget, SharpDX.Direct3D9.Pool.Default, SharpDX.Direct3D9.Pool.Managed))
+    End Function
 
     Private Shared Function CheckContext(ByVal context As RenderContext) As RenderContext
         If context Is Nothing Then Throw New ArgumentNullException(NameOf(context))
@@ -333,7 +334,6 @@ Public Class AnimatedLayer
             Dim turn As Double = (angle + _context.aa()) * Math.PI / 180.0
             _sprite.Transform = _context.BuildTransform(New SizeF(visible.Width, visible.Height), _context.ax(size), center, CSng(turn), _context.az(dst.Location, size), _surface.e, _surface.f)
             _sprite.Draw(m_Surface, _context.ai(tint), New RawRectangle(visible.Left, visible.Top, visible.Right, visible.Bottom), Nothing, Nothing)
-            _context.avp = True
         Finally
             g()
         End Try

@@ -11,7 +11,7 @@ Public Class RenderContext
 
     ''' <summary>No Direct3D font is made while this is set; text then goes through other paths.</summary>
     Public avv As Boolean
-    ''' <summary>Set whenever something is drawn through a sprite of this context.</summary>
+    ''' <summary>Set by the text renderer when it draws a string.</summary>
     Public avp As Boolean
     ''' <summary>The texture the text renderer draws under each string; Nothing draws no texture.</summary>
     Public aww As SharpDX.Direct3D9.Texture
@@ -48,8 +48,6 @@ Public Class RenderContext
             Dim mode As SharpDX.Direct3D9.DisplayMode = Device.GetDisplayMode(0)
             _width = mode.Width
             _height = mode.Height
-            ' Only a device made as Direct3D9Ex has the Ex view.
-            Direct3DEx = TryCast(Device, SharpDX.Direct3D9.DeviceEx)
         Catch
             If _device IsNot Nothing Then _device.Dispose()
             _device = Nothing
@@ -225,7 +223,6 @@ Public Class RenderContext
         If texture IsNot Nothing Then
             sprite.Draw(texture, ai(color), New RawRectangle(src.Left, src.Top, src.Right, src.Bottom), Nothing, Nothing)
         End If
-        avp = True
     End Sub
 
     ''' <summary>

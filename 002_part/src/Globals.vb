@@ -28,13 +28,10 @@ Public NotInheritable Class Globals
     End Property
 
     ''' <summary>Always use the sample grabber, whatever the device offers (AppConstants.as).</summary>
-    Public Shared Property ForceSampleGrabber As Boolean
+    Public Shared ReadOnly Property ForceSampleGrabber As Boolean
         Get
             Return AppConstants.[as]
         End Get
-        Set(ByVal value As Boolean)
-            AppConstants.[as] = value
-        End Set
     End Property
 
     ''' <summary>Set once the chosen playback mode has been logged (AppConstants.av).</summary>
@@ -48,12 +45,9 @@ Public NotInheritable Class Globals
     End Property
 
     ''' <summary>The running main window (AppConstants.MainForm).</summary>
-    Public Shared Property Frontend As MainForm
+    Public Shared ReadOnly Property Frontend As MainForm
         Get
             Return AppConstants.MainForm
         End Get
-        Set(ByVal value As MainForm)
-            AppConstants.MainForm = value
-        End Set
     End Property
 End Class
