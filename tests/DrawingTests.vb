@@ -1,5 +1,4 @@
 Imports System.Drawing
-Imports System.Reflection
 
 ''' <summary>
 ''' The drawing jobs: system underlays and overlays, the splash, menu and fade band of the drawing
@@ -10,32 +9,9 @@ Imports System.Reflection
 Public Class DrawingTests
     Private Shared ReadOnly CacheFolder As String = Path.Combine(Path.GetTempPath(), "d2d_fontcache0001")
 
-    Private Shared Function GetField(ByVal form As MainForm, ByVal name As String) As Object
-        Return GetType(MainForm).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form)
-    End Function
-
-    Private Shared Sub SetField(ByVal form As MainForm, ByVal name As String, ByVal value As Object)
-        GetType(MainForm).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(form, value)
-    End Sub
-
-    Private Shared Function CallMethod(ByVal form As MainForm, ByVal name As String, ParamArray args As Object()) As Object
-        Return GetType(MainForm).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, args)
-    End Function
-
     Private Shared Function Pixels(ByVal form As MainForm, ByVal layer As String) As Bitmap
         Return DirectCast(GetField(form, layer), AnimatedLayer).ToBitmap()
     End Function
-
-    Private Shared Sub WriteImage(ByVal relativePath As String, ByVal color As Color, ByVal width As Integer, ByVal height As Integer)
-        Dim file As String = Path.Combine(BaseFolder, relativePath)
-        Directory.CreateDirectory(Path.GetDirectoryName(file))
-        Using picture As New Bitmap(width, height)
-            Using g As Graphics = Graphics.FromImage(picture)
-                g.Clear(color)
-            End Using
-            picture.Save(file, Imaging.ImageFormat.Png)
-        End Using
-    End Sub
 
     ''' <summary>The base name of the atlas cache files of the window font at size, as FontAtlas names them.</summary>
     Private Shared Function CacheFile(ByVal form As MainForm, ByVal size As Integer) As String

@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Windows.Forms
 Imports SharpDX.DirectInput
 
@@ -25,25 +24,6 @@ Public Class InputAudioTests
         SendKey(form, WM_KEYUP, key)
     End Sub
 
-    ''' <summary>Lets the window run its messages and timers until done, or for at most the given time.</summary>
-    Private Shared Function PumpUntil(ByVal done As Func(Of Boolean), ByVal milliseconds As Integer) As Boolean
-        Dim watch As Stopwatch = Stopwatch.StartNew()
-        Do Until done()
-            If watch.ElapsedMilliseconds > milliseconds Then Return False
-            Application.DoEvents()
-            Threading.Thread.Sleep(2)
-        Loop
-        Return True
-    End Function
-
-    Private Shared Function Field(Of T)(ByVal form As MainForm, ByVal name As String) As T
-        Return CType(GetType(MainForm).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), T)
-    End Function
-
-    Private Shared Sub SetField(ByVal form As MainForm, ByVal name As String, ByVal value As Object)
-        GetType(MainForm).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(form, value)
-    End Sub
-
     <Fact>
     Public Sub KeysChangeBrightnessAndRotationAndADirectionClicksOncePerPress()
         DirectInput.DetachAll()
@@ -67,7 +47,7 @@ Public Class InputAudioTests
 
                 ' The mapped button held over many fast ticks clicks once; after a pause, again.
                 form.InputTimer.Interval = 20
-                Dim click As Integer = Field(Of Integer)(form, "SelectChannel")
+                Dim click As Integer = CType(GetField(form, "SelectChannel"), Integer)
                 pad.Buttons(3) = True
                 PumpUntil(Function() False, 500)
                 Assert.Equal(1, OutputDevice.ChannelStarts(click))
@@ -97,12 +77,12 @@ Public Class InputAudioTests
                 Assert.Equal(7000, OutputDevice.GetConfig(OutputDevice.OutputChannel.SampleVolume))
                 Dim channels As String() = {"SelectChannel", "LeftFlipperChannel", "RightFlipperChannel", "LaunchChannel", "LoginChannel"}
                 For i As Integer = 0 To 4
-                    Assert.EndsWith("\Navigation Sounds\" & sounds(i), OutputDevice.ChannelFile(Field(Of Integer)(form, channels(i))))
+                    Assert.EndsWith("\Navigation Sounds\" & sounds(i), OutputDevice.ChannelFile(CType(GetField(form, channels(i)), Integer)))
                 Next
 
                 ' Nothing in the program fills the playlist; entries are put in as "file||tag".
                 form.AudioEngine.Interval = 10
-                Dim playlist As ArrayList = Field(Of ArrayList)(form, "Playlist")
+                Dim playlist As ArrayList = CType(GetField(form, "Playlist"), ArrayList)
                 For Each entry As String In {"intro||startup", "one||", "two||"}
                     playlist.Add(Path.Combine(BaseFolder, "Media", "Music", Replace(entry, "||", ".mp3||")))
                 Next
@@ -111,7 +91,7 @@ Public Class InputAudioTests
                 For i As Integer = 1 To 4
                     If i > 1 Then OutputDevice.EndChannel(stream)
                     Assert.True(PumpUntil(Function()
-                                              stream = Field(Of Integer)(form, "CurrentStream")
+                                              stream = CType(GetField(form, "CurrentStream"), Integer)
                                               Return OutputDevice.ChannelState(stream) = OutputDevice.DeviceKind.Playing
                                           End Function, 3000))
                     played.Add(Path.GetFileNameWithoutExtension(OutputDevice.ChannelFile(stream)))
@@ -131,7 +111,7 @@ Public Class InputAudioTests
                 Assert.True(PumpUntil(Function() OutputDevice.ChannelState(stream) = OutputDevice.DeviceKind.Paused, 3000))
                 Assert.Equal(0, OutputDevice.GetVolume(OutputDevice.OutputChannel.Music))
                 PumpUntil(Function() False, 100)
-                Assert.Equal(stream, Field(Of Integer)(form, "CurrentStream"))
+                Assert.Equal(stream, CType(GetField(form, "CurrentStream"), Integer))
                 SetField(form, "FadingOut", False)
                 Assert.True(PumpUntil(Function() OutputDevice.ChannelState(stream) = OutputDevice.DeviceKind.Playing, 3000))
             End Sub)

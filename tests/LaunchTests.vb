@@ -96,9 +96,8 @@ Public Class LaunchTests
         Dim output As String = Path.Combine(Temp, "app.txt")
         WriteBaseFolder(VisualPinballOnly & "[App_Tools]" & vbLf & "name=Tools" & vbLf & "Executable=/bin/sh" & vbLf & "Parameters=-c ""echo tools $# > " & output & """ x" & vbLf)
         Run(Sub(form)
-                Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
-                GetType(MainForm).GetField("HiddenAppKey", flags).SetValue(form, "Tools")
-                GetType(MainForm).GetMethod("RunHiddenSession", flags).Invoke(form, Nothing)
+                SetField(form, "HiddenAppKey", "Tools")
+                CallMethod(form, "RunHiddenSession")
                 Assert.Equal(2, form.GameCount)
                 Assert.Equal("Comet (Orbit 1985)", form.GameList(0).Description)
             End Sub)
@@ -141,7 +140,6 @@ Public Class LaunchTests
 
     <Fact>
     Public Sub ExtractsWith7zaAndDeletesAFolderTree()
-        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
         Dim output As String = Path.Combine(Temp, "7za.txt")
         Dim extractor As String = Path.Combine(BaseFolder, "7za.exe")
         Dim tree As String = Path.Combine(Temp, "tree")
@@ -153,12 +151,11 @@ Public Class LaunchTests
         Try
             IO.File.Copy(Script("7za", "echo ""$@"" $(pwd) >> " & output), extractor, True)
             Run(Sub(form)
-                    Dim extract As Reflection.MethodInfo = GetType(MainForm).GetMethod("ExtractArchive", flags)
-                    Assert.True(CBool(extract.Invoke(form, {"/x/tables.7z", Temp, True})))
-                    Assert.True(CBool(extract.Invoke(form, {"/x/tables.7z", Temp, False})))
+                    Assert.True(CBool(CallMethod(form, "ExtractArchive", "/x/tables.7z", Temp, True)))
+                    Assert.True(CBool(CallMethod(form, "ExtractArchive", "/x/tables.7z", Temp, False)))
                     IO.File.Delete(extractor)
-                    Assert.False(CBool(extract.Invoke(form, {"/x/tables.7z", Temp, True})))
-                    GetType(MainForm).GetMethod("DeleteDirectoryTree", flags).Invoke(form, {"\\" & tree.Replace("/", "\")})
+                    Assert.False(CBool(CallMethod(form, "ExtractArchive", "/x/tables.7z", Temp, True)))
+                    CallMethod(form, "DeleteDirectoryTree", "\\" & tree.Replace("/", "\"))
                 End Sub)
         Finally
             IO.File.Delete(extractor)

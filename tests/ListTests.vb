@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>The game list: databases, filters, media matching, the wheel cache and the stats file.</summary>
 <Collection("MainForm")>
 Public Class ListTests
@@ -16,19 +14,6 @@ Public Class ListTests
         WriteFile("Databases/Off/Off.xml", "<menu>" & vbLf & "<game name=""Hidden"">" & vbLf & "<description>Hidden</description>" & vbLf & "</game>" & vbLf & "</menu>" & vbLf)
         WriteFile("Tables/Rocket (Orbit 1979).vpx", "")
         WriteFile("Tables/Sub/Comet (Orbit 1985).vpx", "")
-    End Sub
-
-    Private Shared Sub Png(ByVal relativePath As String, ByVal width As Integer, ByVal height As Integer)
-        Dim file As String = Path.Combine(BaseFolder, relativePath)
-        Directory.CreateDirectory(Path.GetDirectoryName(file))
-        Using image As New Drawing.Bitmap(width, height), g As Drawing.Graphics = Drawing.Graphics.FromImage(image)
-            g.Clear(Drawing.Color.Red)
-            image.Save(file, Drawing.Imaging.ImageFormat.Png)
-        End Using
-    End Sub
-
-    Private Shared Sub Invoke(ByVal form As MainForm, ByVal name As String, ParamArray args As Object())
-        GetType(MainForm).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, args)
     End Sub
 
     Private Shared Function Names(ByVal form As MainForm) As String
@@ -107,10 +92,10 @@ Public Class ListTests
     <Fact>
     Public Sub WheelCacheImagesCarryTheManufacturerAndSystemLogos()
         WriteTwoSystems("")
-        Png("Media/Visual Pinball/Wheel Images/Space Race (Acme 1980).png", 80, 40)
-        Png("Media/Visual Pinball/Wheel Images/Comet (Orbit 1985).gif", 80, 40)
-        Png("Media/Company Logos/Acme.png", 40, 20)
-        Png("Media/System Overlay Logos/visual pinball.png", 30, 20)
+        WriteImage("Media/Visual Pinball/Wheel Images/Space Race (Acme 1980).png", Drawing.Color.Red, 80, 40)
+        WriteImage("Media/Visual Pinball/Wheel Images/Comet (Orbit 1985).gif", Drawing.Color.Red, 80, 40)
+        WriteImage("Media/Company Logos/Acme.png", Drawing.Color.Red, 40, 20)
+        WriteImage("Media/System Overlay Logos/visual pinball.png", Drawing.Color.Red, 30, 20)
         Dim cache As String = Path.Combine(BaseFolder, "Cache", "Wheels")
         If Directory.Exists(cache) Then Directory.Delete(cache, True)
         Run(Sub(form)
@@ -118,7 +103,7 @@ Public Class ListTests
                 ' Nothing in the program sets OverlayMode; the list is loaded again from the databases with it set.
                 form.MasterGameList = New GameEntry(-1) {}
                 form.OverlayMode = 3
-                Invoke(form, "AddGame", form.NameFilter, form.ManufacturerFilter, form.CategoryFilter)
+                CallMethod(form, "AddGame", form.NameFilter, form.ManufacturerFilter, form.CategoryFilter)
                 Assert.Equal(ProgramFolder & "\Cache\Wheels\VisualPinballAcmeSpace Race (Acme 1980)3.png", form.GameList(4).ImageWheel)
                 Assert.EndsWith("Comet (Orbit 1985).gif", form.GameList(1).ImageWheel)
             End Sub)
@@ -164,7 +149,7 @@ Public Class ListTests
         WriteFile("Databases/All Systems/Not a filter.ini", "[Other]" & vbLf & "System=x" & vbLf)
         Run(Sub(form)
                 Dim load = Function(year As String, maker As String, added As Boolean, played As Boolean, recent As Boolean, rating As Integer, system As String, modified As Boolean, filterFile As String) As String
-                               Invoke(form, "LoadGames", year, maker, "", added, played, recent, rating, system, True, modified, filterFile)
+                               CallMethod(form, "LoadGames", year, maker, "", added, played, recent, rating, system, True, modified, filterFile)
                                Return Names(form)
                            End Function
                 Assert.Equal(3, form.CustomFilterFiles.Length)

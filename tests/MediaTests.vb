@@ -28,7 +28,7 @@ Public Class MediaTests
                 Dim deadline As Date = Now.AddSeconds(4.5)
                 Do While Now < deadline
                     ' One pass of the program's drawing loop.
-                    CallPrivate(form, "UpdateDisplayFrame", True, False, False, False)
+                    CallMethod(form, "UpdateDisplayFrame", True, False, False, False)
                     Dim layer As AnimatedLayer = DrawnSlot(form)
                     If layer IsNot Nothing Then frames.Add(FrameOf(layer))
                     Threading.Thread.Sleep(15)
@@ -43,7 +43,7 @@ Public Class MediaTests
         FFmpeg("-f lavfi -i color=c=red:s=64x32 -frames:v 1", "Media/Visual Pinball/DMD Images/" & FirstGame & ".png")
         Run(Sub(form)
                 Dim dmd As PinballDmdForm = MainHost.Screens.Dmd
-                WaitFor(Function() Not dmd.workerBusy)
+                Assert.True(PumpUntil(Function() Not dmd.workerBusy, 10000))
                 Assert.True(dmd.DisplayBox.Visible)
                 ' What the window's picture box paints on screen.
                 Dim box As PictureBox = dmd.DisplayBox
@@ -90,14 +90,14 @@ Public Class MediaTests
                 Dim logo As FieldInfo = GetType(PinballDmdForm).GetField("logoRenderer", BindingFlags.NonPublic Or BindingFlags.Instance)
                 ' The first game's manufacturer logo scrolls through the window, then is gone.
                 dmd.StartFadeOut()
-                WaitFor(Function() logo.GetValue(dmd) IsNot Nothing)
+                Assert.True(PumpUntil(Function() logo.GetValue(dmd) IsNot Nothing, 10000))
                 Assert.Equal(64, CType(logo.GetValue(dmd), AnimatedLayer).State.GetOffsetX())
-                WaitFor(Function() logo.GetValue(dmd) Is Nothing)
+                Assert.True(PumpUntil(Function() logo.GetValue(dmd) Is Nothing, 10000))
                 ' PlayMedia waits for this before it starts the next picture, which now goes
                 ' through the window's render device.
-                WaitFor(Function() Not dmd.workerBusy)
+                Assert.True(PumpUntil(Function() Not dmd.workerBusy, 10000))
                 dmd.PlayMedia(Path.Combine(BaseFolder, "Media", "next.png"))
-                WaitFor(Function() dmd.mediaRenderer IsNot Nothing)
+                Assert.True(PumpUntil(Function() dmd.mediaRenderer IsNot Nothing, 10000))
                 Using picture As Bitmap = dmd.mediaRenderer.ToBitmap()
                     Dim centre As Color = picture.GetPixel(32, 16)
                     Assert.True(centre.R > 200 AndAlso centre.G < 50 AndAlso centre.B < 50, centre.ToString())
@@ -113,26 +113,26 @@ Public Class MediaTests
         WriteFile("Media/clip.url", "[InternetShortcut]" & vbLf & "URL=file://" & Path.Combine(BaseFolder, "Media", "clip.mp4") & vbLf)
         Run(Sub(form)
                 ' A missing video fails and leaves the screen cleared.
-                Assert.False(CBool(CallPrivate(form, "OpenMedia", Path.Combine(BaseFolder, "Media", "none.mp4"))))
-                Assert.True(CBool(GetPrivate(form, "VideoFailed")))
+                Assert.False(CBool(CallMethod(form, "OpenMedia", Path.Combine(BaseFolder, "Media", "none.mp4"))))
+                Assert.True(CBool(GetField(form, "VideoFailed")))
                 ' A missing still fails too, and a type that is neither video nor still is refused.
-                Assert.False(CBool(CallPrivate(form, "OpenMedia", Path.Combine(BaseFolder, "Media", "none.png"))))
-                Assert.False(CBool(CallPrivate(form, "OpenMedia", Path.Combine(BaseFolder, "Media", "still.txt"))))
+                Assert.False(CBool(CallMethod(form, "OpenMedia", Path.Combine(BaseFolder, "Media", "none.png"))))
+                Assert.False(CBool(CallMethod(form, "OpenMedia", Path.Combine(BaseFolder, "Media", "still.txt"))))
 
                 ' A still lands in the ring of stills with its pixels.
-                Assert.True(CBool(CallPrivate(form, "OpenMedia", Path.Combine(BaseFolder, "Media", "still.png"))))
-                Dim stills As AnimatedLayer() = CType(GetPrivate(form, "kn"), AnimatedLayer())
-                Using picture As Bitmap = stills(CInt(GetPrivate(form, "StillIndex"))).ToBitmap()
+                Assert.True(CBool(CallMethod(form, "OpenMedia", Path.Combine(BaseFolder, "Media", "still.png"))))
+                Dim stills As AnimatedLayer() = CType(GetField(form, "kn"), AnimatedLayer())
+                Using picture As Bitmap = stills(CInt(GetField(form, "StillIndex"))).ToBitmap()
                     Assert.Equal(New Size(40, 30), picture.Size)
                     Assert.True(picture.GetPixel(20, 15).B > 200)
                 End Using
 
                 ' A .url shortcut plays the video its URL names.
-                Assert.True(CBool(CallPrivate(form, "OpenMedia", Path.Combine(BaseFolder, "Media", "clip.url"))))
-                Assert.False(CBool(GetPrivate(form, "VideoFailed")))
+                Assert.True(CBool(CallMethod(form, "OpenMedia", Path.Combine(BaseFolder, "Media", "clip.url"))))
+                Assert.False(CBool(GetField(form, "VideoFailed")))
                 Dim frames As New List(Of Integer)
                 For i As Integer = 1 To 60
-                    CallPrivate(form, "UpdateDisplayFrame", True, False, False, False)
+                    CallMethod(form, "UpdateDisplayFrame", True, False, False, False)
                     If DrawnSlot(form) IsNot Nothing Then frames.Add(FrameOf(DrawnSlot(form)))
                     Threading.Thread.Sleep(15)
                 Next
@@ -184,24 +184,8 @@ Public Class MediaTests
 
     ''' <summary>The video slot UpdateDisplayFrame draws (ka 0 draws slot 2, 1 slot 0, 2 slot 1).</summary>
     Private Shared Function DrawnSlot(ByVal form As MainForm) As AnimatedLayer
-        Dim slots As AnimatedLayer() = CType(GetPrivate(form, "jw"), AnimatedLayer())
-        Return slots((CInt(GetPrivate(form, "ka")) + 2) Mod 3)
+        Dim slots As AnimatedLayer() = CType(GetField(form, "jw"), AnimatedLayer())
+        Return slots((CInt(GetField(form, "ka")) + 2) Mod 3)
     End Function
 
-    Private Shared Sub WaitFor(ByVal condition As Func(Of Boolean))
-        Dim deadline As Date = Now.AddSeconds(10)
-        Do Until condition() OrElse Now > deadline
-            Application.DoEvents()
-            Threading.Thread.Sleep(10)
-        Loop
-        Assert.True(condition())
-    End Sub
-
-    Private Shared Function CallPrivate(ByVal form As MainForm, ByVal name As String, ParamArray args As Object()) As Object
-        Return GetType(MainForm).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, args)
-    End Function
-
-    Private Shared Function GetPrivate(ByVal form As MainForm, ByVal name As String) As Object
-        Return GetType(MainForm).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form)
-    End Function
 End Class

@@ -47,4 +47,41 @@ Friend Module ProgramRun
         If failure IsNot Nothing Then Throw New Exception("The test failed inside the running program.", failure)
         Assert.False(program.Visible)
     End Sub
+
+    ''' <summary>A private field of the window.</summary>
+    Friend Function GetField(ByVal form As MainForm, ByVal name As String) As Object
+        Return GetType(MainForm).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(form)
+    End Function
+
+    Friend Sub SetField(ByVal form As MainForm, ByVal name As String, ByVal value As Object)
+        GetType(MainForm).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(form, value)
+    End Sub
+
+    ''' <summary>Calls a private method of the window.</summary>
+    Friend Function CallMethod(ByVal form As MainForm, ByVal name As String, ParamArray args As Object()) As Object
+        Return GetType(MainForm).GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, args)
+    End Function
+
+    ''' <summary>Lets the window run its messages and timers until done, or for at most the given time.</summary>
+    Friend Function PumpUntil(ByVal done As Func(Of Boolean), ByVal milliseconds As Integer) As Boolean
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Do Until done()
+            If watch.ElapsedMilliseconds > milliseconds Then Return False
+            Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(2)
+        Loop
+        Return True
+    End Function
+
+    ''' <summary>A PNG of one colour in the base folder.</summary>
+    Friend Sub WriteImage(ByVal relativePath As String, ByVal color As Drawing.Color, ByVal width As Integer, ByVal height As Integer)
+        Dim file As String = Path.Combine(BaseFolder, relativePath)
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        Using picture As New Drawing.Bitmap(width, height)
+            Using g As Drawing.Graphics = Drawing.Graphics.FromImage(picture)
+                g.Clear(color)
+            End Using
+            picture.Save(file, Drawing.Imaging.ImageFormat.Png)
+        End Using
+    End Sub
 End Module
