@@ -20,6 +20,8 @@ Public Class IniFileTests
 
         ini.WriteInt("Display", "Width", 1024)
         ini.WriteValue("Display", "Height", "768")
+        ' A key new to [Display] that is the first key of the next section goes into [Display].
+        ini.WriteValue("Display", "StreamVolume", "5")
         ini.WriteInt("Audio", "SampleVolume", 40)
         ini.WriteValue("JoyCodes", "Left", "300")
         Assert.True(ini.IsDirty)
@@ -30,6 +32,7 @@ Public Class IniFileTests
         Assert.Equal(1024, again.ReadInt("Display", "Width", 0))
         Assert.Equal("768", again.ReadString("Display", "Height", ""))
         Assert.Equal(70, again.ReadInt("Audio", "StreamVolume", 0))
+        Assert.Equal(5, again.ReadInt("Display", "StreamVolume", 0))
         Assert.Equal(40, again.ReadInt("Audio", "SampleVolume", 0))
         Assert.Equal(300, again.GetInt("JoyCodes", "Left", 0))
         Assert.True(again.HasSection("JoyCodes"))

@@ -34,6 +34,13 @@ Public Class JoystickInputTests
             joystick.PollInput()
             Assert.False(joystick.AnyPressed())
             Threading.Thread.Sleep(150)
+            ' The hat pushed straight up reports 0.
+            state.PointOfViewControllers(0) = 0
+            joystick.PollInput()
+            Assert.True(joystick.IsButtonPressed(302))
+            state.PointOfViewControllers(0) = -1
+            joystick.PollInput()
+            Threading.Thread.Sleep(150)
             state.X = 900
             joystick.PollInput()
             Assert.True(joystick.IsButtonPressed(joystick.ButtonMap.Right))

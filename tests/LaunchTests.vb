@@ -92,6 +92,16 @@ Public Class LaunchTests
     End Sub
 
     <Fact>
+    Public Sub CreateVideosAllWithoutAnFfmpegFolderSetsItsFlagsAndStarts()
+        WriteGames(VisualPinballOnly)
+        RunMain(Sub(form) Assert.True(form.Visible), "-createVideosall", "Comet", "Comet", "Comet (Orbit 1985)", "yes")
+        Assert.True(AppPaths.CreateVideos AndAlso AppPaths.ReencodeAll AndAlso AppPaths.DeleteExisting)
+        Assert.Equal("", AppPaths.FfmpegPath)
+        AppPaths.CreateVideos = False
+        AppPaths.ReencodeAll = False
+    End Sub
+
+    <Fact>
     Public Sub TheHiddenAppRunsItsOwnProgramAndTheListComesBack()
         Dim output As String = Path.Combine(Temp, "app.txt")
         WriteBaseFolder(VisualPinballOnly & "[App_Tools]" & vbLf & "name=Tools" & vbLf & "Executable=/bin/sh" & vbLf & "Parameters=-c ""echo tools $# > " & output & """ x" & vbLf)

@@ -90,6 +90,32 @@ Public Class ListTests
     End Sub
 
     <Fact>
+    Public Sub ARotatedScreenTakesTheDefaultTableImageFromDefaultImages()
+        WriteTwoSystems("[Display]" & vbLf & "Rotate=90" & vbLf)
+        WriteFile("Media/Arcade/Default Images/No Table.png", "x")
+        Run(Sub(form) Assert.EndsWith("Arcade/Default Images/No Table.png", Replace(form.Databases(1).sysdefaultvideotable, "\", "/")))
+    End Sub
+
+    <Fact>
+    Public Sub FolderLookupsFindFilesOnTheFirstAndEveryLaterCall()
+        WriteBaseFolder(VisualPinballOnly)
+        WriteFile("Media/Lookup/A/Alpha One.png", "x")
+        WriteFile("Media/Lookup/B/Beta Two.png", "x")
+        WriteFile("Media/Lookup/C/Gamma.png", "x")
+        Run(Sub(form)
+                Dim folder As String = ProgramFolder & "\Media\Lookup\"
+                Dim found As String = ""
+                ' A folder looked up again after another one was indexed is searched in its own list.
+                For Each lookup As String() In {({"A", "Alpha One"}), ({"A", "Alpha One"}), ({"B", "Beta Two"}), ({"A", "Alpha One"})}
+                    Assert.True(form.TryFindFile(folder & lookup(0), lookup(1), ".png", found), lookup(1))
+                Next
+                ' The first check of a file in a folder not yet indexed finds it, as later checks do.
+                Assert.True(CBool(CallMethod(form, "TryLoadDirectoryIndex", folder & "C\Gamma.png")))
+                Assert.True(CBool(CallMethod(form, "TryLoadDirectoryIndex", folder & "C\Gamma.png")))
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub WheelCacheImagesCarryTheManufacturerAndSystemLogos()
         WriteTwoSystems("")
         WriteImage("Media/Visual Pinball/Wheel Images/Space Race (Acme 1980).png", Drawing.Color.Red, 80, 40)

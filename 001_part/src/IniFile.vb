@@ -190,9 +190,9 @@ Partial Public Class IniFile
                 Dim startLine As Integer = offset
                 ' SectionOffsets(sectionIndex + 1) always exists because Load and WriteValue
                 ' append the "ZZZZZZZZZ" entry after the last real section. The search therefore
-                ' stops at the next section's header line or, for the last section, at that
-                ' entry's offset.
-                For lineIndex As Integer = startLine To Convert.ToInt32(SectionOffsets(sectionIndex + 1))
+                ' stops at the next section's header line (one above its offset) or, for the last
+                ' section, at that entry's offset.
+                For lineIndex As Integer = startLine To Convert.ToInt32(SectionOffsets(sectionIndex + 1)) - If(sectionIndex + 1 < Sections.Count - 1, 1, 0)
                     If LineKeys(lineIndex).Equals(keyPrefix) Then
                         Lines(lineIndex) = key & "=" & value
                         IsDirty = True
@@ -464,8 +464,8 @@ Partial Public Class IniFile
         If Not IsDirty Then
             result = True
         Else
-            ' IsDirty is cleared before writing. If the write throws, the flag stays False until
-            ' another change sets it.
+            ' IsDirty is cleared before writing. If the write throws, it is set again and False is
+            ' returned.
             IsDirty = False
 
             If StringHelper.ax(Lines) < 0 Then
@@ -478,6 +478,7 @@ Partial Public Class IniFile
                     writer.Write(String.Join(StringHelper.t(13) & StringHelper.t(10), Lines) & StringHelper.t(13) & StringHelper.t(10))
                     writer.Flush()
                     writer.Close()
+                    result = True
                     Try
                         writer.Dispose()
                     Catch ex As Exception
@@ -491,6 +492,7 @@ Partial Public Class IniFile
                     Catch ex As Exception
                     End Try
                 Catch ex As Exception
+                    IsDirty = True
                     Try
                         writer.Close()
                     Catch ex2 As Exception
@@ -526,6 +528,7 @@ Partial Public Class IniFile
                     writer.Write(String.Join(StringHelper.t(13) & StringHelper.t(10), Lines) & Environment.NewLine)
                     writer.Flush()
                     writer.Close()
+                    result = True
                     Try
                         writer.Dispose()
                     Catch ex As Exception
@@ -539,6 +542,7 @@ Partial Public Class IniFile
                     Catch ex As Exception
                     End Try
                 Catch ex As Exception
+                    IsDirty = True
                     Try
                         writer.Close()
                     Catch ex2 As Exception
@@ -646,6 +650,7 @@ Partial Public Class IniFile
             Sections.Add("ZZZZZZZZZ")
             SectionOffsets.Add(lineNumber - 1)
             RefreshSectionKeys()
+            result = True
         End If
 
         Return result
@@ -696,10 +701,10 @@ Partial Public Class IniFile
                 If entry.Length > 0 Then
                     If entry.IndexOf("[") = 0 AndAlso entry.IndexOf("]") = entry.Length - 1 Then
                         Try
-                            ' A repeated header throws here and leaves section unchanged, so the
-                            ' keys under the repeat are filed under the section read before it.
-                            seenSections.Add(entry.ToLower(), 1)
+                            ' A repeated header throws here after section is set, so the keys
+                            ' under the repeat are filed under their own section.
                             section = entry.ToLower()
+                            seenSections.Add(entry.ToLower(), 1)
                         Catch ex As Exception
                         End Try
                     End If

@@ -312,10 +312,11 @@ Partial Public Class JoystickInput
         End If
 
         ' Environment.TickCount wraps to a negative value after about 24.9 days. Restarting the
-        ' timer keeps the elapsed-time subtraction from staying negative.
+        ' timers keeps the elapsed-time subtractions from staying negative or overflowing.
         If Environment.TickCount < RepeatStartTicks Then
             RepeatStartTicks = 0
         End If
+        If Environment.TickCount < LastPressTicks Then LastPressTicks = 0
 
         ' Input passes on the first poll of a press, and after that only once more than
         ' MainForm.agv milliseconds have passed since RepeatStartTicks.
@@ -380,8 +381,9 @@ Partial Public Class JoystickInput
                         Devices(running).Properties.Range = New InputRange(-1000, 1000)
                         HasDevices = True
                     Catch
-                        ' A device that fails to open is dropped and the array shrinks back. When
-                        ' it was the only entry, the array becomes empty.
+                        ' A device that fails to open is released and dropped, and the array shrinks
+                        ' back. When it was the only entry, the array becomes empty.
+                        If Devices(running) IsNot Nothing Then Devices(running).Dispose()
                         If running > 0 Then
                             running = running - 1
 
@@ -512,7 +514,6 @@ Partial Public Class JoystickInput
 
     Public Function IsPovUp(ByVal value As Integer) As Boolean
         If value = -1 Then Return False
-        If value = 0 Then Return False
         If value < 4500 OrElse value >= 31500 Then Return True
         Return False
     End Function

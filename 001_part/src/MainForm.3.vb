@@ -341,7 +341,7 @@ Partial Public Class MainForm
                         If DesktopMode Or Not (AppArgs.RotateLeft Or AppArgs.RotateRight) And AppArgs.Rotation = 0 Then
                             Databases(ttt).sysdefaultvideotable = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images", "No Table_Horiz", "No Table_Horiz", ".apng;.png", True)
                         Else
-                            Databases(ttt).sysdefaultvideotable = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Videos", "No Table", "No Table", ".apng;.png", True)
+                            Databases(ttt).sysdefaultvideotable = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images", "No Table", "No Table", ".apng;.png", True)
                         End If
                     End If
 

@@ -300,7 +300,7 @@ Partial Public Class MainForm
             End If
             Return proc
         Catch ex As Exception
-            Return proc
+            Return Nothing
         End Try
     End Function
 
@@ -328,7 +328,7 @@ Partial Public Class MainForm
             End If
             Return proc
         Catch ex As Exception
-            Return proc
+            Return Nothing
         End Try
     End Function
 

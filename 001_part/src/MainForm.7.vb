@@ -1056,6 +1056,7 @@ Partial Public Class MainForm
                     End If
 
                     Playlist.RemoveAt(0)
+                    PlaylistIndex = 0
 
                     If Playlist.Count < 1 Then
 

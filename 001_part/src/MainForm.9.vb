@@ -70,6 +70,8 @@ Partial Public Class MainForm
 
         Else
             Dim intCtr1 As Integer
+            ' DirectoryEntries is overwritten below, so the next lookup of the last folder loads it again.
+            LastDirectory = ""
             If IsAccessibleDirectory(strDisplayPath) = True Then
                 DirectoryEntries = Me.ListFiles(strDisplayPath)
                 For intCtr1 = 0 To StringHelper.UpperBound(DirectoryEntries)
@@ -131,11 +133,11 @@ Partial Public Class MainForm
             fileName = extension & "|" & StringHelper.ReplaceText(CleanTitle(fileName), "the", "")
             Dim intTryDir As Integer = Array.BinarySearch(strFileNames, fileName)
             If intTryDir >= 0 Then
-                foundPath = folder & AppConstants.PathSeparator & StringHelper.SplitText(strFileNames(intTryDir), StringHelper.CharText(0))(1)
+                foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitText(strFileNames(intTryDir), StringHelper.CharText(0))(1)
                 TryFindFile = True
             ElseIf (Not intTryDir) <= StringHelper.UpperBound(strFileNames) Then
                 If strFileNames(Not intTryDir).StartsWith(fileName, StringComparison.Ordinal) Then
-                    foundPath = folder & AppConstants.PathSeparator & StringHelper.SplitText(strFileNames(Not intTryDir), StringHelper.CharText(0))(1)
+                    foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitText(strFileNames(Not intTryDir), StringHelper.CharText(0))(1)
                     TryFindFile = True
                 Else
                     TryFindFile = False
@@ -745,6 +747,8 @@ Partial Public Class MainForm
 
             Return True
         Catch
+        Finally
+            p.Dispose()
         End Try
         Return False
 

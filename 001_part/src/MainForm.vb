@@ -200,7 +200,7 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
                         If (StrComp(StringHelper.CheckString(aArrStrCommandLine(0)), "-createVideosall") = 0) Then
                             ' -- re-encode all videos with "new" options
                             AppPaths.ReencodeAll = True
-                            AppPaths.FfmpegPath = aArrStrCommandLine(5) ' location of ffmpeg
+                            If UBound(aArrStrCommandLine) >= 5 Then AppPaths.FfmpegPath = aArrStrCommandLine(5) ' location of ffmpeg
                             ' "-na-" stands for no ffmpeg location.
                             If StrComp(StringHelper.CheckString(AppPaths.FfmpegPath), "-na-") = 0 Then
                                 AppPaths.FfmpegPath = ""
@@ -428,6 +428,8 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
 
             ' This finds the next "<" after the ">" that follows the match. For the example above,
             ' ">" is at 6 and "<" is at 11, so 1 is returned.
+            ' A match found only without spaces, or with no ">" after it, is no match.
+            If aInt_numstart < 1 OrElse InStr(aInt_numstart, aString, ">") = 0 Then Return 0
             aInt_numend = InStr(InStr(aInt_numstart, aString, ">"), aString, "<")
             If aInt_numend > aInt_numstart + 2 Then ' -- If the compared item section is empty, ignore it
                 Return aInt_numstart

@@ -982,7 +982,7 @@ Public Class MediaPlayer
       End Try
     ElseIf AppConstants.at And Not IsVmrMode Then
       Try
-        FilterFactory()
+        If Not FilterFactory() Then Exit Sub
         IsPaused = False
         IsRunning = True
       Catch
@@ -993,6 +993,8 @@ Public Class MediaPlayer
       MediaCtrl.GetState(0, state)
       If state = FilterState.Paused Then
         MediaCtrl.Run()
+        IsPaused = False
+        IsRunning = True
       End If
     End If
   End Sub
@@ -1294,7 +1296,8 @@ Public Class MediaPlayer
           cr = Position()
           ' This loop steps forward from the current position in fixed 17 s jumps (170,000,000
           ' units), muted, for at most 1000 steps. From 0 to a 60 s target it seeks to 17, 34 and
-          ' 51 s, then stops because the next jump would pass targetTime - 17 s.
+          ' 51 s, then stops because the next jump would pass targetTime - 17 s. The seek below
+          ' then goes to targetTime itself, also when it lies behind the current position.
           While cr < targetTime - 170000001L
             i += 1
             If MediaSeek.SetPositions(cr + 170000000L, AMSeekingSeekingFlags.AbsolutePositioning, Nothing, AMSeekingSeekingFlags.NoPositioning) < 0 Then
@@ -1315,8 +1318,6 @@ Public Class MediaPlayer
           End While
           SetBalance(False)
           i = 0
-          LastPosition = targetTime
-          Return True
         End If
 
         ' Only this one failure code makes the seek return False. Any other result still records

@@ -700,11 +700,11 @@ Line2311:
             Catch
             End Try
             ' The whole file is read into memory first, so the file itself is closed before
-            ' decoding starts.
-            Using ms As New MemoryStream(File.ReadAllBytes(a))
+            ' decoding starts. The stream stays open with the bitmap, which GDI+ may read later.
+            Dim ms As New MemoryStream(File.ReadAllBytes(a))
                 sourceImage = New Bitmap(ms)
-            End Using
         Catch ex As OutOfMemoryException
+            outOfMemoryCount += 1
             Select Case outOfMemoryCount > 10
                 Case True
                     outOfMemoryCount = 0
