@@ -17,6 +17,8 @@ Public Class IniFileTests
         Assert.Equal(90, ini.ReadInt("Display", "Rotate", 90))
         Assert.Equal(5, ini.ReadInt("Display", "Missing", 5))
         Assert.Equal("none", ini.ReadString("Nowhere", "Width", "none"))
+        ini.BuildValueMap()
+        Assert.Equal("800", ini.GetString("Display", "Width", ""))
 
         ini.WriteInt("Display", "Width", 1024)
         ini.WriteValue("Display", "Height", "768")
@@ -45,5 +47,19 @@ Public Class IniFileTests
         ini.SetString("Game A", "TimesPlayed", "3")
         ini.Save()
         Assert.Equal(3, New IniFile(file).ReadInt("Game A", "TimesPlayed", 0))
+    End Sub
+
+    <Fact>
+    Public Sub SetStringAddsAMissingKeyToItsOwnSection()
+        ' The next section starts with the same key, and the last header is the file's last line.
+        Dim file As String = TempFile("Stats.ini", "[Game A]" & vbLf & "Rating=2" & vbLf & "[Game B]" & vbLf & "TimesPlayed=5" & vbLf & "[Game C]")
+        Dim ini As New IniFile(file)
+        ini.SetString("Game A", "TimesPlayed", "1")
+        ini.SetString("Game C", "TimesPlayed", "9")
+        ini.Save()
+        Dim again As New IniFile(file)
+        Assert.Equal(1, again.ReadInt("Game A", "TimesPlayed", 0))
+        Assert.Equal(5, again.ReadInt("Game B", "TimesPlayed", 0))
+        Assert.Equal(9, again.ReadInt("Game C", "TimesPlayed", 0))
     End Sub
 End Class

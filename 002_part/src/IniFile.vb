@@ -100,9 +100,9 @@ Partial Public Class IniFile
         Next
         If (startLine = -1) Then Return False
         keyPrefix = (key & "=")
-        ' The scan stops at the next section's stored start, which always exists because of the
-        ' end marker.
-        For lineIndex = startLine To Convert.ToInt32(SectionOffsets(sectionIndex + 1)) Step 1
+        ' The scan stops before the next header, or at the end marker's stored start (the last
+        ' line) when the section is last.
+        For lineIndex = startLine To Convert.ToInt32(SectionOffsets(sectionIndex + 1)) - If(sectionIndex + 2 < Sections.Count, 2, 0) Step 1
             If LineKeys(lineIndex).Equals(keyPrefix) Then
                 Lines(lineIndex) = (key & "=") & value
                 IsDirty = True
@@ -133,6 +133,11 @@ Partial Public Class IniFile
             End If
             newIndex = newIndex + 1
         Next
+        If Not inserted Then
+            ' The header is the last line, so the pair goes after it and becomes the end marker.
+            newLines(newIndex) = (key & "=") & value
+            SectionOffsets(SectionOffsets.Count - 1) = startLine
+        End If
         ' LineKeys is rebuilt for every line so it stays aligned with the shifted Lines.
         ReDim Lines(StringHelper.ax(newLines))
         ReDim LineKeys(StringHelper.ax(newLines))
@@ -311,9 +316,8 @@ Partial Public Class IniFile
     End Sub
 
     ''' <summary>
-    ''' The dirty flag is cleared before writing, so a failed write is not retried by a later Save
-    ''' unless the data changes again. Returns True only when nothing needed writing; after any
-    ''' write attempt it returns False.
+    ''' The dirty flag is cleared before writing and set again when the write fails, so a later Save
+    ''' retries it. Returns False only when the write fails.
     ''' </summary>
     Public Function Save() As Boolean
         Dim writer As System.IO.StreamWriter = Nothing
@@ -340,7 +344,9 @@ Partial Public Class IniFile
                 fileStream.Dispose()
             Catch
             End Try
+            Return True
         Catch
+            IsDirty = True
             Try
                 writer.Close()
             Catch
@@ -378,7 +384,9 @@ Partial Public Class IniFile
                 fileStream.Dispose()
             Catch
             End Try
+            Return True
         Catch
+            IsDirty = True
             Try
                 writer.Close()
             Catch
