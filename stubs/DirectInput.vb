@@ -68,6 +68,9 @@ Namespace SharpDX.DirectInput
                 Return Attached.Keys.Select(Function(id) New DeviceInstance With {.InstanceGuid = id}).ToList()
             End SyncLock
         End Function
+
+        Public Sub Dispose()
+        End Sub
     End Class
 
     Public Class DeviceProperties

@@ -8,6 +8,7 @@ Imports SharpDX.DirectInput
 Partial Public Class JoystickInput
 
 #Region "Vars"
+    Private input As DirectInput
 #End Region
 
 #Region "Functions"
@@ -231,6 +232,7 @@ Partial Public Class JoystickInput
         ' TickCount wraps to negative after about 24.9 days; resetting here keeps the elapsed test
         ' from stalling.
         If System.Environment.TickCount < lastRepeat Then lastRepeat = 0
+        If System.Environment.TickCount < lastFire Then lastFire = 0
         If found = True And (lastRepeat = 0 Or (System.Environment.TickCount - lastRepeat) > AppConstants.MainForm.agv) Then
             ' While input is held, lastRepeat stays at the first-press time, so once q.au.aep has
             ' passed only q.au.aeq paces repeats. With AppPaths.anm set, lastRepeat is restamped
@@ -273,7 +275,8 @@ Partial Public Class JoystickInput
 
             ReDim Devices(-1)
             Dim lastIndex As Integer = -1
-            Dim input As New DirectInput
+            If input IsNot Nothing Then input.Dispose()
+            input = New DirectInput
 
             For Each instance As DeviceInstance In input.GetDevices(DeviceClass.GameControl, DeviceEnumerationFlags.AllDevices)
                 Try
@@ -288,6 +291,10 @@ Partial Public Class JoystickInput
                     Devices(lastIndex).Properties.Range = New InputRange(-1000, 1000)
                     HasDevices = True
                 Catch
+                    Try
+                        Devices(lastIndex).Dispose()
+                    Catch
+                    End Try
                     If lastIndex > 0 Then
                         lastIndex -= 1
                         ReDim Preserve Devices(lastIndex)
