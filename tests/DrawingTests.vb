@@ -124,6 +124,13 @@ Public Class DrawingTests
                 SetField(form, "TextEffectsEnabled", True)
                 CallMethod(form, "DrawShadow", renderer, "Caption", 10.0F, 10.0F, 14, False, Color.White, Color.Black)
                 Assert.True(HoldsGlyphs(shadowed))
+
+                ' A renderer on a private font collection in manual mode measures with its Direct3D
+                ' font, and DrawText draws (a measure alone leaves the last drawn text unset).
+                Dim manual As New D3DTextRenderer(New Text.PrivateFontCollection(), form.Font.Name, form.Device, form, form.Font.Name, 20, False, FontStyle.Regular, True)
+                Assert.True(manual.MeasureText("Caption").Width > 0)
+                manual.DrawText("Caption", 10.0F, 10.0F, 200.0F, False, Color.White)
+                Assert.Equal("Caption", GetType(D3DTextRenderer).GetField("UltimoTextoPintado", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(manual))
             End Sub)
     End Sub
 
@@ -153,6 +160,16 @@ Public Class DrawingTests
                     Assert.Equal(width, rebuilt.DrawText("Cabinet", 0, 0, 19, False, Color.White, True, 0, False))
                 End Using
                 Assert.Throws(Of Exception)(Function() New FontAtlas(Nothing, "", 19, False, 255, 255, 255, 255, False, False, True, form.Device))
+
+                ' A red gradient atlas (bytes R, B, G, A) has opaque red glyph pixels.
+                Using font As New Font(form.Font.Name, 10)
+                    Dim gradient As String = Path.Combine(CacheFolder, font.Name & "19False25500255FalseTrue")
+                    DeleteCache(gradient)
+                    Dim tinted As New FontAtlas(font, "", 19, False, 255, 0, 0, 255, False, True, True, form.Device)
+                    Using sheet As New Bitmap(gradient & ".png")
+                        Assert.True(Enumerable.Range(0, sheet.Width * sheet.Height).Select(Function(i) sheet.GetPixel(i Mod sheet.Width, i \ sheet.Width)).Any(Function(p) p.A > 128 AndAlso p.R > 128 AndAlso p.B < 64))
+                    End Using
+                End Using
             End Sub)
     End Sub
 

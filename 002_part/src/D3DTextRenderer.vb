@@ -107,7 +107,7 @@ Partial Friend NotInheritable Class D3DTextRenderer
       Alto = MyGraphicContext.x().GetDisplayMode(0).Height
     Else
       Ancho = o.ClientSize.Width
-      Alto = o.ClientSize.Width
+      Alto = o.ClientSize.Height
     End If
 
 
@@ -180,10 +180,6 @@ Partial Friend NotInheritable Class D3DTextRenderer
 
 
     If MyGraphicContext.avv = False Then
-      ' This reduces to ModoGL Or Not ManualRender3D. With ModoGL off and ManualRender3D on, no
-      ' Direct3D font is created.
-      If ModoGL Or (ModoGL = False And ManualRender3D = False) Then
-
         Try
 
           Dim desc As New Direct3D9.FontDescription()
@@ -234,7 +230,6 @@ Partial Friend NotInheritable Class D3DTextRenderer
 
           MyD3DFont = New Direct3D9.Font(gr.x(), desc2)
         End Try
-      End If
 
       FontSprite = New Direct3D9.Sprite(gr.x())
       Ancho = MyGraphicContext.x().GetDisplayMode(0).Width
@@ -242,7 +237,7 @@ Partial Friend NotInheritable Class D3DTextRenderer
     Else
 
       Ancho = o.ClientSize.Width
-      Alto = o.ClientSize.Width
+      Alto = o.ClientSize.Height
 
     End If
     ReiniciarDevice = False
@@ -297,9 +292,7 @@ Partial Friend NotInheritable Class D3DTextRenderer
   End Function
 
   Public Function DrawText(ByVal texto As String, ByVal x As Single, ByVal y As Single, ByVal altura As Single, ByVal centrar As Boolean, ByVal colorTexto As Color) As Integer
-    ' soloMedir is passed as True, so this returns the scaled width without drawing on the
-    ' Direct3D path.
-    Return RenderText(texto, x, y, altura, centrar, colorTexto, 1.0F, True, True, 0.0F, False)
+    Return RenderText(texto, x, y, altura, centrar, colorTexto, 1.0F, False, True, 0.0F, False)
   End Function
 
   Public Function DrawTextAlpha(ByVal texto As String, ByVal x As Single, ByVal y As Single, ByVal altura As Single, ByVal centrar As Boolean, ByVal alpha As Byte) As Integer
@@ -369,7 +362,6 @@ Partial Friend NotInheritable Class D3DTextRenderer
         ' Past 75 cached sizes no new atlas is built. Instead every atlas is released and the call
         ' falls through with atlas still Nothing, so this text is drawn by the Direct3D font.
         If ListaFuentes3D.Count > 75 Then
-          MessageBox.Show("")
           ModoGL = True
           Dim ultimo As Integer = ListaFuentes3D.Count - 1
           ' The upper bound is fixed before the loop starts, and index 0 is removed each pass, so

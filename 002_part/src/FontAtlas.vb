@@ -153,7 +153,7 @@ Friend NotInheritable Class FontAtlas
                     End If
                 Next
                 'Measure the line of text
-                Dim SingleCharWidth As Single = Convert.ToSingle(gfx.MeasureString(CharStr, aFont).Width / 20) 'Measured over a run of chars to avoid rounding errors
+                Dim SingleCharWidth As Single = Convert.ToSingle(gfx.MeasureString(CharStr, aFont).Width / 25) 'Measured over a run of chars to avoid rounding errors
                 'due to directx differences in
                 'width measurement
                 If i = spaceChar Then
@@ -222,7 +222,7 @@ Friend NotInheritable Class FontAtlas
                     ' 2 and the gradient starts near black.
                     Dim reducedR As Integer = outlineR
                     Dim reducedG As Integer = outlineG
-                    Dim reducedB As Integer = outlineG
+                    Dim reducedB As Integer = outlineB
 
                     If reducedR > 0 Then
                         reducedR = Convert.ToInt32(reducedR / 130)
@@ -237,7 +237,7 @@ Friend NotInheritable Class FontAtlas
                     ' One brush per row, running from ypos down to ypos + xstart - 1, so every row
                     ' shades the same way from top to bottom.
                     If bGradientBrush Is Nothing Then
-                        bGradientBrush = New Drawing.Drawing2D.LinearGradientBrush(New Drawing.Point(1, ypos), New Drawing.Point(1, ypos + (xstart - 1)), Drawing.Color.FromArgb(reducedR, reducedG, reducedB, CType(outlineA, Integer)), Drawing.Color.FromArgb(CType(outlineR, Integer), CType(outlineB, Integer), CType(outlineG, Integer), CType(outlineA, Integer)))
+                        bGradientBrush = New Drawing.Drawing2D.LinearGradientBrush(New Drawing.Point(1, ypos), New Drawing.Point(1, ypos + (xstart - 1)), Drawing.Color.FromArgb(CType(outlineA, Integer), reducedR, reducedG, reducedB), Drawing.Color.FromArgb(CType(outlineA, Integer), CType(outlineR, Integer), CType(outlineG, Integer), CType(outlineB, Integer)))
                     End If
                     gfx.DrawString(aChar, aFont, bGradientBrush, xpos, ypos - yinc)
                 Else
