@@ -42,6 +42,7 @@ Partial Public Class MainForm
                 newimg.Dispose()
                 NewGraphics.Dispose()
                 LastTableIndexLoaded = SelectedGameSelection
+                DisposeAndClear(pGameVideo)
                 pGameVideo = New AnimatedLayer(TargetFileName, Device)
                 Exit Sub
             Case "swf"

@@ -323,7 +323,7 @@ Partial Public Class MainForm
                         If gbHorizTableImage Or Not (DisplayConfig.DesktopMode Or DisplayConfig.ForceDesktop) And DisplayConfig.FirstDisplayOrientation = 0 Then
                             alSystem(iSysFoo).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images", "No Table_Horiz", "No Table_Horiz", ".apng;.png", True)
                         Else
-                            alSystem(iSysFoo).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No Table", "No Table", ".apng;.png", True)
+                            alSystem(iSysFoo).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images", "No Table", "No Table", ".apng;.png", True)
                         End If
                     End If
 
