@@ -1365,7 +1365,7 @@ Public Class VideoPlaybackController
                             ' They are advanced with audio muted in hops of 17 s (170,000,000
                             ' units of 100 ns). Each hop waits up to 10 s for the state change.
                             ' The loop stops after 1000 hops or when SetPositions fails. From 0 to
-                            ' a 60 s target it seeks to 17, 34 and 51 s, then stops, because 51 s
+                            ' a 60 s target it seeks to 17, 34 and 51 s, then to 60 s, because 51 s
                             ' is no longer below 60 − 17 s.
                             Do While current < position - 170000001L
                                 steps += 1
@@ -1388,9 +1388,11 @@ Public Class VideoPlaybackController
                                     pumpCounter = 0
                                 End If
                             Loop
-                            SetMute(False)
+                            hr = _mediaSeeking.SetPositions(New DsLong(position), AMSeekingSeekingFlags.AbsolutePositioning, Nothing, AMSeekingSeekingFlags.NoPositioning)
+                            SetMute(Not _pendingAudio)
                             steps = 0
-                            ' The requested target is recorded, not the last hop actually reached.
+                            ' The target is recorded once the last seek reached it.
+                            If hr < 0 Then Return False
                             _lastPosition = position
                             Return True
                         End If
@@ -1801,14 +1803,20 @@ Public Class VideoPlaybackController
     End Function
 
     ''' <summary>
-    ''' Always returns 0. The new presenter replaces the old reference here without being advised to
-    ''' the VMR.
+    ''' Returns the VMR's result of taking the new presenter, or 0 with no VMR. The old presenter is
+    ''' disposed once the VMR holds the new one.
     ''' </summary>
     Public Function RecreateAllocator(ByVal newDevice As SharpDX.Direct3D9.Device, ByVal displayIndex As Integer) As Integer
         _device = newDevice
         _displayIndex = displayIndex
+        Dim oldPresenter As Vmr9SurfacePresenter = _presenter
         _presenter = New Vmr9SurfacePresenter(_device, _renderContext, _displayIndex)
         Dim hr As Integer
+        If _allocatorNotify IsNot Nothing Then
+            hr = _allocatorNotify.AdviseSurfaceAllocator(IntPtr.Zero, _presenter)
+            _presenter.AdviseNotify(_allocatorNotify)
+        End If
+        If oldPresenter IsNot Nothing AndAlso hr >= 0 Then oldPresenter.Dispose()
         Return hr
     End Function
 
@@ -1950,9 +1958,6 @@ Public Class VideoPlaybackController
             End Try
             ' _isReleased turns repeat calls into no-ops until Open clears it.
             If _isReleased Then Return
-            ' Teardown runs only once the presenter is ready or has failed. Otherwise this returns
-            ' without marking the instance released.
-            If Not IsGraphReady() And Not HasEnded() Then Return
             Try
                 ' The graph is stopped before its filters are removed. Stop takes _instanceLock
                 ' again, which Monitor allows on the thread that already holds it from Dispose.

@@ -183,6 +183,7 @@ Friend NotInheritable Class VideoPlayer
             _lastFrameTime = Long.MinValue
         End If
 
+        SyncLock _syncRoot
         If _canPlay Then
             _playPending = False
             engine.Play()
@@ -190,6 +191,7 @@ Friend NotInheritable Class VideoPlayer
         Else
             _playPending = True
         End If
+        End SyncLock
 
         If _dxgiSurface Is Nothing Then
             If _width <= 0 OrElse _height <= 0 Then Return False
@@ -256,6 +258,7 @@ Friend NotInheritable Class VideoPlayer
         ThrowIfDisposed()
         ' Limits transfers to one per 8 ms of tick count. A stored tick of 0 marks that no
         ' transfer has happened yet.
+        If Environment.TickCount < _lastFrameTick Then _lastFrameTick = 0
         If _lastFrameTick = 0 Or Environment.TickCount - _lastFrameTick >= 8 Then
             TransferFrame()
             _lastFrameTick = Environment.TickCount
@@ -349,7 +352,7 @@ Friend NotInheritable Class VideoPlayer
             _context.Device3D11.ImmediateContext.Flush()
             _lastFrameTime = presentationTime
             Return True
-        ElseIf (_canPlay AndAlso _lastFrameTime = Long.MinValue) And transferred Then
+        ElseIf (_canPlay AndAlso _lastFrameTime = Long.MinValue) Then
             engine.TransferVideoFrame(_dxgiSurface, Nothing, region, Nothing)
             _context.Device3D11.ImmediateContext.Flush()
             _lastFrameTime = 0
@@ -484,6 +487,7 @@ Friend NotInheritable Class VideoPlayer
                     _nativeHeight = nativeHeight
                     _width = nativeWidth
                     _height = nativeHeight
+                    _hasVideo = True
                 End If
             Catch
             End Try
