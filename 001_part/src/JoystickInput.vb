@@ -364,6 +364,9 @@ Partial Public Class JoystickInput
 
             Dim running As Integer = -1
             Dim dinput As New DirectInput()
+            ' The instance of the previous scan is released once its devices are.
+            If input IsNot Nothing Then input.Dispose()
+            input = dinput
 
             Using enumerator As IEnumerator(Of DeviceInstance) = dinput.GetDevices(DeviceClass.GameControl, DeviceEnumerationFlags.AllDevices).GetEnumerator
                 While enumerator.MoveNext()

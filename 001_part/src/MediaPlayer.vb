@@ -1316,7 +1316,7 @@ Public Class MediaPlayer
               n = 0
             End If
           End While
-          SetBalance(False)
+          SetBalance(Not sMP4Handler)
           i = 0
         End If
 
@@ -1781,9 +1781,7 @@ Public Class MediaPlayer
         _hasBeenDisposed = True
         Exit Sub
       End Try
-      ' This is equivalent to ready Or stalled. When the renderer is neither, nothing is released
-      ' and _hasBeenDisposed stays False, so a later call can still release it.
-      If Not _hasBeenDisposed AndAlso Not (Not IsRendererReady() And Not IsRendererStalled()) Then
+      If Not _hasBeenDisposed Then
         Try
           StopPlayback(True)
         Catch : End Try
