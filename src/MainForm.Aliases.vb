@@ -1,6 +1,7 @@
 ''' <summary>
 ''' The names that the second copies of the list loader and of the info, art and background code
-''' (MainForm.vb, MainForm.4.vb) and the instruction-card and window code (MainForm.3.vb) use.
+''' (MainForm.LoadGameList.vb, MainForm.GameImages.vb) and the instruction-card and window code
+''' (MainForm.Window.vb) use.
 ''' Each one stands for the member of the other files that holds the same thing, so that both
 ''' sets of code work on one state.
 ''' </summary>
@@ -8,7 +9,7 @@ Partial Public Class MainForm
 
 #Region "Names of the same state"
 
-    ' LoadGameList (MainForm.vb) names of the list, filter and progress state.
+    ' LoadGameList (MainForm.LoadGameList.vb) names of the list, filter and progress state.
 
     Private Property sFilterSelAlt As String
         Get
@@ -352,7 +353,7 @@ Partial Public Class MainForm
         End Set
     End Property
 
-    ' RenderGameInfoImage, RenderGameImage, ReleaseResources and RefreshBackgroundMedia (MainForm.4.vb).
+    ' RenderGameInfoImage, RenderGameImage, ReleaseResources and RefreshBackgroundMedia (MainForm.GameImages.vb).
 
     Private Property Games As GameEntry()
         Get
@@ -777,7 +778,7 @@ Partial Public Class MainForm
         End Set
     End Property
 
-    ' LoadInstructionImage (MainForm.3.vb).
+    ' LoadInstructionImage (MainForm.Window.vb).
 
     Private Property SelectedGameSelection As Integer
         Get
