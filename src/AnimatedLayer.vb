@@ -34,23 +34,23 @@ Public Class AnimatedLayer
     ''' </summary>
     Public NotInheritable Class LayerSurface
         Private ReadOnly _layer As AnimatedLayer
-        Public c As Boolean
-        Public e As Boolean
-        Public f As Boolean
+        Public InvertUpsideDownOnce As Boolean
+        Public UpsideDown As Boolean
+        Public MirroredLeftRight As Boolean
 
         Friend Sub New(ByVal layer As AnimatedLayer)
             _layer = layer
         End Sub
 
-        Public ReadOnly Property a As Integer
+        Public ReadOnly Property LayerWidth As Integer
             Get
-                Return _layer.State.GetOffsetX()
+                Return _layer.State.GetContentWidth()
             End Get
         End Property
 
-        Public ReadOnly Property b As Integer
+        Public ReadOnly Property LayerHeight As Integer
             Get
-                Return _layer.State.GetOffsetY()
+                Return _layer.State.GetContentHeight()
             End Get
         End Property
     End Class
@@ -80,7 +80,7 @@ Public Class AnimatedLayer
 
     ''' <summary>
     ''' A layer holding the picture in the image file, its texture made as for a blank layer (see
-    ''' below). An animated picture (a GIF of several frames) keeps every frame: bbs is then set
+    ''' below). An animated picture (a GIF of several frames) keeps every frame: IsAnimated is then set
     ''' and each draw shows the frame due at that moment, looping.
     ''' </summary>
     Public Sub New(ByVal path As String, ByVal context As RenderContext, ByVal mipmaps As Boolean, ByVal renderTarget As Boolean)
@@ -118,7 +118,7 @@ Public Class AnimatedLayer
     End Function
 
     ''' <summary>True when the layer holds an animated picture of several frames.</summary>
-    Public ReadOnly Property bbs As Boolean
+    Public ReadOnly Property IsAnimated As Boolean
         Get
             Return _frames.Count > 1
         End Get
@@ -142,7 +142,7 @@ Public Class AnimatedLayer
     End Sub
 
     ''' <summary>
-    ''' A blank (transparent black) layer of state.GetOffsetX() by state.GetOffsetY() pixels, which
+    ''' A blank (transparent black) layer of state.GetContentWidth() by state.GetContentHeight() pixels, which
     ''' keeps state as its own. mipmaps gives the texture its full chain of smaller levels;
     ''' renderTarget makes it a render target, which StretchRectangle copies into.
     ''' </summary>
@@ -150,7 +150,7 @@ Public Class AnimatedLayer
         If state Is Nothing Then Throw New ArgumentNullException(NameOf(state))
         _context = CheckContext(context)
         _state = state
-        m_Surface = NewTexture(context, state.GetOffsetX(), state.GetOffsetY(), mipmaps, renderTarget)
+        m_Surface = NewTexture(context, state.GetContentWidth(), state.GetContentHeight(), mipmaps, renderTarget)
     End Sub
 
     ''' <summary>A 32-bit ARGB texture; mipmaps gives it its full chain of smaller levels, renderTarget makes it a render target.</summary>
@@ -166,8 +166,8 @@ Public Class AnimatedLayer
 
     Private Shared Function StateOfSize(ByVal width As Integer, ByVal height As Integer) As RenderState
         Dim state As New RenderState()
-        state.SetOffsetX(width)
-        state.SetOffsetY(height)
+        state.SetContentWidth(width)
+        state.SetContentHeight(height)
         Return state
     End Function
 
@@ -217,7 +217,7 @@ Public Class AnimatedLayer
 
 #Region " State and surfaces "
 
-    ''' <summary>The layer's RenderState: its size in GetOffsetX() and GetOffsetY().</summary>
+    ''' <summary>The layer's RenderState: its size in GetContentWidth() and GetContentHeight().</summary>
     Public ReadOnly Property State As RenderState
         Get
             Return _state
@@ -225,7 +225,7 @@ Public Class AnimatedLayer
     End Property
 
     ''' <summary>The flags and the size kept on the layer; see LayerSurface.</summary>
-    Public ReadOnly Property u As LayerSurface
+    Public ReadOnly Property SurfaceInfo As LayerSurface
         Get
             Return _surface
         End Get
@@ -299,15 +299,15 @@ Public Class AnimatedLayer
 #Region " Drawing "
 
     ''' <summary>Begins a batch of draws through the layer's sprite. Batches may nest; g() ends one.</summary>
-    Public Sub f()
+    Public Sub BeginBatch()
         If m_Surface Is Nothing Then Throw New ObjectDisposedException(NameOf(AnimatedLayer))
         If _sprite Is Nothing Then _sprite = New SharpDX.Direct3D9.Sprite(_context.Device)
         If _batchDepth = 0 Then _sprite.Begin(SharpDX.Direct3D9.SpriteFlags.AlphaBlend)
         _batchDepth += 1
     End Sub
 
-    ''' <summary>Ends the batch f() began.</summary>
-    Public Sub g()
+    ''' <summary>Ends the batch BeginBatch() began.</summary>
+    Public Sub EndBatch()
         If _batchDepth = 0 Then Throw New InvalidOperationException("No batch has begun.")
         _batchDepth -= 1
         If _batchDepth = 0 Then _sprite.End()
@@ -319,34 +319,34 @@ Public Class AnimatedLayer
     ''' degrees about dst's centre. Unless ignoreGlobalAlpha is set, alpha also goes through the
     ''' context's global alpha. Outside a batch the draw makes its own.
     ''' </summary>
-    Public Sub a(ByVal dst As RectangleF, ByVal src As Rectangle, ByVal alpha As Integer, ByVal red As Integer, ByVal green As Integer, ByVal blue As Integer, ByVal angle As Double, ByVal ignoreGlobalAlpha As Boolean)
+    Public Sub DrawScaled(ByVal dst As RectangleF, ByVal src As Rectangle, ByVal alpha As Integer, ByVal red As Integer, ByVal green As Integer, ByVal blue As Integer, ByVal angle As Double, ByVal ignoreGlobalAlpha As Boolean)
         If dst.Width <= 0 OrElse dst.Height <= 0 Then Return
-        f()
+        BeginBatch()
         Try
             SelectDueFrame()
             Dim visible As Rectangle = RenderContext.VisibleSource(m_Surface, src, _state)
             If visible.Width <= 0 OrElse visible.Height <= 0 Then Return
             Dim opacity As Integer = ToByte(alpha)
-            If Not ignoreGlobalAlpha Then opacity = _context.i(opacity)
+            If Not ignoreGlobalAlpha Then opacity = _context.ApplyGlobalAlpha(opacity)
             Dim tint As System.Drawing.Color = System.Drawing.Color.FromArgb(opacity, ToByte(red), ToByte(green), ToByte(blue))
             Dim size As New SizeF(dst.Width, dst.Height)
             Dim center As New PointF(visible.Width / 2.0F, visible.Height / 2.0F)
-            Dim turn As Double = (angle + _context.aa()) * Math.PI / 180.0
-            _sprite.Transform = _context.BuildTransform(New SizeF(visible.Width, visible.Height), _context.ax(size), center, CSng(turn), _context.az(dst.Location, size), _surface.e, _surface.f)
-            _sprite.Draw(m_Surface, _context.ai(tint), New RawRectangle(visible.Left, visible.Top, visible.Right, visible.Bottom), Nothing, Nothing)
+            Dim turn As Double = (angle + _context.GetRotation()) * Math.PI / 180.0
+            _sprite.Transform = _context.BuildTransform(New SizeF(visible.Width, visible.Height), _context.ToDeviceSize(size), center, CSng(turn), _context.ToDevicePosition(dst.Location, size), _surface.UpsideDown, _surface.MirroredLeftRight)
+            _sprite.Draw(m_Surface, _context.ToRawColor(tint), New RawRectangle(visible.Left, visible.Top, visible.Right, visible.Bottom), Nothing, Nothing)
         Finally
-            g()
+            EndBatch()
         End Try
     End Sub
 
-    ''' <summary>Draws the whole layer scaled into dst at alpha (0 to 255), as the u flags say.</summary>
-    Public Sub a(ByVal dst As Rectangle, ByVal alpha As Integer)
-        a(New RectangleF(dst.X, dst.Y, dst.Width, dst.Height), New Rectangle(0, 0, _surface.a, _surface.b), alpha)
+    ''' <summary>Draws the whole layer scaled into dst at alpha (0 to 255), as the SurfaceInfo flags say.</summary>
+    Public Sub DrawScaled(ByVal dst As Rectangle, ByVal alpha As Integer)
+        DrawScaled(New RectangleF(dst.X, dst.Y, dst.Width, dst.Height), New Rectangle(0, 0, _surface.LayerWidth, _surface.LayerHeight), alpha)
     End Sub
 
     ''' <summary>Draws the src part of the layer scaled into dst at alpha (0 to 255), untinted.</summary>
-    Public Sub a(ByVal dst As RectangleF, ByVal src As Rectangle, ByVal alpha As Integer)
-        a(dst, src, alpha, 255, 255, 255, 0.0, False)
+    Public Sub DrawScaled(ByVal dst As RectangleF, ByVal src As Rectangle, ByVal alpha As Integer)
+        DrawScaled(dst, src, alpha, 255, 255, 255, 0.0, False)
     End Sub
 
     Private Shared Function ToByte(ByVal value As Integer) As Integer
@@ -375,10 +375,6 @@ Public Class AnimatedLayer
             m_Surface.Dispose()
             m_Surface = Nothing
         End If
-    End Sub
-
-    Public Sub c()
-        Release()
     End Sub
 
     Public Sub DisposeFunction()

@@ -14,8 +14,8 @@ Public NotInheritable Class AppArgs
     Public Shared ScreenWidth As Integer
     Public Shared ScreenHeight As Integer
     ''' <summary>The two values given to MainForm's second constructor.</summary>
-    Public Shared a As Integer
-    Public Shared b As Integer
+    Public Shared DrawingWidth As Integer
+    Public Shared DrawingHeight As Integer
 End Class
 
 ''' <summary>
@@ -31,7 +31,7 @@ Public NotInheritable Class DisplayConfig
     ''' <summary>The width of the display (AppArgs.a); the information text is scaled by it against 1920.</summary>
     Public Shared ReadOnly Property DisplayWidth As Integer
         Get
-            Return AppArgs.a
+            Return AppArgs.DrawingWidth
         End Get
     End Property
 

@@ -4,11 +4,11 @@
 ''' and window order.
 ''' </summary>
 Public NotInheritable Class AppPaths
-    ''' <summary>Controller input is ignored while arh is set and ark is not.</summary>
-    Public Shared arh As Boolean
-    Public Shared ark As Boolean
+    ''' <summary>Controller input is ignored while ControllerInputSuspended is set and ControllerInputAllowed is not.</summary>
+    Public Shared ControllerInputSuspended As Boolean
+    Public Shared ControllerInputAllowed As Boolean
     ''' <summary>Held controller input waits the full repeat delay before every repeat.</summary>
-    Public Shared aqz As Boolean
+    Public Shared FullDelayEveryRepeat As Boolean
 
 #Region " Program folder "
 
@@ -35,26 +35,20 @@ Public NotInheritable Class AppPaths
         End Get
     End Property
 
-    ''' <summary>The program folder (the other half calls it aePath).</summary>
+    ''' <summary>The program folder (the other half calls it ProgramDirectory).</summary>
     Public Shared ReadOnly Property BasePath As String
         Get
             Return ProgramFolder
         End Get
     End Property
 
-    Public Shared ReadOnly Property aePath As String
+    Public Shared ReadOnly Property ProgramDirectory As String
         Get
             Return ProgramFolder
         End Get
     End Property
 
     Public Shared ReadOnly Property BaseDirectory As String
-        Get
-            Return ProgramFolder
-        End Get
-    End Property
-
-    Public Shared ReadOnly Property aqv As String
         Get
             Return ProgramFolder
         End Get
@@ -107,21 +101,13 @@ Public NotInheritable Class AppPaths
     End Function
 
     ''' <summary>The high-score file stem of a ROM: the trimmed ROM name.</summary>
-    Public Shared Function be(ByVal rom As String) As String
+    Public Shared Function HighScoreFileStem(ByVal rom As String) As String
         Return Trim(rom)
     End Function
 
-    Public Shared Function TrimSpecial(ByVal rom As String) As String
-        Return be(rom)
-    End Function
-
     ''' <summary>A stats key as a section name of the stats file: without the brackets that would end the section line.</summary>
-    Public Shared Function bf(ByVal key As String) As String
+    Public Shared Function StatsSectionName(ByVal key As String) As String
         Return Replace(Replace(key, "[", ""), "]", "")
-    End Function
-
-    Public Shared Function DBCHR(ByVal key As String) As String
-        Return bf(key)
     End Function
 
 #End Region

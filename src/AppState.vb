@@ -4,7 +4,7 @@
 ''' </summary>
 Public NotInheritable Class AppState
     ''' <summary>A stored key code is the Keys value itself.</summary>
-    Public Shared Function bdq(ByVal code As Integer) As Integer
+    Public Shared Function KeyFromStoredCode(ByVal code As Integer) As Integer
         Return code
     End Function
 

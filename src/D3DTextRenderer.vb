@@ -34,22 +34,22 @@ Partial Friend NotInheritable Class D3DTextRenderer
   ''' <summary>
   '''  Constructor para la fuente de texto
   ''' </summary>
-  ''' <param name="a">Nombre de la fuente</param>
+  ''' <param name="fontName">Nombre de la fuente</param>
   ''' <param name="gr">GraphicsContext sobre la que trabajará el sistema de fuentes</param>
   ''' <param name="fo">Referencia al Form principal de la aplicación</param>
   ''' <param name="nombre">Nombre de texto de la fuente</param>
   ''' <param name="tam">Tamaño de la fuente (modo normal)</param>
   ''' <param name="gl">Boolean indicando si se utiliza el modo normal o GL</param>
   ''' <param name="fst">FontStyle con estilo de la fuente</param>
-  Sub New(ByVal a As String, ByVal gr As RenderContext, ByVal fo As Form, ByVal nombre As String, ByVal tam As Single, ByVal gl As Boolean, ByVal fst As FontStyle)
-    Me.New(a, gr, fo, nombre, tam, gl, fst, False)
+  Sub New(ByVal fontName As String, ByVal gr As RenderContext, ByVal fo As Form, ByVal nombre As String, ByVal tam As Single, ByVal gl As Boolean, ByVal fst As FontStyle)
+    Me.New(fontName, gr, fo, nombre, tam, gl, fst, False)
 
   End Sub
 
   ''' <summary>
   '''  Constructor para la fuente de texto
   ''' </summary>
-  ''' <param name="a">Nombre de la fuente</param>
+  ''' <param name="fontName">Nombre de la fuente</param>
   ''' <param name="gr">GraphicsContext sobre la que trabajará el sistema de fuentes</param>
   ''' <param name="fo">Referencia al Form principal de la aplicación</param>
   ''' <param name="nombre">Nombre de texto de la fuente</param>
@@ -57,28 +57,28 @@ Partial Friend NotInheritable Class D3DTextRenderer
   ''' <param name="gl">Boolean indicando si se utiliza el modo normal o GL</param>
   ''' <param name="fst">FontStyle con estilo de la fuente</param>
   ''' <param name="ManualRender3D">Indica si se desea manejar el render 3D para la fuente en lugar de el control automatizado. </param>
-  Sub New(ByVal a As String, ByVal gr As RenderContext, ByVal fo As Form, ByVal nombre As String, ByVal tam As Single, ByVal gl As Boolean, ByVal fst As FontStyle, ByVal ManualRender3D As Boolean)
+  Sub New(ByVal fontName As String, ByVal gr As RenderContext, ByVal fo As Form, ByVal nombre As String, ByVal tam As Single, ByVal gl As Boolean, ByVal fst As FontStyle, ByVal ManualRender3D As Boolean)
     RenderManual = ManualRender3D
     ModoGL = gl
     sprFlags = Direct3D9.SpriteFlags.AlphaBlend
     contador = 0
     MyGraphicContext = gr
-    NombreFuente = StringHelper.bbx(a)
-    o = fo
+    NombreFuente = StringHelper.FontNameKey(fontName)
+    OwnerForm = fo
     NombreTexto = nombre
     TamanoFuente = tam
     EstiloFuente = fst
     LastGlyphSizeList = New ArrayList
     _options = New RenderState()
     ' These offsets of 16 apply only until the first measurement replaces them with the text size.
-    _options.SetOffsetY(16)
-    _options.SetOffsetX(16)
+    _options.SetContentHeight(16)
+    _options.SetContentWidth(16)
     _options._autoEnabled = True
 
-    If MyGraphicContext.avv = False Then
+    If MyGraphicContext.Direct3DFontDisabled = False Then
       ' The GDI font is 1.25 pixels smaller than requested, while the Direct3D height is 1 larger.
       ' For tam 20 that is 18.75 and 21.
-      c = New Font(a, System.Convert.ToSingle(tam - 1.25), fst, GraphicsUnit.Pixel)
+      GdiFont = New Font(fontName, System.Convert.ToSingle(tam - 1.25), fst, GraphicsUnit.Pixel)
       Dim desc As Direct3D9.FontDescription
 
       desc.Height = System.Convert.ToInt32(tam + 1.0F)
@@ -101,13 +101,13 @@ Partial Friend NotInheritable Class D3DTextRenderer
           desc.Weight = Direct3D9.FontWeight.Regular
       End Select
 
-      MyD3DFont = New Direct3D9.Font(gr.x(), desc)
-      FontSprite = New Direct3D9.Sprite(gr.x())
-      Ancho = MyGraphicContext.x().GetDisplayMode(0).Width
-      Alto = MyGraphicContext.x().GetDisplayMode(0).Height
+      MyD3DFont = New Direct3D9.Font(gr.GetDevice(), desc)
+      FontSprite = New Direct3D9.Sprite(gr.GetDevice())
+      Ancho = MyGraphicContext.GetDevice().GetDisplayMode(0).Width
+      Alto = MyGraphicContext.GetDevice().GetDisplayMode(0).Height
     Else
-      Ancho = o.ClientSize.Width
-      Alto = o.ClientSize.Height
+      Ancho = OwnerForm.ClientSize.Width
+      Alto = OwnerForm.ClientSize.Height
     End If
 
 
@@ -119,21 +119,21 @@ Partial Friend NotInheritable Class D3DTextRenderer
   '''  Constructor para la fuente de texto
   ''' </summary>
   ''' <param name="prv">PrivateFontCollection familia a buscar en la coleccion privada</param>
-  ''' <param name="ff">Nombre de la Familia de fuente a buscar en la colección de fuentes privada</param>
+  ''' <param name="fontName">Nombre de la Familia de fuente a buscar en la colección de fuentes privada</param>
   ''' <param name="gr">GraphicsContext sobre la que trabajará el sistema de fuentes</param>
   ''' <param name="fo">Referencia al Form principal de la aplicación</param>
   ''' <param name="nombre">Nombre de texto de la fuente</param>
   ''' <param name="tam">Tamaño de la fuente (modo normal)</param>
   ''' <param name="gl">Boolean indicando si se utiliza el modo normal o GL</param>
   ''' <param name="fst">FontStyle con estilo de la fuente</param>
-  Sub New(ByRef prv As System.Drawing.Text.PrivateFontCollection, ByVal ff As String, ByVal gr As RenderContext, ByVal fo As Form, ByVal nombre As String, ByVal tam As Single, ByVal gl As Boolean, ByVal fst As FontStyle)
-    Me.New(prv, ff, gr, fo, nombre, tam, gl, fst, False)
+  Sub New(ByRef prv As System.Drawing.Text.PrivateFontCollection, ByVal fontName As String, ByVal gr As RenderContext, ByVal fo As Form, ByVal nombre As String, ByVal tam As Single, ByVal gl As Boolean, ByVal fst As FontStyle)
+    Me.New(prv, fontName, gr, fo, nombre, tam, gl, fst, False)
   End Sub
   ''' <summary>
   '''  Constructor para la fuente de texto
   ''' </summary>
   ''' <param name="prv">PrivateFontCollection familia a buscar en la coleccion privada</param>
-  ''' <param name="ff">Nombre de la Familia de fuente a buscar en la colección de fuentes privada</param>
+  ''' <param name="fontName">Nombre de la Familia de fuente a buscar en la colección de fuentes privada</param>
   ''' <param name="gr">GraphicsContext sobre la que trabajará el sistema de fuentes</param>
   ''' <param name="fo">Referencia al Form principal de la aplicación</param>
   ''' <param name="nombre">Nombre de texto de la fuente</param>
@@ -141,7 +141,7 @@ Partial Friend NotInheritable Class D3DTextRenderer
   ''' <param name="gl">Boolean indicando si se utiliza el modo normal o GL</param>
   ''' <param name="fst">FontStyle con estilo de la fuente</param>
   ''' <param name="ManualRender3D">Indica si se desea manejar el render 3D para la fuente en lugar de el control automatizado. </param>
-  Sub New(ByRef prv As System.Drawing.Text.PrivateFontCollection, ByVal ff As String, ByVal gr As RenderContext, ByVal fo As Form, ByVal nombre As String, ByVal tam As Single, ByVal gl As Boolean, ByVal fst As FontStyle, ByVal ManualRender3D As Boolean)
+  Sub New(ByRef prv As System.Drawing.Text.PrivateFontCollection, ByVal fontName As String, ByVal gr As RenderContext, ByVal fo As Form, ByVal nombre As String, ByVal tam As Single, ByVal gl As Boolean, ByVal fst As FontStyle, ByVal ManualRender3D As Boolean)
     ModoGL = gl
     RenderManual = ManualRender3D
 
@@ -152,8 +152,8 @@ Partial Friend NotInheritable Class D3DTextRenderer
     EstiloFuente = fst
     sprFlags = Direct3D9.SpriteFlags.AlphaBlend
     _options = New RenderState()
-    _options.SetOffsetY(16)
-    _options.SetOffsetX(16)
+    _options.SetContentHeight(16)
+    _options.SetContentWidth(16)
     _options._autoEnabled = True
 
     contador = 0
@@ -162,33 +162,33 @@ Partial Friend NotInheritable Class D3DTextRenderer
 
         ' Names are compared only after both pass through the same StringHelper calls. If several
         ' families match, the last one is kept.
-        If StringHelper.bbx(StringHelper.b(item.Name)) = StringHelper.bbx(StringHelper.b(nombre)) Then c = New Font(item, System.Convert.ToSingle(tam - 1.25), fst, GraphicsUnit.Pixel)
+        If StringHelper.FontNameKey(StringHelper.TrimmedName(item.Name)) = StringHelper.FontNameKey(StringHelper.TrimmedName(nombre)) Then GdiFont = New Font(item, System.Convert.ToSingle(tam - 1.25), fst, GraphicsUnit.Pixel)
 
       Next
     End If
     ' If no private family matched, the installed font named nombre is used at tam+1. For tam 20
     ' that is 21 rather than 18.75.
-    If c Is Nothing Then c = New Font(nombre, tam + 1, fst, GraphicsUnit.Pixel)
+    If GdiFont Is Nothing Then GdiFont = New Font(nombre, tam + 1, fst, GraphicsUnit.Pixel)
 
     MyGraphicContext = gr
-    NombreFuente = StringHelper.bbx(ff)
+    NombreFuente = StringHelper.FontNameKey(fontName)
 
 
-    o = fo
+    OwnerForm = fo
 
     LastGlyphSizeList = New ArrayList
 
 
-    If MyGraphicContext.avv = False Then
+    If MyGraphicContext.Direct3DFontDisabled = False Then
         Try
 
           Dim desc As New Direct3D9.FontDescription()
           ' The height follows the GDI font, not tam. With a private match at tam 20 it is 20, and
           ' with the installed fallback it is 22.
-          desc.Height = System.Convert.ToInt32(c.Size + 1.0F)
+          desc.Height = System.Convert.ToInt32(GdiFont.Size + 1.0F)
           desc.Italic = False
           desc.CharacterSet = Direct3D9.FontCharacterSet.Ansi
-          desc.FaceName = c.Name
+          desc.FaceName = GdiFont.Name
           desc.MipLevels = 0
           desc.OutputPrecision = Direct3D9.FontPrecision.TrueType
           desc.PitchAndFamily = Direct3D9.FontPitchAndFamily.Default
@@ -202,19 +202,19 @@ Partial Friend NotInheritable Class D3DTextRenderer
               desc.Weight = Direct3D9.FontWeight.Regular
           End Select
 
-          MyD3DFont = New Direct3D9.Font(gr.x(), desc)
+          MyD3DFont = New Direct3D9.Font(gr.GetDevice(), desc)
 
         Catch
 
-          c.Dispose()
-          c = Nothing
-          c = New Font(nombre, tam + 1, fst, GraphicsUnit.Pixel)
+          GdiFont.Dispose()
+          GdiFont = Nothing
+          GdiFont = New Font(nombre, tam + 1, fst, GraphicsUnit.Pixel)
           Dim desc2 As New Direct3D9.FontDescription()
 
-          desc2.Height = System.Convert.ToInt32(c.Size + 1.0F)
+          desc2.Height = System.Convert.ToInt32(GdiFont.Size + 1.0F)
           desc2.Italic = False
           desc2.CharacterSet = Direct3D9.FontCharacterSet.Ansi
-          desc2.FaceName = c.Name
+          desc2.FaceName = GdiFont.Name
           desc2.MipLevels = 0
           desc2.OutputPrecision = Direct3D9.FontPrecision.TrueType
           desc2.PitchAndFamily = Direct3D9.FontPitchAndFamily.Default
@@ -228,16 +228,16 @@ Partial Friend NotInheritable Class D3DTextRenderer
               desc2.Weight = Direct3D9.FontWeight.Regular
           End Select
 
-          MyD3DFont = New Direct3D9.Font(gr.x(), desc2)
+          MyD3DFont = New Direct3D9.Font(gr.GetDevice(), desc2)
         End Try
 
-      FontSprite = New Direct3D9.Sprite(gr.x())
-      Ancho = MyGraphicContext.x().GetDisplayMode(0).Width
-      Alto = MyGraphicContext.x().GetDisplayMode(0).Height
+      FontSprite = New Direct3D9.Sprite(gr.GetDevice())
+      Ancho = MyGraphicContext.GetDevice().GetDisplayMode(0).Width
+      Alto = MyGraphicContext.GetDevice().GetDisplayMode(0).Height
     Else
 
-      Ancho = o.ClientSize.Width
-      Alto = o.ClientSize.Height
+      Ancho = OwnerForm.ClientSize.Width
+      Alto = OwnerForm.ClientSize.Height
 
     End If
     ReiniciarDevice = False
@@ -255,17 +255,17 @@ Partial Friend NotInheritable Class D3DTextRenderer
 
     ' Empty text returns a 1x1 box rather than zero, so a caller dividing by the height never
     ' divides by zero.
-    If MyGraphicContext.avv OrElse pTexto = "" Then Return New Rectangle(0, 0, 1, 1)
+    If MyGraphicContext.Direct3DFontDisabled OrElse pTexto = "" Then Return New Rectangle(0, 0, 1, 1)
     ' Repeating the same text returns the last result without scanning the list.
     If UltimoTextoMedido = pTexto Then
-      Return axh
+      Return LastMeasuredBounds
     End If
 
-    For Each gs As sw In LastGlyphSizeList
-      If pTexto = gs.b Then
-        axh = gs.a
+    For Each cachedMeasure As MeasuredText In LastGlyphSizeList
+      If pTexto = cachedMeasure.SourceText Then
+        LastMeasuredBounds = cachedMeasure.TextExtent
         UltimoTextoMedido = pTexto
-        Return gs.a
+        Return cachedMeasure.TextExtent
       End If
     Next
     ' At most 201 measures are kept. Once the list exceeds 200, the oldest added entry is dropped,
@@ -273,13 +273,13 @@ Partial Friend NotInheritable Class D3DTextRenderer
     If LastGlyphSizeList.Count > 200 Then
       LastGlyphSizeList.RemoveAt(0)
     End If
-    Dim rtn = MyGraphicContext.ak(MyD3DFont.MeasureText(Nothing, pTexto, Direct3D9.FontDrawFlags.Left))
-    Dim str As sw
-    str.a = rtn
-    str.b = pTexto
-    axh = str.a
+    Dim rtn = MyGraphicContext.ToRectangle(MyD3DFont.MeasureText(Nothing, pTexto, Direct3D9.FontDrawFlags.Left))
+    Dim newMeasure As MeasuredText
+    newMeasure.TextExtent = rtn
+    newMeasure.SourceText = pTexto
+    LastMeasuredBounds = newMeasure.TextExtent
     UltimoTextoMedido = pTexto
-    LastGlyphSizeList.Add(str)
+    LastGlyphSizeList.Add(newMeasure)
     Return rtn
   End Function
 
@@ -318,22 +318,22 @@ Partial Friend NotInheritable Class D3DTextRenderer
       Return 0
     ElseIf texto = "" Then
       Return 0
-    ElseIf Not MyGraphicContext.z() Then
+    ElseIf Not MyGraphicContext.CanDraw() Then
       Return 0
-    ElseIf MyGraphicContext.avv Then
+    ElseIf MyGraphicContext.Direct3DFontDisabled Then
       Return 0
     End If
 
     Dim limite As Integer = 24
-    ' The cut-off for atlas glyphs starts at 24 and doubles at each threshold of e() times f()
+    ' The cut-off for atlas glyphs starts at 24 and doubles at each threshold of LayoutWidth() times LayoutHeight()
     ' that is reached. A product of 2,000,000 gives 48, and 5,000,000 gives 96.
-    If MyGraphicContext.e() * MyGraphicContext.f() >= 1040400 Then
+    If MyGraphicContext.LayoutWidth() * MyGraphicContext.LayoutHeight() >= 1040400 Then
       limite = limite * 2
     End If
-    If MyGraphicContext.e() * MyGraphicContext.f() >= 4161600 Then
+    If MyGraphicContext.LayoutWidth() * MyGraphicContext.LayoutHeight() >= 4161600 Then
       limite = limite * 2
     End If
-    If MyGraphicContext.e() * MyGraphicContext.f() >= 16646400 Then
+    If MyGraphicContext.LayoutWidth() * MyGraphicContext.LayoutHeight() >= 16646400 Then
       limite = limite * 2
     End If
 
@@ -377,7 +377,7 @@ Partial Friend NotInheritable Class D3DTextRenderer
           Dim usarCache As Boolean = True
           ' The atlas is built at the rounded height, the same value stored as its SizeKey, so
           ' later calls at that height find it.
-          atlas = New FontAtlas(c, NombreTexto, altura, c.Bold, 255, 255, 255, 255, False, False, usarCache, MyGraphicContext)
+          atlas = New FontAtlas(GdiFont, NombreTexto, altura, GdiFont.Bold, 255, 255, 255, 255, False, False, usarCache, MyGraphicContext)
           Dim entradaNueva As SizedFontEntry
           entradaNueva.SizeKey = System.Convert.ToInt32(altura)
           entradaNueva.Surface = atlas
@@ -400,22 +400,22 @@ Partial Friend NotInheritable Class D3DTextRenderer
       End If
     End If
 
-    MyGraphicContext.avp = True
+    MyGraphicContext.TextDrawn = True
     ' Any nonzero angle takes the explicit rotation path, even when rotar was passed as False.
     If angulo <> 0.0F Then
       rotar = True
     End If
-    colorTexto = Color.FromArgb(MyGraphicContext.i(colorTexto.A), colorTexto.R, colorTexto.G, colorTexto.B)
+    colorTexto = Color.FromArgb(MyGraphicContext.ApplyGlobalAlpha(colorTexto.A), colorTexto.R, colorTexto.G, colorTexto.B)
     ' Text is measured again only when it differs from the last text drawn, or when only
-    ' measuring. Otherwise axj keeps the size from the earlier call.
+    ' measuring. Otherwise LastDrawnBounds keeps the size from the earlier call.
     If UltimoTextoPintado <> texto OrElse soloMedir Then
-      axj = MeasureText(texto)
-      _options.SetOffsetX(axj.Width)
-      _options.SetOffsetY(axj.Height)
+      LastDrawnBounds = MeasureText(texto)
+      _options.SetContentWidth(LastDrawnBounds.Width)
+      _options.SetContentHeight(LastDrawnBounds.Height)
       If soloMedir Then
         ' A measure-only call returns before Begin, so the sprite is never left open. The width is
         ' scaled to the requested height: a 120x20 measure at height 30 returns 180.
-        Return System.Convert.ToInt32(axj.Width * (altura / axj.Height) / 1.0F)
+        Return System.Convert.ToInt32(LastDrawnBounds.Width * (altura / LastDrawnBounds.Height) / 1.0F)
       End If
       UltimoTextoPintado = texto
     End If
@@ -424,11 +424,11 @@ Partial Friend NotInheritable Class D3DTextRenderer
     If centrar Then
       ' Centring moves x left by half the scaled width and y up by height/1.5. At height 30 that
       ' is 90 and 20 for the 180-wide text above.
-      x = x - System.Convert.ToInt32(axj.Width * (altura / axj.Height) / 2.0F)
+      x = x - System.Convert.ToInt32(LastDrawnBounds.Width * (altura / LastDrawnBounds.Height) / 2.0F)
       y = y - System.Convert.ToInt32(altura / 1.5)
     End If
-    Dim tamanoDestino As SizeF = MyGraphicContext.ax(New SizeF(System.Convert.ToInt32(axj.Width * (altura / axj.Height)), altura))
-    Dim posicion As PointF = MyGraphicContext.az(New PointF(x, y), New SizeF(System.Convert.ToInt32(axj.Width * (altura / axj.Height)), altura))
+    Dim tamanoDestino As SizeF = MyGraphicContext.ToDeviceSize(New SizeF(System.Convert.ToInt32(LastDrawnBounds.Width * (altura / LastDrawnBounds.Height)), altura))
+    Dim posicion As PointF = MyGraphicContext.ToDevicePosition(New PointF(x, y), New SizeF(System.Convert.ToInt32(LastDrawnBounds.Width * (altura / LastDrawnBounds.Height)), altura))
     If escala <> 1.0F Then
       Dim escalado As SizeF = tamanoDestino
       escalado.Width = escalado.Width * escala
@@ -445,33 +445,33 @@ Partial Friend NotInheritable Class D3DTextRenderer
 
     ' At 90 or 270 with no explicit angle, a fixed quarter turn (pi/2 or 3pi/2 radians) is applied
     ' about the origin (0,0).
-    If MyGraphicContext.aa() = 90 And Not rotar Then
+    If MyGraphicContext.GetRotation() = 90 And Not rotar Then
       Dim temporal As Single = x
-      x = MyGraphicContext.af() - y
+      x = MyGraphicContext.DeviceWidth() - y
       y = temporal
-      MyGraphicContext.at(FontSprite, MyGraphicContext.aww, New Rectangle(0, 0, axj.Width, axj.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), axj.Width, axj.Height), tamanoDestino, New PointF(0.0F, 0.0F), System.Convert.ToSingle(1.5707963267948966), posicion, Color.White, _options)
-    ElseIf MyGraphicContext.aa() = 270 And Not rotar Then
+      MyGraphicContext.DrawTextureRotated(FontSprite, MyGraphicContext.TextBackground, New Rectangle(0, 0, LastDrawnBounds.Width, LastDrawnBounds.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), LastDrawnBounds.Width, LastDrawnBounds.Height), tamanoDestino, New PointF(0.0F, 0.0F), System.Convert.ToSingle(1.5707963267948966), posicion, Color.White, _options)
+    ElseIf MyGraphicContext.GetRotation() = 270 And Not rotar Then
       Dim temporal As Single = x
       x = y
-      y = MyGraphicContext.ag() - temporal
-      MyGraphicContext.at(FontSprite, MyGraphicContext.aww, New Rectangle(0, 0, axj.Width, axj.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), axj.Width, axj.Height), tamanoDestino, New PointF(0.0F, 0.0F), System.Convert.ToSingle(4.71238898038469), posicion, Color.White, _options)
+      y = MyGraphicContext.DeviceHeight() - temporal
+      MyGraphicContext.DrawTextureRotated(FontSprite, MyGraphicContext.TextBackground, New Rectangle(0, 0, LastDrawnBounds.Width, LastDrawnBounds.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), LastDrawnBounds.Width, LastDrawnBounds.Height), tamanoDestino, New PointF(0.0F, 0.0F), System.Convert.ToSingle(4.71238898038469), posicion, Color.White, _options)
     ElseIf rotar Then
       ' An explicit angle in degrees gets the 90 or 270 offset added, then becomes radians through
       ' pi/180. It turns about the centre of the measured text, so 30 at 90 gives 120 degrees,
       ' about 2.094 radians.
-      If MyGraphicContext.aa() = 90 Then
+      If MyGraphicContext.GetRotation() = 90 Then
         angulo = angulo + 90.0F
       End If
-      If MyGraphicContext.aa() = 270 Then
+      If MyGraphicContext.GetRotation() = 270 Then
         angulo = angulo + 270.0F
       End If
-      MyGraphicContext.at(FontSprite, MyGraphicContext.aww, New Rectangle(0, 0, axj.Width, axj.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), axj.Width, axj.Height), tamanoDestino, New PointF(System.Convert.ToSingle(axj.Width / 2), System.Convert.ToSingle(axj.Height / 2)), System.Convert.ToSingle(angulo * 0.017453292519943295), posicion, Color.White, _options)
+      MyGraphicContext.DrawTextureRotated(FontSprite, MyGraphicContext.TextBackground, New Rectangle(0, 0, LastDrawnBounds.Width, LastDrawnBounds.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), LastDrawnBounds.Width, LastDrawnBounds.Height), tamanoDestino, New PointF(System.Convert.ToSingle(LastDrawnBounds.Width / 2), System.Convert.ToSingle(LastDrawnBounds.Height / 2)), System.Convert.ToSingle(angulo * 0.017453292519943295), posicion, Color.White, _options)
     Else
-      MyGraphicContext.ar(FontSprite, MyGraphicContext.aww, New Rectangle(0, 0, axj.Width, axj.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), axj.Width, axj.Height), tamanoDestino, posicion, Color.White, _options)
+      MyGraphicContext.DrawTexture(FontSprite, MyGraphicContext.TextBackground, New Rectangle(0, 0, LastDrawnBounds.Width, LastDrawnBounds.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), LastDrawnBounds.Width, LastDrawnBounds.Height), tamanoDestino, posicion, Color.White, _options)
     End If
-    MyD3DFont.DrawText(FontSprite, texto, 0, 0, MyGraphicContext.ai(colorTexto))
+    MyD3DFont.DrawText(FontSprite, texto, 0, 0, MyGraphicContext.ToRawColor(colorTexto))
     FontSprite.End()
-    Return System.Convert.ToInt32(axj.Width * (altura / axj.Height) / 1.0F)
+    Return System.Convert.ToInt32(LastDrawnBounds.Width * (altura / LastDrawnBounds.Height) / 1.0F)
   End Function
 
   ''' <summary>
@@ -509,9 +509,9 @@ Partial Friend NotInheritable Class D3DTextRenderer
       ListaFuentes3D.Clear()
     Catch ex As Exception
     End Try
-    If c IsNot Nothing Then
-      c.Dispose()
-      c = Nothing
+    If GdiFont IsNot Nothing Then
+      GdiFont.Dispose()
+      GdiFont = Nothing
     End If
   End Sub
 

@@ -6,7 +6,7 @@ Public Structure DatabaseEntry
     ''' <summary>The system's display name; also the base name of its underlay and overlay files.</summary>
     Public systemname As String
     ''' <summary>The system's config section name, lower-cased.</summary>
-    Public sysdescription As String
+    Public systemsectionname As String
     ''' <summary>Path of the underlay image, "" when none.</summary>
     Public systemunderlay As String
     ''' <summary>Path of the overlay image, "" when none.</summary>
@@ -24,7 +24,7 @@ Public Structure DatabaseEntry
     Public sysdefaultvideodmdrealc As String
 
     ''' <summary>The names the repeat LoadGameList (002 MainForm.vb) uses for the fields above.</summary>
-    Public Property sPBXDef As String
+    Public Property sSystemDisplayName As String
         Get
             Return systemname
         End Get
@@ -32,15 +32,15 @@ Public Structure DatabaseEntry
             systemname = value
         End Set
     End Property
-    Public Property sLongName As String
+    Public Property sSectionName As String
         Get
-            Return sysdescription
+            Return systemsectionname
         End Get
         Set(value As String)
-            sysdescription = value
+            systemsectionname = value
         End Set
     End Property
-    Public Property backup_image As String
+    Public Property underlay_image As String
         Get
             Return systemunderlay
         End Get

@@ -37,14 +37,14 @@ Friend NotInheritable Class FontAtlas
                 outlineA As Byte,
                 isOutline As Boolean,
                 isGradient As Boolean,
-                isTextOptimized As Boolean,
+                drawAtSheetSize As Boolean,
                 DxWrapper As RenderContext
             )
         'Call up the parent
         MyBase.New()
 
         'Remember whether text is drawn at the cached size
-        m_IsD2dCacheFont = isTextOptimized
+        m_IsD2dCacheFont = drawAtSheetSize
 
         'First check for font confirmation
         If f Is Nothing Then
@@ -87,15 +87,15 @@ Friend NotInheritable Class FontAtlas
             End Try
 
             'Build character map
-            Dim b As Bitmap
+            Dim sheetBitmap As Bitmap
 
             Dim aPaddingFactor As Double = 20.4
             ' The sheet is square. Example: fSize 32 gives 20.4 * 32 = 652.8, rounded to 653, plus
             ' 2, for 655 x 655.
-            b = New Bitmap(Convert.ToInt32(aPaddingFactor * fSize) + 2, Convert.ToInt32(aPaddingFactor * fSize) + 2)
-            Dim bWidth As Integer = b.Width
+            sheetBitmap = New Bitmap(Convert.ToInt32(aPaddingFactor * fSize) + 2, Convert.ToInt32(aPaddingFactor * fSize) + 2)
+            Dim bWidth As Integer = sheetBitmap.Width
             'Get a graphics surface for the bitmap
-            Dim gfx As Graphics = Graphics.FromImage(b)
+            Dim gfx As Graphics = Graphics.FromImage(sheetBitmap)
 
             'Make gfx sharp
             gfx.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
@@ -123,15 +123,15 @@ Friend NotInheritable Class FontAtlas
             Next
 
             'Row height and starting position
-            Dim xstart As Integer = Convert.ToInt32(RectsArray(0).Height * 1.1)
-            ' ystart first serves as the left indent of the first row. Inside the loop it is
+            Dim rowHeight As Integer = Convert.ToInt32(RectsArray(0).Height * 1.1)
+            ' cellAdvance first serves as the left indent of the first row. Inside the loop it is
             ' reused as the per-character advance.
-            Dim ystart As Integer = Convert.ToInt32(gfx.MeasureString("WW", aFont).Width + 7)
+            Dim cellAdvance As Integer = Convert.ToInt32(gfx.MeasureString("WW", aFont).Width + 7)
             If isOutline = True Then
-                ystart += Convert.ToInt32(gMargin * 2)
+                cellAdvance += Convert.ToInt32(gMargin * 2)
             End If
 
-            Dim xpos As Integer = ystart, ypos As Integer = 3, yinc = 0
+            Dim xpos As Integer = cellAdvance, ypos As Integer = 3, yinc = 0
 
             'Draw the text
             Dim bOutlineBrush As SolidBrush = Nothing
@@ -161,17 +161,17 @@ Friend NotInheritable Class FontAtlas
                     SingleCharWidth = Convert.ToSingle(SingleCharWidth * 0.64)
                 End If
                 'Character advance, padded to avoid unwanted kerning effects
-                ystart = Convert.ToInt32(SingleCharWidth * 1.3) + 1
+                cellAdvance = Convert.ToInt32(SingleCharWidth * 1.3) + 1
                 If isOutline Then
                     'Slightly bigger if the text is stroked
-                    ystart += Convert.ToInt32(gMargin * 2) + 1
+                    cellAdvance += Convert.ToInt32(gMargin * 2) + 1
                     SingleCharWidth += gMargin * 2
                 End If
 
                 'Do we need to wrap now?
-                If xpos + ystart > bWidth - 2 Then
+                If xpos + cellAdvance > bWidth - 2 Then
                     xpos = Convert.ToInt32(gMargin + 2)
-                    ypos += xstart
+                    ypos += rowHeight
                     If bGradientBrush IsNot Nothing Then
                         bGradientBrush.Dispose()
                         bGradientBrush = Nothing
@@ -234,10 +234,10 @@ Friend NotInheritable Class FontAtlas
                         reducedB = Convert.ToInt32(reducedB / 130)
                     End If
 
-                    ' One brush per row, running from ypos down to ypos + xstart - 1, so every row
+                    ' One brush per row, running from ypos down to ypos + rowHeight - 1, so every row
                     ' shades the same way from top to bottom.
                     If bGradientBrush Is Nothing Then
-                        bGradientBrush = New Drawing.Drawing2D.LinearGradientBrush(New Drawing.Point(1, ypos), New Drawing.Point(1, ypos + (xstart - 1)), Drawing.Color.FromArgb(CType(outlineA, Integer), reducedR, reducedG, reducedB), Drawing.Color.FromArgb(CType(outlineA, Integer), CType(outlineR, Integer), CType(outlineG, Integer), CType(outlineB, Integer)))
+                        bGradientBrush = New Drawing.Drawing2D.LinearGradientBrush(New Drawing.Point(1, ypos), New Drawing.Point(1, ypos + (rowHeight - 1)), Drawing.Color.FromArgb(CType(outlineA, Integer), reducedR, reducedG, reducedB), Drawing.Color.FromArgb(CType(outlineA, Integer), CType(outlineR, Integer), CType(outlineG, Integer), CType(outlineB, Integer)))
                     End If
                     gfx.DrawString(aChar, aFont, bGradientBrush, xpos, ypos - yinc)
                 Else
@@ -247,7 +247,7 @@ Friend NotInheritable Class FontAtlas
                 End If
 
                 'Move writing position ready for next char
-                xpos += ystart
+                xpos += cellAdvance
 
             Next
 
@@ -261,7 +261,7 @@ Friend NotInheritable Class FontAtlas
             End If
 
             ' LoadCache needs both the .png and the .txt, so they share one base name.
-            b.Save(System.IO.Path.GetTempPath() & "/d2d_fontcache0001/" & System.IO.Path.GetFileName(OriginalFontName) & fSize.ToString() & fIsBold.ToString() & outlineR.ToString() & outlineB.ToString() & outlineG.ToString() & outlineA.ToString() & isOutline.ToString() & isGradient.ToString() & ".png", System.Drawing.Imaging.ImageFormat.Png)
+            sheetBitmap.Save(System.IO.Path.GetTempPath() & "/d2d_fontcache0001/" & System.IO.Path.GetFileName(OriginalFontName) & fSize.ToString() & fIsBold.ToString() & outlineR.ToString() & outlineB.ToString() & outlineG.ToString() & outlineA.ToString() & isOutline.ToString() & isGradient.ToString() & ".png", System.Drawing.Imaging.ImageFormat.Png)
 
             'save the size data
             Dim tb As System.IO.StreamWriter = System.IO.File.CreateText(System.IO.Path.GetTempPath() & "/d2d_fontcache0001/" & System.IO.Path.GetFileName(OriginalFontName) & fSize.ToString() & fIsBold.ToString() & outlineR.ToString() & outlineB.ToString() & outlineG.ToString() & outlineA.ToString() & isOutline.ToString() & isGradient.ToString() & ".txt")
@@ -280,15 +280,15 @@ Friend NotInheritable Class FontAtlas
             Array.Copy(RectsArray, glyphRects, 256)
 
             'Write texture to D2D wrapper
-            m_Texture = New AnimatedLayer(b, m_D2dGraphicsWrapper)
+            m_Texture = New AnimatedLayer(sheetBitmap, m_D2dGraphicsWrapper)
 
             'Finally, clear up the bitmap
-            If b IsNot Nothing Then
+            If sheetBitmap IsNot Nothing Then
                 Try
-                    b.Dispose()
+                    sheetBitmap.Dispose()
                 Catch t As Exception 'Oh well, couldn't dispose it
                 End Try
-                b = Nothing
+                sheetBitmap = Nothing
             End If
 
             'Tidy up the pen that writes the chars
@@ -394,18 +394,18 @@ Friend NotInheritable Class FontAtlas
 
         ' ReDim with Length gives Length + 1 slots. The array is trimmed to the used count below.
         ReDim newRect(nStr.Length)
-        Dim a As Integer = -1
+        Dim lastFilledIndex As Integer = -1
         For i As Integer = 1 To nStr.Length Step 1
             Dim x As Integer = Asc(Mid(nStr, i, 1))
             If x >= 0 And x <= 255 Then
-                a += 1
-                newRect(a) = New RectangleF(glyphRects(x).X, glyphRects(x).Y, glyphRects(x).Width, glyphRects(x).Height)
+                lastFilledIndex += 1
+                newRect(lastFilledIndex) = New RectangleF(glyphRects(x).X, glyphRects(x).Y, glyphRects(x).Width, glyphRects(x).Height)
             End If
         Next
 
-        If a < 0 Then Return newRect
-        Dim newRect2(a) As RectangleF
-        Array.Copy(newRect, newRect2, a + 1)
+        If lastFilledIndex < 0 Then Return newRect
+        Dim newRect2(lastFilledIndex) As RectangleF
+        Array.Copy(newRect, newRect2, lastFilledIndex + 1)
         Return newRect2
     End Function
 #End Region
@@ -416,7 +416,7 @@ Friend NotInheritable Class FontAtlas
     ''' </summary>
     Public Sub ReleaseRenderer()
         If m_Texture IsNot Nothing Then
-            m_Texture.c()
+            m_Texture.Release()
             m_Texture = Nothing
         End If
     End Sub
@@ -426,20 +426,20 @@ Friend NotInheritable Class FontAtlas
 
     ''' <summary>
     ''' width is the target line height in screen pixels. Example: a sheet cell height of 40 and a
-    ''' width of 20 give FontScale 0.5. With beginEndLoop True nothing is drawn, but the scaled
-    ''' total width is still returned. With isTextOptimized True, x and y are always treated as the
+    ''' width of 20 give FontScale 0.5. With measureOnly True nothing is drawn, but the scaled
+    ''' total width is still returned. With drawAtSheetSize True, x and y are always treated as the
     ''' centre.
     ''' </summary>
-    Public Function DrawText(text As String, x As Single, y As Single, width As Single, isCenterOnX As Boolean, textColor As Color, beginEndLoop As Boolean, scale As Double, isTextOptimized As Boolean) As Single
+    Public Function DrawText(text As String, x As Single, y As Single, lineHeight As Single, isCenterOnX As Boolean, textColor As Color, measureOnly As Boolean, rotationAngle As Double, alwaysCenter As Boolean) As Single
         'x&y represent the CORNER of the text image whereas width&height represent the scale of the image.  The pointsArr represent the
         'CORNERS of the text characters relative to 0,0 - so you need to add X&Y to have it relative to the text image!
         Dim pointsArr() As RectangleF = GetGlyphRects(text)
 
         'Scale factor
-        Dim FontScale As Double = width / glyphRects(Asc(" ")).Height
+        Dim FontScale As Double = lineHeight / glyphRects(Asc(" ")).Height
 
         'sorts center on x medhod
-        If isTextOptimized = True Then
+        If alwaysCenter = True Then
             isCenterOnX = True
         End If
         If isCenterOnX = True Then
@@ -452,23 +452,23 @@ Friend NotInheritable Class FontAtlas
         'Draw the lines of text into the screen
         Dim TotalWidth As Single = 0
 
-        If beginEndLoop = False Then
-            m_Texture.f()
+        If measureOnly = False Then
+            m_Texture.BeginBatch()
         End If
 
         For Each r As RectangleF In pointsArr
-            If beginEndLoop = False Then
+            If measureOnly = False Then
                 ' In this branch the glyph keeps its sheet size while x still advances by the
                 ' scaled width.
                 If m_IsD2dCacheFont = True Then
 
                     'Draw in size specified
-                    m_Texture.a(New RectangleF(x, y, r.Width, r.Height), New Rectangle(Convert.ToInt32(r.X), Convert.ToInt32(r.Y), Convert.ToInt32(r.Width), Convert.ToInt32(r.Height)), textColor.A, textColor.R, textColor.G, textColor.B, scale, False)
+                    m_Texture.DrawScaled(New RectangleF(x, y, r.Width, r.Height), New Rectangle(Convert.ToInt32(r.X), Convert.ToInt32(r.Y), Convert.ToInt32(r.Width), Convert.ToInt32(r.Height)), textColor.A, textColor.R, textColor.G, textColor.B, rotationAngle, False)
 
                 Else 'not optimized version i.e. D3dCacheFont is false so we have to scale the letter into the correct pixel size.
 
                     'Draw in size specified
-                    m_Texture.a(New RectangleF(x, y, Convert.ToSingle(r.Width * FontScale), Convert.ToSingle(r.Height * FontScale)), New Rectangle(Convert.ToInt32(r.X), Convert.ToInt32(r.Y), Convert.ToInt32(r.Width), Convert.ToInt32(r.Height)), textColor.A, textColor.R, textColor.G, textColor.B, scale, False)
+                    m_Texture.DrawScaled(New RectangleF(x, y, Convert.ToSingle(r.Width * FontScale), Convert.ToSingle(r.Height * FontScale)), New Rectangle(Convert.ToInt32(r.X), Convert.ToInt32(r.Y), Convert.ToInt32(r.Width), Convert.ToInt32(r.Height)), textColor.A, textColor.R, textColor.G, textColor.B, rotationAngle, False)
                 End If
             End If
 
@@ -476,8 +476,8 @@ Friend NotInheritable Class FontAtlas
             TotalWidth += Convert.ToSingle(r.Width * FontScale)
         Next
 
-        If beginEndLoop = False Then
-            m_Texture.g()
+        If measureOnly = False Then
+            m_Texture.EndBatch()
         End If
 
         Return TotalWidth

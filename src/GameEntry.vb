@@ -35,7 +35,7 @@ Public Structure GameEntry
     Public HideDMD As Boolean
     Public HideBackglass As Boolean
     ''' <summary>The hidetopper element.</summary>
-    Public HideHead As Boolean
+    Public HideTopperScreen As Boolean
     ''' <summary>The system's display name; also the name of its media folder.</summary>
     Public SystemName As String
     ''' <summary>The system's config section name.</summary>
@@ -43,17 +43,17 @@ Public Structure GameEntry
     ''' <summary>The menu (database path without ".xml") the entry came from.</summary>
     Public m_menuoption As String
     ''' <summary>The custom menu option passed to the parser.</summary>
-    Public m_customocmd As String
+    Public CustomDatabaseName As String
     Public boolAddTable As Boolean
-    Public boolRock As Boolean
+    Public FromCustomDatabase As Boolean
     ''' <summary>True for an entry added by the folder scan without a database line.</summary>
-    Public NotOnDisk As Boolean
+    Public NotInDatabase As Boolean
     Public MatchedTableName As String
     Public ShortName As String
     ''' <summary>True for the entry that stands for a whole system in the all-systems list.</summary>
     Public IsSystem As Boolean
     ''' <summary>Marked as a favourite.</summary>
-    Public Added As Boolean
+    Public IsFavorite As Boolean
     ''' <summary>Left out of the list (a backup file).</summary>
     Public Excluded As Boolean
     Public FavoriteGroup As String

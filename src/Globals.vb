@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The video mode switches shared by every video controller, and the main window they report to.
-''' They are the same state as AppConstants' (at, ar, [as], av and MainForm) under the names the
+''' They are the same state as AppConstants' (MediaFoundationPlayback, SampleGrabberPlayback, SampleGrabberForced, PlaybackModeWasLogged and MainForm) under the names the
 ''' video controller uses.
 ''' </summary>
 Public NotInheritable Class Globals
@@ -10,37 +10,37 @@ Public NotInheritable Class Globals
     ''' <summary>Play through Media Foundation (AppConstants.at).</summary>
     Public Shared Property UseMediaFoundation As Boolean
         Get
-            Return AppConstants.at
+            Return AppConstants.MediaFoundationPlayback
         End Get
         Set(ByVal value As Boolean)
-            AppConstants.at = value
+            AppConstants.MediaFoundationPlayback = value
         End Set
     End Property
 
-    ''' <summary>Play through the sample grabber (AppConstants.ar).</summary>
+    ''' <summary>Play through the sample grabber (AppConstants.SampleGrabberPlayback).</summary>
     Public Shared Property UseSampleGrabber As Boolean
         Get
-            Return AppConstants.ar
+            Return AppConstants.SampleGrabberPlayback
         End Get
         Set(ByVal value As Boolean)
-            AppConstants.ar = value
+            AppConstants.SampleGrabberPlayback = value
         End Set
     End Property
 
     ''' <summary>Always use the sample grabber, whatever the device offers (AppConstants.as).</summary>
     Public Shared ReadOnly Property ForceSampleGrabber As Boolean
         Get
-            Return AppConstants.[as]
+            Return AppConstants.SampleGrabberForced
         End Get
     End Property
 
-    ''' <summary>Set once the chosen playback mode has been logged (AppConstants.av).</summary>
+    ''' <summary>Set once the chosen playback mode has been logged (AppConstants.PlaybackModeWasLogged).</summary>
     Public Shared Property PlaybackModeLogged As Boolean
         Get
-            Return AppConstants.av
+            Return AppConstants.PlaybackModeWasLogged
         End Get
         Set(ByVal value As Boolean)
-            AppConstants.av = value
+            AppConstants.PlaybackModeWasLogged = value
         End Set
     End Property
 

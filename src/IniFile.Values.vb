@@ -13,7 +13,7 @@ Partial Public Class IniFile
     ''' </summary>
     Public Function GetInt(ByVal section As String, ByVal key As String, ByVal defaultValue As Integer) As Integer
         Dim value As String = Me.GetString(section, key, defaultValue.ToString())
-        If Not StringHelper.ap(value) Then
+        If Not StringHelper.IsNumericText(value) Then
             Return defaultValue
         Else
             Try
@@ -30,7 +30,7 @@ Partial Public Class IniFile
     ''' </summary>
     Public Function GetDouble(ByVal section As String, ByVal key As String, ByVal defaultValue As Double) As Double
         Dim value As String = Me.GetString(section, key, defaultValue.ToString())
-        If Not StringHelper.ap(value) Then
+        If Not StringHelper.IsNumericText(value) Then
             Return defaultValue
         Else
             Try
@@ -86,7 +86,7 @@ Partial Public Class IniFile
     ''' "key=".
     ''' </summary>
     Private Function SetInExistingSection(ByVal section As String, ByVal key As String, ByVal value As String) As Boolean
-        If StringHelper.ax(Lines) < 0 Then Return False
+        If StringHelper.HighestIndex(Lines) < 0 Then Return False
         Dim startLine As Integer = -1
         section = section.ToLower().Trim()
         Dim header As String = "[" & section & "]"
@@ -117,13 +117,13 @@ Partial Public Class IniFile
         ' The key is not in the section, so the lines are rebuilt with one extra line. The new
         ' pair goes just before the next header, or before the final line when the section is
         ' last.
-        Dim newLines(StringHelper.ax(Lines) + 1) As String
+        Dim newLines(StringHelper.HighestIndex(Lines) + 1) As String
         Dim newIndex As Integer = Nothing
         Dim inSection As Boolean = False
         Dim inserted As Boolean = False
-        For lineIndex = 0 To StringHelper.ax(Lines) Step 1
+        For lineIndex = 0 To StringHelper.HighestIndex(Lines) Step 1
             If lineIndex = startLine Then inSection = True
-            If Not inserted AndAlso inSection AndAlso ((lineIndex = StringHelper.ax(Lines)) OrElse (StringHelper.aj(LineKeys(lineIndex), 1) = "[" AndAlso StringHelper.an(LineKeys(lineIndex), 1) = "]")) Then
+            If Not inserted AndAlso inSection AndAlso ((lineIndex = StringHelper.HighestIndex(Lines)) OrElse (StringHelper.FirstCharacters(LineKeys(lineIndex), 1) = "[" AndAlso StringHelper.LastCharacters(LineKeys(lineIndex), 1) = "]")) Then
                 inserted = True
                 newLines(newIndex) = (key & "=") & value
                 newIndex = newIndex + 1
@@ -139,14 +139,14 @@ Partial Public Class IniFile
             SectionOffsets(SectionOffsets.Count - 1) = startLine
         End If
         ' LineKeys is rebuilt for every line so it stays aligned with the shifted Lines.
-        ReDim Lines(StringHelper.ax(newLines))
-        ReDim LineKeys(StringHelper.ax(newLines))
-        Array.Copy(newLines, Lines, StringHelper.ax(newLines) + 1)
-        For lineIndex = 0 To StringHelper.ax(Lines)
-            If StringHelper.ac(Lines(lineIndex), "=") > 1 Then
-                LineKeys(lineIndex) = StringHelper.ag(StringHelper.am(StringHelper.am(Lines(lineIndex).ToString().ToLower(), StringHelper.auv, ""), " ", ""), "=")(0) & "="
+        ReDim Lines(StringHelper.HighestIndex(newLines))
+        ReDim LineKeys(StringHelper.HighestIndex(newLines))
+        Array.Copy(newLines, Lines, StringHelper.HighestIndex(newLines) + 1)
+        For lineIndex = 0 To StringHelper.HighestIndex(Lines)
+            If StringHelper.FindPosition(Lines(lineIndex), "=") > 1 Then
+                LineKeys(lineIndex) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToString().ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
             Else
-                LineKeys(lineIndex) = StringHelper.ah(StringHelper.aq(StringHelper.am(Lines(lineIndex), StringHelper.auv, "")))
+                LineKeys(lineIndex) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(lineIndex), StringHelper.TabCharacter, "")))
             End If
         Next
         ' Every section starting after the insertion point moves down one line, including the end
@@ -165,7 +165,7 @@ Partial Public Class IniFile
 
     Public Function GetLong(ByVal section As String, ByVal key As String, ByVal defaultValue As Long) As Long
         Dim value As String = Me.GetString(section, key, defaultValue.ToString())
-        If Not StringHelper.ap(value) Then
+        If Not StringHelper.IsNumericText(value) Then
             Return defaultValue
         Else
             Try
@@ -213,22 +213,22 @@ Partial Public Class IniFile
         ' This point is reached only when the section is missing: the header, the pair and two
         ' blank lines are appended at the end.
         IsDirty = True
-        newLines = New String(StringHelper.ax(Lines) + 4) {}
-        lastIndex = StringHelper.ax(Lines)
-        Array.Copy(Lines, newLines, StringHelper.ax(Lines) + 1)
+        newLines = New String(StringHelper.HighestIndex(Lines) + 4) {}
+        lastIndex = StringHelper.HighestIndex(Lines)
+        Array.Copy(Lines, newLines, StringHelper.HighestIndex(Lines) + 1)
         newLines(lastIndex + 1) = "[" & section & "]"
         newLines(lastIndex + 2) = (key & "=") & value
         newLines(lastIndex + 3) = ""
         newLines(lastIndex + 4) = ""
         ValueCache.Add(("[" & section & "]").ToLower() & key.Trim().ToLower(), value)
-        ReDim Lines(StringHelper.ax(newLines))
-        ReDim LineKeys(StringHelper.ax(newLines))
-        Array.Copy(newLines, Lines, StringHelper.ax(newLines) + 1)
-        For lineIndex = 0 To StringHelper.ax(Lines) Step 1
-            If StringHelper.ac(Lines(lineIndex), "=") > 1 Then
-                LineKeys(lineIndex) = StringHelper.ao(StringHelper.am(StringHelper.am(Lines(lineIndex).ToString().ToLower(), StringHelper.auv, ""), " ", ""), "=")(0) & "="
+        ReDim Lines(StringHelper.HighestIndex(newLines))
+        ReDim LineKeys(StringHelper.HighestIndex(newLines))
+        Array.Copy(newLines, Lines, StringHelper.HighestIndex(newLines) + 1)
+        For lineIndex = 0 To StringHelper.HighestIndex(Lines) Step 1
+            If StringHelper.FindPosition(Lines(lineIndex), "=") > 1 Then
+                LineKeys(lineIndex) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToString().ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
             Else
-                LineKeys(lineIndex) = StringHelper.ah(StringHelper.aq(StringHelper.am(Lines(lineIndex), StringHelper.auv, "")))
+                LineKeys(lineIndex) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(lineIndex), StringHelper.TabCharacter, "")))
             End If
         Next
         ' Sections are rescanned from scratch using the same rules as Load, and the end marker is
@@ -272,19 +272,19 @@ Partial Public Class IniFile
                     ' example, a header at index 9 stores 10, so this section ends at 8.
                     lastLine = Convert.ToInt32(SectionOffsets((sectionIndex + 1))) - 2
                 Else
-                    lastLine = StringHelper.ax(LineKeys)
+                    lastLine = StringHelper.HighestIndex(LineKeys)
                 End If
-                text.Append(header & StringHelper.aut)
+                text.Append(header & StringHelper.LineEnding)
                 For lineIndex = firstLine To lastLine Step 1
-                    If (StringHelper.ac(LineKeys(lineIndex), "=") > 1) Then
-                        text.Append(Lines(lineIndex) & StringHelper.aut)
+                    If (StringHelper.FindPosition(LineKeys(lineIndex), "=") > 1) Then
+                        text.Append(Lines(lineIndex) & StringHelper.LineEnding)
                     End If
                 Next
             End If
         Next
         ' Every "internal" section was filtered out above, so this is the only one in the output,
         ' and it carries only Windowed.
-        text.Append("[Internal]" & StringHelper.aut)
+        text.Append("[Internal]" & StringHelper.LineEnding)
         text.Append(("Windowed=" & Me.GetString("Internal", "Windowed", "False")))
         Return text.ToString()
     End Function
@@ -295,18 +295,18 @@ Partial Public Class IniFile
     ''' </summary>
     Public Sub ParseText(ByVal text As String)
         Dim section As String = ""
-        Dim textLines As String() = StringHelper.ao(text, StringHelper.aut)
+        Dim textLines As String() = StringHelper.SplitAt(text, StringHelper.LineEnding)
         For Each textLine As String In textLines
             Dim line As String = (" " & textLine).Trim()
-            If ((StringHelper.al(line, 1, 1) = "[") And (StringHelper.an(line, 1) = "]")) Then
-                section = StringHelper.am(StringHelper.am(line, "[", ""), "]", "")
+            If ((StringHelper.PartOfText(line, 1, 1) = "[") And (StringHelper.LastCharacters(line, 1) = "]")) Then
+                section = StringHelper.ReplaceAll(StringHelper.ReplaceAll(line, "[", ""), "]", "")
             Else
                 If (section <> "") Then
-                    Dim equalsPos As Integer = StringHelper.ac(line, "=")
+                    Dim equalsPos As Integer = StringHelper.FindPosition(line, "=")
                     If (equalsPos > 1) Then
-                        Dim key As String = StringHelper.al(line, 1, (equalsPos - 1)).Trim()
+                        Dim key As String = StringHelper.PartOfText(line, 1, (equalsPos - 1)).Trim()
                         Dim value As String = ""
-                        If (StringHelper.ad(line) > equalsPos) Then value = StringHelper.ak(line, (equalsPos + 1))
+                        If (StringHelper.LengthOf(line) > equalsPos) Then value = StringHelper.TextFrom(line, (equalsPos + 1))
                         Me.SetString(section, key, value)
                     End If
                 End If
@@ -323,13 +323,13 @@ Partial Public Class IniFile
         Dim writer As System.IO.StreamWriter = Nothing
         If (Not IsDirty) Then Return True
         IsDirty = False
-        If (StringHelper.ax(Lines) < 0) Then Return True
+        If (StringHelper.HighestIndex(Lines) < 0) Then Return True
         Try
             ' File.Create replaces an existing file, and Encoding.UTF8 makes the writer emit a
             ' byte order mark. Lines are joined with CR LF and end with one.
-            Dim fileStream As System.IO.Stream = System.IO.File.Create(AppConstants.b(m_FilePath))
+            Dim fileStream As System.IO.Stream = System.IO.File.Create(AppConstants.UnchangedPath(m_FilePath))
             writer = New System.IO.StreamWriter(fileStream, Encoding.UTF8)
-            writer.Write(String.Join(StringHelper.t(13) & StringHelper.t(10), Lines) & StringHelper.t(13) & StringHelper.t(10))
+            writer.Write(String.Join(StringHelper.CharacterString(13) & StringHelper.CharacterString(10), Lines) & StringHelper.CharacterString(13) & StringHelper.CharacterString(10))
             writer.Flush()
             writer.Close()
             Try
@@ -363,13 +363,13 @@ Partial Public Class IniFile
         Dim writer As System.IO.StreamWriter = Nothing
         If (Not IsDirty) Then Return True
         IsDirty = False
-        If (StringHelper.ax(Lines) < 0) Then Return True
+        If (StringHelper.HighestIndex(Lines) < 0) Then Return True
         Try
-            Dim fileStream As System.IO.Stream = System.IO.File.Create(AppConstants.b(m_FilePath))
+            Dim fileStream As System.IO.Stream = System.IO.File.Create(AppConstants.UnchangedPath(m_FilePath))
             writer = New System.IO.StreamWriter(fileStream, Encoding.UTF8)
             ' Lines are still joined with CR LF; only the final terminator follows
             ' Environment.NewLine.
-            writer.Write(String.Join(StringHelper.t(13) & StringHelper.t(10), Lines) & Environment.NewLine)
+            writer.Write(String.Join(StringHelper.CharacterString(13) & StringHelper.CharacterString(10), Lines) & Environment.NewLine)
             writer.Flush()
             writer.Close()
             Try
@@ -413,16 +413,16 @@ Partial Public Class IniFile
         ' A header switches the current section only the first time it appears.
         Dim seenSections As New Dictionary(Of String, Integer)()
         Dim errorsFound As Boolean = False 'errors occurred, rewrite ini
-        Dim fileName As String = StringHelper.ah(System.IO.Path.GetFileName(Me.FilePath))
+        Dim fileName As String = StringHelper.InLowerCase(System.IO.Path.GetFileName(Me.FilePath))
         If (fileName = "gameex.ini") Or (fileName = "pinballx.ini") Or (fileName = "touchplay.ini") Then
             rewrite = True
         End If
 
-        For lineIndex = 0 To StringHelper.ax(Lines)
+        For lineIndex = 0 To StringHelper.HighestIndex(Lines)
             If (Lines(lineIndex).IndexOf("=") > 0) Then
                 If Not section.Equals("") Then
                     Try
-                        ValueCache.Add(section & StringHelper.ae(Lines(lineIndex), 1, StringHelper.af(Lines(lineIndex), "=") - 1).Trim().ToLower(), StringHelper.ak(Lines(lineIndex), (StringHelper.ac(Lines(lineIndex), "=") + 1)))
+                        ValueCache.Add(section & StringHelper.PartOfText(Lines(lineIndex), 1, StringHelper.FindPosition(Lines(lineIndex), "=") - 1).Trim().ToLower(), StringHelper.TextFrom(Lines(lineIndex), (StringHelper.FindPosition(Lines(lineIndex), "=") + 1)))
                     Catch
                         If rewrite Then
                             Lines(lineIndex) = ""

@@ -21,7 +21,7 @@ Partial Public Class IniFile
     Private m_FilePath As String
 
     Public Sub New(ByVal path As String)
-        path = AppConstants.b(StringHelper.am(path, "\", AppConstants.an))
+        path = AppConstants.UnchangedPath(StringHelper.ReplaceAll(path, "\", AppConstants.DirectorySeparator))
         m_FilePath = path
         Sections = New ArrayList()
         SectionOffsets = New ArrayList()
@@ -33,7 +33,7 @@ Partial Public Class IniFile
         Dim result As Integer
         current = CInt(value)
         result = ReadInt(section, key, current)
-        result = AppState.bdq(result)
+        result = AppState.KeyFromStoredCode(result)
         ' Only a positive result replaces value, so zero or a negative number keeps the caller's
         ' key.
         If result > 0 Then
@@ -43,7 +43,7 @@ Partial Public Class IniFile
     End Sub
 
     Public Sub New(ByVal path As String, ByVal flag As Boolean)
-        path = AppConstants.b(StringHelper.am(path, "\", AppConstants.an))
+        path = AppConstants.UnchangedPath(StringHelper.ReplaceAll(path, "\", AppConstants.DirectorySeparator))
         m_FilePath = path
         m_Flag = flag
 
@@ -65,7 +65,7 @@ Partial Public Class IniFile
         Dim result As Integer
         Dim text As String
         text = ReadString(section, key, defaultValue.ToString())
-        If Not StringHelper.ap(text) Then
+        If Not StringHelper.IsNumericText(text) Then
             result = defaultValue
         Else
             Try
@@ -82,7 +82,7 @@ Partial Public Class IniFile
         Dim result As Double
         Dim text As String
         text = ReadString(section, key, defaultValue.ToString())
-        If Not StringHelper.ap(text) Then
+        If Not StringHelper.IsNumericText(text) Then
             result = defaultValue
         Else
             Try
@@ -109,7 +109,7 @@ Partial Public Class IniFile
     Public Function HasSection(ByVal section As String) As Boolean
         Dim result As Boolean
         Dim header As String
-        If StringHelper.ax(Lines) < 0 Then
+        If StringHelper.HighestIndex(Lines) < 0 Then
             result = False
         Else
             section = (" " & section).Trim().ToLower()
@@ -159,7 +159,7 @@ Partial Public Class IniFile
     Private Function UpdateExistingValue(ByVal section As String, ByVal key As String, ByVal value As String) As Boolean
         Dim target As Integer
         Dim result As Boolean
-        If StringHelper.ax(Lines) < 0 Then
+        If StringHelper.HighestIndex(Lines) < 0 Then
             result = False
         Else
             Dim offset As Integer = -1
@@ -208,10 +208,10 @@ Partial Public Class IniFile
                     End If
                 Next
 
-                newLines = New String(StringHelper.ax(Lines) + 1) {}
+                newLines = New String(StringHelper.HighestIndex(Lines) + 1) {}
                 inSection = False
                 inserted = False
-                For lineIndex As Integer = 0 To StringHelper.ax(Lines)
+                For lineIndex As Integer = 0 To StringHelper.HighestIndex(Lines)
                     ' inSection turns on at the section's first body line, so the insertion point
                     ' is never above the section's own header.
                     If lineIndex = offset Then
@@ -223,7 +223,7 @@ Partial Public Class IniFile
                             ' AndAlso binds tighter than OrElse. The new pair therefore goes in
                             ' before the next section header, or before the final line when the
                             ' section runs to the end.
-                            If lineIndex = StringHelper.ax(Lines) OrElse TextCompare.a(StringHelper.aj(LineKeys(lineIndex), 1), "[", False) = 0 AndAlso TextCompare.a(StringHelper.an(LineKeys(lineIndex), 1), "]", False) = 0 Then
+                            If lineIndex = StringHelper.HighestIndex(Lines) OrElse TextCompare.CompareStrings(StringHelper.FirstCharacters(LineKeys(lineIndex), 1), "[", False) = 0 AndAlso TextCompare.CompareStrings(StringHelper.LastCharacters(LineKeys(lineIndex), 1), "]", False) = 0 Then
                                 inserted = True
                                 newLines(target) = key & "=" & value
                                 target += 1
@@ -238,15 +238,15 @@ Partial Public Class IniFile
                     target += 1
                 Next
 
-                Lines = New String(StringHelper.ax(newLines)) {}
-                LineKeys = New String(StringHelper.ax(newLines)) {}
-                Array.Copy(newLines, Lines, StringHelper.ax(newLines) + 1)
+                Lines = New String(StringHelper.HighestIndex(newLines)) {}
+                LineKeys = New String(StringHelper.HighestIndex(newLines)) {}
+                Array.Copy(newLines, Lines, StringHelper.HighestIndex(newLines) + 1)
 
-                For lineIndex As Integer = 0 To StringHelper.ax(Lines)
-                    If StringHelper.ac(Lines(lineIndex), "=") > 1 Then
-                        LineKeys(lineIndex) = StringHelper.ag(StringHelper.am(StringHelper.am(Lines(lineIndex).ToString().ToLower(), StringHelper.auv, ""), " ", ""), "=")(0) & "="
+                For lineIndex As Integer = 0 To StringHelper.HighestIndex(Lines)
+                    If StringHelper.FindPosition(Lines(lineIndex), "=") > 1 Then
+                        LineKeys(lineIndex) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToString().ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
                     Else
-                        LineKeys(lineIndex) = StringHelper.ah(StringHelper.aq(StringHelper.am(Lines(lineIndex), StringHelper.auv, "")))
+                        LineKeys(lineIndex) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(lineIndex), StringHelper.TabCharacter, "")))
                     End If
                 Next
 
@@ -277,7 +277,7 @@ Partial Public Class IniFile
         Dim result As Long
         Dim text As String
         text = ReadString(section, key, defaultValue.ToString())
-        If Not StringHelper.ap(text) Then
+        If Not StringHelper.IsNumericText(text) Then
             result = defaultValue
         Else
             Try
@@ -329,9 +329,9 @@ Partial Public Class IniFile
             IsDirty = True
 
             ' Four extra slots hold the header, the pair and two blank lines.
-            newLines = New String(StringHelper.ax(Lines) + 4) {}
-            index = StringHelper.ax(Lines)
-            Array.Copy(Lines, newLines, StringHelper.ax(Lines) + 1)
+            newLines = New String(StringHelper.HighestIndex(Lines) + 4) {}
+            index = StringHelper.HighestIndex(Lines)
+            Array.Copy(Lines, newLines, StringHelper.HighestIndex(Lines) + 1)
 
             newLines(index + 1) = "[" & section & "]"
             newLines(index + 2) = key & "=" & value
@@ -339,15 +339,15 @@ Partial Public Class IniFile
             newLines(index + 4) = ""
 
             ValueCache.Add(("[" & section & "]").ToLower() & key.Trim().ToLower(), value)
-            Lines = New String(StringHelper.ax(newLines)) {}
-            LineKeys = New String(StringHelper.ax(newLines)) {}
-            Array.Copy(newLines, Lines, StringHelper.ax(newLines) + 1)
+            Lines = New String(StringHelper.HighestIndex(newLines)) {}
+            LineKeys = New String(StringHelper.HighestIndex(newLines)) {}
+            Array.Copy(newLines, Lines, StringHelper.HighestIndex(newLines) + 1)
 
-            For index = 0 To StringHelper.ax(Lines)
-                If StringHelper.ac(Lines(index), "=") > 1 Then
-                    LineKeys(index) = StringHelper.ao(StringHelper.am(StringHelper.am(Lines(index).ToString().ToLower(), StringHelper.auv, ""), " ", ""), "=")(0) & "="
+            For index = 0 To StringHelper.HighestIndex(Lines)
+                If StringHelper.FindPosition(Lines(index), "=") > 1 Then
+                    LineKeys(index) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(index).ToString().ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
                 Else
-                    LineKeys(index) = StringHelper.ah(StringHelper.aq(StringHelper.am(Lines(index), StringHelper.auv, "")))
+                    LineKeys(index) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(index), StringHelper.TabCharacter, "")))
                 End If
             Next
 
@@ -402,20 +402,20 @@ Partial Public Class IniFile
                 If sectionIndex < lastSection Then
                     lastLine = Convert.ToInt32(SectionOffsets(sectionIndex + 1)) - 2
                 Else
-                    lastLine = StringHelper.ax(LineKeys)
+                    lastLine = StringHelper.HighestIndex(LineKeys)
                 End If
 
-                builder.Append(header & StringHelper.aut)
+                builder.Append(header & StringHelper.LineEnding)
 
                 For lineIndex As Integer = firstLine To lastLine
-                    If StringHelper.ac(LineKeys(lineIndex), "=") > 1 Then
-                        builder.Append(Lines(lineIndex) & StringHelper.aut)
+                    If StringHelper.FindPosition(LineKeys(lineIndex), "=") > 1 Then
+                        builder.Append(Lines(lineIndex) & StringHelper.LineEnding)
                     End If
                 Next
             End If
         Next
 
-        builder.Append("[Internal]" & StringHelper.aut)
+        builder.Append("[Internal]" & StringHelper.LineEnding)
         ' No line ending follows this last line.
         builder.Append("Windowed=" & ReadString("Internal", "Windowed", "False"))
 
@@ -424,26 +424,26 @@ Partial Public Class IniFile
 
     Public Sub LoadFromText(ByVal text As String)
         Dim section As String = ""
-        For Each rawLine As String In StringHelper.ao(text, StringHelper.aut)
+        For Each rawLine As String In StringHelper.SplitAt(text, StringHelper.LineEnding)
             Dim line As String = (" " & rawLine).Trim()
             ' A line counts as a header only when it starts with "[" and ends with "]". The
             ' brackets are stripped to get the name.
-            If TextCompare.a(StringHelper.al(line, 1, 1), "[", False) = 0 And TextCompare.a(StringHelper.an(line, 1), "]", False) = 0 Then
-                section = StringHelper.am(StringHelper.am(line, "[", ""), "]", "")
+            If TextCompare.CompareStrings(StringHelper.PartOfText(line, 1, 1), "[", False) = 0 And TextCompare.CompareStrings(StringHelper.LastCharacters(line, 1), "]", False) = 0 Then
+                section = StringHelper.ReplaceAll(StringHelper.ReplaceAll(line, "[", ""), "]", "")
                 Continue For
             End If
 
             ' Pairs above the first header are ignored.
-            If TextCompare.a(section, "", False) <> 0 Then
+            If TextCompare.CompareStrings(section, "", False) <> 0 Then
                 ' Search for equal sign.
-                Dim separator As Integer = StringHelper.ac(line, "=")
+                Dim separator As Integer = StringHelper.FindPosition(line, "=")
                 ' A separator past position 1 means the key has at least one character.
                 If separator > 1 Then
-                    Dim key As String = StringHelper.al(line, 1, separator - 1).Trim()
+                    Dim key As String = StringHelper.PartOfText(line, 1, separator - 1).Trim()
                     Dim value As String = ""
 
-                    If StringHelper.ad(line) > separator Then
-                        value = StringHelper.ak(line, separator + 1)
+                    If StringHelper.LengthOf(line) > separator Then
+                        value = StringHelper.TextFrom(line, separator + 1)
                     End If
 
                     ' Each pair goes through WriteValue, so existing keys are replaced and new
@@ -468,14 +468,14 @@ Partial Public Class IniFile
             ' returned.
             IsDirty = False
 
-            If StringHelper.ax(Lines) < 0 Then
+            If StringHelper.HighestIndex(Lines) < 0 Then
                 result = True
             Else
                 Try
-                    Dim stream As System.IO.Stream = System.IO.File.Create(AppConstants.b(m_FilePath))
+                    Dim stream As System.IO.Stream = System.IO.File.Create(AppConstants.UnchangedPath(m_FilePath))
                     writer = New System.IO.StreamWriter(stream, System.Text.Encoding.UTF8)
                     ' Lines are joined with CR LF, and the file ends with one more CR LF.
-                    writer.Write(String.Join(StringHelper.t(13) & StringHelper.t(10), Lines) & StringHelper.t(13) & StringHelper.t(10))
+                    writer.Write(String.Join(StringHelper.CharacterString(13) & StringHelper.CharacterString(10), Lines) & StringHelper.CharacterString(13) & StringHelper.CharacterString(10))
                     writer.Flush()
                     writer.Close()
                     result = True
@@ -517,15 +517,15 @@ Partial Public Class IniFile
         Else
             IsDirty = False
 
-            If StringHelper.ax(Lines) < 0 Then
+            If StringHelper.HighestIndex(Lines) < 0 Then
                 result = True
             Else
                 Try
-                    Dim stream As System.IO.Stream = System.IO.File.Create(AppConstants.b(m_FilePath))
+                    Dim stream As System.IO.Stream = System.IO.File.Create(AppConstants.UnchangedPath(m_FilePath))
                     writer = New System.IO.StreamWriter(stream, System.Text.Encoding.UTF8)
                     ' This matches SaveToFile except that the final line ending is
                     ' Environment.NewLine.
-                    writer.Write(String.Join(StringHelper.t(13) & StringHelper.t(10), Lines) & Environment.NewLine)
+                    writer.Write(String.Join(StringHelper.CharacterString(13) & StringHelper.CharacterString(10), Lines) & Environment.NewLine)
                     writer.Flush()
                     writer.Close()
                     result = True
@@ -590,31 +590,31 @@ Partial Public Class IniFile
         Sections.Clear()
         SectionOffsets.Clear()
 
-        If AppConstants.MainForm.ed(m_FilePath) Then
-            reader = AppConstants.MainForm.ec(m_FilePath)
+        If AppConstants.MainForm.FileExistsAt(m_FilePath) Then
+            reader = AppConstants.MainForm.OpenTextFile(m_FilePath)
             content = reader.ReadToEnd()
 
-            If TextCompare.a(Environment.NewLine, StringHelper.aut, False) <> 0 And TextCompare.a(StringHelper.ah(System.IO.Path.GetFileName(m_FilePath)), "gameex.ini", False) <> 0 And TextCompare.a(StringHelper.ah(System.IO.Path.GetFileName(m_FilePath)), "pinballx.ini", False) <> 0 Then
+            If TextCompare.CompareStrings(Environment.NewLine, StringHelper.LineEnding, False) <> 0 And TextCompare.CompareStrings(StringHelper.InLowerCase(System.IO.Path.GetFileName(m_FilePath)), "gameex.ini", False) <> 0 And TextCompare.CompareStrings(StringHelper.InLowerCase(System.IO.Path.GetFileName(m_FilePath)), "pinballx.ini", False) <> 0 Then
                 ' The marker keeps separators already in the text apart while NewLine is replaced,
                 ' then they are restored, so both end up as the same separator.
-                content = StringHelper.am(content, StringHelper.aut, "=|vbnln|=")
-                content = StringHelper.am(content, Environment.NewLine, StringHelper.aut)
-                content = StringHelper.am(content, "=|vbnln|=", StringHelper.aut)
+                content = StringHelper.ReplaceAll(content, StringHelper.LineEnding, "=|vbnln|=")
+                content = StringHelper.ReplaceAll(content, Environment.NewLine, StringHelper.LineEnding)
+                content = StringHelper.ReplaceAll(content, "=|vbnln|=", StringHelper.LineEnding)
             End If
 
             ' Each pass turns a doubled separator into one, so two passes reduce a run of up to
             ' four to a single separator.
-            Lines = StringHelper.ao(StringHelper.am(StringHelper.am(content, StringHelper.aut & StringHelper.aut, StringHelper.aut), StringHelper.aut & StringHelper.aut, StringHelper.aut), StringHelper.aut)
-            LineKeys = New String(StringHelper.ax(Lines)) {}
+            Lines = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(content, StringHelper.LineEnding & StringHelper.LineEnding, StringHelper.LineEnding), StringHelper.LineEnding & StringHelper.LineEnding, StringHelper.LineEnding), StringHelper.LineEnding)
+            LineKeys = New String(StringHelper.HighestIndex(Lines)) {}
 
-            For lineIndex As Integer = 0 To StringHelper.ax(Lines)
+            For lineIndex As Integer = 0 To StringHelper.HighestIndex(Lines)
                 ' A line starting with "=" is not treated as a pair.
                 position = Lines(lineIndex).IndexOf("=")
                 If position > 0 Then
                     position += 1
                     ' LineKeys hold the lower-case key with all spaces removed plus "=", which is
                     ' the form UpdateExistingValue compares against.
-                    Dim parts As String() = Lines(lineIndex).ToLower().Replace(StringHelper.auv, "").Replace(" ", "").Split(New String() {"="}, StringSplitOptions.None)
+                    Dim parts As String() = Lines(lineIndex).ToLower().Replace(StringHelper.TabCharacter, "").Replace(" ", "").Split(New String() {"="}, StringSplitOptions.None)
                     LineKeys(lineIndex) = parts(0) & "="
 
                     ' Text after "=" is trimmed. A line ending in "=" keeps only the key and the
@@ -625,7 +625,7 @@ Partial Public Class IniFile
                         Lines(lineIndex) = Lines(lineIndex).Substring(0, position) & Lines(lineIndex).Substring(position).Trim()
                     End If
                 Else
-                    LineKeys(lineIndex) = Lines(lineIndex).Replace(StringHelper.auv, "").ToLower().Trim()
+                    LineKeys(lineIndex) = Lines(lineIndex).Replace(StringHelper.TabCharacter, "").ToLower().Trim()
                 End If
             Next
 
@@ -673,22 +673,22 @@ Partial Public Class IniFile
         Dim removedDuplicates As Boolean = False
         Dim isMainIni As Boolean
         Dim fileName As String
-        fileName = StringHelper.ah(System.IO.Path.GetFileName(FilePath))
+        fileName = StringHelper.InLowerCase(System.IO.Path.GetFileName(FilePath))
         ' Only these file names get duplicate lines removed.
-        If TextCompare.a(fileName, "gameex.ini", False) = 0 Or TextCompare.a(fileName, "pinballx.ini", False) = 0 Or TextCompare.a(fileName, "touchplay.ini", False) = 0 Then
+        If TextCompare.CompareStrings(fileName, "gameex.ini", False) = 0 Or TextCompare.CompareStrings(fileName, "pinballx.ini", False) = 0 Or TextCompare.CompareStrings(fileName, "touchplay.ini", False) = 0 Then
             isMainIni = True
         End If
 
-        For lineIndex As Integer = 0 To StringHelper.ax(Lines)
+        For lineIndex As Integer = 0 To StringHelper.HighestIndex(Lines)
             If Lines(lineIndex).IndexOf("=") > 0 Then
                 ' Pairs above the first header have no section and are not cached.
                 If Not section.Equals("") Then
                     Try
-                        entry = StringHelper.ae(Lines(lineIndex), 1, StringHelper.af(Lines(lineIndex), "=") - 1).Trim().ToLower()
+                        entry = StringHelper.PartOfText(Lines(lineIndex), 1, StringHelper.FindPosition(Lines(lineIndex), "=") - 1).Trim().ToLower()
                         ' Dictionary.Add throws when the same key repeats within a section. In the
                         ' main settings files the later line is blanked and the file saved, so the
                         ' first value wins.
-                        ValueCache.Add(section & entry, StringHelper.ak(Lines(lineIndex), StringHelper.ac(Lines(lineIndex), "=") + 1))
+                        ValueCache.Add(section & entry, StringHelper.TextFrom(Lines(lineIndex), StringHelper.FindPosition(Lines(lineIndex), "=") + 1))
                     Catch ex As Exception
                         If isMainIni Then
                             Lines(lineIndex) = ""

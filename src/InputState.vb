@@ -2,5 +2,5 @@
 ''' Set whenever any controller input is seen.
 ''' </summary>
 Public NotInheritable Class InputState
-    Public Shared i As Boolean
+    Public Shared ControllerInputSeen As Boolean
 End Class

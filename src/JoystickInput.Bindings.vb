@@ -17,9 +17,9 @@ Partial Public Class JoystickInput
     ''' An index outside Buttons returns False instead of throwing.
     ''' </summary>
     Public Function IsPressed(ByVal index As Integer) As Boolean
-        If AppPaths.arh = True And AppPaths.ark = False Then Return Nothing
+        If AppPaths.ControllerInputSuspended = True And AppPaths.ControllerInputAllowed = False Then Return Nothing
         If PressedButtons Is Nothing = True Then Return Nothing
-        If (index < 0) Or (index > StringHelper.ax(PressedButtons)) Then Return Nothing
+        If (index < 0) Or (index > StringHelper.HighestIndex(PressedButtons)) Then Return Nothing
         If PressedButtons(index) = True Then
             Return True
         End If
@@ -87,10 +87,10 @@ Partial Public Class JoystickInput
     ''' </summary>
     Public Function HasAnyInput() As Boolean
         Try
-            For deviceIndex = 0 To StringHelper.ax(Devices)
+            For deviceIndex = 0 To StringHelper.HighestIndex(Devices)
                 If PollDevice(deviceIndex, False) Then
                     RawButtons = CurrentState.Buttons
-                    For buttonIndex = 0 To StringHelper.ax(RawButtons)
+                    For buttonIndex = 0 To StringHelper.HighestIndex(RawButtons)
                         If RawButtons(buttonIndex) = True Then
                             Return True
                         End If
@@ -134,7 +134,7 @@ Partial Public Class JoystickInput
         Dim found As Boolean = False
         PressedButtons = New Boolean(-1) {}
         ReDim LatchedButtons(303)
-        For deviceIndex = 0 To StringHelper.ax(Devices)
+        For deviceIndex = 0 To StringHelper.HighestIndex(Devices)
             If PollDevice(deviceIndex, False) = True Then
                 RawButtons = CurrentState.Buttons
                 ' Buttons is sized only when a device responds; with no working device it stays
@@ -142,7 +142,7 @@ Partial Public Class JoystickInput
                 ReDim PressedButtons(303)
                 For Each pressed As Boolean In RawButtons
                     If pressed = True Then
-                        InputState.i = True
+                        InputState.ControllerInputSeen = True
                         found = True
                         Exit For
                     End If
@@ -155,33 +155,33 @@ Partial Public Class JoystickInput
                 RawButtons = New Boolean(303) {}
 
                 If CurrentState.PointOfViewControllers IsNot Nothing Then
-                    For povIndex = 0 To StringHelper.ax(CurrentState.PointOfViewControllers)
+                    For povIndex = 0 To StringHelper.HighestIndex(CurrentState.PointOfViewControllers)
                         Dim pov As Integer = CurrentState.PointOfViewControllers(povIndex)
                         If pov > -1 Then
                             If IsPovUp(pov) = True Then
                                 RawButtons(302) = True
-                                InputState.i = True
+                                InputState.ControllerInputSeen = True
                                 found = True
                                 Exit For
                             End If
 
                             If IsPovDown(pov) Then
                                 RawButtons(303) = True
-                                InputState.i = True
+                                InputState.ControllerInputSeen = True
                                 found = True
                                 Exit For
                             End If
 
                             If IsPovLeft(pov) = True Then
                                 RawButtons(300) = True
-                                InputState.i = True
+                                InputState.ControllerInputSeen = True
                                 found = True
                                 Exit For
                             End If
 
                             If IsPovRight(pov) = True Then
                                 RawButtons(301) = True
-                                InputState.i = True
+                                InputState.ControllerInputSeen = True
                                 found = True
                                 Exit For
                             End If
@@ -194,28 +194,28 @@ Partial Public Class JoystickInput
                 If found = True Then Exit For
                 If CurrentState.Y < -500 Then
                     RawButtons(202) = True
-                    InputState.i = True
+                    InputState.ControllerInputSeen = True
                     found = True
                     Exit For
                 End If
 
                 If CurrentState.Y > 500 Then
                     RawButtons(203) = True
-                    InputState.i = True
+                    InputState.ControllerInputSeen = True
                     found = True
                     Exit For
                 End If
 
                 If CurrentState.X < -500 Then
                     RawButtons(200) = True
-                    InputState.i = True
+                    InputState.ControllerInputSeen = True
                     found = True
                     Exit For
                 End If
 
                 If CurrentState.X > 500 Then
                     RawButtons(201) = True
-                    InputState.i = True
+                    InputState.ControllerInputSeen = True
                     found = True
                     Exit For
                 End If
@@ -233,16 +233,16 @@ Partial Public Class JoystickInput
         ' from stalling.
         If System.Environment.TickCount < lastRepeat Then lastRepeat = 0
         If System.Environment.TickCount < lastFire Then lastFire = 0
-        If found = True And (lastRepeat = 0 Or (System.Environment.TickCount - lastRepeat) > AppConstants.MainForm.agv) Then
+        If found = True And (lastRepeat = 0 Or (System.Environment.TickCount - lastRepeat) > AppConstants.MainForm.JoystickRepeatDelay) Then
             ' While input is held, lastRepeat stays at the first-press time, so once q.au.aep has
             ' passed only q.au.aeq paces repeats. With AppPaths.anm set, lastRepeat is restamped
             ' on every pass, so the q.au.aep wait applies each time.
-            If (repeating = False) Or (lastRepeat = 0) Or (AppPaths.aqz = True) Then lastRepeat = System.Environment.TickCount
+            If (repeating = False) Or (lastRepeat = 0) Or (AppPaths.FullDelayEveryRepeat = True) Then lastRepeat = System.Environment.TickCount
 
-            If lastFire = 0 Or (System.Environment.TickCount - lastFire) > AppConstants.MainForm.agw Then
+            If lastFire = 0 Or (System.Environment.TickCount - lastFire) > AppConstants.MainForm.JoystickRepeatInterval Then
                 lastFire = System.Environment.TickCount
                 repeating = True
-                For buttonIndex = 0 To StringHelper.ax(RawButtons)
+                For buttonIndex = 0 To StringHelper.HighestIndex(RawButtons)
                     If RawButtons(buttonIndex) Then
                         PressedButtons(buttonIndex) = True
                         LatchedButtons(buttonIndex) = PressedButtons(buttonIndex)
@@ -260,7 +260,7 @@ Partial Public Class JoystickInput
     Public Function AcquireDevices() As Boolean
         HasDevices = False
         Try
-            For deviceIndex = 0 To StringHelper.ax(Devices)
+            For deviceIndex = 0 To StringHelper.HighestIndex(Devices)
                 Try
                     Devices(deviceIndex).Unacquire()
                 Catch
@@ -305,7 +305,7 @@ Partial Public Class JoystickInput
                 End Try
             Next
 
-            For deviceIndex = 0 To StringHelper.ax(Devices)
+            For deviceIndex = 0 To StringHelper.HighestIndex(Devices)
                 PollDevice(deviceIndex, True)
             Next
 

@@ -114,7 +114,7 @@ Partial Public Class JoystickInput
 
 
     Public Function IsButtonPressed(ByVal button As Integer) As Boolean
-        If (AppPaths.arh And Not AppPaths.ark) Then
+        If (AppPaths.ControllerInputSuspended And Not AppPaths.ControllerInputAllowed) Then
             Return False
         End If
 
@@ -132,8 +132,8 @@ Partial Public Class JoystickInput
     End Function
 
     Public Function AnyButtonPressed() As Boolean
-        For Each bool As Boolean In PressedButtons
-            If bool Then
+        For Each buttonPressed As Boolean In PressedButtons
+            If buttonPressed Then
                 Return True
             End If
         Next
@@ -208,7 +208,7 @@ Partial Public Class JoystickInput
             Exit Sub
         End If
 
-        Dim bool As Boolean = False
+        Dim inputFound As Boolean = False
         ' This is cleared on every poll and sized to 304 only when a device reads. With no
         ' readable device, every IsButtonPressed call returns False.
         ReDim PressedButtons(-1)
@@ -229,13 +229,13 @@ Partial Public Class JoystickInput
                 ' with any input ends the search.
                 For Each flag As Boolean In RawButtons
                     If flag = True Then
-                        InputState.i = True
-                        bool = True
+                        InputState.ControllerInputSeen = True
+                        inputFound = True
                         Exit For
                     End If
                 Next
 
-                If bool = True Then
+                If inputFound = True Then
                     Exit For
                 End If
 
@@ -251,30 +251,30 @@ Partial Public Class JoystickInput
                         If item >= 0 Then
                             If IsPovUp(item) Then
                                 RawButtons(302) = True
-                                InputState.i = True
-                                bool = True
+                                InputState.ControllerInputSeen = True
+                                inputFound = True
                                 Exit For
                             ElseIf IsPovDown(item) Then
                                 RawButtons(303) = True
-                                InputState.i = True
-                                bool = True
+                                InputState.ControllerInputSeen = True
+                                inputFound = True
                                 Exit For
                             ElseIf IsPovLeft(item) Then
                                 RawButtons(300) = True
-                                InputState.i = True
-                                bool = True
+                                InputState.ControllerInputSeen = True
+                                inputFound = True
                                 Exit For
                             ElseIf IsPovRight(item) Then
                                 RawButtons(301) = True
-                                InputState.i = True
-                                bool = True
+                                InputState.ControllerInputSeen = True
+                                inputFound = True
                                 Exit For
                             End If
                         End If
                     Next
                 End If
 
-                If bool Then
+                If inputFound Then
                     Exit For
                 End If
 
@@ -283,30 +283,30 @@ Partial Public Class JoystickInput
                 ' as vertical.
                 If CurrentState.Y < -500 Then
                     RawButtons(202) = True
-                    InputState.i = True
-                    bool = True
+                    InputState.ControllerInputSeen = True
+                    inputFound = True
                     Exit For
                 ElseIf CurrentState.Y > 500 Then
                     RawButtons(203) = True
-                    InputState.i = True
-                    bool = True
+                    InputState.ControllerInputSeen = True
+                    inputFound = True
                     Exit For
                 ElseIf CurrentState.X < -500 Then
                     RawButtons(200) = True
-                    InputState.i = True
-                    bool = True
+                    InputState.ControllerInputSeen = True
+                    inputFound = True
                     Exit For
                 ElseIf CurrentState.X > 500 Then
                     RawButtons(201) = True
-                    InputState.i = True
-                    bool = True
+                    InputState.ControllerInputSeen = True
+                    inputFound = True
                     Exit For
                 End If
             End If
         Next
 
         ' Releasing everything resets the repeat timer, so the next press is accepted at once.
-        If bool = False Then
+        If inputFound = False Then
             RepeatStartTicks = 0
             RepeatActive = False
         End If
@@ -319,15 +319,15 @@ Partial Public Class JoystickInput
         If Environment.TickCount < LastPressTicks Then LastPressTicks = 0
 
         ' Input passes on the first poll of a press, and after that only once more than
-        ' MainForm.agv milliseconds have passed since RepeatStartTicks.
-        If bool And (RepeatStartTicks = 0 Or Environment.TickCount - RepeatStartTicks > AppConstants.MainForm.agv) Then
-            If Not RepeatActive Or RepeatStartTicks = 0 Or AppPaths.aqz Then
+        ' MainForm.JoystickRepeatDelay milliseconds have passed since RepeatStartTicks.
+        If inputFound And (RepeatStartTicks = 0 Or Environment.TickCount - RepeatStartTicks > AppConstants.MainForm.JoystickRepeatDelay) Then
+            If Not RepeatActive Or RepeatStartTicks = 0 Or AppPaths.FullDelayEveryRepeat Then
                 RepeatStartTicks = Environment.TickCount
             End If
 
-            ' A second gate requires more than MainForm.agw milliseconds since the last accepted
+            ' A second gate requires more than MainForm.JoystickRepeatInterval milliseconds since the last accepted
             ' press.
-            If LastPressTicks = 0 Or Environment.TickCount - LastPressTicks > AppConstants.MainForm.agw Then
+            If LastPressTicks = 0 Or Environment.TickCount - LastPressTicks > AppConstants.MainForm.JoystickRepeatInterval Then
                 LastPressTicks = Environment.TickCount
 
                 RepeatActive = True
@@ -362,7 +362,7 @@ Partial Public Class JoystickInput
 
             ReDim Devices(-1)
 
-            Dim running As Integer = -1
+            Dim lastDeviceIndex As Integer = -1
             Dim dinput As New DirectInput()
             ' The instance of the previous scan is released once its devices are.
             If input IsNot Nothing Then input.Dispose()
@@ -372,29 +372,29 @@ Partial Public Class JoystickInput
                 While enumerator.MoveNext()
                     Dim instance As DeviceInstance = enumerator.Current
                     Try
-                        running = running + 1
-                        ReDim Preserve Devices(running)
+                        lastDeviceIndex = lastDeviceIndex + 1
+                        ReDim Preserve Devices(lastDeviceIndex)
 
-                        Devices(running) = Nothing
-                        Devices(running) = New Joystick(dinput, instance.InstanceGuid)
+                        Devices(lastDeviceIndex) = Nothing
+                        Devices(lastDeviceIndex) = New Joystick(dinput, instance.InstanceGuid)
                         ' Background and NonExclusive let the device be read while the window
                         ' lacks focus and while other programs use it.
-                        Devices(running).SetCooperativeLevel(AppConstants.MainForm.Handle, CooperativeLevel.Background Or CooperativeLevel.NonExclusive)
-                        Devices(running).Acquire()
-                        Devices(running).Properties.Range = New InputRange(-1000, 1000)
+                        Devices(lastDeviceIndex).SetCooperativeLevel(AppConstants.MainForm.Handle, CooperativeLevel.Background Or CooperativeLevel.NonExclusive)
+                        Devices(lastDeviceIndex).Acquire()
+                        Devices(lastDeviceIndex).Properties.Range = New InputRange(-1000, 1000)
                         HasDevices = True
                     Catch
                         ' A device that fails to open is released and dropped, and the array shrinks
                         ' back. When it was the only entry, the array becomes empty.
-                        If Devices(running) IsNot Nothing Then Devices(running).Dispose()
-                        If running > 0 Then
-                            running = running - 1
+                        If Devices(lastDeviceIndex) IsNot Nothing Then Devices(lastDeviceIndex).Dispose()
+                        If lastDeviceIndex > 0 Then
+                            lastDeviceIndex = lastDeviceIndex - 1
 
-                            ReDim Preserve Devices(running)
+                            ReDim Preserve Devices(lastDeviceIndex)
                         Else
-                            running = running - 1
+                            lastDeviceIndex = lastDeviceIndex - 1
 
-                            ReDim Devices(running)
+                            ReDim Devices(lastDeviceIndex)
                         End If
                     End Try
                 End While
@@ -437,56 +437,56 @@ Partial Public Class JoystickInput
         ' devices closed.
         If Not keepReleased Then
             Try
-                AppConstants.MainForm.hk()
-                AppConstants.MainForm.hk()
+                AppConstants.MainForm.ProcessPendingEvents()
+                AppConstants.MainForm.ProcessPendingEvents()
                 InitializeDevices()
             Catch
             End Try
         End If
     End Sub
 
-    Public Function GetJoystickState(ByVal Windex As Integer) As JoystickState
+    Public Function GetJoystickState(ByVal joystickIndex As Integer) As JoystickState
         'Game-Controller State
 
         Dim DefaultState As New JoystickState
 
         ' An index past the end or an empty slot gives an all-default state instead of throwing.
-        If Windex > UBound(Devices) Then
+        If joystickIndex > UBound(Devices) Then
             Return DefaultState
         End If
 
-        If Devices(Windex) Is Nothing Then
+        If Devices(joystickIndex) Is Nothing Then
             Return DefaultState
         End If
 
         Try
-            Devices(Windex).Acquire()
-            Devices(Windex).Poll()
+            Devices(joystickIndex).Acquire()
+            Devices(joystickIndex).Poll()
         Catch
             Return DefaultState
         End Try
 
         Try
-            Return Devices(Windex).GetCurrentState()
+            Return Devices(joystickIndex).GetCurrentState()
         Catch
         End Try
 
         Return DefaultState
     End Function
 
-    Public Function PollDevice(ByVal Windex As Integer, Optional ByVal initial As Boolean = False) As Boolean
+    Public Function PollDevice(ByVal joystickIndex As Integer, Optional ByVal initial As Boolean = False) As Boolean
 
         Try
-            Devices(Windex).Poll()
+            Devices(joystickIndex).Poll()
         Catch
             ' A failed Poll is retried after acquiring the device again and reapplying its range,
             ' which a lost or unacquired device needs.
             Try
-                Devices(Windex).Acquire()
+                Devices(joystickIndex).Acquire()
 
-                Devices(Windex).Properties.Range = New InputRange(-1000, 1000)
+                Devices(joystickIndex).Properties.Range = New InputRange(-1000, 1000)
 
-                Devices(Windex).Poll()
+                Devices(joystickIndex).Poll()
             Catch
                 Return False
             End Try
@@ -494,7 +494,7 @@ Partial Public Class JoystickInput
 
         Try
             ' CurrentState is shared by all instances and holds whichever device was polled last.
-            CurrentState = Devices(Windex).GetCurrentState()
+            CurrentState = Devices(joystickIndex).GetCurrentState()
 
             Return True
         Catch

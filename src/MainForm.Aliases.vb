@@ -607,24 +607,6 @@ Partial Public Class MainForm
         End Set
     End Property
 
-    Private Property BitmapsImages_DATA As AnimatedLayer()
-        Get
-            Return kn
-        End Get
-        Set(value As AnimatedLayer())
-            kn = value
-        End Set
-    End Property
-
-    Private Property LastPlayedImages_DATA As AnimatedLayer()
-        Get
-            Return jw
-        End Get
-        Set(value As AnimatedLayer())
-            jw = value
-        End Set
-    End Property
-
     Private Property LastPlayedImages_DATA_COUNT As Integer
         Get
             Return GameEndedState
@@ -822,12 +804,12 @@ Partial Public Class MainForm
         Return ParseBoolean(value)
     End Function
 
-    Private Sub ReadGamelistFromXML(ByVal tmpmenu As String, ByVal vpsystem As String, ByVal romfolder As String, ByVal add As Boolean, ByVal menuoption As String, ByVal newgameentry As String, ByVal isFrontEnd As Boolean, ByVal fleep1 As Boolean)
-        LoadGamesFromXml(tmpmenu, vpsystem, romfolder, add, menuoption, newgameentry, isFrontEnd, fleep1)
+    Private Sub ReadGamelistFromXML(ByVal databaseFile As String, ByVal systemConfigSection As String, ByVal systemDisplayName As String, ByVal isCustomSystem As Boolean, ByVal extraListName As String, ByVal menuPath As String, ByVal skipFolderScan As Boolean, ByVal isExtraList As Boolean)
+        LoadGamesFromXml(databaseFile, systemConfigSection, systemDisplayName, isCustomSystem, extraListName, menuPath, skipFolderScan, isExtraList)
     End Sub
 
-    Private Sub ReadGamelistFromKeymapperXML(ByVal tmpmenu As String, ByVal vpsystem As String, ByVal romfolder As String, ByVal add As Boolean, ByVal menuoption As String, ByVal newgameentry As String)
-        AddFilteredEntry(tmpmenu, vpsystem, romfolder, add, menuoption, newgameentry)
+    Private Sub ReadGamelistFromKeymapperXML(ByVal databaseFile As String, ByVal systemConfigSection As String, ByVal systemDisplayName As String, ByVal isCustomSystem As Boolean, ByVal extraListName As String, ByVal menuPath As String)
+        LoadDatabaseFile(databaseFile, systemConfigSection, systemDisplayName, isCustomSystem, extraListName, menuPath)
     End Sub
 
     Private Function CheckForMedia(ByVal folder As String, ByVal firstName As String, ByVal secondName As String, ByVal extensions As String, ByVal strict As Boolean) As String
@@ -854,8 +836,8 @@ Partial Public Class MainForm
         Return LoadBitmapFile(path)
     End Function
 
-    Private Sub CreateOverlayGameList(ByVal bShowOverlays As Boolean)
-        MatchTableArtwork(bShowOverlays)
+    Private Sub CreateOverlayGameList(ByVal onlyTableVideos As Boolean)
+        MatchTableArtwork(onlyTableVideos)
     End Sub
 
     Private Sub ShowFilterCats()
@@ -875,11 +857,11 @@ Partial Public Class MainForm
     End Function
 
     Private Function File_Exists(ByVal path As String) As Boolean
-        Return ed(path)
+        Return FileExistsAt(path)
     End Function
 
     Private Function File_OpenText(ByVal path As String) As IO.StreamReader
-        Return ec(path)
+        Return OpenTextFile(path)
     End Function
 
     ''' <summary>A texture made from the bitmap; the bitmap may be disposed afterwards.</summary>
@@ -892,13 +874,13 @@ Partial Public Class MainForm
 #Region "Instruction card and window state"
 
     ''' <summary>The instruction card (or the picture of the flash movie) shown over the table.</summary>
-    Private pGameVideo As AnimatedLayer = Nothing
+    Private InstructionCard As AnimatedLayer = Nothing
     ''' <summary>The translucent black layer drawn under the instruction card.</summary>
-    Private pStillImage As AnimatedLayer = Nothing
+    Private InstructionShade As AnimatedLayer = Nothing
     ''' <summary>Which card of a table to show: 0 for the table's own file, N for "name N.ext".</summary>
     Private ForceImageNumber As Integer = 0
     ''' <summary>The step of the card's scroll animation; a new card restarts it at 130 unless it stands at 10.</summary>
-    Private ScrollOutComplete As Integer = 0
+    Private CardScrollStep As Integer = 0
     ''' <summary>The game whose card was loaded last, -1 before the first.</summary>
     Private LastTableIndexLoaded As Integer = -1
     ''' <summary>True once the flash player's interfaces were released after the last movie.</summary>

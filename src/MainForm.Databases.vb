@@ -7,81 +7,81 @@ Partial Public Class MainForm
 #Region "Game List Procedure"
 
     'read gamelist 
-    Private Sub LoadGamesFromXml(ByVal tmpmenu As String, ByVal vpsystem As String, ByVal romfolder As String, ByVal add As Boolean, ByVal menuoption As String, ByVal newgameentry As String, ByVal isFrontEnd As Boolean, ByVal fleep1 As Boolean)
+    Private Sub LoadGamesFromXml(ByVal databaseFile As String, ByVal systemConfigSection As String, ByVal systemDisplayName As String, ByVal isCustomSystem As Boolean, ByVal extraListName As String, ByVal menuPath As String, ByVal skipFolderScan As Boolean, ByVal isExtraList As Boolean)
 
         ' Drops a ".xml" suffix regardless of case, so "Arcade.XML" and "Arcade" are stored alike.
         ' A value of just ".xml" is left as is.
-        If Len(newgameentry) > 4 AndAlso LCase(Strings.Right(newgameentry, 4)) = ".xml" Then newgameentry = Mid(newgameentry, 1, Len(newgameentry) - 4)
+        If Len(menuPath) > 4 AndAlso LCase(Strings.Right(menuPath, 4)) = ".xml" Then menuPath = Mid(menuPath, 1, Len(menuPath) - 4)
 
-        Dim strArr() As String
+        Dim fileLines() As String
         Dim strArr_count As Integer
-        Dim intArr_count As Integer
-        Dim intArr_max As Integer
+        Dim lastEntryIndex As Integer
+        Dim startUpperBound As Integer
 
-        Dim myfader As StreamReader
-        myfader = AppConstants.MainForm.readfilesfromphysicalfolders(tmpmenu)
+        Dim databaseReader As StreamReader
+        databaseReader = AppConstants.MainForm.OpenTextFile(databaseFile)
         ' Carriage returns are dropped before splitting on line feeds, so CRLF and LF files both
         ' give one element per line. Parsing is line based, so every tag must open and close on
         ' the same line as its value.
-        strArr = Split(Replace(myfader.ReadToEnd, vbCr, ""), vbLf)
-        myfader.Close()
-        myfader.Dispose()
+        fileLines = Split(Replace(databaseReader.ReadToEnd, vbCr, ""), vbLf)
+        databaseReader.Close()
+        databaseReader.Dispose()
 
         strArr_count = 0
         ' Each call reserves 30000 spare slots after the current last entry. Everything this call
         ' appends, from the XML and from the folder scan, has to fit in them. For an empty list
         ' the upper bound becomes 29999.
-        intArr_max = UBound(GameList)
+        startUpperBound = UBound(GameList)
         If UBound(GameList) < 0 Then
-            ReDim GameList(intArr_max + 30000)
+            ReDim GameList(startUpperBound + 30000)
         Else
-            ReDim Preserve GameList(intArr_max + 30000)
+            ReDim Preserve GameList(startUpperBound + 30000)
         End If
-        ' intArr_count always points at the last filled entry, and each new entry goes at
-        ' intArr_count + 1.
-        intArr_count = intArr_max
+        ' lastEntryIndex always points at the last filled entry, and each new entry goes at
+        ' lastEntryIndex + 1.
+        lastEntryIndex = startUpperBound
         Dim x As Integer = 0
-        Dim tmpx As Integer = 0
-        Dim xlower As String = ""
+        Dim valueStart As Integer = 0
+        Dim lineLower As String = ""
 
-        MenusLoaded.Add(tmpmenu)
+        MenusLoaded.Add(databaseFile)
 
         Dim DisabledGames As New StringBuilder
 
-        For Each varitem As String In strArr
-            If varitem <> "" Then
-                If varitem.Contains("<") AndAlso varitem.Contains(">") Then
+        For Each xmlLine As String In fileLines
+            If xmlLine <> "" Then
+                If xmlLine.Contains("<") AndAlso xmlLine.Contains(">") Then
 
-                    xlower = varitem.ToLower
+                    lineLower = xmlLine.ToLower
 
                     ' A "<game name=" line starts a new entry. All tag lines after it fill that
                     ' entry until the next game line.
-                    tmpx = FindMatchIndexWithFilter(xlower, "<game name=""", "")
+                    valueStart = FindMatchIndexWithFilter(lineLower, "<game name=""", "")
                     'name=
-                    If tmpx > 0 Then
+                    If valueStart > 0 Then
                         strArr_count += 1
-                        intArr_count += 1
+                        lastEntryIndex += 1
                         ' The name is the text between the first quote after the match and the
                         ' next quote. For example, <game name="Space Race (Acme 1980)"> gives
                         ' Space Race (Acme 1980).
-                        tmpx = InStr(tmpx, varitem, """") + 1
-                        x = InStr(tmpx, varitem, """")
-                        GameList(intArr_count).boolRock = fleep1
-                        GameList(intArr_count).m_menuoption = newgameentry ' menuname
+                        valueStart = InStr(valueStart, xmlLine, """") + 1
+                        x = InStr(valueStart, xmlLine, """")
+                        GameList(lastEntryIndex).FromCustomDatabase = isExtraList
+                        GameList(lastEntryIndex).m_menuoption = menuPath ' menuname
 
                         ' Backslashes are hidden behind a marker while convertslashes runs and are
                         ' put back afterwards, so it does not change the path separators in the
                         ' name.
-                        Dim temp As String = Replace(Mid(varitem, tmpx, x - tmpx), "\", "isslashstripped")
-                        GameList(intArr_count).tablename = Replace(convertslashes(temp), "isslashstripped", "\")
+                        Dim temp As String = Replace(Mid(xmlLine, valueStart, x - valueStart), "\", "isslashstripped")
+                        GameList(lastEntryIndex).tablename = Replace(convertslashes(temp), "isslashstripped", "\")
 
                         ' A name containing a backslash is treated as a path. The full value is
                         ' kept in m_manualtablename and tablename becomes the file name alone. If
                         ' GetFileName throws, tablename keeps the full path.
-                        If InStr(GameList(intArr_count).tablename, "\") > 0 Then
-                            GameList(intArr_count).m_manualtablename = GameList(intArr_count).tablename
+                        If InStr(GameList(lastEntryIndex).tablename, "\") > 0 Then
+                            GameList(lastEntryIndex).m_manualtablename = GameList(lastEntryIndex).tablename
                             Try
-                                GameList(intArr_count).tablename = Path.GetFileName(GameList(intArr_count).tablename)
+                                GameList(lastEntryIndex).tablename = Path.GetFileName(GameList(lastEntryIndex).tablename)
                             Catch ex As Exception
 
                             End Try
@@ -89,225 +89,225 @@ Partial Public Class MainForm
                         End If
 
                         'we assume all global parameters are alike.
-                        GameList(intArr_count).SystemSection = vpsystem
-                        GameList(intArr_count).SystemName = romfolder
-                        GameList(intArr_count).boolAddTable = add
-                        GameList(intArr_count).AltTableName = GameList(intArr_count).tablename
-                        GameList(intArr_count).m_customocmd = menuoption
-                        GameList(intArr_count).MatchedTableName = Nothing
+                        GameList(lastEntryIndex).SystemSection = systemConfigSection
+                        GameList(lastEntryIndex).SystemName = systemDisplayName
+                        GameList(lastEntryIndex).boolAddTable = isCustomSystem
+                        GameList(lastEntryIndex).AltTableName = GameList(lastEntryIndex).tablename
+                        GameList(lastEntryIndex).CustomDatabaseName = extraListName
+                        GameList(lastEntryIndex).MatchedTableName = Nothing
                         ' The three hide flags default to True. Only the matching hidedmd,
                         ' hidetopper or hidebackglass tag can change them.
-                        GameList(intArr_count).HideDMD = True
-                        GameList(intArr_count).HideBackglass = True
-                        GameList(intArr_count).HideHead = True
+                        GameList(lastEntryIndex).HideDMD = True
+                        GameList(lastEntryIndex).HideBackglass = True
+                        GameList(lastEntryIndex).HideTopperScreen = True
 
                         ' Cuts the short name at the first "(" and then at the first "[", but only
                         ' when at least two characters come before it, then trims. "Space Race
                         ' (Acme 1980) [v2]" becomes "Space Race". A name starting with "(" is kept
                         ' whole.
-                        If InStr(GameList(intArr_count).AltTableName, "(") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "(") - 1))
-                        If InStr(GameList(intArr_count).AltTableName, "[") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "[") - 1))
+                        If InStr(GameList(lastEntryIndex).AltTableName, "(") > 2 Then GameList(lastEntryIndex).AltTableName = Trim(Mid(GameList(lastEntryIndex).AltTableName, 1, InStr(GameList(lastEntryIndex).AltTableName, "(") - 1))
+                        If InStr(GameList(lastEntryIndex).AltTableName, "[") > 2 Then GameList(lastEntryIndex).AltTableName = Trim(Mid(GameList(lastEntryIndex).AltTableName, 1, InStr(GameList(lastEntryIndex).AltTableName, "[") - 1))
 
                         ' Every new entry starts with an empty ImageFlyers array rather than
                         ' Nothing.
-                        ReDim GameList(intArr_count).ImageFlyers(-1)
+                        ReDim GameList(lastEntryIndex).ImageFlyers(-1)
 
                     End If
 
                     'description => description
-                    If intArr_count >= 0 Then
-                        tmpx = FindMatchIndexWithFilter(xlower, "<description>", GameList(intArr_count).Description)
-                        If tmpx > 0 Then
+                    If lastEntryIndex >= 0 Then
+                        valueStart = FindMatchIndexWithFilter(lineLower, "<description>", GameList(lastEntryIndex).Description)
+                        If valueStart > 0 Then
                             ' The value is the text between the first ">" after the tag and the
                             ' next "<". An empty element yields an empty string.
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
-                            GameList(intArr_count).Description = convertslashes(Mid(varitem, tmpx, x - tmpx))
-                            GameList(intArr_count).AltGameName = GameList(intArr_count).Description
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
+                            GameList(lastEntryIndex).Description = convertslashes(Mid(xmlLine, valueStart, x - valueStart))
+                            GameList(lastEntryIndex).AltGameName = GameList(lastEntryIndex).Description
                             ' The description gets the same "(" and "[" trimming as
                             ' tablenameshort.
-                            If InStr(GameList(intArr_count).AltGameName, "(") > 2 Then GameList(intArr_count).AltGameName = Trim(Mid(GameList(intArr_count).AltGameName, 1, InStr(GameList(intArr_count).AltGameName, "(") - 1))
-                            If InStr(GameList(intArr_count).AltGameName, "[") > 2 Then GameList(intArr_count).AltGameName = Trim(Mid(GameList(intArr_count).AltGameName, 1, InStr(GameList(intArr_count).AltGameName, "[") - 1))
+                            If InStr(GameList(lastEntryIndex).AltGameName, "(") > 2 Then GameList(lastEntryIndex).AltGameName = Trim(Mid(GameList(lastEntryIndex).AltGameName, 1, InStr(GameList(lastEntryIndex).AltGameName, "(") - 1))
+                            If InStr(GameList(lastEntryIndex).AltGameName, "[") > 2 Then GameList(lastEntryIndex).AltGameName = Trim(Mid(GameList(lastEntryIndex).AltGameName, 1, InStr(GameList(lastEntryIndex).AltGameName, "[") - 1))
                         End If
 
                         'manufacturer => Manufacturer
-                        tmpx = FindMatchIndexWithFilter(xlower, "<manufacturer>", GameList(intArr_count).Manufacturer)
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
-                            GameList(intArr_count).Manufacturer = convertslashes(Mid(varitem, tmpx, x - tmpx))
+                        valueStart = FindMatchIndexWithFilter(lineLower, "<manufacturer>", GameList(lastEntryIndex).Manufacturer)
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
+                            GameList(lastEntryIndex).Manufacturer = convertslashes(Mid(xmlLine, valueStart, x - valueStart))
                         End If
 
                         'comment => comment
-                        tmpx = FindMatchIndexWithFilter(xlower, "<comment>", GameList(intArr_count).GameComment)
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
-                            GameList(intArr_count).GameComment = convertslashes(Mid(varitem, tmpx, x - tmpx))
+                        valueStart = FindMatchIndexWithFilter(lineLower, "<comment>", GameList(lastEntryIndex).GameComment)
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
+                            GameList(lastEntryIndex).GameComment = convertslashes(Mid(xmlLine, valueStart, x - valueStart))
                         End If
 
                         'author => Author
-                        tmpx = FindMatchIndexWithFilter(xlower, "<author>", GameList(intArr_count).author)
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
-                            GameList(intArr_count).author = convertslashes(Mid(varitem, tmpx, x - tmpx))
+                        valueStart = FindMatchIndexWithFilter(lineLower, "<author>", GameList(lastEntryIndex).author)
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
+                            GameList(lastEntryIndex).author = convertslashes(Mid(xmlLine, valueStart, x - valueStart))
                         End If
 
                         'theme => theme
-                        tmpx = FindMatchIndexWithFilter(xlower, "<theme>", GameList(intArr_count).theme)
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
-                            GameList(intArr_count).theme = convertslashes(Mid(varitem, tmpx, x - tmpx))
+                        valueStart = FindMatchIndexWithFilter(lineLower, "<theme>", GameList(lastEntryIndex).theme)
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
+                            GameList(lastEntryIndex).theme = convertslashes(Mid(xmlLine, valueStart, x - valueStart))
                         End If
 
                         'gridposition => GridPosition
-                        tmpx = FindMatchIndexWithFilter(xlower, "<gridposition>", GameList(intArr_count).GridPosition)
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
+                        valueStart = FindMatchIndexWithFilter(lineLower, "<gridposition>", GameList(lastEntryIndex).GridPosition)
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
                             ' Grid positions are lowercased and every space is removed, so "Row 2"
                             ' is stored as "row2".
-                            GameList(intArr_count).GridPosition = Replace(LCase(convertslashes(Mid(varitem, tmpx, x - tmpx))), " ", "")
+                            GameList(lastEntryIndex).GridPosition = Replace(LCase(convertslashes(Mid(xmlLine, valueStart, x - valueStart))), " ", "")
                         End If
 
                         'type => classification
-                        tmpx = FindMatchIndexWithFilter(xlower, "<type>", GameList(intArr_count).classification)
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
-                            GameList(intArr_count).classification = convertslashes(Mid(varitem, tmpx, x - tmpx))
+                        valueStart = FindMatchIndexWithFilter(lineLower, "<type>", GameList(lastEntryIndex).classification)
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
+                            GameList(lastEntryIndex).classification = convertslashes(Mid(xmlLine, valueStart, x - valueStart))
                         End If
 
                         'rom => Rom
-                        tmpx = FindMatchIndex(xlower, "<rom>")
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
-                            GameList(intArr_count).rom = convertslashes(Mid(varitem, tmpx, x - tmpx))
+                        valueStart = FindMatchIndex(lineLower, "<rom>")
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
+                            GameList(lastEntryIndex).rom = convertslashes(Mid(xmlLine, valueStart, x - valueStart))
                         End If
 
                         'year => year
-                        tmpx = FindMatchIndexWithFilter(xlower, "<year>", GameList(intArr_count).Year)
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
-                            GameList(intArr_count).Year = Trim(convertslashes(Mid(varitem, tmpx, x - tmpx)))
+                        valueStart = FindMatchIndexWithFilter(lineLower, "<year>", GameList(lastEntryIndex).Year)
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
+                            GameList(lastEntryIndex).Year = Trim(convertslashes(Mid(xmlLine, valueStart, x - valueStart)))
                         End If
 
                         'hidedmd => Hide Dmd
-                        tmpx = FindMatchIndex(xlower, "<hidedmd>")
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
+                        valueStart = FindMatchIndex(lineLower, "<hidedmd>")
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
                             ' An empty element such as <hidedmd></hidedmd> counts as True, the
                             ' same as the default.
-                            If x = tmpx Then
-                                GameList(intArr_count).HideDMD = True
+                            If x = valueStart Then
+                                GameList(lastEntryIndex).HideDMD = True
                             Else
-                                GameList(intArr_count).HideDMD = ParseBoolean(convertslashes(Mid(varitem, tmpx, x - tmpx)))
+                                GameList(lastEntryIndex).HideDMD = ParseBoolean(convertslashes(Mid(xmlLine, valueStart, x - valueStart)))
                             End If
                         End If
 
                         'hidetopper => hide Topper
-                        tmpx = FindMatchIndex(xlower, "<hidetopper>")
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
-                            If x = tmpx Then
-                                GameList(intArr_count).HideHead = True
+                        valueStart = FindMatchIndex(lineLower, "<hidetopper>")
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
+                            If x = valueStart Then
+                                GameList(lastEntryIndex).HideTopperScreen = True
                             Else
-                                GameList(intArr_count).HideHead = ParseBoolean(convertslashes(Mid(varitem, tmpx, x - tmpx)))
+                                GameList(lastEntryIndex).HideTopperScreen = ParseBoolean(convertslashes(Mid(xmlLine, valueStart, x - valueStart)))
                             End If
                         End If
 
                         'hidebackglass => hide backglass
-                        tmpx = FindMatchIndex(xlower, "<hidebackglass>")
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
-                            If x = tmpx Then
-                                GameList(intArr_count).HideBackglass = True
+                        valueStart = FindMatchIndex(lineLower, "<hidebackglass>")
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
+                            If x = valueStart Then
+                                GameList(lastEntryIndex).HideBackglass = True
                             Else
-                                GameList(intArr_count).HideBackglass = ParseBoolean(convertslashes(Mid(varitem, tmpx, x - tmpx)))
+                                GameList(lastEntryIndex).HideBackglass = ParseBoolean(convertslashes(Mid(xmlLine, valueStart, x - valueStart)))
                             End If
                         End If
 
                         'rating => Rating
-                        tmpx = FindMatchIndex(xlower, "<rating>")
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
-                            Dim myvar As String = Mid(varitem, tmpx, x - tmpx)
-                            Dim myint As Integer = 0
+                        valueStart = FindMatchIndex(lineLower, "<rating>")
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
+                            Dim ratingText As String = Mid(xmlLine, valueStart, x - valueStart)
+                            Dim ratingValue As Integer = 0
 
                             ' A value that is numeric but not a whole number, such as "3.5",
                             ' leaves the rating at 0. Integer.Parse fails and the exception is
                             ' caught.
-                            If IsNumeric(myvar) Then
+                            If IsNumeric(ratingText) Then
                                 Try
-                                    myint = Integer.Parse(myvar)
+                                    ratingValue = Integer.Parse(ratingText)
                                 Catch ex As Exception
 
                                 End Try
                             End If
 
                             ' Only -1 through 5 are kept. "7" or "-3" become 0.
-                            If myint < -1 OrElse myint > 5 Then myint = 0
+                            If ratingValue < -1 OrElse ratingValue > 5 Then ratingValue = 0
 
-                            ' Any nonzero rating in a file loaded with fleep1 False sets
-                            ' GotFrontGlobb. Nothing in this method clears it again.
-                            If myint <> 0 AndAlso Not fleep1 Then
-                                GotFrontGlobb = True
+                            ' Any nonzero rating in a file loaded with isExtraList False sets
+                            ' RatingsFound. Nothing in this method clears it again.
+                            If ratingValue <> 0 AndAlso Not isExtraList Then
+                                RatingsFound = True
                             End If
 
-                            GameList(intArr_count).rating = myint
+                            GameList(lastEntryIndex).rating = ratingValue
                         End If
 
                         'sendkeysonstart => Startup Keys
-                        tmpx = FindMatchIndex(xlower, "SendKeysOnStart".ToLower)
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
-                            GameList(intArr_count).SendKeys_StartCommand = convertslashes(Mid(varitem, tmpx, x - tmpx))
+                        valueStart = FindMatchIndex(lineLower, "SendKeysOnStart".ToLower)
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
+                            GameList(lastEntryIndex).SendKeys_StartCommand = convertslashes(Mid(xmlLine, valueStart, x - valueStart))
                         End If
 
                         'sendkeysonexit => Exit Keys
-                        tmpx = FindMatchIndex(xlower, "SendKeysOnExit".ToLower)
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
-                            GameList(intArr_count).SendKeys_ExitCommand = convertslashes(Mid(varitem, tmpx, x - tmpx))
+                        valueStart = FindMatchIndex(lineLower, "SendKeysOnExit".ToLower)
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
+                            GameList(lastEntryIndex).SendKeys_ExitCommand = convertslashes(Mid(xmlLine, valueStart, x - valueStart))
                         End If
 
                         'AlternateEXE => Alternate EXE
-                        tmpx = FindMatchIndex(xlower, "alternateexe")
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
-                            GameList(intArr_count).AlternateEXE = convertslashes(Mid(varitem, tmpx, x - tmpx))
+                        valueStart = FindMatchIndex(lineLower, "alternateexe")
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
+                            GameList(lastEntryIndex).AlternateEXE = convertslashes(Mid(xmlLine, valueStart, x - valueStart))
                             ' The alternate program is kept only if ".exe" occurs after the first
                             ' character, ignoring case. "Run.EXE" stays, while ".exe" or "run.bat"
                             ' are cleared.
-                            If InStr(LCase(GameList(intArr_count).AlternateEXE), ".exe") <= 1 Then
-                                GameList(intArr_count).AlternateEXE = ""
+                            If InStr(LCase(GameList(lastEntryIndex).AlternateEXE), ".exe") <= 1 Then
+                                GameList(lastEntryIndex).AlternateEXE = ""
                             End If
 
                         End If
 
                         'enabled => list of disabled games
-                        tmpx = FindMatchIndex(xlower, "<enabled>")
-                        If tmpx > 0 Then
-                            tmpx = InStr(tmpx, varitem, ">") + 1
-                            x = InStr(tmpx, varitem, "<")
+                        valueStart = FindMatchIndex(lineLower, "<enabled>")
+                        If valueStart > 0 Then
+                            valueStart = InStr(valueStart, xmlLine, ">") + 1
+                            x = InStr(valueStart, xmlLine, "<")
 
-                            If Not ParseBoolean(Mid(varitem, tmpx, x - tmpx)) Then
+                            If Not ParseBoolean(Mid(xmlLine, valueStart, x - valueStart)) Then
                                 ' Each disabled entry is stored as its GameList index wrapped in
                                 ' semicolons, so a later lookup of ";1;" cannot match ";12;". The
                                 ' indices are absolute GameList positions, not positions within
                                 ' this file.
-                                DisabledGames.Append(";" & intArr_count.ToString & ";")
+                                DisabledGames.Append(";" & lastEntryIndex.ToString & ";")
                             End If
                         End If
 
@@ -316,65 +316,65 @@ Partial Public Class MainForm
             End If
         Next
 
-        ' The folder scan runs only when AutoAddTablesFrontEnd is true and isFrontEnd is False.
-        If ParseBoolean(ConfigReader.GetString("GameManager", "AutoAddTablesFrontEnd", "false")) And Not isFrontEnd Then
-            Dim mytemp As String = ConfigReader.GetSystemValue(vpsystem, "tablepath")
-            If IsAccessibleDirectory(mytemp) Then
+        ' The folder scan runs only when AutoAddTablesFrontEnd is true and skipFolderScan is False.
+        If ParseBoolean(ConfigReader.GetString("GameManager", "AutoAddTablesFrontEnd", "false")) And Not skipFolderScan Then
+            Dim tableFolder As String = ConfigReader.GetSystemValue(systemConfigSection, "tablepath")
+            If IsAccessibleDirectory(tableFolder) Then
 
-                Dim tempName1 As String
-                Dim tmpx1 As Integer
-                Dim tmpstr1 As String
-                Dim fatfiles As String() = GetFilteredFiles(ConfigReader.GetSystemValue(vpsystem, "tablepath"))
-                Dim fatfolders As String()
-                Dim fat As String()
+                Dim storedName As String
+                Dim lastDot As Integer
+                Dim nameWithoutSuffix As String
+                Dim topLevelFiles As String() = GetFilteredFiles(ConfigReader.GetSystemValue(systemConfigSection, "tablepath"))
+                Dim tableSubfolders As String()
+                Dim subfolderFiles As String()
                 Try
                     ' Directory.GetDirectories returns only the direct subfolders of tablepath.
                     ' Any exception silently ends this subfolder pass. Entries already added stay,
                     ' and the top-level files are still processed below.
-                    fatfolders = Directory.GetDirectories(ConfigReader.GetSystemValue(vpsystem, "tablepath"))
-                    For Each fatfolder As String In fatfolders
-                        fat = GetFilteredFiles(fatfolder)
-                        For Each fatvar As String In fat
-                            Dim sortablename As String = Trim(LCase(Replace(Path.GetExtension(fatvar), ".", "")))
-                            Dim fullname As String = Trim(LCase(Path.GetFileNameWithoutExtension(fatvar)))
-                            Dim leaf As String = Trim(Path.GetFileNameWithoutExtension(fatvar))
-                            ' leafFNoExt holds the lowercased file name with its extension.
-                            ' fullname holds the same without the extension.
-                            Dim leafFNoExt As String = Trim(LCase(Path.GetFileName(fatvar)))
+                    tableSubfolders = Directory.GetDirectories(ConfigReader.GetSystemValue(systemConfigSection, "tablepath"))
+                    For Each tableSubfolder As String In tableSubfolders
+                        subfolderFiles = GetFilteredFiles(tableSubfolder)
+                        For Each candidateFile As String In subfolderFiles
+                            Dim fileExtension As String = Trim(LCase(Replace(Path.GetExtension(candidateFile), ".", "")))
+                            Dim baseNameLower As String = Trim(LCase(Path.GetFileNameWithoutExtension(candidateFile)))
+                            Dim nameFromFile As String = Trim(Path.GetFileNameWithoutExtension(candidateFile))
+                            ' fileNameLower holds the lowercased file name with its extension.
+                            ' baseNameLower holds the same without the extension.
+                            Dim fileNameLower As String = Trim(LCase(Path.GetFileName(candidateFile)))
 
                             Dim HadTable As Boolean = False
                             ' Only .vpt, .vpx and .fpt files are candidates. Any other file is
                             ' marked as already present, so it is never added.
-                            If sortablename = "vpt" OrElse sortablename = "vpx" OrElse sortablename = "fpt" Then
+                            If fileExtension = "vpt" OrElse fileExtension = "vpx" OrElse fileExtension = "fpt" Then
 
                                 ' The search covers every entry up to the current last one. That
                                 ' includes earlier calls and tables added earlier in this scan, so
                                 ' a file whose name is already loaded, or that is found twice, is
                                 ' added at most once.
-                                For i As Integer = 0 To intArr_count
-                                    tempName1 = LCase(Trim(GameList(i).tablename))
-                                    ' tmpstr1 drops the last dot suffix when the dot is neither
+                                For i As Integer = 0 To lastEntryIndex
+                                    storedName = LCase(Trim(GameList(i).tablename))
+                                    ' nameWithoutSuffix drops the last dot suffix when the dot is neither
                                     ' the first nor the last character, e.g. "space race.vpx"
                                     ' gives "space race".
-                                    tmpx1 = InStrRev(leafFNoExt, ".")
-                                    tmpstr1 = leafFNoExt
+                                    lastDot = InStrRev(fileNameLower, ".")
+                                    nameWithoutSuffix = fileNameLower
 
-                                    If tmpx1 > 1 And tmpx1 < Len(leafFNoExt) Then
-                                        tmpstr1 = Mid(tmpstr1, 1, tmpx1 - 1)
+                                    If lastDot > 1 And lastDot < Len(fileNameLower) Then
+                                        nameWithoutSuffix = Mid(nameWithoutSuffix, 1, lastDot - 1)
                                     End If
 
                                     ' Stored names, lowercased and trimmed, are compared with the
                                     ' file name with and without its extension, first as is and
                                     ' then after convertslashes.
-                                    If (tempName1 = leafFNoExt _
-                                            OrElse tempName1 = fullname _
-                                            OrElse (tempName1 = tmpstr1)) Then
+                                    If (storedName = fileNameLower _
+                                            OrElse storedName = baseNameLower _
+                                            OrElse (storedName = nameWithoutSuffix)) Then
                                         HadTable = True
                                         Exit For
 
-                                    ElseIf (tempName1 = convertslashes(leafFNoExt) _
-                                            OrElse tempName1 = convertslashes(fullname) _
-                                            OrElse (tempName1 = convertslashes(tmpstr1))) Then
+                                    ElseIf (storedName = convertslashes(fileNameLower) _
+                                            OrElse storedName = convertslashes(baseNameLower) _
+                                            OrElse (storedName = convertslashes(nameWithoutSuffix))) Then
                                         HadTable = True
                                         Exit For
 
@@ -390,61 +390,61 @@ Partial Public Class MainForm
                             ' folder and option values as the XML entries, and m_manualtablename
                             ' holds the full file path.
                             If HadTable = False Then
-                                intArr_count = intArr_count + 1
-                                GameList(intArr_count).Description = leaf
-                                GameList(intArr_count).tablename = leaf
-                                GameList(intArr_count).m_manualtablename = fatvar
+                                lastEntryIndex = lastEntryIndex + 1
+                                GameList(lastEntryIndex).Description = nameFromFile
+                                GameList(lastEntryIndex).tablename = nameFromFile
+                                GameList(lastEntryIndex).m_manualtablename = candidateFile
 
-                                ' NotOnDisk is set on every entry the folder scan creates.
-                                GameList(intArr_count).NotOnDisk = True
+                                ' NotInDatabase is set on every entry the folder scan creates.
+                                GameList(lastEntryIndex).NotInDatabase = True
 
-                                GameList(intArr_count).m_menuoption = newgameentry
-                                GameList(intArr_count).SystemSection = vpsystem
-                                GameList(intArr_count).SystemName = romfolder
-                                GameList(intArr_count).boolAddTable = add
-                                GameList(intArr_count).m_customocmd = menuoption
-                                GameList(intArr_count).MatchedTableName = Nothing
+                                GameList(lastEntryIndex).m_menuoption = menuPath
+                                GameList(lastEntryIndex).SystemSection = systemConfigSection
+                                GameList(lastEntryIndex).SystemName = systemDisplayName
+                                GameList(lastEntryIndex).boolAddTable = isCustomSystem
+                                GameList(lastEntryIndex).CustomDatabaseName = extraListName
+                                GameList(lastEntryIndex).MatchedTableName = Nothing
 
-                                GameList(intArr_count).HideBackglass = True
-                                GameList(intArr_count).HideDMD = True
-                                GameList(intArr_count).HideHead = True
+                                GameList(lastEntryIndex).HideBackglass = True
+                                GameList(lastEntryIndex).HideDMD = True
+                                GameList(lastEntryIndex).HideTopperScreen = True
 
-                                ReDim GameList(intArr_count).ImageFlyers(-1)
+                                ReDim GameList(lastEntryIndex).ImageFlyers(-1)
 
-                                GameList(intArr_count).AltTableName = GameList(intArr_count).tablename
-                                If InStr(GameList(intArr_count).AltTableName, "(") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "(") - 1))
-                                If InStr(GameList(intArr_count).AltTableName, "[") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "[") - 1))
+                                GameList(lastEntryIndex).AltTableName = GameList(lastEntryIndex).tablename
+                                If InStr(GameList(lastEntryIndex).AltTableName, "(") > 2 Then GameList(lastEntryIndex).AltTableName = Trim(Mid(GameList(lastEntryIndex).AltTableName, 1, InStr(GameList(lastEntryIndex).AltTableName, "(") - 1))
+                                If InStr(GameList(lastEntryIndex).AltTableName, "[") > 2 Then GameList(lastEntryIndex).AltTableName = Trim(Mid(GameList(lastEntryIndex).AltTableName, 1, InStr(GameList(lastEntryIndex).AltTableName, "[") - 1))
 
-                                GameList(intArr_count).AltGameName = GameList(intArr_count).Description
-                                If InStr(GameList(intArr_count).AltGameName, "(") > 2 Then GameList(intArr_count).AltGameName = Trim(Mid(GameList(intArr_count).AltGameName, 1, InStr(GameList(intArr_count).AltGameName, "(") - 1))
-                                If InStr(GameList(intArr_count).AltGameName, "[") > 2 Then GameList(intArr_count).AltGameName = Trim(Mid(GameList(intArr_count).AltGameName, 1, InStr(GameList(intArr_count).AltGameName, "[") - 1))
+                                GameList(lastEntryIndex).AltGameName = GameList(lastEntryIndex).Description
+                                If InStr(GameList(lastEntryIndex).AltGameName, "(") > 2 Then GameList(lastEntryIndex).AltGameName = Trim(Mid(GameList(lastEntryIndex).AltGameName, 1, InStr(GameList(lastEntryIndex).AltGameName, "(") - 1))
+                                If InStr(GameList(lastEntryIndex).AltGameName, "[") > 2 Then GameList(lastEntryIndex).AltGameName = Trim(Mid(GameList(lastEntryIndex).AltGameName, 1, InStr(GameList(lastEntryIndex).AltGameName, "[") - 1))
 
                                 ' A file name ending in "(Maker Year)" supplies the manufacturer
                                 ' and year. For "Space Race (Acme 1980)", "(" is at 12 so the
                                 ' maker starts at 13. The last space is at 17, and the text after
-                                ' it, "1980)", loses its ")". Mid(leaf, 13, 4) then gives "Acme".
-                                If Strings.Right(leaf, 1) = ")" Then
-                                    Dim lastParentheses As Integer = InStr(leaf, "(")
-                                    If lastParentheses > 1 Then
-                                        lastParentheses += 1
-                                        Dim lastSpace As Integer = InStrRev(leaf, " ", Len(leaf))
+                                ' it, "1980)", loses its ")". Mid(nameFromFile, 13, 4) then gives "Acme".
+                                If Strings.Right(nameFromFile, 1) = ")" Then
+                                    Dim makerStart As Integer = InStr(nameFromFile, "(")
+                                    If makerStart > 1 Then
+                                        makerStart += 1
+                                        Dim lastSpace As Integer = InStrRev(nameFromFile, " ", Len(nameFromFile))
                                         ' If the last space comes before the "(", the last
                                         ' underscore is used as the separator instead, as in
                                         ' "Space Race (Acme_1980)".
-                                        If lastSpace <= lastParentheses Then
-                                            lastSpace = InStrRev(leaf, "_", Len(leaf))
+                                        If lastSpace <= makerStart Then
+                                            lastSpace = InStrRev(nameFromFile, "_", Len(nameFromFile))
                                         End If
-                                        If lastSpace > lastParentheses Then
-                                            Dim mslangage As String = Mid(leaf, lastSpace + 1)
-                                            If Len(mslangage) > 2 Then
-                                                mslangage = Mid(mslangage, 1, Len(mslangage) - 1)
+                                        If lastSpace > makerStart Then
+                                            Dim yearText As String = Mid(nameFromFile, lastSpace + 1)
+                                            If Len(yearText) > 2 Then
+                                                yearText = Mid(yearText, 1, Len(yearText) - 1)
                                                 ' Any four characters are taken as the year, without
                                                 ' checking that they are digits. A maker name
                                                 ' containing spaces keeps them, because the
                                                 ' separator is the last space.
-                                                If lastSpace > lastParentheses AndAlso Len(mslangage) = 4 Then
-                                                    GameList(intArr_count).Manufacturer = Mid(leaf, lastParentheses, lastSpace - lastParentheses)
-                                                    GameList(intArr_count).Year = mslangage
+                                                If lastSpace > makerStart AndAlso Len(yearText) = 4 Then
+                                                    GameList(lastEntryIndex).Manufacturer = Mid(nameFromFile, makerStart, lastSpace - makerStart)
+                                                    GameList(lastEntryIndex).Year = yearText
                                                 End If
                                             End If
                                         End If
@@ -457,33 +457,33 @@ Partial Public Class MainForm
                 Catch ex As Exception
                 End Try
 
-                For Each fatvar As String In fatfiles
-                    Dim sortablename As String = Trim(LCase(Replace(Path.GetExtension(fatvar), ".", "")))
-                    Dim fullname As String = Trim(LCase(Path.GetFileNameWithoutExtension(fatvar)))
-                    Dim leaf As String = Trim(Path.GetFileNameWithoutExtension(fatvar))
-                    Dim leafFNoExt As String = Trim(LCase(Path.GetFileName(fatvar)))
+                For Each candidateFile As String In topLevelFiles
+                    Dim fileExtension As String = Trim(LCase(Replace(Path.GetExtension(candidateFile), ".", "")))
+                    Dim baseNameLower As String = Trim(LCase(Path.GetFileNameWithoutExtension(candidateFile)))
+                    Dim nameFromFile As String = Trim(Path.GetFileNameWithoutExtension(candidateFile))
+                    Dim fileNameLower As String = Trim(LCase(Path.GetFileName(candidateFile)))
 
                     Dim HadTable As Boolean = False
-                    If sortablename = "vpt" OrElse sortablename = "vpx" OrElse sortablename = "fpt" Then
+                    If fileExtension = "vpt" OrElse fileExtension = "vpx" OrElse fileExtension = "fpt" Then
 
-                        For i As Integer = 0 To intArr_count
-                            tempName1 = LCase(Trim(GameList(i).tablename))
-                            tmpx1 = InStrRev(leafFNoExt, ".")
-                            tmpstr1 = leafFNoExt
+                        For i As Integer = 0 To lastEntryIndex
+                            storedName = LCase(Trim(GameList(i).tablename))
+                            lastDot = InStrRev(fileNameLower, ".")
+                            nameWithoutSuffix = fileNameLower
 
-                            If tmpx1 > 1 And tmpx1 < Len(leafFNoExt) Then
-                                tmpstr1 = Mid(tmpstr1, 1, tmpx1 - 1)
+                            If lastDot > 1 And lastDot < Len(fileNameLower) Then
+                                nameWithoutSuffix = Mid(nameWithoutSuffix, 1, lastDot - 1)
                             End If
 
-                            If (tempName1 = leafFNoExt _
-                                    OrElse tempName1 = fullname _
-                                    OrElse (tempName1 = tmpstr1)) Then
+                            If (storedName = fileNameLower _
+                                    OrElse storedName = baseNameLower _
+                                    OrElse (storedName = nameWithoutSuffix)) Then
                                 HadTable = True
                                 Exit For
 
-                            ElseIf (tempName1 = convertslashes(leafFNoExt) _
-                                    OrElse tempName1 = convertslashes(fullname) _
-                                    OrElse (tempName1 = convertslashes(tmpstr1))) Then
+                            ElseIf (storedName = convertslashes(fileNameLower) _
+                                    OrElse storedName = convertslashes(baseNameLower) _
+                                    OrElse (storedName = convertslashes(nameWithoutSuffix))) Then
                                 HadTable = True
                                 Exit For
 
@@ -497,49 +497,49 @@ Partial Public Class MainForm
                     ' Same as the subfolder pass, except that m_manualtablename is not assigned
                     ' for top-level files.
                     If HadTable = False Then
-                        intArr_count = intArr_count + 1
-                        GameList(intArr_count).Description = leaf
-                        GameList(intArr_count).tablename = leaf
+                        lastEntryIndex = lastEntryIndex + 1
+                        GameList(lastEntryIndex).Description = nameFromFile
+                        GameList(lastEntryIndex).tablename = nameFromFile
 
-                        GameList(intArr_count).NotOnDisk = True
+                        GameList(lastEntryIndex).NotInDatabase = True
 
-                        GameList(intArr_count).m_menuoption = newgameentry
-                        GameList(intArr_count).SystemSection = vpsystem
-                        GameList(intArr_count).SystemName = romfolder
-                        GameList(intArr_count).boolAddTable = add
-                        GameList(intArr_count).m_customocmd = menuoption
-                        GameList(intArr_count).MatchedTableName = Nothing
+                        GameList(lastEntryIndex).m_menuoption = menuPath
+                        GameList(lastEntryIndex).SystemSection = systemConfigSection
+                        GameList(lastEntryIndex).SystemName = systemDisplayName
+                        GameList(lastEntryIndex).boolAddTable = isCustomSystem
+                        GameList(lastEntryIndex).CustomDatabaseName = extraListName
+                        GameList(lastEntryIndex).MatchedTableName = Nothing
 
-                        GameList(intArr_count).HideBackglass = True
-                        GameList(intArr_count).HideDMD = True
-                        GameList(intArr_count).HideHead = True
+                        GameList(lastEntryIndex).HideBackglass = True
+                        GameList(lastEntryIndex).HideDMD = True
+                        GameList(lastEntryIndex).HideTopperScreen = True
 
-                        ReDim GameList(intArr_count).ImageFlyers(-1)
+                        ReDim GameList(lastEntryIndex).ImageFlyers(-1)
 
-                        GameList(intArr_count).AltTableName = GameList(intArr_count).tablename
-                        If InStr(GameList(intArr_count).AltTableName, "(") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "(") - 1))
-                        If InStr(GameList(intArr_count).AltTableName, "[") > 2 Then GameList(intArr_count).AltTableName = Trim(Mid(GameList(intArr_count).AltTableName, 1, InStr(GameList(intArr_count).AltTableName, "[") - 1))
+                        GameList(lastEntryIndex).AltTableName = GameList(lastEntryIndex).tablename
+                        If InStr(GameList(lastEntryIndex).AltTableName, "(") > 2 Then GameList(lastEntryIndex).AltTableName = Trim(Mid(GameList(lastEntryIndex).AltTableName, 1, InStr(GameList(lastEntryIndex).AltTableName, "(") - 1))
+                        If InStr(GameList(lastEntryIndex).AltTableName, "[") > 2 Then GameList(lastEntryIndex).AltTableName = Trim(Mid(GameList(lastEntryIndex).AltTableName, 1, InStr(GameList(lastEntryIndex).AltTableName, "[") - 1))
 
-                        GameList(intArr_count).AltGameName = GameList(intArr_count).Description
-                        If InStr(GameList(intArr_count).AltGameName, "(") > 2 Then GameList(intArr_count).AltGameName = Trim(Mid(GameList(intArr_count).AltGameName, 1, InStr(GameList(intArr_count).AltGameName, "(") - 1))
-                        If InStr(GameList(intArr_count).AltGameName, "[") > 2 Then GameList(intArr_count).AltGameName = Trim(Mid(GameList(intArr_count).AltGameName, 1, InStr(GameList(intArr_count).AltGameName, "[") - 1))
+                        GameList(lastEntryIndex).AltGameName = GameList(lastEntryIndex).Description
+                        If InStr(GameList(lastEntryIndex).AltGameName, "(") > 2 Then GameList(lastEntryIndex).AltGameName = Trim(Mid(GameList(lastEntryIndex).AltGameName, 1, InStr(GameList(lastEntryIndex).AltGameName, "(") - 1))
+                        If InStr(GameList(lastEntryIndex).AltGameName, "[") > 2 Then GameList(lastEntryIndex).AltGameName = Trim(Mid(GameList(lastEntryIndex).AltGameName, 1, InStr(GameList(lastEntryIndex).AltGameName, "[") - 1))
 
                         ' Same "(Maker Year)" parsing as in the subfolder pass.
-                        If Strings.Right(leaf, 1) = ")" Then
-                            Dim lastParentheses As Integer = InStr(leaf, "(")
-                            If lastParentheses > 1 Then
-                                lastParentheses += 1
-                                Dim lastSpace As Integer = InStrRev(leaf, " ", Len(leaf))
-                                If lastSpace <= lastParentheses Then
-                                    lastSpace = InStrRev(leaf, "_", Len(leaf))
+                        If Strings.Right(nameFromFile, 1) = ")" Then
+                            Dim makerStart As Integer = InStr(nameFromFile, "(")
+                            If makerStart > 1 Then
+                                makerStart += 1
+                                Dim lastSpace As Integer = InStrRev(nameFromFile, " ", Len(nameFromFile))
+                                If lastSpace <= makerStart Then
+                                    lastSpace = InStrRev(nameFromFile, "_", Len(nameFromFile))
                                 End If
-                                If lastSpace > lastParentheses Then
-                                    Dim mslangage As String = Mid(leaf, lastSpace + 1)
-                                    If Len(mslangage) > 2 Then
-                                        mslangage = Mid(mslangage, 1, Len(mslangage) - 1)
-                                        If lastSpace > lastParentheses AndAlso Len(mslangage) = 4 Then
-                                            GameList(intArr_count).Manufacturer = Mid(leaf, lastParentheses, lastSpace - lastParentheses)
-                                            GameList(intArr_count).Year = mslangage
+                                If lastSpace > makerStart Then
+                                    Dim yearText As String = Mid(nameFromFile, lastSpace + 1)
+                                    If Len(yearText) > 2 Then
+                                        yearText = Mid(yearText, 1, Len(yearText) - 1)
+                                        If lastSpace > makerStart AndAlso Len(yearText) = 4 Then
+                                            GameList(lastEntryIndex).Manufacturer = Mid(nameFromFile, makerStart, lastSpace - makerStart)
+                                            GameList(lastEntryIndex).Year = yearText
                                         End If
                                     End If
                                 End If
@@ -560,46 +560,46 @@ Partial Public Class MainForm
             ' back only the entries whose index was not recorded, in their original order. Entries
             ' from earlier calls and from the folder scan are never recorded, so they always stay.
             Dim OldTables() As GameEntry
-            ReDim OldTables(intArr_count)
-            Array.Copy(GameList, OldTables, intArr_count + 1)
-            ReDim GameList(intArr_count)
+            ReDim OldTables(lastEntryIndex)
+            Array.Copy(GameList, OldTables, lastEntryIndex + 1)
+            ReDim GameList(lastEntryIndex)
             Dim written As Integer = -1
-            ' intArr_count is reused as the loop index over the old positions and is then set to
+            ' lastEntryIndex is reused as the loop index over the old positions and is then set to
             ' the new last index.
-            For intArr_count = 0 To UBound(GameList)
-                If InStr(disabledstr, ";" & intArr_count.ToString & ";") <= 0 Then
+            For lastEntryIndex = 0 To UBound(GameList)
+                If InStr(disabledstr, ";" & lastEntryIndex.ToString & ";") <= 0 Then
                     written += 1
-                    GameList(written) = OldTables(intArr_count)
+                    GameList(written) = OldTables(lastEntryIndex)
                 End If
             Next
-            intArr_count = written
+            lastEntryIndex = written
 
         End If
         ' Drops the spare slots so the upper bound is the last used entry. When nothing at all was
         ' loaded, this leaves an empty array with upper bound -1.
-        ReDim Preserve GameList(intArr_count)
+        ReDim Preserve GameList(lastEntryIndex)
 
     End Sub
 
     ''' <summary>
-    ''' The shortest form sets add, hadstats and forceenabled to False, existingtables to 0, no menu
-    ''' option, showmessage to True and siflp1 to False.
+    ''' The shortest form sets onlyFavorites, onlyMostPlayed and onlyRecentlyPlayed to False, ratingFilter to 0, no menu
+    ''' option, matchArtwork to True and onlyRecentlyAdded to False.
     ''' </summary>
-    Private Sub AddGame(ByVal tmpmenu As String, ByVal vpsystem As String, ByVal romfolder As String)
-        AddGameWithOptions(tmpmenu, vpsystem, romfolder, False, False, False, 0, "", True, False)
+    Private Sub LoadGamesFiltered(ByVal yearPrefix As String, ByVal manufacturerPrefix As String, ByVal categoryName As String)
+        LoadGamesWithOptions(yearPrefix, manufacturerPrefix, categoryName, False, False, False, 0, "", True, False)
     End Sub
 
-    Private Sub AddGameWithFlags(ByVal tmpmenu As String, ByVal vpsystem As String, ByVal romfolder As String, ByVal add As Boolean, ByVal hadstats As Boolean, ByVal forceenabled As Boolean, ByVal existingtables As Integer)
-        AddGameWithOptions(tmpmenu, vpsystem, romfolder, add, hadstats, forceenabled, existingtables, "", True, False)
+    Private Sub LoadGamesWithFlags(ByVal yearPrefix As String, ByVal manufacturerPrefix As String, ByVal categoryName As String, ByVal onlyFavorites As Boolean, ByVal onlyMostPlayed As Boolean, ByVal onlyRecentlyPlayed As Boolean, ByVal ratingFilter As Integer)
+        LoadGamesWithOptions(yearPrefix, manufacturerPrefix, categoryName, onlyFavorites, onlyMostPlayed, onlyRecentlyPlayed, ratingFilter, "", True, False)
     End Sub
 
-    Private Sub AddGameWithExtra(ByVal tmpmenu As String, ByVal vpsystem As String, ByVal romfolder As String, ByVal add As Boolean, ByVal hadstats As Boolean, ByVal forceenabled As Boolean, ByVal existingtables As Integer, ByVal menuoption As String)
-        AddGameWithOptions(tmpmenu, vpsystem, romfolder, add, hadstats, forceenabled, existingtables, menuoption, True, False)
+    Private Sub LoadGamesForSystem(ByVal yearPrefix As String, ByVal manufacturerPrefix As String, ByVal categoryName As String, ByVal onlyFavorites As Boolean, ByVal onlyMostPlayed As Boolean, ByVal onlyRecentlyPlayed As Boolean, ByVal ratingFilter As Integer, ByVal systemToShow As String)
+        LoadGamesWithOptions(yearPrefix, manufacturerPrefix, categoryName, onlyFavorites, onlyMostPlayed, onlyRecentlyPlayed, ratingFilter, systemToShow, True, False)
     End Sub
 
-    Private Sub AddGameWithOptions(ByVal tmpmenu As String, ByVal vpsystem As String, ByVal romfolder As String, ByVal add As Boolean, ByVal hadstats As Boolean, ByVal forceenabled As Boolean, ByVal existingtables As Integer, ByVal menuoption As String, ByVal showmessage As Boolean, ByVal siflp1 As Boolean)
+    Private Sub LoadGamesWithOptions(ByVal yearPrefix As String, ByVal manufacturerPrefix As String, ByVal categoryName As String, ByVal onlyFavorites As Boolean, ByVal onlyMostPlayed As Boolean, ByVal onlyRecentlyPlayed As Boolean, ByVal ratingFilter As Integer, ByVal systemToShow As String, ByVal matchArtwork As Boolean, ByVal onlyRecentlyAdded As Boolean)
         ' Every overload ends in LoadGames with an empty final argument.
-        LoadGames(tmpmenu, vpsystem, romfolder, add, hadstats, forceenabled, existingtables, menuoption, showmessage, siflp1, "")
+        LoadGames(yearPrefix, manufacturerPrefix, categoryName, onlyFavorites, onlyMostPlayed, onlyRecentlyPlayed, ratingFilter, systemToShow, matchArtwork, onlyRecentlyAdded, "")
     End Sub
 
     ''' <summary>

@@ -6,12 +6,12 @@ Partial Public Class MainForm
 #Region "Direct3D Video File Functions"
 
     ''' <summary>
-    ''' Both textures are released only when pGameVideo exists; pStillImage alone is left as is.
+    ''' Both textures are released only when InstructionCard exists; InstructionShade alone is left as is.
     ''' </summary>
     Public Sub ReleaseImages()
-        If Not pGameVideo Is Nothing Then
-            DisposeAndClear(pGameVideo)
-            DisposeAndClear(pStillImage)
+        If Not InstructionCard Is Nothing Then
+            DisposeAndClear(InstructionCard)
+            DisposeAndClear(InstructionShade)
         End If
     End Sub
 
@@ -19,17 +19,17 @@ Partial Public Class MainForm
 
 #Region "Display Functions"
 
-    Private Sub SetFullScreenMode(fullScreen As Boolean)
-        UpdateDisplayFrame(False, False, False, fullScreen)
+    Private Sub DrawPlainFrame(forceDraw As Boolean)
+        UpdateDisplayFrame(False, False, False, forceDraw)
     End Sub
 
-    Private Sub ResetDisplay()
+    Private Sub DrawPlainFrame()
         ' All seven flags are False.
         UpdateDisplayFrame(False, False, False, False)
     End Sub
 
-    Private Sub ApplyDisplayOptions(firstOption As Boolean, secondOption As Boolean, thirdOption As Boolean, fullScreen As Boolean)
-        UpdateDisplayFrame(firstOption, secondOption, thirdOption, fullScreen)
+    Private Sub ApplyDisplayOptions(videoLoops As Boolean, drawCentered As Boolean, fullOpacity As Boolean, forceDraw As Boolean)
+        UpdateDisplayFrame(videoLoops, drawCentered, fullOpacity, forceDraw)
     End Sub
 
     ''' <summary>

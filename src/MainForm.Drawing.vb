@@ -4,8 +4,8 @@ Partial Public Class MainForm
 
 
     ''' <summary>
-    ''' Draws one frame: the kn([of]) image while no video slot is filled, then the current jw slot,
-    ''' fading mh toward apa.
+    ''' Draws one frame: the StillSlots(DrawnStillIndex) image while no video slot is filled, then the current VideoFrameSlots slot,
+    ''' fading PictureAlpha toward PictureTargetAlpha.
     ''' </summary>
     <System.Runtime.ExceptionServices.HandleProcessCorruptedStateExceptions>
     Private Sub UpdateDisplayFrame(ByVal loopVideo As Boolean, ByVal centered As Boolean, ByVal fullAlpha As Boolean, Optional ByVal force As Boolean = False)
@@ -19,22 +19,22 @@ Partial Public Class MainForm
         Dim frameReady As Boolean = False
 
 
-        If oe = 0 Then oe = Environment.TickCount
-        Dim elapsed As Integer = Environment.TickCount - oe
+        If LastFrameTicks = 0 Then LastFrameTicks = Environment.TickCount
+        Dim elapsed As Integer = Environment.TickCount - LastFrameTicks
 
 
-        ' Without akc or force, the call only advances the fade of mh and returns without drawing.
-        If akc = False AndAlso force = False Then
+        ' Without RenderReady or force, the call only advances the fade of PictureAlpha and returns without drawing.
+        If RenderReady = False AndAlso force = False Then
 
-            If lu IsNot Nothing AndAlso lu.IsAlive = False AndAlso centered = False Then
+            If MediaLoaderThread IsNot Nothing AndAlso MediaLoaderThread.IsAlive = False AndAlso centered = False Then
 
-                ' mh steps by 14 and is clamped to apa: 245 with apa 255 becomes 259, then 255.
-                If mh < apa Then
-                    mh += 14
+                ' PictureAlpha steps by 14 and is clamped to PictureTargetAlpha: 245 with PictureTargetAlpha 255 becomes 259, then 255.
+                If PictureAlpha < PictureTargetAlpha Then
+                    PictureAlpha += 14
                 End If
 
-                If mh > apa Then
-                    mh = apa
+                If PictureAlpha > PictureTargetAlpha Then
+                    PictureAlpha = PictureTargetAlpha
                 End If
 
             End If
@@ -42,28 +42,29 @@ Partial Public Class MainForm
             Exit Sub
 
         Else
-            oe = Environment.TickCount
+            LastFrameTicks = Environment.TickCount
 
-            ' anj 2 drops all three jw and draws nothing this call; anj 3 drops them and switches
-            ' [of] to amp, then draws; anj 1 moves ka to jy and zeroes elapsed.
+            ' PreviewState 2 drops all three VideoFrameSlots and draws nothing this call; PreviewState 3 drops
+            ' them and switches DrawnStillIndex to StillIndex, then draws; PreviewState 1 moves DrawnFrameSlot
+            ' to FrameSlot and zeroes elapsed.
             If PreviewState = 2 Then
-                DisposeAndClear(jw(0))
-                DisposeAndClear(jw(1))
-                DisposeAndClear(jw(2))
+                DisposeAndClear(VideoFrameSlots(0))
+                DisposeAndClear(VideoFrameSlots(1))
+                DisposeAndClear(VideoFrameSlots(2))
                 PreviewState = 0
                 Return
             End If
 
             If PreviewState = 3 Then
-                DisposeAndClear(jw(0))
-                DisposeAndClear(jw(1))
-                DisposeAndClear(jw(2))
-                [of] = StillIndex
+                DisposeAndClear(VideoFrameSlots(0))
+                DisposeAndClear(VideoFrameSlots(1))
+                DisposeAndClear(VideoFrameSlots(2))
+                DrawnStillIndex = StillIndex
                 PreviewState = 0
             End If
 
             If PreviewState = 1 Then
-                ka = FrameSlot
+                DrawnFrameSlot = FrameSlot
                 elapsed = 0
                 PreviewState = 0
             End If
@@ -73,26 +74,26 @@ Partial Public Class MainForm
 
         Try
 
-            ' kn([of]) is drawn only while no jw slot holds anything and jz is False.
-            If jw(0) Is Nothing And jw(1) Is Nothing And jw(2) Is Nothing And kn([of]) IsNot Nothing And jz = False Then
+            ' StillSlots(DrawnStillIndex) is drawn only while no VideoFrameSlots slot holds anything and HideStill is False.
+            If VideoFrameSlots(0) Is Nothing And VideoFrameSlots(1) Is Nothing And VideoFrameSlots(2) Is Nothing And StillSlots(DrawnStillIndex) IsNot Nothing And HideStill = False Then
 
-                kn([of]).u.f = False
-                kn([of]).u.e = False
+                StillSlots(DrawnStillIndex).SurfaceInfo.MirroredLeftRight = False
+                StillSlots(DrawnStillIndex).SurfaceInfo.UpsideDown = False
 
 
-                If mh < apa Then
-                    mh += 14
+                If PictureAlpha < PictureTargetAlpha Then
+                    PictureAlpha += 14
                 End If
 
-                If mh > apa Then
-                    mh = apa
+                If PictureAlpha > PictureTargetAlpha Then
+                    PictureAlpha = PictureTargetAlpha
                 End If
 
                 If centered = False Then
 
-                    ' Rotation is changed only around the draw call and set back from la.h right
+                    ' Rotation is changed only around the draw call and set back from AppArgs.Rotation right
                     ' after it, so later drawing in the frame sees the normal orientation.
-                    If kn([of]).u.a >= kn([of]).u.b Then
+                    If StillSlots(DrawnStillIndex).SurfaceInfo.LayerWidth >= StillSlots(DrawnStillIndex).SurfaceInfo.LayerHeight Then
 
                         Select Case AppArgs.Rotation
 
@@ -102,31 +103,31 @@ Partial Public Class MainForm
                             Case 270
                                 Device.Rotation = 0
 
-                                kn([of]).u.f = True
-                                kn([of]).u.e = True
+                                StillSlots(DrawnStillIndex).SurfaceInfo.MirroredLeftRight = True
+                                StillSlots(DrawnStillIndex).SurfaceInfo.UpsideDown = True
 
                             Case Else
                                 Device.Rotation = 90
 
-                                kn([of]).u.e = True
-                                kn([of]).u.f = True
+                                StillSlots(DrawnStillIndex).SurfaceInfo.UpsideDown = True
+                                StillSlots(DrawnStillIndex).SurfaceInfo.MirroredLeftRight = True
                         End Select
 
                         Select Case AppArgs.Rotation
                             Case 90
-                                kn([of]).a(New Rectangle(0, 0, AppArgs.a, AppArgs.b), StringHelper.g(mh))
+                                StillSlots(DrawnStillIndex).DrawScaled(New Rectangle(0, 0, AppArgs.DrawingWidth, AppArgs.DrawingHeight), StringHelper.AlphaFromInteger(PictureAlpha))
 
                             Case 270
-                                kn([of]).a(New Rectangle(0, 0, AppArgs.a, AppArgs.b), StringHelper.g(mh))
+                                StillSlots(DrawnStillIndex).DrawScaled(New Rectangle(0, 0, AppArgs.DrawingWidth, AppArgs.DrawingHeight), StringHelper.AlphaFromInteger(PictureAlpha))
 
                             Case Else
                                 If AppArgs.IsCabinet = True Or AppArgs.IsVertical = True Then
-                                    kn([of]).a(New Rectangle(0, 0, AppArgs.b, AppArgs.a), StringHelper.g(mh))
+                                    StillSlots(DrawnStillIndex).DrawScaled(New Rectangle(0, 0, AppArgs.DrawingHeight, AppArgs.DrawingWidth), StringHelper.AlphaFromInteger(PictureAlpha))
                                 Else
-                                    ' Strip for the unrotated layout: with la.e 1920 it starts at
+                                    ' Strip for the unrotated layout: with AppArgs.ScreenWidth 1920 it starts at
                                     ' y = |1920 - 2304| = 384 and is CInt(1920 / 1.66) = 1157
                                     ' high.
-                                    kn([of]).a(New Rectangle(0, Math.Abs(AppArgs.ScreenWidth - CInt(AppArgs.ScreenWidth * 1.2)), AppArgs.ScreenHeight, CInt(AppArgs.ScreenWidth / 1.66)), StringHelper.g(mh))
+                                    StillSlots(DrawnStillIndex).DrawScaled(New Rectangle(0, Math.Abs(AppArgs.ScreenWidth - CInt(AppArgs.ScreenWidth * 1.2)), AppArgs.ScreenHeight, CInt(AppArgs.ScreenWidth / 1.66)), StringHelper.AlphaFromInteger(PictureAlpha))
                                 End If
                         End Select
 
@@ -145,21 +146,21 @@ Partial Public Class MainForm
 
                     Else
 
-                        kn([of]).u.e = False
-                        kn([of]).u.f = False
+                        StillSlots(DrawnStillIndex).SurfaceInfo.UpsideDown = False
+                        StillSlots(DrawnStillIndex).SurfaceInfo.MirroredLeftRight = False
 
                         Select Case AppArgs.Rotation
                             Case 90
-                                kn([of]).a(New Rectangle(0, 0, AppArgs.b, AppArgs.a), StringHelper.g(mh))
+                                StillSlots(DrawnStillIndex).DrawScaled(New Rectangle(0, 0, AppArgs.DrawingHeight, AppArgs.DrawingWidth), StringHelper.AlphaFromInteger(PictureAlpha))
 
                             Case 270
-                                kn([of]).a(New Rectangle(0, 0, AppArgs.b, AppArgs.a), StringHelper.g(mh))
+                                StillSlots(DrawnStillIndex).DrawScaled(New Rectangle(0, 0, AppArgs.DrawingHeight, AppArgs.DrawingWidth), StringHelper.AlphaFromInteger(PictureAlpha))
 
                             Case Else
                                 If AppArgs.IsCabinet = True Or AppArgs.IsVertical = True Then
-                                    kn([of]).a(New Rectangle(0, 0, AppArgs.a, AppArgs.b), StringHelper.g(mh))
+                                    StillSlots(DrawnStillIndex).DrawScaled(New Rectangle(0, 0, AppArgs.DrawingWidth, AppArgs.DrawingHeight), StringHelper.AlphaFromInteger(PictureAlpha))
                                 Else
-                                    kn([of]).a(New Rectangle(Math.Abs(AppArgs.ScreenWidth - CInt(AppArgs.ScreenWidth * 1.2)), 0, CInt(AppArgs.ScreenWidth / 1.66), AppArgs.b), StringHelper.g(mh))
+                                    StillSlots(DrawnStillIndex).DrawScaled(New Rectangle(Math.Abs(AppArgs.ScreenWidth - CInt(AppArgs.ScreenWidth * 1.2)), 0, CInt(AppArgs.ScreenWidth / 1.66), AppArgs.DrawingHeight), StringHelper.AlphaFromInteger(PictureAlpha))
                                 End If
                         End Select
 
@@ -167,23 +168,23 @@ Partial Public Class MainForm
 
                 Else
 
-                    ' Fits inside la.e by la.f keeping the aspect ratio: 1280x1024 on 1920x1080
+                    ' Fits inside AppArgs.ScreenWidth by AppArgs.ScreenHeight keeping the aspect ratio: 1280x1024 on 1920x1080
                     ' first scales to 1920x1536, too tall, so it becomes 1350x1080 at x 285, y 0.
                     Dim fitWidth As Integer = 0
                     Dim fitHeight As Integer = 0
                     Dim fitRatio As Double = 0
 
                     fitWidth = AppArgs.ScreenWidth
-                    fitRatio = AppArgs.ScreenWidth / CDbl(kn([of]).u.a)
-                    fitHeight = CInt(kn([of]).u.b * fitRatio)
+                    fitRatio = AppArgs.ScreenWidth / CDbl(StillSlots(DrawnStillIndex).SurfaceInfo.LayerWidth)
+                    fitHeight = CInt(StillSlots(DrawnStillIndex).SurfaceInfo.LayerHeight * fitRatio)
                     If fitHeight > AppArgs.ScreenHeight Then
                         fitHeight = AppArgs.ScreenHeight
-                        fitRatio = AppArgs.ScreenHeight / CDbl(kn([of]).u.b)
-                        fitWidth = CInt(kn([of]).u.a * fitRatio)
+                        fitRatio = AppArgs.ScreenHeight / CDbl(StillSlots(DrawnStillIndex).SurfaceInfo.LayerHeight)
+                        fitWidth = CInt(StillSlots(DrawnStillIndex).SurfaceInfo.LayerWidth * fitRatio)
                     End If
 
                     Dim bounds As New Rectangle(CInt(AppArgs.ScreenWidth / 2.0 - fitWidth / 2.0), CInt(AppArgs.ScreenHeight / 2.0 - fitHeight / 2.0), fitWidth, fitHeight)
-                    kn([of]).a(bounds, StringHelper.g(mh))
+                    StillSlots(DrawnStillIndex).DrawScaled(bounds, StringHelper.AlphaFromInteger(PictureAlpha))
 
                 End If
 
@@ -192,9 +193,9 @@ Partial Public Class MainForm
 
             Dim index As Integer
 
-            ' ka picks one of the three jw slots: 0 uses 2, 1 uses 0, 2 uses 1; any other value
+            ' DrawnFrameSlot picks one of the three VideoFrameSlots: 0 uses 2, 1 uses 0, 2 uses 1; any other value
             ' leaves index at 0.
-            Select Case ka
+            Select Case DrawnFrameSlot
                 Case 0
                     index = 2
 
@@ -207,44 +208,44 @@ Partial Public Class MainForm
             End Select
 
 
-            If jw(index) IsNot Nothing AndAlso jw(index).u IsNot Nothing Then
+            If VideoFrameSlots(index) IsNot Nothing AndAlso VideoFrameSlots(index).SurfaceInfo IsNot Nothing Then
                 Dim busy As Boolean = False
-                If lu IsNot Nothing AndAlso lu.IsAlive Then busy = True
-                If akk Then busy = True
+                If MediaLoaderThread IsNot Nothing AndAlso MediaLoaderThread.IsAlive Then busy = True
+                If LoaderBusy Then busy = True
 
-                jw(index).u.f = False
+                VideoFrameSlots(index).SurfaceInfo.MirroredLeftRight = False
 
-                ' In desktop mode the fade is skipped and mh jumps straight to apa.
+                ' In desktop mode the fade is skipped and PictureAlpha jumps straight to PictureTargetAlpha.
                 If DesktopMode Then
-                    mh = apa
+                    PictureAlpha = PictureTargetAlpha
                 End If
 
                 If centered = False Then
 
-                    If lu IsNot Nothing AndAlso lu.IsAlive = False Then
+                    If MediaLoaderThread IsNot Nothing AndAlso MediaLoaderThread.IsAlive = False Then
 
-                        If mh < apa Then
-                            mh += 14
+                        If PictureAlpha < PictureTargetAlpha Then
+                            PictureAlpha += 14
                         End If
 
-                        If mh > apa Then
-                            mh = apa
+                        If PictureAlpha > PictureTargetAlpha Then
+                            PictureAlpha = PictureTargetAlpha
                         End If
 
                     End If
 
                     ' Applied after the fade step, so fullAlpha always wins.
                     If fullAlpha = True Then
-                        mh = 255
+                        PictureAlpha = 255
                     End If
 
                 Else
 
-                    ' Centered drawing waits while lu is alive or akk is set; when lu is Nothing,
-                    ' akk is not checked here.
-                    If lu IsNot Nothing Then
-                        If lu.IsAlive Then Exit Sub
-                        If akk = True Then Exit Sub
+                    ' Centered drawing waits while MediaLoaderThread is alive or LoaderBusy is set; when it is Nothing,
+                    ' LoaderBusy is not checked here.
+                    If MediaLoaderThread IsNot Nothing Then
+                        If MediaLoaderThread.IsAlive Then Exit Sub
+                        If LoaderBusy = True Then Exit Sub
                     End If
 
                 End If
@@ -262,41 +263,41 @@ Partial Public Class MainForm
                         Case 270
                             Device.Rotation = 0
 
-                            jw(index).u.f = True
-                            jw(index).u.e = True
+                            VideoFrameSlots(index).SurfaceInfo.MirroredLeftRight = True
+                            VideoFrameSlots(index).SurfaceInfo.UpsideDown = True
 
                         Case Else
                             Device.Rotation = 90
 
-                            jw(index).u.e = True
-                            jw(index).u.f = True
+                            VideoFrameSlots(index).SurfaceInfo.UpsideDown = True
+                            VideoFrameSlots(index).SurfaceInfo.MirroredLeftRight = True
                     End Select
 
                 Else
 
-                    jw(index).u.e = False
-                    jw(index).u.f = False
+                    VideoFrameSlots(index).SurfaceInfo.UpsideDown = False
+                    VideoFrameSlots(index).SurfaceInfo.MirroredLeftRight = False
 
                 End If
 
 
-                ' The flip is saved before the u.c inversion and written back after drawing, so
+                ' The flip is saved before the SurfaceInfo.InvertUpsideDownOnce inversion and written back after drawing, so
                 ' the inversion applies to this frame only and does not toggle again on the next
                 ' call.
-                Dim savedFlip As Boolean = jw(index).u.e
+                Dim savedFlip As Boolean = VideoFrameSlots(index).SurfaceInfo.UpsideDown
 
-                If jw(index).u.c = True Then
-                    If jw(index).u.e = True Then
-                        jw(index).u.e = False
+                If VideoFrameSlots(index).SurfaceInfo.InvertUpsideDownOnce = True Then
+                    If VideoFrameSlots(index).SurfaceInfo.UpsideDown = True Then
+                        VideoFrameSlots(index).SurfaceInfo.UpsideDown = False
                     Else
-                        jw(index).u.e = True
+                        VideoFrameSlots(index).SurfaceInfo.UpsideDown = True
                     End If
                 End If
 
 
-                ' Within the last two positions of lb, a non-looping video restores the screen
+                ' Within the last two positions of Player, a non-looping video restores the screen
                 ' rotation before clearing, because the Exit Sub skips the restore below; a
-                ' looping one rewinds to 0. None of this runs while lu is alive or akk is set.
+                ' looping one rewinds to 0. None of this runs while MediaLoaderThread is alive or LoaderBusy is set.
                 If busy = False AndAlso Player.Position() > Player.Length - 2 Then
 
                     If loopVideo = False Then
@@ -322,32 +323,32 @@ Partial Public Class MainForm
                 Select Case AppArgs.Rotation
 
                     Case Else
-                        If jw(index) IsNot Nothing Then
+                        If VideoFrameSlots(index) IsNot Nothing Then
 
                             If elapsed > 19 Or 1 Then
 
-                                ' A frame is fetched only when ka equals jy. kb is never cleared
-                                ' here, so once set, drawing continues even when lb.d returns
+                                ' A frame is fetched only when DrawnFrameSlot equals FrameSlot. VideoFrameArrived is never cleared
+                                ' here, so once set, drawing continues even when Player.UpdateFrame returns
                                 ' False.
-                                If ka = FrameSlot Then
-                                    frameReady = Player.UpdateFrame(jw(index), False)
+                                If DrawnFrameSlot = FrameSlot Then
+                                    frameReady = Player.UpdateFrame(VideoFrameSlots(index), False)
                                 End If
 
                                 If frameReady = True Then
-                                    kb = True
+                                    VideoFrameArrived = True
                                 End If
 
                             Else
 
-                                oe = Environment.TickCount - 3000
+                                LastFrameTicks = Environment.TickCount - 3000
 
                             End If
 
-                            If kb Then
+                            If VideoFrameArrived Then
 
-                                If AppConstants.ar Then
-                                    jw(index).u.e = True
-                                    jw(index).u.f = False
+                                If AppConstants.SampleGrabberPlayback Then
+                                    VideoFrameSlots(index).SurfaceInfo.UpsideDown = True
+                                    VideoFrameSlots(index).SurfaceInfo.MirroredLeftRight = False
                                 End If
 
                                 If centered = True AndAlso Player IsNot Nothing Then
@@ -357,74 +358,74 @@ Partial Public Class MainForm
                                     Dim center_s As Double = 0
                                     center_w = AppArgs.ScreenWidth
                                     center_s = AppArgs.ScreenWidth / CDbl(Player.VideoWidth())
-                                    center_h = CInt(Player.StringTools() * center_s)
+                                    center_h = CInt(Player.VideoFrameHeight() * center_s)
                                     If center_h > AppArgs.ScreenHeight Then
                                         center_h = AppArgs.ScreenHeight
-                                        center_s = AppArgs.ScreenHeight / CDbl(Player.StringTools())
+                                        center_s = AppArgs.ScreenHeight / CDbl(Player.VideoFrameHeight())
                                         center_w = CInt(Player.VideoWidth() * center_s)
                                     End If
                                     Dim bounds As New Rectangle(CInt(AppArgs.ScreenWidth / 2.0 - center_w / 2.0), CInt(AppArgs.ScreenHeight / 2.0 - center_h / 2.0), center_w, center_h)
-                                    ' Centered video always draws at alpha 254, whatever mh is.
-                                    jw(index).a(bounds, 254)
+                                    ' Centered video always draws at alpha 254, whatever PictureAlpha is.
+                                    VideoFrameSlots(index).DrawScaled(bounds, 254)
 
                                 Else
 
-                                    If jw(index).u.a >= jw(index).u.b Then
+                                    If VideoFrameSlots(index).SurfaceInfo.LayerWidth >= VideoFrameSlots(index).SurfaceInfo.LayerHeight Then
 
-                                        If AppConstants.ar = True Then
+                                        If AppConstants.SampleGrabberPlayback = True Then
                                             Select Case AppArgs.Rotation
                                                 Case 0
-                                                    jw(index).u.e = False
-                                                    jw(index).u.f = True
+                                                    VideoFrameSlots(index).SurfaceInfo.UpsideDown = False
+                                                    VideoFrameSlots(index).SurfaceInfo.MirroredLeftRight = True
 
                                                 Case 90
-                                                    jw(index).u.e = True
-                                                    jw(index).u.f = False
+                                                    VideoFrameSlots(index).SurfaceInfo.UpsideDown = True
+                                                    VideoFrameSlots(index).SurfaceInfo.MirroredLeftRight = False
 
                                                 Case 270
-                                                    jw(index).u.e = False
-                                                    jw(index).u.f = True
+                                                    VideoFrameSlots(index).SurfaceInfo.UpsideDown = False
+                                                    VideoFrameSlots(index).SurfaceInfo.MirroredLeftRight = True
                                             End Select
                                         End If
 
                                         Select Case AppArgs.Rotation
 
                                             Case 90
-                                                jw(index).a(New Rectangle(0, 0, AppArgs.a, AppArgs.b), StringHelper.g(mh))
+                                                VideoFrameSlots(index).DrawScaled(New Rectangle(0, 0, AppArgs.DrawingWidth, AppArgs.DrawingHeight), StringHelper.AlphaFromInteger(PictureAlpha))
 
                                             Case 270
                                                 ' Rotation is 0 only for this draw; it is set back
-                                                ' from la.h below.
+                                                ' from AppArgs.Rotation below.
                                                 Device.Rotation = 0
-                                                jw(index).a(New Rectangle(0, 0, AppArgs.a, AppArgs.b), StringHelper.g(mh))
+                                                VideoFrameSlots(index).DrawScaled(New Rectangle(0, 0, AppArgs.DrawingWidth, AppArgs.DrawingHeight), StringHelper.AlphaFromInteger(PictureAlpha))
 
                                             Case Else
                                                 If AppArgs.IsCabinet = True Or AppArgs.IsVertical = True Then
-                                                    jw(index).a(New Rectangle(0, 0, AppArgs.b, AppArgs.a), StringHelper.g(mh))
+                                                    VideoFrameSlots(index).DrawScaled(New Rectangle(0, 0, AppArgs.DrawingHeight, AppArgs.DrawingWidth), StringHelper.AlphaFromInteger(PictureAlpha))
                                                 Else
-                                                    jw(index).a(New Rectangle(0, Math.Abs(AppArgs.ScreenWidth - CInt(AppArgs.ScreenWidth * 1.2)), AppArgs.ScreenHeight, CInt(AppArgs.ScreenWidth / 1.66)), StringHelper.g(mh))
+                                                    VideoFrameSlots(index).DrawScaled(New Rectangle(0, Math.Abs(AppArgs.ScreenWidth - CInt(AppArgs.ScreenWidth * 1.2)), AppArgs.ScreenHeight, CInt(AppArgs.ScreenWidth / 1.66)), StringHelper.AlphaFromInteger(PictureAlpha))
                                                 End If
                                         End Select
 
                                     Else
 
-                                        If AppConstants.ar = True Then
-                                            jw(index).u.e = True
-                                            jw(index).u.f = False
+                                        If AppConstants.SampleGrabberPlayback = True Then
+                                            VideoFrameSlots(index).SurfaceInfo.UpsideDown = True
+                                            VideoFrameSlots(index).SurfaceInfo.MirroredLeftRight = False
                                         End If
 
                                         Select Case AppArgs.Rotation
                                             Case 90
-                                                jw(index).a(New Rectangle(0, 0, AppArgs.b, AppArgs.a), StringHelper.g(mh))
+                                                VideoFrameSlots(index).DrawScaled(New Rectangle(0, 0, AppArgs.DrawingHeight, AppArgs.DrawingWidth), StringHelper.AlphaFromInteger(PictureAlpha))
 
                                             Case 270
-                                                jw(index).a(New Rectangle(0, 0, AppArgs.b, AppArgs.a), StringHelper.g(mh))
+                                                VideoFrameSlots(index).DrawScaled(New Rectangle(0, 0, AppArgs.DrawingHeight, AppArgs.DrawingWidth), StringHelper.AlphaFromInteger(PictureAlpha))
 
                                             Case Else
                                                 If AppArgs.IsCabinet = True Or AppArgs.IsVertical = True Then
-                                                    jw(index).a(New Rectangle(0, 0, AppArgs.a, AppArgs.b), StringHelper.g(mh))
+                                                    VideoFrameSlots(index).DrawScaled(New Rectangle(0, 0, AppArgs.DrawingWidth, AppArgs.DrawingHeight), StringHelper.AlphaFromInteger(PictureAlpha))
                                                 Else
-                                                    jw(index).a(New Rectangle(Math.Abs(AppArgs.ScreenWidth - CInt(AppArgs.ScreenWidth * 1.2)), 0, CInt(AppArgs.ScreenWidth / 1.66), AppArgs.b), StringHelper.g(mh))
+                                                    VideoFrameSlots(index).DrawScaled(New Rectangle(Math.Abs(AppArgs.ScreenWidth - CInt(AppArgs.ScreenWidth * 1.2)), 0, CInt(AppArgs.ScreenWidth / 1.66), AppArgs.DrawingHeight), StringHelper.AlphaFromInteger(PictureAlpha))
                                                 End If
                                         End Select
 
@@ -434,7 +435,7 @@ Partial Public Class MainForm
 
                             End If
 
-                            jw(index).u.e = savedFlip
+                            VideoFrameSlots(index).SurfaceInfo.UpsideDown = savedFlip
 
                             Select Case AppArgs.Rotation
                                 Case 90
@@ -455,7 +456,7 @@ Partial Public Class MainForm
             End If
 
         Catch
-            ' A failure still restores the rotation from la.h, so the next frame does not start
+            ' A failure still restores the rotation from AppArgs.Rotation, so the next frame does not start
             ' rotated.
             Select Case AppArgs.Rotation
                 Case 90
@@ -476,23 +477,23 @@ Partial Public Class MainForm
 
     Private Sub DrawFadeOverlay()
 
-        If kl IsNot Nothing Then
+        If FadeBandImage IsNot Nothing Then
 
-            ' Example: la.f 1080, jv.u.b 40, ProgressStep 30 and lq 2 give 1080 - 70 - (30 - 30) -
+            ' Example: ScreenHeight 1080, ListRowImage height 40, ProgressStep 30 and FadeBandLines 2 give 1080 - 70 - (30 - 30) -
             ' 15 = 995, so the band is 85 high.
-            Dim overlayTop As Integer = CInt(AppArgs.ScreenHeight - (jv.u.b + ProgressStep) - (ProgressStep / 3.0 * (lq + 1) - ProgressStep) - (ProgressStep / 2.0))
+            Dim overlayTop As Integer = CInt(AppArgs.ScreenHeight - (ListRowImage.SurfaceInfo.LayerHeight + ProgressStep) - (ProgressStep / 3.0 * (FadeBandLines + 1) - ProgressStep) - (ProgressStep / 2.0))
             Dim overlayHeight As Integer = AppArgs.ScreenHeight - overlayTop
 
-            ' nm rises by 10 on every call, drawn or not, and reaches 255 on the 26th call.
-            nm += 10
-            If nm > 255 Then nm = 255
+            ' FadeBandAlpha rises by 10 on every call, drawn or not, and reaches 255 on the 26th call.
+            FadeBandAlpha += 10
+            If FadeBandAlpha > 255 Then FadeBandAlpha = 255
 
-            ' ahr covers the whole screen; otherwise only the bottom band from overlayTop down.
-            If akc Then
-                If ahr Then
-                    kl.a(New Rectangle(0, 0, AppArgs.ScreenWidth, AppArgs.ScreenHeight), StringHelper.g(nm))
+            ' FadeBandFullScreen covers the whole screen; otherwise only the bottom band from overlayTop down.
+            If RenderReady Then
+                If FadeBandFullScreen Then
+                    FadeBandImage.DrawScaled(New Rectangle(0, 0, AppArgs.ScreenWidth, AppArgs.ScreenHeight), StringHelper.AlphaFromInteger(FadeBandAlpha))
                 Else
-                    kl.a(New Rectangle(0, overlayTop, AppArgs.ScreenWidth, overlayHeight), StringHelper.g(nm))
+                    FadeBandImage.DrawScaled(New Rectangle(0, overlayTop, AppArgs.ScreenWidth, overlayHeight), StringHelper.AlphaFromInteger(FadeBandAlpha))
                 End If
             End If
 
@@ -504,16 +505,16 @@ Partial Public Class MainForm
     Private Sub DrawSplashImage()
 
         ' Both splash layers fade in by 7 per call and reach 255 on the 37th call.
-        If ks IsNot Nothing And mr = mm Then
+        If SplashForeground IsNot Nothing And SplashGamePosition = SelectedGamePosition Then
 
-            ' The menu is drawn first, so jt and ks are drawn after it.
+            ' The menu is drawn first, so SplashBackground and SplashForeground are drawn after it.
             DrawMenuItems()
 
 
-            If kt < 255 Then kt += 7
-            If kt > 255 Then kt = 255
-            If ku < 255 Then ku += 7
-            If ku > 255 Then ku = 255
+            If SplashForegroundAlpha < 255 Then SplashForegroundAlpha += 7
+            If SplashForegroundAlpha > 255 Then SplashForegroundAlpha = 255
+            If SplashBackgroundAlpha < 255 Then SplashBackgroundAlpha += 7
+            If SplashBackgroundAlpha > 255 Then SplashBackgroundAlpha = 255
 
             Dim drawLeft As Integer = 0
             Dim drawTop As Integer = 0
@@ -522,16 +523,16 @@ Partial Public Class MainForm
             Dim drawHeight As Integer
 
             ' The image fills the width and keeps its aspect ratio; drawTop goes negative when the
-            ' scaled height exceeds la.f, and top and bottom fall off screen.
+            ' scaled height exceeds AppArgs.ScreenHeight, and top and bottom fall off screen.
             drawWidth = AppArgs.ScreenWidth
-            ratio = AppArgs.ScreenWidth / CDbl(ks.u.a)
-            drawHeight = CInt(ks.u.b * ratio)
+            ratio = AppArgs.ScreenWidth / CDbl(SplashForeground.SurfaceInfo.LayerWidth)
+            drawHeight = CInt(SplashForeground.SurfaceInfo.LayerHeight * ratio)
             drawTop = CInt(AppArgs.ScreenHeight / 2.0 - drawHeight / 2.0)
 
 
             Dim hostShowing As Boolean = False
 
-            ' While MainHost.bcb.bcd.z is set, neither splash layer is drawn, though both fades
+            ' While the backglass window shows its media, neither splash layer is drawn, though both fades
             ' keep advancing.
             If MainHost.Screens.BackglassInstance IsNot Nothing Then
                 If MainHost.Screens.Backglass.Created Then
@@ -541,11 +542,11 @@ Partial Public Class MainForm
 
             If hostShowing = False Then
 
-                If jt IsNot Nothing Then
-                    jt.a(New Rectangle(0, 0, AppArgs.ScreenWidth, AppArgs.ScreenHeight), StringHelper.g(ku))
+                If SplashBackground IsNot Nothing Then
+                    SplashBackground.DrawScaled(New Rectangle(0, 0, AppArgs.ScreenWidth, AppArgs.ScreenHeight), StringHelper.AlphaFromInteger(SplashBackgroundAlpha))
                 End If
 
-                ks.a(New Rectangle(drawLeft, drawTop, drawWidth, drawHeight), StringHelper.g(kt))
+                SplashForeground.DrawScaled(New Rectangle(drawLeft, drawTop, drawWidth, drawHeight), StringHelper.AlphaFromInteger(SplashForegroundAlpha))
 
             End If
 
@@ -573,51 +574,51 @@ Partial Public Class MainForm
     Private Sub DrawMenuItems()
 
         ' Nothing is drawn when the first item's text is empty.
-        If Shortcuts(0).a <> "" Then
+        If Shortcuts(0).CaptionText <> "" Then
 
-            If ml < 1.0 Then
-                ' The step is scaled by 60 / ahl so the menu appears in about the same time at any
-                ' ahl: 0.088 per call at 60, 0.176 at 30.
-                ml += (0.088 * (60.0 / ahl))
+            If MenuFade < 1.0 Then
+                ' The step is scaled by 60 / FramesPerSecond so the menu appears in about the same time at any
+                ' FramesPerSecond: 0.088 per call at 60, 0.176 at 30.
+                MenuFade += (0.088 * (60.0 / FramesPerSecond))
             End If
 
-            If ml > 1.0 Then
-                ml = 1.0
+            If MenuFade > 1.0 Then
+                MenuFade = 1.0
             End If
 
 
-            If akc = True Then
+            If RenderReady = True Then
 
-                ' ml also scales the x offset, so the menu slides in from the left as it fades in.
-                ko.a(New Rectangle(CInt(ml * ((AppArgs.ScreenWidth * 0.15) + 0)), CInt(AppArgs.ScreenHeight * 0.04), ko.u.a, ko.u.b), StringHelper.i(255.0 * ml))
+                ' MenuFade also scales the x offset, so the menu slides in from the left as it fades in.
+                MenuBackground.DrawScaled(New Rectangle(CInt(MenuFade * ((AppArgs.ScreenWidth * 0.15) + 0)), CInt(AppArgs.ScreenHeight * 0.04), MenuBackground.SurfaceInfo.LayerWidth, MenuBackground.SurfaceInfo.LayerHeight), StringHelper.AlphaFromDouble(255.0 * MenuFade))
 
-                ' visibleRows ends as the index of the last row that fits, not a count: ko 500
-                ' high with kr rows 100 high gives 3, and rows 0 to 3 are drawn.
+                ' visibleRows ends as the index of the last row that fits, not a count: MenuBackground 500
+                ' high with MenuSelectedRow rows 100 high gives 3, and rows 0 to 3 are drawn.
                 Dim rowsHeight As Integer = 0
                 Dim visibleRows As Integer = -1
-                rowsHeight = rowsHeight + kr.u.b
+                rowsHeight = rowsHeight + MenuSelectedRow.SurfaceInfo.LayerHeight
 
-                Do While rowsHeight < ko.u.b
+                Do While rowsHeight < MenuBackground.SurfaceInfo.LayerHeight
                     visibleRows = visibleRows + 1
-                    rowsHeight = rowsHeight + kr.u.b
+                    rowsHeight = rowsHeight + MenuSelectedRow.SurfaceInfo.LayerHeight
                 Loop
 
                 Dim firstRow As Integer = 0
 
                 ' Every branch gives the same first row, which keeps the selected item on the last
-                ' visible row once it passes it: mk 6 with visibleRows 3 starts at item 3.
+                ' visible row once it passes it: MenuSelectedItem 6 with visibleRows 3 starts at item 3.
                 If AppArgs.Rotation > 0 Or AppArgs.IsVertical Or AppArgs.IsCabinet Then
                     If DesktopMode = False Then
-                        If mk > visibleRows Then firstRow = mk - visibleRows
+                        If MenuSelectedItem > visibleRows Then firstRow = MenuSelectedItem - visibleRows
                     Else
-                        If mk > visibleRows Then firstRow = mk - visibleRows
+                        If MenuSelectedItem > visibleRows Then firstRow = MenuSelectedItem - visibleRows
                     End If
                 Else
-                    If mk > visibleRows Then firstRow = mk - visibleRows
+                    If MenuSelectedItem > visibleRows Then firstRow = MenuSelectedItem - visibleRows
                 End If
 
                 Dim row As Integer = -1
-                Dim lastIndex As Integer = StringHelper.ax(Shortcuts)
+                Dim lastIndex As Integer = StringHelper.HighestIndex(Shortcuts)
                 Dim itemIndex As Integer = 0
 
                 Do While itemIndex <= lastIndex
@@ -631,29 +632,29 @@ Partial Public Class MainForm
 
                         Dim alpha As Byte = 240
 
-                        If mk = itemIndex Then
+                        If MenuSelectedItem = itemIndex Then
                             selected = True
                         End If
 
                         If selected = True Then alpha = 255
 
-                        alpha = StringHelper.i(255.0 * ml)
+                        alpha = StringHelper.AlphaFromDouble(255.0 * MenuFade)
 
                         If selected = True Then
-                            kr.a(New Rectangle(CInt(ml * (((AppArgs.ScreenWidth * 0.15) + 3))), CInt(AppArgs.ScreenHeight * 0.04) + (row * kr.u.b) + 3, kr.u.a, kr.u.b), StringHelper.i(255.0 * ml))
+                            MenuSelectedRow.DrawScaled(New Rectangle(CInt(MenuFade * (((AppArgs.ScreenWidth * 0.15) + 3))), CInt(AppArgs.ScreenHeight * 0.04) + (row * MenuSelectedRow.SurfaceInfo.LayerHeight) + 3, MenuSelectedRow.SurfaceInfo.LayerWidth, MenuSelectedRow.SurfaceInfo.LayerHeight), StringHelper.AlphaFromDouble(255.0 * MenuFade))
                         Else
-                            kp.a(New Rectangle(CInt(ml * (((AppArgs.ScreenWidth * 0.15) + 3))), CInt(AppArgs.ScreenHeight * 0.04) + (row * kr.u.b) + 3, kr.u.a, kr.u.b), StringHelper.i(255.0 * ml))
+                            MenuRow.DrawScaled(New Rectangle(CInt(MenuFade * (((AppArgs.ScreenWidth * 0.15) + 3))), CInt(AppArgs.ScreenHeight * 0.04) + (row * MenuSelectedRow.SurfaceInfo.LayerHeight) + 3, MenuSelectedRow.SurfaceInfo.LayerWidth, MenuSelectedRow.SurfaceInfo.LayerHeight), StringHelper.AlphaFromDouble(255.0 * MenuFade))
                         End If
 
                         Dim textWidth As Integer
 
                         ' The first call draws at twice the screen height, below the visible area,
                         ' only to get the text width; the second call centres the text with it.
-                        textWidth = jj.DrawTextAlpha(Shortcuts(itemIndex).a, CSng(AppArgs.ScreenWidth / 2), CSng(AppArgs.ScreenHeight * 2), CInt(ml * ((jv.u.b * 0.85))), False, alpha)
-                        jj.DrawTextAlpha(Shortcuts(itemIndex).a, CSng(AppArgs.ScreenWidth / 2 - textWidth / 2), CSng(CInt(AppArgs.ScreenHeight * 0.04) + (row * kr.u.b) + 3), CInt(ml * ((jv.u.b * 0.85))), False, alpha)
+                        textWidth = ScreenTextRenderer.DrawTextAlpha(Shortcuts(itemIndex).CaptionText, CSng(AppArgs.ScreenWidth / 2), CSng(AppArgs.ScreenHeight * 2), CInt(MenuFade * ((ListRowImage.SurfaceInfo.LayerHeight * 0.85))), False, alpha)
+                        ScreenTextRenderer.DrawTextAlpha(Shortcuts(itemIndex).CaptionText, CSng(AppArgs.ScreenWidth / 2 - textWidth / 2), CSng(CInt(AppArgs.ScreenHeight * 0.04) + (row * MenuSelectedRow.SurfaceInfo.LayerHeight) + 3), CInt(MenuFade * ((ListRowImage.SurfaceInfo.LayerHeight * 0.85))), False, alpha)
 
-                        If Shortcuts(itemIndex).d <> "" Then
-                            jj.DrawTextAlpha(Shortcuts(itemIndex).d, CSng(ml * (((AppArgs.ScreenWidth * 0.17) + 3))), CSng((CInt(AppArgs.ScreenHeight * 0.04) + (row * kr.u.b) + 3)), CInt(ml * ((jv.u.b * 0.85))), False, alpha)
+                        If Shortcuts(itemIndex).SideText <> "" Then
+                            ScreenTextRenderer.DrawTextAlpha(Shortcuts(itemIndex).SideText, CSng(MenuFade * (((AppArgs.ScreenWidth * 0.17) + 3))), CSng((CInt(AppArgs.ScreenHeight * 0.04) + (row * MenuSelectedRow.SurfaceInfo.LayerHeight) + 3)), CInt(MenuFade * ((ListRowImage.SurfaceInfo.LayerHeight * 0.85))), False, alpha)
                         End If
 
 
@@ -679,7 +680,7 @@ Partial Public Class MainForm
 
         ' SystemType 1 and 2 count as Visual Pinball and Future Pinball whatever the system name
         ' is.
-        Select Case ConfigReader.ReadInt(GameList(mm).SystemSection, "SystemType", 0)
+        Select Case ConfigReader.ReadInt(GameList(SelectedGamePosition).SystemSection, "SystemType", 0)
 
             Case 1
 
@@ -712,46 +713,46 @@ Partial Public Class MainForm
 
         Dim info As String = ""
 
-        If StringHelper.ah(GameList(mm).SystemSection) = "visualpinball" OrElse StringHelper.ah(GameList(mm).SystemSection) = "futurepinball" OrElse isVisualPinball = True OrElse isFuturePinball = True Then
+        If StringHelper.InLowerCase(GameList(SelectedGamePosition).SystemSection) = "visualpinball" OrElse StringHelper.InLowerCase(GameList(SelectedGamePosition).SystemSection) = "futurepinball" OrElse isVisualPinball = True OrElse isFuturePinball = True Then
 
             Dim scoreFile As String = ""
 
-            If StringHelper.ah(GameList(mm).SystemSection) = "visualpinball" OrElse isVisualPinball = True Then
-                scoreFile = AppPaths.aqv & "\High Scores\Visual Pinball"
+            If StringHelper.InLowerCase(GameList(SelectedGamePosition).SystemSection) = "visualpinball" OrElse isVisualPinball = True Then
+                scoreFile = AppPaths.ProgramDirectory & "\High Scores\Visual Pinball"
             Else
-                scoreFile = AppPaths.aqv & "\High Scores\Future Pinball"
+                scoreFile = AppPaths.ProgramDirectory & "\High Scores\Future Pinball"
             End If
 
-            scoreFile = scoreFile & "\" & AppPaths.be(GameList(mm).Rom) & ".txt"
+            scoreFile = scoreFile & "\" & AppPaths.HighScoreFileStem(GameList(SelectedGamePosition).Rom) & ".txt"
 
             ' A missing or unreadable score file leaves the panel without scores.
             Try
-                If ed(scoreFile) Then
-                    Dim reader As StreamReader = ec(scoreFile)
+                If FileExistsAt(scoreFile) Then
+                    Dim reader As StreamReader = OpenTextFile(scoreFile)
                     Dim scores As String = reader.ReadToEnd
                     reader.Close()
 
                     ' Trailing line breaks are removed two characters at a time while the text is
                     ' longer than three characters; exactly three are then appended.
-                    If StringHelper.ad(scores) > 3 Then
-                        Do While StringHelper.ad(scores) > 3 And StringHelper.an(scores, 2) = StringHelper.aut
-                            scores = StringHelper.al(scores, 1, StringHelper.ad(scores) - 2)
+                    If StringHelper.LengthOf(scores) > 3 Then
+                        Do While StringHelper.LengthOf(scores) > 3 And StringHelper.LastCharacters(scores, 2) = StringHelper.LineEnding
+                            scores = StringHelper.PartOfText(scores, 1, StringHelper.LengthOf(scores) - 2)
                         Loop
                     End If
 
-                    info = info & scores & StringHelper.aut & StringHelper.aut & StringHelper.aut
+                    info = info & scores & StringHelper.LineEnding & StringHelper.LineEnding & StringHelper.LineEnding
                 End If
             Catch
             End Try
         End If
 
-        Dim systemName As String = GameList(mm).SystemSection
+        Dim systemName As String = GameList(SelectedGamePosition).SystemSection
         ' These three names lose their space; others get underscores from the replacement below,
         ' so "Pinball FX3" gives "PinballFX3", not "Pinball_FX3".
-        If StringHelper.ah(systemName) = StringHelper.ah("Pinball FX2") Then systemName = "PinballFX2"
-        If StringHelper.ah(systemName) = StringHelper.ah("Pinball FX3") Then systemName = "PinballFX3"
-        If StringHelper.ah(systemName) = StringHelper.ah("Pinball Arcade") Then systemName = "PinballArcade"
-        Dim statsKey As String = AppPaths.bf(StringHelper.am(systemName & "_" & GameList(mm).Rom, " ", "_"))
+        If StringHelper.InLowerCase(systemName) = StringHelper.InLowerCase("Pinball FX2") Then systemName = "PinballFX2"
+        If StringHelper.InLowerCase(systemName) = StringHelper.InLowerCase("Pinball FX3") Then systemName = "PinballFX3"
+        If StringHelper.InLowerCase(systemName) = StringHelper.InLowerCase("Pinball Arcade") Then systemName = "PinballArcade"
+        Dim statsKey As String = AppPaths.StatsSectionName(StringHelper.ReplaceAll(systemName & "_" & GameList(SelectedGamePosition).Rom, " ", "_"))
 
         If StatsStore.ReadString(statsKey, "LastPlayed", "") <> "" Then
 
@@ -759,18 +760,18 @@ Partial Public Class MainForm
                 Dim lastPlayed As Date
 
                 If Date.TryParse(StatsStore.ReadString(statsKey, "LastPlayed", ""), lastPlayed) = True Then
-                    info = info & "Last Played: " & lastPlayed.ToLongDateString & StringHelper.aut
+                    info = info & "Last Played: " & lastPlayed.ToLongDateString & StringHelper.LineEnding
                 End If
             Catch
             End Try
 
-            info = info & "Times Played: " & StatsStore.ReadString(statsKey, "TimesPlayed", "") & StringHelper.aut
+            info = info & "Times Played: " & StatsStore.ReadString(statsKey, "TimesPlayed", "") & StringHelper.LineEnding
 
             ' 61 seconds or less shows no Played For line; seconds are never listed.
             If StatsStore.ReadLong(statsKey, "SecondsPlayed", 0L) > 61 Then
                 Dim secondsPlayed As Long = StatsStore.ReadLong(statsKey, "SecondsPlayed", 0L)
                 Dim baseDate As New Date(2000, 1, 1)
-                Dim playTime As Date = StringHelper.ba(9, secondsPlayed, baseDate)
+                Dim playTime As Date = StringHelper.AddToDate(9, secondsPlayed, baseDate)
                 Dim playedFor As String = ""
 
                 ' Month and day count from the 1 January base, so month 3 means two months and day
@@ -783,7 +784,7 @@ Partial Public Class MainForm
                         Case Else
                             playedFor = playedFor & (playTime.Month - 1).ToString & " months, "
                     End Select
-                    playTime = StringHelper.ba(2, 1 - playTime.Month, playTime)
+                    playTime = StringHelper.AddToDate(2, 1 - playTime.Month, playTime)
                 End If
 
                 If playTime.Day > 1 Then
@@ -793,7 +794,7 @@ Partial Public Class MainForm
                         Case Else
                             playedFor = playedFor & (playTime.Day - 1).ToString & " days, "
                     End Select
-                    playTime = StringHelper.ba(4, 1 - playTime.Day, playTime)
+                    playTime = StringHelper.AddToDate(4, 1 - playTime.Day, playTime)
                 End If
 
                 If playTime.Hour > 0 Then
@@ -803,7 +804,7 @@ Partial Public Class MainForm
                         Case Else
                             playedFor = playedFor & playTime.Hour.ToString() & " hours, "
                     End Select
-                    playTime = StringHelper.ba(7, 0 - playTime.Hour, playTime)
+                    playTime = StringHelper.AddToDate(7, 0 - playTime.Hour, playTime)
                 End If
 
                 If playTime.Minute > 0 Then
@@ -819,23 +820,23 @@ Partial Public Class MainForm
 
                 If playedFor <> "" Then
                     ' Drops the trailing ", ".
-                    playedFor = StringHelper.al(playedFor, 1, StringHelper.ad(playedFor) - 2)
-                    info = info & "Played For: " & playedFor & StringHelper.aut
+                    playedFor = StringHelper.PartOfText(playedFor, 1, StringHelper.LengthOf(playedFor) - 2)
+                    info = info & "Played For: " & playedFor & StringHelper.LineEnding
                 End If
 
             End If
 
-            info = info & StringHelper.aut & StringHelper.aut
+            info = info & StringHelper.LineEnding & StringHelper.LineEnding
 
         End If
 
         ' Empty only when there were no scores and no LastPlayed entry.
-        If info = "" Then info = "This game has not been played." & StringHelper.aut & StringHelper.aut & StringHelper.aut
+        If info = "" Then info = "This game has not been played." & StringHelper.LineEnding & StringHelper.LineEnding & StringHelper.LineEnding
 
 
-        ' Most Played appears only outside desktop mode, when la.h is nonzero or la.i or la.k is
+        ' Most Played appears only outside desktop mode, when AppArgs.Rotation is nonzero or IsCabinet or IsVertical is
         ' set.
-        If ed(StatsStore.FilePath) = True And DesktopMode = False And ((AppArgs.Rotation > 0 Or AppArgs.IsCabinet Or AppArgs.IsVertical)) Then
+        If FileExistsAt(StatsStore.FilePath) = True And DesktopMode = False And ((AppArgs.Rotation > 0 Or AppArgs.IsCabinet Or AppArgs.IsVertical)) Then
 
             If StatsStore.Sections IsNot Nothing Then
 
@@ -846,7 +847,7 @@ Partial Public Class MainForm
 
                     For Each section As String In StatsStore.Sections
 
-                        Dim sectionName As String = StringHelper.am(StringHelper.am(section, "[", ""), "]", "")
+                        Dim sectionName As String = StringHelper.ReplaceAll(StringHelper.ReplaceAll(section, "[", ""), "]", "")
                         Dim description As String = StatsStore.ReadString(sectionName, "Description", "")
 
                         If description = "" Then Continue For
@@ -865,7 +866,7 @@ Partial Public Class MainForm
                         ' description. Array.Reverse then puts the highest first; equal counts
                         ' fall back to the description, in reverse order.
                         entries(entryCount) = "000000000000000000000" & timesPlayed.ToString
-                        entries(entryCount) = StringHelper.an(entries(entryCount), 9) & "|-|" & description
+                        entries(entryCount) = StringHelper.LastCharacters(entries(entryCount), 9) & "|-|" & description
                     Next
 
                     ' entryCount is zero-based, so at least five played tables with a description
@@ -876,12 +877,12 @@ Partial Public Class MainForm
                         Array.Sort(entries)
                         Array.Reverse(entries)
 
-                        info = info & "Most Played:" & StringHelper.aut & StringHelper.aut
+                        info = info & "Most Played:" & StringHelper.LineEnding & StringHelper.LineEnding
 
                         Dim rank As Integer = 0
 
                         Do
-                            info = info & (StringHelper.ao(entries(rank), "|-|")(1)) & StringHelper.aut
+                            info = info & (StringHelper.SplitAt(entries(rank), "|-|")(1)) & StringHelper.LineEnding
                             rank += 1
                         Loop Until rank > 4
 
@@ -894,19 +895,19 @@ Partial Public Class MainForm
         End If
 
         ' A rating of -1 shows as 0/5; 0 shows no rating line.
-        If GameList(mm).Rating > 0 Then
-            info = GameList(mm).Description & StringHelper.aut & "Rated " & GameList(mm).Rating.ToString & "/5" & StringHelper.aut & StringHelper.aut & StringHelper.aut & info
-        ElseIf GameList(mm).Rating = -1 Then
-            info = GameList(mm).Description & StringHelper.aut & "Rated " & 0.ToString & "/5" & StringHelper.aut & StringHelper.aut & StringHelper.aut & info
+        If GameList(SelectedGamePosition).Rating > 0 Then
+            info = GameList(SelectedGamePosition).Description & StringHelper.LineEnding & "Rated " & GameList(SelectedGamePosition).Rating.ToString & "/5" & StringHelper.LineEnding & StringHelper.LineEnding & StringHelper.LineEnding & info
+        ElseIf GameList(SelectedGamePosition).Rating = -1 Then
+            info = GameList(SelectedGamePosition).Description & StringHelper.LineEnding & "Rated " & 0.ToString & "/5" & StringHelper.LineEnding & StringHelper.LineEnding & StringHelper.LineEnding & info
         Else
-            info = GameList(mm).Description & StringHelper.aut & StringHelper.aut & StringHelper.aut & info
+            info = GameList(SelectedGamePosition).Description & StringHelper.LineEnding & StringHelper.LineEnding & StringHelper.LineEnding & info
         End If
 
         If DesktopMode Or AppArgs.Rotation = 0 And (AppArgs.IsCabinet = False And AppArgs.IsVertical = False) Then
 
 
-            ' 30 px at la.a 1920, scaled: la.a 1080 gives 17 px.
-            If infoFont Is Nothing Then infoFont = New Font("Consolas", CInt(30 * (AppArgs.a / 1920.0)), GraphicsUnit.Pixel)
+            ' 30 px at DrawingWidth 1920, scaled: DrawingWidth 1080 gives 17 px.
+            If infoFont Is Nothing Then infoFont = New Font("Consolas", CInt(30 * (AppArgs.DrawingWidth / 1920.0)), GraphicsUnit.Pixel)
 
             Using brush As New SolidBrush(Color.White)
                 panelGraphics.DrawString(info, infoFont, brush, New RectangleF(CInt(panel.Width * 0.025), CInt(panel.Width * 0.025), CInt(panel.Width * 0.95), panel.Height - CInt(panel.Width * 0.05)))
@@ -914,7 +915,7 @@ Partial Public Class MainForm
 
         Else
 
-            If infoFont Is Nothing Then infoFont = New Font("Consolas", CInt(30 * (AppArgs.a / 1920.0)), GraphicsUnit.Pixel)
+            If infoFont Is Nothing Then infoFont = New Font("Consolas", CInt(30 * (AppArgs.DrawingWidth / 1920.0)), GraphicsUnit.Pixel)
 
             Using brush As New SolidBrush(Color.White)
                 panelGraphics.DrawString(info, infoFont, brush, New RectangleF(CInt(panel.Width * 0.025), CInt(panel.Width * 0.025), CInt(panel.Width * 0.95), panel.Height - CInt(panel.Width * 0.05)))

@@ -348,11 +348,11 @@ Partial Public Class MainForm
         CheckSingleInstance()
     End Sub
 
-    Public Sub New(firstValue As Integer, secondValue As Integer)
+    Public Sub New(drawingWidth As Integer, drawingHeight As Integer)
         ' These are assigned before the instance check, so they are set even when another copy is
         ' running and startup stops there.
-        AppArgs.a = firstValue
-        AppArgs.b = secondValue
+        AppArgs.DrawingWidth = drawingWidth
+        AppArgs.DrawingHeight = drawingHeight
         CheckSingleInstance()
     End Sub
 
@@ -361,11 +361,11 @@ Partial Public Class MainForm
         ' -1 when the array is empty; with two or more copies nothing below runs and the form is
         ' left without further setup.
         If UBound(Process.GetProcessesByName(Process.GetCurrentProcess().ProcessName)) <= 0 Then
-            ac()
+            RunFrontEnd()
             Try
                 ' Any exception from this call is swallowed, so construction finishes even when it
                 ' fails.
-                Launcher.b()
+                Launcher.StartExitProgram()
             Catch ex As Exception
             End Try
         End If

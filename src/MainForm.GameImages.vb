@@ -7,12 +7,12 @@ Partial Public Class MainForm
     ''' </summary>
     Private Function RenderGameInfoImage() As Boolean
 
-        Dim EmuTypeSpecialOverride As Boolean = False
-        Dim EmuTypeSpecialOverride2 As Boolean = False
-        If ConfigStore.GetInt(Games(CurrentSystem).SystemSection, "SystemType", 0) = 1 Then EmuTypeSpecialOverride = True ' override specifically for Visual Pinball and Future Pinball
-        If ConfigStore.GetInt(Games(CurrentSystem).SystemSection, "SystemType", 0) = 2 Then EmuTypeSpecialOverride2 = True ' override specifically for Pinball X games
+        Dim IsVisualPinballType As Boolean = False
+        Dim IsFuturePinballType As Boolean = False
+        If ConfigStore.GetInt(Games(CurrentSystem).SystemSection, "SystemType", 0) = 1 Then IsVisualPinballType = True ' override specifically for Visual Pinball and Future Pinball
+        If ConfigStore.GetInt(Games(CurrentSystem).SystemSection, "SystemType", 0) = 2 Then IsFuturePinballType = True ' override specifically for Pinball X games
 
-        Dim OV As Font = Nothing
+        Dim PopupFont As Font = Nothing
 
         ' create new bitmap object for the popup image, then create graphics object to work with
         ' the image.
@@ -26,33 +26,33 @@ Partial Public Class MainForm
             g.FillRectangle(b, New Rectangle(CType(((img.Width) * 0.05), Integer) - 4, CType(((img.Height) * 0.05), Integer) - 4, CType(((img.Width) * 0.9), Integer) + 8, CType(((img.Height) * 0.9), Integer) + 8))
         End Using
 
-        Dim Bmap2 As New Bitmap(CType(((img.Width) * 0.9), Integer), CType(((img.Height) * 0.9), Integer))
-        Dim g2 As Graphics = Graphics.FromImage(Bmap2)
+        Dim PanelImage As New Bitmap(CType(((img.Width) * 0.9), Integer), CType(((img.Height) * 0.9), Integer))
+        Dim g2 As Graphics = Graphics.FromImage(PanelImage)
         g2.Clear(Color.FromArgb(200, 25, 25, 25))
 
         ' Add game summary text file to description, if found.
-        Dim OV2 As String = ""
-        Dim FLST As String
+        Dim InfoText As String = ""
+        Dim ScoreFilePath As String
 
         ' The high score summary is read for Visual Pinball and Future Pinball system names, or
         ' for SystemType 1 or 2.
-        If (StringHelper2.GetWOE(Games(CurrentSystem).SystemSection) = "visualpinball" OrElse StringHelper2.GetWOE(Games(CurrentSystem).SystemSection) = "futurepinball" OrElse EmuTypeSpecialOverride = True) = True OrElse EmuTypeSpecialOverride2 = True Then
-            FLST = ""
+        If (StringHelper2.ToLowerCase(Games(CurrentSystem).SystemSection) = "visualpinball" OrElse StringHelper2.ToLowerCase(Games(CurrentSystem).SystemSection) = "futurepinball" OrElse IsVisualPinballType = True) = True OrElse IsFuturePinballType = True Then
+            ScoreFilePath = ""
 
             ' SystemType 2 reads from the Future Pinball folder unless the system name is
             ' visualpinball.
-            If StringHelper2.GetWOE(Games(CurrentSystem).SystemSection) = "visualpinball" OrElse EmuTypeSpecialOverride = True Then
-                FLST = AppPaths.aePath & "\High Scores\Visual Pinball"
+            If StringHelper2.ToLowerCase(Games(CurrentSystem).SystemSection) = "visualpinball" OrElse IsVisualPinballType = True Then
+                ScoreFilePath = AppPaths.ProgramDirectory & "\High Scores\Visual Pinball"
             Else
-                FLST = AppPaths.aePath & "\High Scores\Future Pinball"
+                ScoreFilePath = AppPaths.ProgramDirectory & "\High Scores\Future Pinball"
             End If
 
             ' The file name is the trimmed ROM name plus ".txt".
-            FLST &= "\" & AppPaths.TrimSpecial(Games(CurrentSystem).Rom) & ".txt"
+            ScoreFilePath &= "\" & AppPaths.HighScoreFileStem(Games(CurrentSystem).Rom) & ".txt"
 
             Try
-                If File_Exists(FLST) = True Then
-                    Dim FSReader As System.IO.StreamReader = File_OpenText(FLST)
+                If File_Exists(ScoreFilePath) = True Then
+                    Dim FSReader As System.IO.StreamReader = File_OpenText(ScoreFilePath)
                     Dim FSContents As String = FSReader.ReadToEnd()
                     FSReader.Close()
 
@@ -65,81 +65,81 @@ Partial Public Class MainForm
                             FSContents = Mid(FSContents, 1, Len(FSContents) - 2)
                         Loop
                     End If
-                    OV2 &= FSContents & vbNewLine & vbNewLine & vbNewLine
+                    InfoText &= FSContents & vbNewLine & vbNewLine & vbNewLine
                 End If
             Catch
                 ' failed to get summary file contents, just skip adding it
             End Try
         End If
 
-        Dim ST As String = Games(CurrentSystem).SystemSection
-        If StringHelper2.GetWOE(ST) = StringHelper2.GetWOE("Pinball FX2") Then ST = "PinballFX2"
-        If StringHelper2.GetWOE(ST) = StringHelper2.GetWOE("Pinball FX3") Then ST = "PinballFX3"
-        If StringHelper2.GetWOE(ST) = StringHelper2.GetWOE("Pinball Arcade") Then ST = "PinballArcade"
+        Dim StatsSystemName As String = Games(CurrentSystem).SystemSection
+        If StringHelper2.ToLowerCase(StatsSystemName) = StringHelper2.ToLowerCase("Pinball FX2") Then StatsSystemName = "PinballFX2"
+        If StringHelper2.ToLowerCase(StatsSystemName) = StringHelper2.ToLowerCase("Pinball FX3") Then StatsSystemName = "PinballFX3"
+        If StringHelper2.ToLowerCase(StatsSystemName) = StringHelper2.ToLowerCase("Pinball Arcade") Then StatsSystemName = "PinballArcade"
         ' This builds the stats key from the system and ROM with spaces replaced by underscores,
-        ' before DBCHR is applied. The three named systems are first collapsed without spaces, so
+        ' before StatsSectionName is applied. The three named systems are first collapsed without spaces, so
         ' "Pinball FX3" with ROM "a b" becomes "PinballFX3_a_b".
-        Dim UN As String = AppPaths.DBCHR(Replace(ST & "_" & Games(CurrentSystem).Rom, " ", "_"))
+        Dim StatsSection As String = AppPaths.StatsSectionName(Replace(StatsSystemName & "_" & Games(CurrentSystem).Rom, " ", "_"))
 
         ' Play statistics are shown only when LastPlayed is set. A game with TimesPlayed but no
         ' LastPlayed shows none of them.
-        If Not SaveData.GetString(UN, "LastPlayed", "") = "" Then
-            Dim DT As DateTime
+        If Not SaveData.GetString(StatsSection, "LastPlayed", "") = "" Then
+            Dim LastPlayedDate As DateTime
             Try
-                If DateTime.TryParse(SaveData.GetString(UN, "LastPlayed", ""), DT) = True Then
-                    OV2 &= "Last Played: " & DT.ToLongDateString & vbNewLine
+                If DateTime.TryParse(SaveData.GetString(StatsSection, "LastPlayed", ""), LastPlayedDate) = True Then
+                    InfoText &= "Last Played: " & LastPlayedDate.ToLongDateString & vbNewLine
                 End If
             Catch
                 ' just dont add that part if something goes wrong
             End Try
 
-            OV2 &= "Times Played: " & SaveData.GetString(UN, "TimesPlayed", "") & vbNewLine
+            InfoText &= "Times Played: " & SaveData.GetString(StatsSection, "TimesPlayed", "") & vbNewLine
 
             ' The whole "Played For" line is skipped for 61 seconds or less.
-            If SaveData.GetLong(UN, "SecondsPlayed", 0) > 61 Then
-                Dim TP As Long = SaveData.GetLong(UN, "SecondsPlayed", 0)
-                Dim Fix As New DateTime(2000, 1, 1)
+            If SaveData.GetLong(StatsSection, "SecondsPlayed", 0) > 61 Then
+                Dim PlaySeconds As Long = SaveData.GetLong(StatsSection, "SecondsPlayed", 0)
+                Dim EpochDate As New DateTime(2000, 1, 1)
                 ' Play time is added as seconds to 1 Jan 2000, and the calendar fields are then
                 ' read back as a duration. Month and day start at 1, so one is subtracted from
                 ' each. For example, 90061 s gives 2 Jan 01:01:01, shown as "1 day, 1 hour, 1
                 ' minute". Leftover seconds are never shown.
-                Dim NewDT As DateTime = DateAdd(DateInterval.Second, TP, Fix)
-                Dim MsgStr As String = ""
+                Dim ElapsedDate As DateTime = DateAdd(DateInterval.Second, PlaySeconds, EpochDate)
+                Dim DurationText As String = ""
 
 
-                If NewDT.Month > 1 Then
-                    If NewDT.Month = 2 Then MsgStr &= "1 month, " Else MsgStr &= (NewDT.Month - 1).ToString & " months, "
+                If ElapsedDate.Month > 1 Then
+                    If ElapsedDate.Month = 2 Then DurationText &= "1 month, " Else DurationText &= (ElapsedDate.Month - 1).ToString & " months, "
                     ' Months are stepped back to January before days are read. That way the day
                     ' count comes only from what is left over.
-                    NewDT = DateAdd(DateInterval.Month, 1 - NewDT.Month, NewDT)
+                    ElapsedDate = DateAdd(DateInterval.Month, 1 - ElapsedDate.Month, ElapsedDate)
                 End If
 
-                If NewDT.Day > 1 Then
-                    If NewDT.Day = 2 Then MsgStr &= "1 day, " Else MsgStr &= (NewDT.Day - 1).ToString & " days, "
-                    NewDT = DateAdd(DateInterval.Day, 1 - NewDT.Day, NewDT)
+                If ElapsedDate.Day > 1 Then
+                    If ElapsedDate.Day = 2 Then DurationText &= "1 day, " Else DurationText &= (ElapsedDate.Day - 1).ToString & " days, "
+                    ElapsedDate = DateAdd(DateInterval.Day, 1 - ElapsedDate.Day, ElapsedDate)
                 End If
 
-                If NewDT.Hour > 0 Then
-                    If NewDT.Hour = 1 Then MsgStr &= "1 hour, " Else MsgStr &= NewDT.Hour.ToString & " hours, "
-                    NewDT = DateAdd(DateInterval.Hour, 0 - NewDT.Hour, NewDT)
+                If ElapsedDate.Hour > 0 Then
+                    If ElapsedDate.Hour = 1 Then DurationText &= "1 hour, " Else DurationText &= ElapsedDate.Hour.ToString & " hours, "
+                    ElapsedDate = DateAdd(DateInterval.Hour, 0 - ElapsedDate.Hour, ElapsedDate)
                 End If
 
-                If NewDT.Minute > 0 Then
-                    If NewDT.Minute = 1 Then MsgStr &= "1 minute, " Else MsgStr &= NewDT.Minute.ToString & " minutes, "
+                If ElapsedDate.Minute > 0 Then
+                    If ElapsedDate.Minute = 1 Then DurationText &= "1 minute, " Else DurationText &= ElapsedDate.Minute.ToString & " minutes, "
                 End If
 
-                If Not MsgStr = "" Then
+                If Not DurationText = "" Then
                     ' This drops the trailing ", " left by the last unit added.
-                    MsgStr = Mid(MsgStr, 1, Len(MsgStr) - 2)
-                    OV2 &= "Played For: " & MsgStr & vbNewLine
+                    DurationText = Mid(DurationText, 1, Len(DurationText) - 2)
+                    InfoText &= "Played For: " & DurationText & vbNewLine
                 End If
 
             End If
-            OV2 &= vbNewLine & vbNewLine
+            InfoText &= vbNewLine & vbNewLine
         End If
 
         ' The placeholder is used only when neither the summary file nor the stats added any text.
-        If OV2 = "" Then OV2 = "This game has not been played." & vbNewLine & vbNewLine & vbNewLine
+        If InfoText = "" Then InfoText = "This game has not been played." & vbNewLine & vbNewLine & vbNewLine
 
         ' The most played list is shown only in vertical or list layouts, outside desktop mode.
         If File_Exists(SaveData.FilePath) = True And DesktopMode = False And (DisplayConfig.ScreenRotate > 0 Or DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) Then
@@ -147,41 +147,41 @@ Partial Public Class MainForm
             If Not SaveData.Sections Is Nothing Then
                 If SaveData.Sections.Count > 4 Then ' only show most played games if there are at least 5 games in the database
                     ' most played games
-                    Dim MPC As Integer = -1
-                    Dim MPL(50000) As String
+                    Dim MostPlayedLast As Integer = -1
+                    Dim MostPlayedKeys(50000) As String
 
-                    For Each DBLine As String In SaveData.Sections
-                        Dim LineENT As String = DBLine
-                        Dim LineIteM As String = Replace(Replace(LineENT, "[", ""), "]", "")
-                        Dim LP As String = SaveData.GetString(LineIteM, "Description", "")
+                    For Each SectionHeader As String In SaveData.Sections
+                        Dim LineENT As String = SectionHeader
+                        Dim EntrySection As String = Replace(Replace(LineENT, "[", ""), "]", "")
+                        Dim StatsDescription As String = SaveData.GetString(EntrySection, "Description", "")
 
-                        If Not LP = "" Then
-                            Dim TP As Long = SaveData.GetLong(LineIteM, "TimesPlayed", 0)
+                        If Not StatsDescription = "" Then
+                            Dim TimesPlayedCount As Long = SaveData.GetLong(EntrySection, "TimesPlayed", 0)
 
-                            If TP > 0 Then ' don't include games that have not been played yet
-                                MPC += 1
+                            If TimesPlayedCount > 0 Then ' don't include games that have not been played yet
+                                MostPlayedLast += 1
                                 ' At most 10001 entries are stored (indices 0 to 10000), which
-                                ' keeps writes inside the MPL buffer.
-                                If MPC > 10000 Then Exit For
-                                MPL(MPC) = Microsoft.VisualBasic.Right("000000000000000000000" & TP.ToString, 9) & "|-|" & LP
+                                ' keeps writes inside the MostPlayedKeys buffer.
+                                If MostPlayedLast > 10000 Then Exit For
+                                MostPlayedKeys(MostPlayedLast) = Microsoft.VisualBasic.Right("000000000000000000000" & TimesPlayedCount.ToString, 9) & "|-|" & StatsDescription
                             End If
                         End If
                     Next
 
-                    ' At least five ranked entries are needed, because the loop below reads MPL(0)
-                    ' to MPL(4) unconditionally.
-                    If MPC >= 4 Then
+                    ' At least five ranked entries are needed, because the loop below reads MostPlayedKeys(0)
+                    ' to MostPlayedKeys(4) unconditionally.
+                    If MostPlayedLast >= 4 Then
                         ' The array is shrunk to the filled slots so that the empty entries of the
                         ' 50001-slot buffer are not sorted.
-                        ReDim Preserve MPL(MPC)
-                        Array.Sort(MPL)
+                        ReDim Preserve MostPlayedKeys(MostPlayedLast)
+                        Array.Sort(MostPlayedKeys)
                         ' Descending order, so the highest counts come first. Ties are ordered by
                         ' description, reversed.
-                        Array.Reverse(MPL)
-                        OV2 &= "Most Played:" & vbNewLine & vbNewLine
+                        Array.Reverse(MostPlayedKeys)
+                        InfoText &= "Most Played:" & vbNewLine & vbNewLine
 
-                        For QZ = 0 To 4
-                            OV2 &= Split(MPL(QZ), "|-|")(1) & vbNewLine
+                        For RankIndex = 0 To 4
+                            InfoText &= Split(MostPlayedKeys(RankIndex), "|-|")(1) & vbNewLine
                         Next
                     End If
                 End If
@@ -192,39 +192,39 @@ Partial Public Class MainForm
         If Games(CurrentSystem).Rating > 0 Then
             ' The description always goes first. A rating of -1 is shown as 0/5, and 0 or other
             ' non-positive values show no rating line.
-            OV2 = Games(CurrentSystem).Description & vbNewLine & "Rated " & Games(CurrentSystem).Rating.ToString & "/5" & vbNewLine & vbNewLine & vbNewLine & OV2
+            InfoText = Games(CurrentSystem).Description & vbNewLine & "Rated " & Games(CurrentSystem).Rating.ToString & "/5" & vbNewLine & vbNewLine & vbNewLine & InfoText
         Else
             If Games(CurrentSystem).Rating = -1 Then
-                OV2 = Games(CurrentSystem).Description & vbNewLine & "Rated " & (0).ToString & "/5" & vbNewLine & vbNewLine & vbNewLine & OV2
+                InfoText = Games(CurrentSystem).Description & vbNewLine & "Rated " & (0).ToString & "/5" & vbNewLine & vbNewLine & vbNewLine & InfoText
             Else
-                OV2 = Games(CurrentSystem).Description & vbNewLine & vbNewLine & vbNewLine & OV2
+                InfoText = Games(CurrentSystem).Description & vbNewLine & vbNewLine & vbNewLine & InfoText
             End If
         End If
 
         If DesktopMode = True Or (DisplayConfig.ScreenRotate = 0 And Not (DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True)) Then
-            If OV Is Nothing Then
+            If PopupFont Is Nothing Then
                 ' The font is 30 px at a display width of 1920 and scales with it, so a width of
                 ' 1280 gives 20 px.
-                OV = New Font("Consolas", Convert.ToInt32(30 * (DisplayConfig.DisplayWidth / 1920)), GraphicsUnit.Pixel)
+                PopupFont = New Font("Consolas", Convert.ToInt32(30 * (DisplayConfig.DisplayWidth / 1920)), GraphicsUnit.Pixel)
             End If
 
             Using b As New SolidBrush(Color.White)
                 ' The inset is 2.5% of the panel width on both axes. The available height is
                 ' reduced by 5% of the width.
-                g2.DrawString(OV2, OV, b, New RectangleF(CType(((Bmap2.Width) * 0.025), Integer), CType(((Bmap2.Width) * 0.025), Integer), CType(((Bmap2.Width) * 0.95), Integer), CType(Bmap2.Height, Integer) - CType(((Bmap2.Width) * 0.05), Integer)))
+                g2.DrawString(InfoText, PopupFont, b, New RectangleF(CType(((PanelImage.Width) * 0.025), Integer), CType(((PanelImage.Width) * 0.025), Integer), CType(((PanelImage.Width) * 0.95), Integer), CType(PanelImage.Height, Integer) - CType(((PanelImage.Width) * 0.05), Integer)))
             End Using
         Else
-            If OV Is Nothing Then
-                OV = New Font("Consolas", Convert.ToInt32(30 * (DisplayConfig.DisplayWidth / 1920)), GraphicsUnit.Pixel)
+            If PopupFont Is Nothing Then
+                PopupFont = New Font("Consolas", Convert.ToInt32(30 * (DisplayConfig.DisplayWidth / 1920)), GraphicsUnit.Pixel)
             End If
 
             Using b As New SolidBrush(Color.White)
-                g2.DrawString(OV2, OV, b, New RectangleF(CType(((Bmap2.Width) * 0.025), Integer), CType(((Bmap2.Width) * 0.025), Integer), CType(((Bmap2.Width) * 0.95), Integer), CType(Bmap2.Height, Integer) - CType(((Bmap2.Width) * 0.05), Integer)))
+                g2.DrawString(InfoText, PopupFont, b, New RectangleF(CType(((PanelImage.Width) * 0.025), Integer), CType(((PanelImage.Width) * 0.025), Integer), CType(((PanelImage.Width) * 0.95), Integer), CType(PanelImage.Height, Integer) - CType(((PanelImage.Width) * 0.05), Integer)))
             End Using
         End If
 
-        g.DrawImage(Bmap2, New Point(CType(((img.Width) * 0.05), Integer), CType(((img.Height) * 0.05), Integer)))
-        Bmap2.Dispose()
+        g.DrawImage(PanelImage, New Point(CType(((img.Width) * 0.05), Integer), CType(((img.Height) * 0.05), Integer)))
+        PanelImage.Dispose()
         g2.Dispose()
 
         ' The previous popup texture is released before it is replaced, so it is not left
@@ -238,9 +238,9 @@ Partial Public Class MainForm
         ' release graphics/images
         img.Dispose()
         g.Dispose()
-        If Not OV Is Nothing Then
-            OV.Dispose()
-            OV = Nothing ' make sure no memory leaks. this is important!
+        If Not PopupFont Is Nothing Then
+            PopupFont.Dispose()
+            PopupFont = Nothing ' make sure no memory leaks. this is important!
         End If
 
         Return True
@@ -252,9 +252,9 @@ Partial Public Class MainForm
     ''' </summary>
     Private Function RenderGameImage() As Boolean
 
-        Dim TE As Bitmap
+        Dim ArtImage As Bitmap
         Try
-            TE = New Bitmap(Games(CurrentSystem).MediaPaths(TypeAddition))
+            ArtImage = New Bitmap(Games(CurrentSystem).MediaPaths(TypeAddition))
         Catch
             ' If the art fails to load, this returns before anything is drawn, so the existing
             ' popup texture is left as it is.
@@ -276,10 +276,10 @@ Partial Public Class MainForm
                 ' width with a 3 px frame. Taller art is stretched to the full screen regardless
                 ' of its aspect ratio. For example, 1600x1200 art on a 1080x1920 screen is scaled
                 ' by 0.675 to a height of 810, starting at Y 555.
-                If TE.Height / TE.Width < 1.3 Then
+                If ArtImage.Height / ArtImage.Width < 1.3 Then
                     Dim ScaleWidth As Integer = img.Width
-                    Dim TS As Double = img.Width / TE.Width
-                    Dim ScaleHeight As Integer = Convert.ToInt32(TE.Height * TS)
+                    Dim ArtScale As Double = img.Width / ArtImage.Width
+                    Dim ScaleHeight As Integer = Convert.ToInt32(ArtImage.Height * ArtScale)
                     Dim StartX As Integer = Convert.ToInt32(img.Width / 2 - ScaleWidth / 2)
                     Dim StartY As Integer = Convert.ToInt32(img.Height / 2 - ScaleHeight / 2)
                     g.FillRectangle(b, New Rectangle(StartX, StartY, ScaleWidth, 3))
@@ -292,21 +292,21 @@ Partial Public Class MainForm
                     StartY = StartY + 3
                     ScaleWidth = ScaleWidth - 6
                     ScaleHeight = ScaleHeight - 6
-                    g.DrawImage(TE, New Rectangle(StartX, StartY, ScaleWidth, ScaleHeight))
+                    g.DrawImage(ArtImage, New Rectangle(StartX, StartY, ScaleWidth, ScaleHeight))
                 Else
-                    g.DrawImage(TE, New Rectangle(0, 0, img.Width, img.Height))
+                    g.DrawImage(ArtImage, New Rectangle(0, 0, img.Width, img.Height))
                 End If
             Else
                 Dim ScaleWidth As Integer = img.Width
-                Dim TS As Double = img.Width / TE.Width
-                Dim ScaleHeight As Integer = Convert.ToInt32(TE.Height * TS)
+                Dim ArtScale As Double = img.Width / ArtImage.Width
+                Dim ScaleHeight As Integer = Convert.ToInt32(ArtImage.Height * ArtScale)
                 ' If fitting to the width makes the art too tall, it is fitted to the height
                 ' instead. For example, 1000x1000 art on a 1920x1080 screen becomes 1080x1080,
                 ' starting at X 420.
                 If ScaleHeight > img.Height Then
                     ScaleHeight = img.Height
-                    TS = img.Height / TE.Height
-                    ScaleWidth = Convert.ToInt32(TE.Width * TS)
+                    ArtScale = img.Height / ArtImage.Height
+                    ScaleWidth = Convert.ToInt32(ArtImage.Width * ArtScale)
                 End If
                 Dim StartX As Integer = Convert.ToInt32(img.Width / 2 - ScaleWidth / 2)
                 Dim StartY As Integer = Convert.ToInt32(img.Height / 2 - ScaleHeight / 2)
@@ -318,7 +318,7 @@ Partial Public Class MainForm
                 StartY = StartY + 3
                 ScaleWidth = ScaleWidth - 6
                 ScaleHeight = ScaleHeight - 6
-                g.DrawImage(TE, New Rectangle(StartX, StartY, ScaleWidth, ScaleHeight))
+                g.DrawImage(ArtImage, New Rectangle(StartX, StartY, ScaleWidth, ScaleHeight))
             End If
         End Using
 
@@ -331,7 +331,7 @@ Partial Public Class MainForm
             ' returning False.
             g.Dispose()
             img.Dispose()
-            TE.Dispose()
+            ArtImage.Dispose()
             ReleaseImage(IMG_Popup)
             Return False
         End Try
@@ -339,7 +339,7 @@ Partial Public Class MainForm
         ' release graphics/images
         g.Dispose()
         img.Dispose()
-        TE.Dispose()
+        ArtImage.Dispose()
 
         Return True
 
@@ -378,13 +378,13 @@ Partial Public Class MainForm
         ReleaseImage(TEXTURE_BACKGROUND)
         ReleaseImage(TEXTURE_BACKGROUND_Horiz)
         ReleaseImage(BACKGROUND_IMAGE)
-        Dim Max1 As Integer = UBound(BitmapsImages_DATA)
-        For QQ As Integer = 0 To Max1
-            ReleaseImage(BitmapsImages_DATA(QQ))
+        Dim Max1 As Integer = UBound(StillSlots)
+        For SlotIndex As Integer = 0 To Max1
+            ReleaseImage(StillSlots(SlotIndex))
         Next
-        Dim Max2 As Integer = UBound(LastPlayedImages_DATA)
-        For QQ As Integer = 0 To Max2
-            ReleaseImage(LastPlayedImages_DATA(QQ))
+        Dim Max2 As Integer = UBound(VideoFrameSlots)
+        For SlotIndex As Integer = 0 To Max2
+            ReleaseImage(VideoFrameSlots(SlotIndex))
         Next
         ' The count is reset so that nothing treats the released slots as loaded.
         LastPlayedImages_DATA_COUNT = 0
@@ -410,20 +410,20 @@ Partial Public Class MainForm
         ReleaseImage(AUX_IMAGE_7)
         ReleaseImage(LOADED_NvramEXE)
         ReleaseImage(MUSIC_BACKGROUND)
-        ReleaseImage(LastPlayedImages_DATA(0))
-        ReleaseImage(LastPlayedImages_DATA(1))
-        ReleaseImage(LastPlayedImages_DATA(2))
+        ReleaseImage(VideoFrameSlots(0))
+        ReleaseImage(VideoFrameSlots(1))
+        ReleaseImage(VideoFrameSlots(2))
 
         Dim Max3 As Integer = UBound(Games)
-        For QQ As Integer = 0 To Max3
-            ReleaseImage(Games(QQ).Thumbnail)
+        For GameIndex As Integer = 0 To Max3
+            ReleaseImage(Games(GameIndex).Thumbnail)
         Next
 
         ' Only this array is checked for Nothing before UBound is called.
         If EmulatorRunning IsNot Nothing Then
             Dim Max4 As Integer = UBound(EmulatorRunning)
-            For QQ As Integer = 0 To Max4
-                ReleaseImage(EmulatorRunning(QQ))
+            For SlotIndex As Integer = 0 To Max4
+                ReleaseImage(EmulatorRunning(SlotIndex))
             Next
         End If
 
@@ -435,52 +435,52 @@ Partial Public Class MainForm
     ''' overlay paths, and returns False. Otherwise it loads the current system's layers and returns
     ''' True only if at least one new layer was created.
     ''' </summary>
-    Private Function RefreshBackgroundMedia(BGLM_InstantReload As Boolean) As Boolean
+    Private Function RefreshBackgroundMedia(rebuildPaths As Boolean) As Boolean
 
         Dim ReturnValue As Boolean = False
 
-        If BGLM_InstantReload = True Then
+        If rebuildPaths = True Then
 
             ' Clearing these caches forces the next quick call to reload both layers.
             TEXTURE_BACKGROUND_LOADED = ""
             TEXTURE_BACKGROUND_LOADED_VERTICAL = ""
             TEXTURE_BACKGROUND_LOADED_HORIZ = ""
 
-            Dim SRC As String = AppPaths.aePath & "\Media\System Underlays\"
-            Dim SRC2 As String = AppPaths.aePath & "\Media\System Overlays\"
+            Dim UnderlayFolder As String = AppPaths.ProgramDirectory & "\Media\System Underlays\"
+            Dim OverlayFolder As String = AppPaths.ProgramDirectory & "\Media\System Overlays\"
 
             If DesktopMode = True Or (Not (DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) And DisplayConfig.ScreenRotate = 0) Then
-                SRC = AppPaths.aePath & "\Media\System Underlays Desktop\"
-                SRC2 = AppPaths.aePath & "\Media\System Overlays Desktop\"
+                UnderlayFolder = AppPaths.ProgramDirectory & "\Media\System Underlays Desktop\"
+                OverlayFolder = AppPaths.ProgramDirectory & "\Media\System Overlays Desktop\"
             End If
 
             ' For each system the lookup order is gif, then apng, then png. If none exists, the
             ' path stays empty and the defaults are used instead.
-            For QZ = 0 To UBound(SystemsDB)
-                SystemsDB(QZ).systemunderlay = ""
-                SystemsDB(QZ).systemoverlay = ""
+            For EntryIndex = 0 To UBound(SystemsDB)
+                SystemsDB(EntryIndex).systemunderlay = ""
+                SystemsDB(EntryIndex).systemoverlay = ""
                 ' handle loading background underlay image
-                If File_Exists(SRC & SystemsDB(QZ).systemname & ".gif") = True Then
-                    SystemsDB(QZ).systemunderlay = SRC & SystemsDB(QZ).systemname & ".gif"
+                If File_Exists(UnderlayFolder & SystemsDB(EntryIndex).systemname & ".gif") = True Then
+                    SystemsDB(EntryIndex).systemunderlay = UnderlayFolder & SystemsDB(EntryIndex).systemname & ".gif"
                 Else
-                    If File_Exists(SRC & SystemsDB(QZ).systemname & ".apng") = True Then
-                        SystemsDB(QZ).systemunderlay = SRC & SystemsDB(QZ).systemname & ".apng"
+                    If File_Exists(UnderlayFolder & SystemsDB(EntryIndex).systemname & ".apng") = True Then
+                        SystemsDB(EntryIndex).systemunderlay = UnderlayFolder & SystemsDB(EntryIndex).systemname & ".apng"
                     Else
-                        If File_Exists(SRC & SystemsDB(QZ).systemname & ".png") = True Then
-                            SystemsDB(QZ).systemunderlay = SRC & SystemsDB(QZ).systemname & ".png"
+                        If File_Exists(UnderlayFolder & SystemsDB(EntryIndex).systemname & ".png") = True Then
+                            SystemsDB(EntryIndex).systemunderlay = UnderlayFolder & SystemsDB(EntryIndex).systemname & ".png"
                         End If
                     End If
                 End If
 
                 ' handle loading background overlay image
-                If File_Exists(SRC2 & SystemsDB(QZ).systemname & ".gif") = True Then
-                    SystemsDB(QZ).systemoverlay = SRC2 & SystemsDB(QZ).systemname & ".gif"
+                If File_Exists(OverlayFolder & SystemsDB(EntryIndex).systemname & ".gif") = True Then
+                    SystemsDB(EntryIndex).systemoverlay = OverlayFolder & SystemsDB(EntryIndex).systemname & ".gif"
                 Else
-                    If File_Exists(SRC2 & SystemsDB(QZ).systemname & ".apng") = True Then
-                        SystemsDB(QZ).systemoverlay = SRC2 & SystemsDB(QZ).systemname & ".apng"
+                    If File_Exists(OverlayFolder & SystemsDB(EntryIndex).systemname & ".apng") = True Then
+                        SystemsDB(EntryIndex).systemoverlay = OverlayFolder & SystemsDB(EntryIndex).systemname & ".apng"
                     Else
-                        If File_Exists(SRC2 & SystemsDB(QZ).systemname & ".png") = True Then
-                            SystemsDB(QZ).systemoverlay = SRC2 & SystemsDB(QZ).systemname & ".png"
+                        If File_Exists(OverlayFolder & SystemsDB(EntryIndex).systemname & ".png") = True Then
+                            SystemsDB(EntryIndex).systemoverlay = OverlayFolder & SystemsDB(EntryIndex).systemname & ".png"
                         End If
                     End If
                 End If
@@ -489,141 +489,141 @@ Partial Public Class MainForm
             Return False
 
         Else ' quick loading an image
-            Dim SB_SB As String
+            Dim SystemKey As String
 
             If CurrentSystem < 0 Or CurrentSystem > UBound(Games) Then
                 Return False ' no valid game selected
             End If
 
-            SB_SB = StringHelper2.GetWOE(Games(CurrentSystem).SystemSection)
+            SystemKey = StringHelper2.ToLowerCase(Games(CurrentSystem).SystemSection)
 
-            If SB_SB = TEXTURE_BACKGROUND_LOADED Then
+            If SystemKey = TEXTURE_BACKGROUND_LOADED Then
                 Return False ' already showing that music or image, we are done and don't need to reload anything
             End If
 
-            Dim GetPlatformIndexID As Integer = -1
+            Dim MatchedDatabaseIndex As Integer = -1
             ' There is no early exit, so if several SystemsDB entries match, the last one wins.
-            For QZ = 0 To UBound(SystemsDB)
-                If SystemsDB(QZ).sysdescription = SB_SB Then
-                    GetPlatformIndexID = QZ
+            For EntryIndex = 0 To UBound(SystemsDB)
+                If SystemsDB(EntryIndex).systemsectionname = SystemKey Then
+                    MatchedDatabaseIndex = EntryIndex
                 End If
             Next
 
             ' Handle loading filler images, overlay + underlay
-            TEXTURE_BACKGROUND_LOADED = SB_SB
+            TEXTURE_BACKGROUND_LOADED = SystemKey
 
-            If GetPlatformIndexID < 0 Then
+            If MatchedDatabaseIndex < 0 Then
                 Return False
             End If
 
             ' Defaults are resolved only once. If no gif or apng is found, the png path is stored
             ' even when that file does not exist.
             If OVERLAY_DEFAULT = "" Then ' Handle loading filler images, overlays + underlays
-                If File_Exists(AppPaths.aePath & "\Media\Images\Overlay.gif") = True Then
-                    OVERLAY_DEFAULT = AppPaths.aePath & "\Media\Images\Overlay.gif"
+                If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Overlay.gif") = True Then
+                    OVERLAY_DEFAULT = AppPaths.ProgramDirectory & "\Media\Images\Overlay.gif"
                 Else
-                    If File_Exists(AppPaths.aePath & "\Media\Images\Overlay.apng") = True Then
-                        OVERLAY_DEFAULT = AppPaths.aePath & "\Media\Images\Overlay.apng"
+                    If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Overlay.apng") = True Then
+                        OVERLAY_DEFAULT = AppPaths.ProgramDirectory & "\Media\Images\Overlay.apng"
                     Else
-                        OVERLAY_DEFAULT = AppPaths.aePath & "\Media\Images\Overlay.png"
+                        OVERLAY_DEFAULT = AppPaths.ProgramDirectory & "\Media\Images\Overlay.png"
                     End If
                 End If
             End If
 
             If UNDERLAY_DEFAULT = "" Then
-                If File_Exists(AppPaths.aePath & "\Media\Images\Underlay.gif") = True Then
-                    UNDERLAY_DEFAULT = AppPaths.aePath & "\Media\Images\Underlay.gif"
+                If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Underlay.gif") = True Then
+                    UNDERLAY_DEFAULT = AppPaths.ProgramDirectory & "\Media\Images\Underlay.gif"
                 Else
-                    If File_Exists(AppPaths.aePath & "\Media\Images\Underlay.apng") = True Then
-                        UNDERLAY_DEFAULT = AppPaths.aePath & "\Media\Images\Underlay.apng"
+                    If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Underlay.apng") = True Then
+                        UNDERLAY_DEFAULT = AppPaths.ProgramDirectory & "\Media\Images\Underlay.apng"
                     Else
-                        UNDERLAY_DEFAULT = AppPaths.aePath & "\Media\Images\Underlay.png"
+                        UNDERLAY_DEFAULT = AppPaths.ProgramDirectory & "\Media\Images\Underlay.png"
                     End If
                 End If
             End If
 
             If DesktopMode = True Or (Not (DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) And DisplayConfig.ScreenRotate = 0) Then
                 If OVERLAY_DEFAULT_HORIZ = "" Then
-                    If File_Exists(AppPaths.aePath & "\Media\Images\Overlay_Horiz.gif") = True Then
-                        OVERLAY_DEFAULT_HORIZ = AppPaths.aePath & "\Media\Images\Overlay_Horiz.gif"
+                    If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Overlay_Horiz.gif") = True Then
+                        OVERLAY_DEFAULT_HORIZ = AppPaths.ProgramDirectory & "\Media\Images\Overlay_Horiz.gif"
                     Else
-                        If File_Exists(AppPaths.aePath & "\Media\Images\Overlay_Horiz.apng") = True Then
-                            OVERLAY_DEFAULT_HORIZ = AppPaths.aePath & "\Media\Images\Overlay_Horiz.apng"
+                        If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Overlay_Horiz.apng") = True Then
+                            OVERLAY_DEFAULT_HORIZ = AppPaths.ProgramDirectory & "\Media\Images\Overlay_Horiz.apng"
                         Else
-                            OVERLAY_DEFAULT_HORIZ = AppPaths.aePath & "\Media\Images\Overlay_Horiz.png"
+                            OVERLAY_DEFAULT_HORIZ = AppPaths.ProgramDirectory & "\Media\Images\Overlay_Horiz.png"
                         End If
                     End If
                 End If
                 If UNDERLAY_DEFAULT_HORIZ = "" Then
-                    If File_Exists(AppPaths.aePath & "\Media\Images\Underlay_Horiz.gif") = True Then
-                        UNDERLAY_DEFAULT_HORIZ = AppPaths.aePath & "\Media\Images\Underlay_Horiz.gif"
+                    If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Underlay_Horiz.gif") = True Then
+                        UNDERLAY_DEFAULT_HORIZ = AppPaths.ProgramDirectory & "\Media\Images\Underlay_Horiz.gif"
                     Else
-                        If File_Exists(AppPaths.aePath & "\Media\Images\Underlay_Horiz.apng") = True Then
-                            UNDERLAY_DEFAULT_HORIZ = AppPaths.aePath & "\Media\Images\Underlay_Horiz.apng"
+                        If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Underlay_Horiz.apng") = True Then
+                            UNDERLAY_DEFAULT_HORIZ = AppPaths.ProgramDirectory & "\Media\Images\Underlay_Horiz.apng"
                         Else
-                            UNDERLAY_DEFAULT_HORIZ = AppPaths.aePath & "\Media\Images\Underlay_Horiz.png"
+                            UNDERLAY_DEFAULT_HORIZ = AppPaths.ProgramDirectory & "\Media\Images\Underlay_Horiz.png"
                         End If
                     End If
                 End If
             End If
 
-            If SystemsDB(GetPlatformIndexID).systemunderlay = "" Then
-                Dim VerticalBackgroundFileNow As String = UNDERLAY_DEFAULT
-                If DesktopMode = True Or (Not (DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) And DisplayConfig.ScreenRotate = 0) Then VerticalBackgroundFileNow = UNDERLAY_DEFAULT_HORIZ
+            If SystemsDB(MatchedDatabaseIndex).systemunderlay = "" Then
+                Dim UnderlayToLoad As String = UNDERLAY_DEFAULT
+                If DesktopMode = True Or (Not (DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) And DisplayConfig.ScreenRotate = 0) Then UnderlayToLoad = UNDERLAY_DEFAULT_HORIZ
                 ' The underlay goes into MUSIC_BACKGROUND and is tracked by
                 ' TEXTURE_BACKGROUND_LOADED_VERTICAL. Matching the cached path skips the reload.
-                If Not TEXTURE_BACKGROUND_LOADED_VERTICAL = VerticalBackgroundFileNow Then
+                If Not TEXTURE_BACKGROUND_LOADED_VERTICAL = UnderlayToLoad Then
                     ReleaseImage(MUSIC_BACKGROUND)
-                    TEXTURE_BACKGROUND_LOADED_VERTICAL = VerticalBackgroundFileNow
+                    TEXTURE_BACKGROUND_LOADED_VERTICAL = UnderlayToLoad
                     ' File existence is checked only once, for the first default underlay path
                     ' seen. Every later default underlay, including a switch between the vertical
                     ' and horizontal defaults, reuses that cached result in VBFDIC.
                     If VBFDIC_INIT = False Then
                         VBFDIC_INIT = True
-                        If File_Exists(VerticalBackgroundFileNow) = True Then VBFDIC = True
+                        If File_Exists(UnderlayToLoad) = True Then VBFDIC = True
                     End If
                     If VBFDIC = True Then
                         ' The fade counter restarts with each new layer.
                         BGFadeCounter_Music = 0
-                        MUSIC_BACKGROUND = New AnimatedLayer(VerticalBackgroundFileNow, FadeSpeed)
+                        MUSIC_BACKGROUND = New AnimatedLayer(UnderlayToLoad, FadeSpeed)
                         ReturnValue = True
                     End If
                 End If
             Else
-                If Not TEXTURE_BACKGROUND_LOADED_VERTICAL = SystemsDB(GetPlatformIndexID).systemunderlay Then
+                If Not TEXTURE_BACKGROUND_LOADED_VERTICAL = SystemsDB(MatchedDatabaseIndex).systemunderlay Then
                     BGFadeCounter_Music = 0
-                    TEXTURE_BACKGROUND_LOADED_VERTICAL = SystemsDB(GetPlatformIndexID).systemunderlay
+                    TEXTURE_BACKGROUND_LOADED_VERTICAL = SystemsDB(MatchedDatabaseIndex).systemunderlay
                     ReleaseImage(MUSIC_BACKGROUND)
-                    MUSIC_BACKGROUND = New AnimatedLayer(SystemsDB(GetPlatformIndexID).systemunderlay, FadeSpeed)
+                    MUSIC_BACKGROUND = New AnimatedLayer(SystemsDB(MatchedDatabaseIndex).systemunderlay, FadeSpeed)
                     ReturnValue = True
                 End If
             End If
 
-            If SystemsDB(GetPlatformIndexID).systemoverlay = "" Then
-                Dim HoriBackgroundFileNow As String = OVERLAY_DEFAULT
-                If DesktopMode = True Or (Not (DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) And DisplayConfig.ScreenRotate = 0) Then HoriBackgroundFileNow = OVERLAY_DEFAULT_HORIZ
+            If SystemsDB(MatchedDatabaseIndex).systemoverlay = "" Then
+                Dim OverlayToLoad As String = OVERLAY_DEFAULT
+                If DesktopMode = True Or (Not (DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) And DisplayConfig.ScreenRotate = 0) Then OverlayToLoad = OVERLAY_DEFAULT_HORIZ
                 ' The overlay goes into MUSIC_BACKGROUND_Horiz and is tracked by
                 ' TEXTURE_BACKGROUND_LOADED_HORIZ.
-                If Not TEXTURE_BACKGROUND_LOADED_HORIZ = HoriBackgroundFileNow Then
-                    TEXTURE_BACKGROUND_LOADED_HORIZ = HoriBackgroundFileNow
+                If Not TEXTURE_BACKGROUND_LOADED_HORIZ = OverlayToLoad Then
+                    TEXTURE_BACKGROUND_LOADED_HORIZ = OverlayToLoad
                     ReleaseImage(MUSIC_BACKGROUND_Horiz)
                     ' The same one-time existence check as for the underlay, cached in HFDIC.
                     If HFDIC_INIT = False Then
                         HFDIC_INIT = True
-                        If File_Exists(HoriBackgroundFileNow) = True Then HFDIC = True
+                        If File_Exists(OverlayToLoad) = True Then HFDIC = True
                     End If
                     If HFDIC = True Then
                         BGFadeCounter_Music_Horiz = 0
-                        MUSIC_BACKGROUND_Horiz = New AnimatedLayer(HoriBackgroundFileNow, FadeSpeed)
+                        MUSIC_BACKGROUND_Horiz = New AnimatedLayer(OverlayToLoad, FadeSpeed)
                         ReturnValue = True
                     End If
                 End If
             Else
-                If Not TEXTURE_BACKGROUND_LOADED_HORIZ = SystemsDB(GetPlatformIndexID).systemoverlay Then
+                If Not TEXTURE_BACKGROUND_LOADED_HORIZ = SystemsDB(MatchedDatabaseIndex).systemoverlay Then
                     BGFadeCounter_Music_Horiz = 0
-                    TEXTURE_BACKGROUND_LOADED_HORIZ = SystemsDB(GetPlatformIndexID).systemoverlay
+                    TEXTURE_BACKGROUND_LOADED_HORIZ = SystemsDB(MatchedDatabaseIndex).systemoverlay
                     ReleaseImage(MUSIC_BACKGROUND_Horiz)
-                    MUSIC_BACKGROUND_Horiz = New AnimatedLayer(SystemsDB(GetPlatformIndexID).systemoverlay, FadeSpeed)
+                    MUSIC_BACKGROUND_Horiz = New AnimatedLayer(SystemsDB(MatchedDatabaseIndex).systemoverlay, FadeSpeed)
                     ReturnValue = True
                 End If
             End If

@@ -20,22 +20,22 @@ Partial Public Class MainForm
         Dim strDisplayPath As String = AppPaths.DirectoryName(folder & AppConstants.PathSeparator & "test.test")
 
         folder = AppPaths.DirectoryName(folder.ToLower & AppConstants.PathSeparator & "test.test")
-        Dim intPathCheck As Integer = Array.BinarySearch(DirectoryKeys, folder & "|")
+        Dim intFolderIndex As Integer = Array.BinarySearch(DirectoryKeys, folder & "|")
 
 
 
         fileName = StringHelper.LowerText(fileName)
-        If intPathCheck > -1 Then
+        If intFolderIndex > -1 Then
             ' DirectoryEntries is reused from the previous call when the same folder is asked for
             ' again. In this branch it holds search entries, not the raw names it holds while an
             ' index is being built.
-            If LastDirectoryIndex <> intPathCheck OrElse LastDirectory <> folder Then
-                LastDirectoryIndex = intPathCheck
+            If LastDirectoryIndex <> intFolderIndex OrElse LastDirectory <> folder Then
+                LastDirectoryIndex = intFolderIndex
                 LastDirectory = folder
                 ' DirectoryKeys is sorted but DirectorySearchLists is in insertion order, so the
                 ' search position must be mapped through DirectoryOrder before indexing the list.
-                intPathCheck = DirectoryOrder(intPathCheck)
-                DirectoryEntries = CType(DirectorySearchLists(intPathCheck), String())
+                intFolderIndex = DirectoryOrder(intFolderIndex)
+                DirectoryEntries = CType(DirectorySearchLists(intFolderIndex), String())
             End If
 
             If StringHelper.UpperBound(DirectoryEntries) < 0 Then
@@ -48,17 +48,17 @@ Partial Public Class MainForm
             ' is "png|" plus the cleaned title.
             extension = StringHelper.ReplaceText(StringHelper.LowerText(extension), ".", "")
             fileName = extension & "|" & StringHelper.ReplaceText(CleanTitle(fileName), "the", "")
-            Dim intTryDir As Integer = Array.BinarySearch(DirectoryEntries, fileName)
+            Dim intEntryIndex As Integer = Array.BinarySearch(DirectoryEntries, fileName)
             ' Stored entries always carry a NUL and the file name after the title, so a plain key
             ' normally misses and lands on its insertion point.
-            If intTryDir >= 0 Then
+            If intEntryIndex >= 0 Then
                 ' The part after the NUL is the lowered on-disk name, so the returned file name is
                 ' lower case.
-                foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitText(DirectoryEntries(intTryDir), StringHelper.CharText(0))(1)
+                foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitText(DirectoryEntries(intEntryIndex), StringHelper.CharText(0))(1)
                 TryFindFile = True
-            ElseIf (Not intTryDir) <= StringHelper.UpperBound(DirectoryEntries) Then
-                If DirectoryEntries(Not intTryDir).StartsWith(fileName, StringComparison.Ordinal) Then
-                    foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitText(DirectoryEntries(Not intTryDir), StringHelper.CharText(0))(1)
+            ElseIf (Not intEntryIndex) <= StringHelper.UpperBound(DirectoryEntries) Then
+                If DirectoryEntries(Not intEntryIndex).StartsWith(fileName, StringComparison.Ordinal) Then
+                    foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitText(DirectoryEntries(Not intEntryIndex), StringHelper.CharText(0))(1)
                     TryFindFile = True
                 Else
                     TryFindFile = False
@@ -91,17 +91,17 @@ Partial Public Class MainForm
             ' DirectoryOrder depends on this.
             DirectoryFileLists.Add(DirectoryEntries)
 
-            Dim strFileNames(StringHelper.UpperBound(DirectoryEntries)) As String
+            Dim strSearchEntries(StringHelper.UpperBound(DirectoryEntries)) As String
             For intCtr1 = 0 To StringHelper.UpperBound(DirectoryEntries)
                 ' An entry is the extension without its dot, "|", the cleaned title with "the"
                 ' removed, a NUL, then the lowered file name. Array.Sort and BinarySearch both use
                 ' the default string comparer and must stay matched; only the StartsWith test is
                 ' ordinal.
-                strFileNames(intCtr1) = StringHelper.ReplaceText(Path.GetExtension(DirectoryEntries(intCtr1)), ".", "") & "|" & StringHelper.ReplaceText(CleanTitle(Path.GetFileNameWithoutExtension(DirectoryEntries(intCtr1))), "the", "") & StringHelper.CharText(0) & DirectoryEntries(intCtr1)
+                strSearchEntries(intCtr1) = StringHelper.ReplaceText(Path.GetExtension(DirectoryEntries(intCtr1)), ".", "") & "|" & StringHelper.ReplaceText(CleanTitle(Path.GetFileNameWithoutExtension(DirectoryEntries(intCtr1))), "the", "") & StringHelper.CharText(0) & DirectoryEntries(intCtr1)
             Next intCtr1
-            Array.Sort(strFileNames)
+            Array.Sort(strSearchEntries)
 
-            DirectorySearchLists.Add(strFileNames)
+            DirectorySearchLists.Add(strSearchEntries)
 
             DirectoryKeyList.Add(folder & "|")
             DirectoryKeys = CType(DirectoryKeyList.ToArray(GetType(String)), String())
@@ -124,20 +124,20 @@ Partial Public Class MainForm
             Next intCtr1
 
 
-            If StringHelper.UpperBound(strFileNames) < 0 Then
+            If StringHelper.UpperBound(strSearchEntries) < 0 Then
                 TryFindFile = False
                 Exit Function
             End If
 
             extension = StringHelper.ReplaceText(StringHelper.LowerText(extension), ".", "")
             fileName = extension & "|" & StringHelper.ReplaceText(CleanTitle(fileName), "the", "")
-            Dim intTryDir As Integer = Array.BinarySearch(strFileNames, fileName)
-            If intTryDir >= 0 Then
-                foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitText(strFileNames(intTryDir), StringHelper.CharText(0))(1)
+            Dim intEntryIndex As Integer = Array.BinarySearch(strSearchEntries, fileName)
+            If intEntryIndex >= 0 Then
+                foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitText(strSearchEntries(intEntryIndex), StringHelper.CharText(0))(1)
                 TryFindFile = True
-            ElseIf (Not intTryDir) <= StringHelper.UpperBound(strFileNames) Then
-                If strFileNames(Not intTryDir).StartsWith(fileName, StringComparison.Ordinal) Then
-                    foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitText(strFileNames(Not intTryDir), StringHelper.CharText(0))(1)
+            ElseIf (Not intEntryIndex) <= StringHelper.UpperBound(strSearchEntries) Then
+                If strSearchEntries(Not intEntryIndex).StartsWith(fileName, StringComparison.Ordinal) Then
+                    foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitText(strSearchEntries(Not intEntryIndex), StringHelper.CharText(0))(1)
                     TryFindFile = True
                 Else
                     TryFindFile = False
@@ -158,23 +158,23 @@ Partial Public Class MainForm
     ''' </summary>
     Private Function TryLoadDirectoryIndex(ByVal filePath As String) As Boolean
 
-        Dim bakPath As String = AppPaths.DirectoryName(filePath)
+        Dim strFolderPath As String = AppPaths.DirectoryName(filePath)
 
         Dim strFileDirectory As String = AppPaths.DirectoryName(filePath).ToLower
 
-        Dim intPathCheck As Integer = 0
+        Dim intUnusedValue As Integer = 0
 
 
         ' Only the presence of the folder key matters here. The stored value is never read, and
-        ' intPathCheck is overwritten by the file lookup.
-        If IndexedDirectories.TryGetValue(strFileDirectory & "|", intPathCheck) Then
-            Return IndexedFiles.TryGetValue(StringHelper.LowerText(StringHelper.TrimText(filePath)), intPathCheck)
+        ' intFolderIndex is overwritten by the file lookup.
+        If IndexedDirectories.TryGetValue(strFileDirectory & "|", intUnusedValue) Then
+            Return IndexedFiles.TryGetValue(StringHelper.LowerText(StringHelper.TrimText(filePath)), intUnusedValue)
         End If
 
         Dim intCtr1 As Integer
         'Check if this folder is indexed
-        If IsAccessibleDirectory(bakPath) = True Then
-            IndexedEntries = Me.ListFiles(bakPath)
+        If IsAccessibleDirectory(strFolderPath) = True Then
+            IndexedEntries = Me.ListFiles(strFolderPath)
             For intCtr1 = 0 To StringHelper.UpperBound(IndexedEntries)
                 ' The stored value is the position before sorting, so it does not index the sorted
                 ' IndexedEntries.
@@ -192,13 +192,13 @@ Partial Public Class MainForm
         DirectoryFileLists.Add(IndexedEntries)
 
         'Build search names array
-        Dim strFileNames(StringHelper.UpperBound(IndexedEntries)) As String
+        Dim strSearchEntries(StringHelper.UpperBound(IndexedEntries)) As String
         For intCtr1 = 0 To StringHelper.UpperBound(IndexedEntries)
-            strFileNames(intCtr1) = StringHelper.ReplaceText(Path.GetExtension(IndexedEntries(intCtr1)), ".", "") & "|" & StringHelper.ReplaceText(CleanTitle(Path.GetFileNameWithoutExtension(IndexedEntries(intCtr1))), "the", "") & StringHelper.CharText(0) & IndexedEntries(intCtr1)
+            strSearchEntries(intCtr1) = StringHelper.ReplaceText(Path.GetExtension(IndexedEntries(intCtr1)), ".", "") & "|" & StringHelper.ReplaceText(CleanTitle(Path.GetFileNameWithoutExtension(IndexedEntries(intCtr1))), "the", "") & StringHelper.CharText(0) & IndexedEntries(intCtr1)
         Next intCtr1
-        Array.Sort(strFileNames)
+        Array.Sort(strSearchEntries)
 
-        DirectorySearchLists.Add(strFileNames)
+        DirectorySearchLists.Add(strSearchEntries)
 
         DirectoryKeyList.Add(strFileDirectory & "|")
 
@@ -216,7 +216,7 @@ Partial Public Class MainForm
         Next intCtr1
 
         'Get index for requested file
-        Return IndexedFiles.TryGetValue(StringHelper.LowerText(StringHelper.TrimText(filePath)), intPathCheck)
+        Return IndexedFiles.TryGetValue(StringHelper.LowerText(StringHelper.TrimText(filePath)), intUnusedValue)
 
     End Function
 
@@ -312,11 +312,11 @@ Partial Public Class MainForm
             Return False
         End If
 
-        Dim strRestoredMapped As String = GetNetworkPath(drive & ":")
+        Dim strRemotePath As String = GetNetworkPath(drive & ":")
 
 
-        If strRestoredMapped <> "" Then
-            ConnectNetworkDrive(strRestoredMapped, StringHelper.TextToChar(drive), False, Nothing, Nothing)
+        If strRemotePath <> "" Then
+            ConnectNetworkDrive(strRemotePath, StringHelper.TextToChar(drive), False, Nothing, Nothing)
             Return True
         Else
             Return False
@@ -325,30 +325,30 @@ Partial Public Class MainForm
     End Function
 
 
-    Private Function ConnectNetworkDrive(ByVal sNetworkPath As String, ByVal sDesiredDriveLetter As Char, ByVal bPromptUserForCredentials As Boolean, Optional ByVal user As String = Nothing, Optional ByVal pwd As String = Nothing) As Boolean
+    Private Function ConnectNetworkDrive(ByVal sNetworkPath As String, ByVal sDesiredDriveLetter As Char, ByVal bPersistMapping As Boolean, Optional ByVal user As String = Nothing, Optional ByVal pwd As String = Nothing) As Boolean
 
         ' An empty path throws. Every other failure, including a nonzero AddConnection result,
         ' returns False.
         If String.IsNullOrEmpty(sNetworkPath) Then Throw New ArgumentException("No UNC path specified", "UncPath")
 
-        Dim nri As AppPaths.NetworkResource
-        nri = New AppPaths.NetworkResource
+        Dim driveResource As AppPaths.NetworkResource
+        driveResource = New AppPaths.NetworkResource
 
         'create the struct 
-        nri.ResourceType = 1
-        nri.LocalName = StringHelper.CharToText(sDesiredDriveLetter) & ":"
-        nri.RemoteName = sNetworkPath
+        driveResource.ResourceType = 1
+        driveResource.LocalName = StringHelper.CharToText(sDesiredDriveLetter) & ":"
+        driveResource.RemoteName = sNetworkPath
 
         'should we use persistent mappings? 
         Dim iFlags As UInteger = 0
-        If bPromptUserForCredentials Then
+        If bPersistMapping Then
             iFlags = 1
         End If
 
 
         Try
             'add the connection 
-            Dim iReturn As UInteger = AppPaths.AddConnection(nri, pwd, user, iFlags)
+            Dim iReturn As UInteger = AppPaths.AddConnection(driveResource, pwd, user, iFlags)
 
 
             If iReturn <> 0 Then
@@ -386,15 +386,15 @@ Partial Public Class MainForm
     ''' </summary>
     Public Function ReplaceRepeatedly(ByVal text As String, ByVal find As String, ByVal replacement As String) As String
 
-        Dim intCtr4 As Integer = 0
-        Dim strBakCheck As String = StringHelper.LowerText(find)
+        Dim intPassCount As Integer = 0
+        Dim strLowerFind As String = StringHelper.LowerText(find)
 
-        While StringHelper.LowerText(text).Contains(strBakCheck)
-            intCtr4 += 1
-            Dim intBakStart As Integer = StringHelper.FindText(StringHelper.LowerText(text), strBakCheck)
-            Dim strTempBak As String = StringHelper.MidText(text, intBakStart, strBakCheck.Length)
-            text = text.Replace(strTempBak, replacement)
-            If intCtr4 > 5000 Then
+        While StringHelper.LowerText(text).Contains(strLowerFind)
+            intPassCount += 1
+            Dim intMatchStart As Integer = StringHelper.FindText(StringHelper.LowerText(text), strLowerFind)
+            Dim strMatchedText As String = StringHelper.MidText(text, intMatchStart, strLowerFind.Length)
+            text = text.Replace(strMatchedText, replacement)
+            If intPassCount > 5000 Then
                 Exit While
 
             End If
@@ -440,7 +440,7 @@ Partial Public Class MainForm
     ''' for CurrentRom and for the default entry. The process priority and boost saved before the
     ''' launch are restored at the end.
     ''' </summary>
-    Private Sub SaveDisplaySettings()
+    Private Sub RunGameSession()
         HiddenAppKey = ""
 
 
@@ -479,8 +479,8 @@ Partial Public Class MainForm
                 ' always turned off below.
                 If RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\" & CurrentRom, "rol", 0) = 1 Then
                     If RotateDmd And ScreenInfo.Rotation <> AppPaths.DmdRotation Then
-                        Dim wri As String = "Setting ROR"
-                        LogMessage(wri)
+                        Dim logEntry As String = "Setting ROR"
+                        LogMessage(logEntry)
                         RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\" & CurrentRom, "ror", 1, True)
                         RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\" & CurrentRom, "keepaspect", 0, True)
                     End If
@@ -570,20 +570,20 @@ Partial Public Class MainForm
 
         GameRunning = False
 
-        Dim mud(StringHelper.UpperBound(GameList)) As GameEntry
-        If StringHelper.UpperBound(mud) >= 0 Then
-            Array.Copy(GameList, mud, StringHelper.UpperBound(mud) + 1)
+        Dim savedGameList(StringHelper.UpperBound(GameList)) As GameEntry
+        If StringHelper.UpperBound(savedGameList) >= 0 Then
+            Array.Copy(GameList, savedGameList, StringHelper.UpperBound(savedGameList) + 1)
         End If
 
         Dim intBackUp As Integer = CurrentGameIndex
         CurrentGameIndex = 0
         ReDim GameList(0)
         GameList(0).TableName = "App_" & HiddenAppKey
-        Dim strURL As String = GameList(0).TableName
-        GameList(0).Description = AppConfig.ReadSetting(strURL, "name", "")
+        Dim strAppSection As String = GameList(0).TableName
+        GameList(0).Description = AppConfig.ReadSetting(strAppSection, "name", "")
         ' The "true" default hides media unless the setting says otherwise.
-        If ParseBoolean(AppConfig.ReadSetting(strURL, "hidemedia", "true")) Then
-            GameList(0).HideHead = True
+        If ParseBoolean(AppConfig.ReadSetting(strAppSection, "hidemedia", "true")) Then
+            GameList(0).HideTopperScreen = True
             GameList(0).HideBackglass = True
             GameList(0).HideDmd = True
         End If
@@ -604,9 +604,9 @@ Partial Public Class MainForm
         CurrentGameIndex = intBackUp
 
 
-        If StringHelper.UpperBound(mud) >= 0 Then
-            ReDim GameList(StringHelper.UpperBound(mud))
-            Array.Copy(mud, GameList, StringHelper.UpperBound(mud) + 1)
+        If StringHelper.UpperBound(savedGameList) >= 0 Then
+            ReDim GameList(StringHelper.UpperBound(savedGameList))
+            Array.Copy(savedGameList, GameList, StringHelper.UpperBound(savedGameList) + 1)
         End If
 
         ps.PriorityBoostEnabled = SavedPriorityBoost
@@ -621,7 +621,7 @@ Partial Public Class MainForm
 
         If MainHost.Screens.TopperInstance Is Nothing OrElse MainHost.Screens.Topper.Created = False OrElse MainHost.Screens.Topper.Visible = False Then Exit Sub
 
-        If GameList(CurrentGameIndex).HideHead Then
+        If GameList(CurrentGameIndex).HideTopperScreen Then
             AppPaths.SetWindowPos(MainHost.Screens.Topper.Handle, New IntPtr(1), 0, 0, 0, 0, 19)
 
             RedrawScreen()
@@ -666,7 +666,7 @@ Partial Public Class MainForm
 
         Dim strTempCurrentFile As String
         Dim strTempCurrentDirectory As String
-        Dim strTempSubFile As String
+        Dim strTempSubDirectory As String
         Dim arrTempFiles() As String = Me.ListFiles(folderPath)
 
         For Each strTempCurrentFile In arrTempFiles
@@ -691,8 +691,8 @@ Partial Public Class MainForm
                 DeleteDirectoryTree(strTempCurrentDirectory)
 
                 Try
-                    For Each strTempSubFile In Directory.GetDirectories(folderPath)
-                        DeleteDirectoryTree(strTempSubFile)
+                    For Each strTempSubDirectory In Directory.GetDirectories(folderPath)
+                        DeleteDirectoryTree(strTempSubDirectory)
                     Next
                 Catch
 
@@ -764,8 +764,8 @@ Partial Public Class MainForm
         SyncLock LogLock
 
             Try
-                For Each wri As String In StringHelper.SplitText(message, StringHelper.LineBreak)
-                    WriteLogLine(wri)
+                For Each messageLine As String In StringHelper.SplitText(message, StringHelper.LineBreak)
+                    WriteLogLine(messageLine)
                 Next
                 Exit Sub
             Catch ex As Exception
@@ -776,7 +776,7 @@ Partial Public Class MainForm
 
     End Sub
 
-    Private Sub OnAnimationTick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub OnVolumeFadeTick(ByVal sender As Object, ByVal e As EventArgs)
 
         Try
 
@@ -1069,16 +1069,16 @@ Partial Public Class MainForm
     Private Function GetNetworkPath(ByVal drive As String) As String
 
 
-        Dim strRestoredMapped As New System.Text.StringBuilder(512)
-        Dim intSize As Integer = strRestoredMapped.Capacity
+        Dim remotePathBuffer As New System.Text.StringBuilder(512)
+        Dim intSize As Integer = remotePathBuffer.Capacity
 
         If drive.Length > 1 AndAlso drive(1) = ":"c Then
             Dim chrDrive As Char = drive(0)
             If chrDrive >= "a"c AndAlso chrDrive <= "z"c OrElse chrDrive >= "A"c AndAlso chrDrive <= "Z"c Then
-                Dim intResult As Integer = AppPaths.GetConnection(drive.Substring(0, 2), strRestoredMapped, intSize)
+                Dim intResult As Integer = AppPaths.GetConnection(drive.Substring(0, 2), remotePathBuffer, intSize)
 
                 If intResult = 1201 Then
-                    Return strRestoredMapped.ToString
+                    Return remotePathBuffer.ToString
 
                 End If
 

@@ -38,7 +38,7 @@ Partial Public Class MainForm
         If LCase(systemName) = LCase("Pinball FX2") Then systemName = "PinballFX2"
         If LCase(systemName) = LCase("Pinball FX3") Then systemName = "PinballFX3"
         If LCase(systemName) = LCase("Pinball Arcade") Then systemName = "PinballArcade"
-        Dim section As String = AppPaths.bf(Replace(systemName & "_" & entry.Rom, " ", "_"))
+        Dim section As String = AppPaths.StatsSectionName(Replace(systemName & "_" & entry.Rom, " ", "_"))
 
         entry.TimesPlayed = StatsStore.ReadLong(section, "TimesPlayed", 0L)
         Dim played As Date
@@ -91,7 +91,7 @@ Partial Public Class MainForm
     ''' <summary>Every database file read, in load order.</summary>
     Private MenusLoaded As New List(Of String)
     ''' <summary>Set once a database gives any game a rating.</summary>
-    Private GotFrontGlobb As Boolean = False
+    Private RatingsFound As Boolean = False
 
     ''' <summary>Real DMD media come from the "Real DMD Color" folders rather than "Real DMD".</summary>
     Private RealDmdColor As Boolean = False
@@ -122,11 +122,6 @@ Partial Public Class MainForm
         Startlist_Alert = False
         StatusText = ""
     End Sub
-
-    ''' <summary>Opens a database file as text.</summary>
-    Friend Function readfilesfromphysicalfolders(ByVal path As String) As IO.StreamReader
-        Return IO.File.OpenText(path)
-    End Function
 
     ''' <summary>The table files (.vpt, .vpx, .fpt) directly inside folder.</summary>
     Private Function GetFilteredFiles(ByVal folder As String) As String()
@@ -349,16 +344,16 @@ Partial Public Class MainForm
                             If extension <> ".gif" AndAlso extension <> ".apng" AndAlso extension <> ".png" Then Continue For
                             Dim logo As WheelLogoEntry
                             logo.ImageFile = fileName
-                            logo.GameName = LCase(Trim(IO.Path.GetFileNameWithoutExtension(fileName)))
-                            logo.ContainerRangeStartInt = 0
-                            logo.ContainerRangeEndInt = 9999999
-                            Dim years As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(logo.GameName, "^(.*?)\s*\((\d{4})\s*-\s*(\d{4})\)$")
+                            logo.LogoName = LCase(Trim(IO.Path.GetFileNameWithoutExtension(fileName)))
+                            logo.FirstYear = 0
+                            logo.LastYear = 9999999
+                            Dim years As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(logo.LogoName, "^(.*?)\s*\((\d{4})\s*-\s*(\d{4})\)$")
                             If years.Success Then
-                                logo.GameName = years.Groups(1).Value
-                                logo.ContainerRangeStartInt = Integer.Parse(years.Groups(2).Value)
-                                logo.ContainerRangeEndInt = Integer.Parse(years.Groups(3).Value)
+                                logo.LogoName = years.Groups(1).Value
+                                logo.FirstYear = Integer.Parse(years.Groups(2).Value)
+                                logo.LastYear = Integer.Parse(years.Groups(3).Value)
                             End If
-                            logo.Manufacturer = logo.GameName
+                            logo.Manufacturer = logo.LogoName
                             logos.Add(logo)
                         Next
                     End If

@@ -3,7 +3,7 @@ Imports System.IO
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form
 
-    Private Sub LoadGameList(ByVal sYearFilter As String, ByVal sManufacturerFilter As String, ByVal sCategoryFilter As String, ByVal bFavoritesOnly As Boolean, ByVal bMostPlayed As Boolean, ByVal bRecentlyPlayed As Boolean, ByVal iRatingFilter As Integer, ByVal sSystemSelection As String, ByVal bShowOverlays As Boolean, ByVal bRecentlyAdded As Boolean, ByVal sFilterFile As String)
+    Private Sub LoadGameList(ByVal sYearFilter As String, ByVal sManufacturerFilter As String, ByVal sCategoryFilter As String, ByVal bFavoritesOnly As Boolean, ByVal bMostPlayed As Boolean, ByVal bRecentlyPlayed As Boolean, ByVal iRatingFilter As Integer, ByVal sSystemSelection As String, ByVal matchArtwork As Boolean, ByVal bRecentlyAdded As Boolean, ByVal sFilterFile As String)
 
         ' The previous selection is cleared and every argument is stored in the sLast fields, so
         ' the same filter set can be applied again later.
@@ -38,13 +38,13 @@ Partial Public Class MainForm
         If TextCompare.Compare(sFilterFile, "", False) <> 0 Then
             If FileExists(sFilterFile) Then
                 Dim ini As New IniFile(sFilterFile)
-                sFilterSystem = StringHelper2.CleanForINI(ini.GetString("Filter", "System", ""))
+                sFilterSystem = StringHelper2.ToLowerCase(ini.GetString("Filter", "System", ""))
                 iYearFrom = ini.GetInt("Filter", "Year_From", 0)
                 iYearTo = ini.GetInt("Filter", "Year_To", 5000)
-                lpszFile = StringHelper2.CleanForINI(ini.GetString("Filter", "File", "*"))
-                lpszDescription = StringHelper2.CleanForINI(ini.GetString("Filter", "Description", "*"))
-                lpszManufacturer = StringHelper2.CleanForINI(ini.GetString("Filter", "Manufacturer", "*"))
-                lpszCategory = StringHelper2.CleanForINI(ini.GetString("Filter", "category", "*"))
+                lpszFile = StringHelper2.ToLowerCase(ini.GetString("Filter", "File", "*"))
+                lpszDescription = StringHelper2.ToLowerCase(ini.GetString("Filter", "Description", "*"))
+                lpszManufacturer = StringHelper2.ToLowerCase(ini.GetString("Filter", "Manufacturer", "*"))
+                lpszCategory = StringHelper2.ToLowerCase(ini.GetString("Filter", "category", "*"))
                 ' The INI object is released right after reading.
                 ini.Release()
                 ini = Nothing
@@ -54,8 +54,8 @@ Partial Public Class MainForm
 
         ' Body images are disposed before the array is discarded, because ReDim alone drops the
         ' references without releasing them.
-        Dim lllGameListMaxID As Integer = StringHelper2.BackwardsCompatibleArrayBound(gameList)
-        For i As Integer = 0 To lllGameListMaxID
+        Dim lastGameIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(gameList)
+        For i As Integer = 0 To lastGameIndex
             DisposeImage(gameList(i).WheelBitmap)
         Next
         ReDim gameList(-1)
@@ -79,27 +79,27 @@ Partial Public Class MainForm
                     ShowStatus("Loading Database: Zaccaria")
                     ReadGamelistFromXML(AppPaths.BasePath & "\Databases\Zaccaria\Zaccaria.xml", "Zaccaria", "Zaccaria", False, "", "Zaccaria\Zaccaria", True, False)
                     ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
-                    Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
-                    alSystem(iSysInit).sPBXDef = "Zaccaria"
-                    alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("Zaccaria")
+                    Dim newSystemIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    alSystem(newSystemIndex).sSystemDisplayName = "Zaccaria"
+                    alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("Zaccaria")
 
                     ' The underlay is searched as .gif, then .apng, then .png, and the first file
-                    ' found wins. When none exists, backup_image is left unset. The overlay below
+                    ' found wins. When none exists, underlay_image is left unset. The overlay below
                     ' follows the same order.
-                    If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
 
-                    If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
                 End If
             End If
@@ -108,24 +108,24 @@ Partial Public Class MainForm
                     ShowStatus("Loading Database: Pinball FX2")
                     ReadGamelistFromXML(AppPaths.BasePath & "\Databases\Pinball FX2\Pinball FX2.xml", "Pinball FX2", "Pinball FX2", False, "", "Pinball FX2\Pinball FX2", True, False)
                     ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
-                    Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
-                    alSystem(iSysInit).sPBXDef = "Pinball FX2"
-                    alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("Pinball FX2")
+                    Dim newSystemIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    alSystem(newSystemIndex).sSystemDisplayName = "Pinball FX2"
+                    alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("Pinball FX2")
 
-                    If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
 
-                    If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
                 End If
             End If
@@ -134,24 +134,24 @@ Partial Public Class MainForm
                     ShowStatus("Loading Database: Pinball FX3")
                     ReadGamelistFromXML(AppPaths.BasePath & "\Databases\Pinball FX3\Pinball FX3.xml", "Pinball FX3", "Pinball FX3", False, "", "Pinball FX3\Pinball FX3", True, False)
                     ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
-                    Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
-                    alSystem(iSysInit).sPBXDef = "Pinball FX3"
-                    alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("Pinball FX3")
+                    Dim newSystemIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    alSystem(newSystemIndex).sSystemDisplayName = "Pinball FX3"
+                    alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("Pinball FX3")
 
-                    If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
 
-                    If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
                 End If
             End If
@@ -160,24 +160,24 @@ Partial Public Class MainForm
                     ShowStatus("Loading Database: Pinball Arcade")
                     ReadGamelistFromXML(AppPaths.BasePath & "\Databases\Pinball Arcade\Pinball Arcade.xml", "Pinball Arcade", "Pinball Arcade", False, "", "Pinball Arcade\Pinball Arcade", True, False)
                     ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
-                    Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
-                    alSystem(iSysInit).sPBXDef = "Pinball Arcade"
-                    alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("Pinball Arcade")
+                    Dim newSystemIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    alSystem(newSystemIndex).sSystemDisplayName = "Pinball Arcade"
+                    alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("Pinball Arcade")
 
-                    If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
 
-                    If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
                 End If
             End If
@@ -188,27 +188,27 @@ Partial Public Class MainForm
                     ShowStatus("Loading Database: Future Pinball")
                     ReadGamelistFromKeymapperXML(AppPaths.BasePath & "\Databases\Future Pinball\Future Pinball.xml", "FuturePinball", "Future Pinball", False, "", "Future Pinball\Future Pinball")
                     ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
-                    Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
-                    alSystem(iSysInit).sPBXDef = "Future Pinball"
-                    ' sPBXDef holds the folder and media name, with a space. sLongName holds the
+                    Dim newSystemIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    alSystem(newSystemIndex).sSystemDisplayName = "Future Pinball"
+                    ' sSystemDisplayName holds the folder and media name, with a space. sSectionName holds the
                     ' config section name, without a space. Both are kept on every system entry
                     ' because later code looks things up by each of them.
-                    alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("FuturePinball")
+                    alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("FuturePinball")
 
-                    If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
 
-                    If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
                 End If
             End If
@@ -217,24 +217,24 @@ Partial Public Class MainForm
                     ShowStatus("Loading Database: Visual Pinball")
                     ReadGamelistFromKeymapperXML(AppPaths.BasePath & "\Databases\Visual Pinball\Visual Pinball.xml", "VisualPinball", "Visual Pinball", False, "", "Visual Pinball\Visual Pinball")
                     ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
-                    Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
-                    alSystem(iSysInit).sPBXDef = "Visual Pinball"
-                    alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("VisualPinball")
+                    Dim newSystemIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    alSystem(newSystemIndex).sSystemDisplayName = "Visual Pinball"
+                    alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("VisualPinball")
 
-                    If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
 
-                    If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
                 End If
             End If
@@ -243,160 +243,160 @@ Partial Public Class MainForm
                     ShowStatus("Loading Database: MFME")
                     ReadGamelistFromKeymapperXML(AppPaths.BasePath & "\Databases\MFME\MFME.xml", "MFME", "MFME", False, "", "MFME\MFME")
                     ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
-                    Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
-                    alSystem(iSysInit).sPBXDef = "MFME"
-                    alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("MFME")
+                    Dim newSystemIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                    alSystem(newSystemIndex).sSystemDisplayName = "MFME"
+                    alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("MFME")
 
-                    If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                        alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                        alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
 
-                    If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                        alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                    If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                        alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
                 End If
             End If
 
             '20021006 cycle thru the systems in gamelist.ini
-            For iSysFoo As Integer = 1 To 60 'MaxDBCount
-                If ToBool(ConfigStore.GetValue("System_" & iSysFoo.ToString, "Enabled")) Then
-                    If TextCompare.Compare(ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", ""), "", False) <> 0 Then
-                        If FileExists(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo") & "\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo") & ".xml") Then
-                            ShowStatus("Loading Database: " & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", ""))
-                            ReadGamelistFromKeymapperXML(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "") & "\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "") & ".xml", "System_" & iSysFoo.ToString, ConfigStore.GetValue("System_" & iSysFoo.ToString, "Name"), True, "", ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "") & "\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", ""))
+            For systemNumber As Integer = 1 To 60 'MaxDBCount
+                If ToBool(ConfigStore.GetValue("System_" & systemNumber.ToString, "Enabled")) Then
+                    If TextCompare.Compare(ConfigStore.GetString("System_" & systemNumber.ToString, "Name", ""), "", False) <> 0 Then
+                        If FileExists(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo") & "\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo") & ".xml") Then
+                            ShowStatus("Loading Database: " & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", ""))
+                            ReadGamelistFromKeymapperXML(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "") & "\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "") & ".xml", "System_" & systemNumber.ToString, ConfigStore.GetValue("System_" & systemNumber.ToString, "Name"), True, "", ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "") & "\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", ""))
                             ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
 
-                            Dim iSysInit As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
-                            alSystem(iSysInit).sPBXDef = ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "")
-                            ' For numbered systems sLongName is the section name "System_" & N,
+                            Dim newSystemIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+                            alSystem(newSystemIndex).sSystemDisplayName = ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "")
+                            ' For numbered systems sSectionName is the section name "System_" & N,
                             ' matching the system name passed to the reader above.
-                            alSystem(iSysInit).sLongName = StringHelper2.CleanForINI("System_" & iSysFoo.ToString)
+                            alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("System_" & systemNumber.ToString)
 
-                            If FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                                alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                            ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                                alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                            ElseIf FileExists(lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                                alSystem(iSysInit).backup_image = lpszSystemUnderlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                            If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                                alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                            ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                                alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                            ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                                alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                             End If
 
-                            If FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif") Then
-                                alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".gif"
-                            ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng") Then
-                                alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".apng"
-                            ElseIf FileExists(lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png") Then
-                                alSystem(iSysInit).overlay_image = lpszSystemOverlayDir & alSystem(iSysInit).sPBXDef & ".png"
+                            If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                                alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
+                            ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                                alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
+                            ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                                alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                             End If
                         End If
                     End If
                 End If
-            Next iSysFoo
+            Next systemNumber
 
-            ' Default media is resolved once per system, and only systems with a non-empty sPBXDef
+            ' Default media is resolved once per system, and only systems with a non-empty sSystemDisplayName
             ' get it.
-            Dim qqq As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
-            For iSysFoo As Integer = 0 To qqq
-                If TextCompare.Compare(alSystem(iSysFoo).sPBXDef, "", False) <> 0 Then
+            Dim lastSystemIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
+            For databaseIndex As Integer = 0 To lastSystemIndex
+                If TextCompare.Compare(alSystem(databaseIndex).sSystemDisplayName, "", False) <> 0 Then
 
                     ' In Visual Basic, Not binds tighter than And, which binds tighter than Or.
                     ' The horizontal video is used when gbHorizTableImage is set, or when neither
                     ' desktop mode is on and the first display orientation is 0.
                     If gbHorizTableImage Or Not (DisplayConfig.DesktopMode Or DisplayConfig.ForceDesktop) And DisplayConfig.FirstDisplayOrientation = 0 Then
-                        alSystem(iSysFoo).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No Table_Horiz", "No Table_Horiz", ".mp4;.f4v", True)
+                        alSystem(databaseIndex).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Videos", "No Table_Horiz", "No Table_Horiz", ".mp4;.f4v", True)
                     Else
-                        alSystem(iSysFoo).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No Table", "No Table", ".mp4;.f4v", True)
+                        alSystem(databaseIndex).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Videos", "No Table", "No Table", ".mp4;.f4v", True)
                     End If
 
 
-                    If TextCompare.Compare(alSystem(iSysFoo).sTableVideo, "", False) = 0 Then
+                    If TextCompare.Compare(alSystem(databaseIndex).sTableVideo, "", False) = 0 Then
                         ' The same orientation test as above decides which no-table still image to
                         ' use when no default video was found. Still images are tried as .apng and
                         ' then .png.
                         If gbHorizTableImage Or Not (DisplayConfig.DesktopMode Or DisplayConfig.ForceDesktop) And DisplayConfig.FirstDisplayOrientation = 0 Then
-                            alSystem(iSysFoo).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images", "No Table_Horiz", "No Table_Horiz", ".apng;.png", True)
+                            alSystem(databaseIndex).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images", "No Table_Horiz", "No Table_Horiz", ".apng;.png", True)
                         Else
-                            alSystem(iSysFoo).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images", "No Table", "No Table", ".apng;.png", True)
+                            alSystem(databaseIndex).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images", "No Table", "No Table", ".apng;.png", True)
                         End If
                     End If
 
                     ' Each fallback media field tries a video first, then "Default Images" .apng,
                     ' then .png. Whichever file is found is stored in the video field, so the
                     ' field can hold a still image. When nothing is found the field stays empty.
-                    alSystem(iSysFoo).sBackGlassVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No Back Glass", "No Back Glass", ".mp4;.f4v", True)
-                    If TextCompare.Compare(alSystem(iSysFoo).sBackGlassVideo, "", False) = 0 Then
-                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Back Glass.apng") Then
-                            alSystem(iSysFoo).sBackGlassVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Back Glass.apng"
+                    alSystem(databaseIndex).sBackGlassVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Videos", "No Back Glass", "No Back Glass", ".mp4;.f4v", True)
+                    If TextCompare.Compare(alSystem(databaseIndex).sBackGlassVideo, "", False) = 0 Then
+                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.apng") Then
+                            alSystem(databaseIndex).sBackGlassVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.apng"
                         Else
-                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Back Glass.png") Then
-                                alSystem(iSysFoo).sBackGlassVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Back Glass.png"
+                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.png") Then
+                                alSystem(databaseIndex).sBackGlassVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.png"
                             End If
                         End If
                     End If
 
                     ' sBackGlassImage is set from the .png only, regardless of what the video
                     ' lookup above found.
-                    If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Back Glass.png") Then
-                        alSystem(iSysFoo).sBackGlassImage = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Back Glass.png"
+                    If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.png") Then
+                        alSystem(databaseIndex).sBackGlassImage = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.png"
                     End If
 
-                    alSystem(iSysFoo).sTopperVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No Topper", "No Topper", ".mp4;.f4v", True)
-                    If TextCompare.Compare(alSystem(iSysFoo).sTopperVideo, "", False) = 0 Then
-                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Topper.apng") Then
-                            alSystem(iSysFoo).sTopperVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Topper.apng"
+                    alSystem(databaseIndex).sTopperVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Videos", "No Topper", "No Topper", ".mp4;.f4v", True)
+                    If TextCompare.Compare(alSystem(databaseIndex).sTopperVideo, "", False) = 0 Then
+                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.apng") Then
+                            alSystem(databaseIndex).sTopperVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.apng"
                         Else
-                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Topper.png") Then
-                                alSystem(iSysFoo).sTopperVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Topper.png"
+                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.png") Then
+                                alSystem(databaseIndex).sTopperVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.png"
                             End If
                         End If
                     End If
 
-                    If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Topper.png") Then
-                        alSystem(iSysFoo).sTopperImage = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No Topper.png"
+                    If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.png") Then
+                        alSystem(databaseIndex).sTopperImage = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.png"
                     End If
 
-                    alSystem(iSysFoo).sDMDVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No DMD", "No DMD", ".mp4;.f4v", True)
-                    If TextCompare.Compare(alSystem(iSysFoo).sDMDVideo, "", False) = 0 Then
-                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No DMD.apng") Then
-                            alSystem(iSysFoo).sDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No DMD.apng"
+                    alSystem(databaseIndex).sDMDVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Videos", "No DMD", "No DMD", ".mp4;.f4v", True)
+                    If TextCompare.Compare(alSystem(databaseIndex).sDMDVideo, "", False) = 0 Then
+                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.apng") Then
+                            alSystem(databaseIndex).sDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.apng"
                         Else
-                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No DMD.png") Then
-                                alSystem(iSysFoo).sDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No DMD.png"
+                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.png") Then
+                                alSystem(databaseIndex).sDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.png"
                             End If
                         End If
                     End If
 
-                    If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No DMD.png") Then
-                        alSystem(iSysFoo).sDMDImage = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No DMD.png"
+                    If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.png") Then
+                        alSystem(databaseIndex).sDMDImage = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.png"
                     End If
 
                     ' The real DMD media also accepts .avi, unlike the table, backglass, topper
                     ' and DMD videos.
-                    alSystem(iSysFoo).sRealDMDVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No real dmd", "No real dmd", ".mp4;.f4v;.avi", True)
-                    If TextCompare.Compare(alSystem(iSysFoo).sRealDMDVideo, "", False) = 0 Then
-                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd.apng") Then
-                            alSystem(iSysFoo).sRealDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd.apng"
+                    alSystem(databaseIndex).sRealDMDVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Videos", "No real dmd", "No real dmd", ".mp4;.f4v;.avi", True)
+                    If TextCompare.Compare(alSystem(databaseIndex).sRealDMDVideo, "", False) = 0 Then
+                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd.apng") Then
+                            alSystem(databaseIndex).sRealDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd.apng"
                         Else
-                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd.png") Then
-                                alSystem(iSysFoo).sRealDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd.png"
+                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd.png") Then
+                                alSystem(databaseIndex).sRealDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd.png"
                             End If
                         End If
                     End If
 
-                    alSystem(iSysFoo).sRealDMDColorVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Videos", "No real dmd color", "No real dmd color", ".mp4;.f4v;.avi", True)
-                    If TextCompare.Compare(alSystem(iSysFoo).sRealDMDColorVideo, "", False) = 0 Then
-                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd color.apng") Then
-                            alSystem(iSysFoo).sRealDMDColorVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd color.apng"
+                    alSystem(databaseIndex).sRealDMDColorVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Videos", "No real dmd color", "No real dmd color", ".mp4;.f4v;.avi", True)
+                    If TextCompare.Compare(alSystem(databaseIndex).sRealDMDColorVideo, "", False) = 0 Then
+                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd color.apng") Then
+                            alSystem(databaseIndex).sRealDMDColorVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd color.apng"
                         Else
-                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd color.png") Then
-                                alSystem(iSysFoo).sRealDMDColorVideo = AppPaths.BasePath & "\Media\" & alSystem(iSysFoo).sPBXDef & "\Default Images\No real dmd color.png"
+                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd color.png") Then
+                                alSystem(databaseIndex).sRealDMDColorVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd color.png"
                             End If
                         End If
                     End If
@@ -404,7 +404,7 @@ Partial Public Class MainForm
             Next
 
             ' filtered db
-            Dim cuirrentFilterDatabaseCount As Integer = -1
+            Dim lastCustomListIndex As Integer = -1
             Dim maxFilterDatabases As Integer = 4
             ' The cap in force is 700. The value of 4 assigned above is replaced before it is
             ' read.
@@ -416,14 +416,14 @@ Partial Public Class MainForm
                 For Each sCustomFilterFile As String In aCustomFilterFilesAllSystems
                     ' get the ini file name
                     Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
-                    If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                    If lastCustomListIndex < maxFilterDatabases Then
                         Dim iniFilterFile As New IniFile(sCustomFilterFile)
 
                         ' A filter INI is listed only when its Filter section has a non-empty
                         ' System value. An INI without one is opened and released but not counted
                         ' against the cap.
                         If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
-                            cuirrentFilterDatabaseCount += 1
+                            lastCustomListIndex += 1
                             ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
                             ShowStatus("Loading Custom Filter Database: " & fileName)
                             lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
@@ -444,15 +444,15 @@ Partial Public Class MainForm
                         ' get the xml file name
                         Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
                         ' The XML named after the system itself was already loaded as the main
-                        ' database, so it is skipped here. Names are compared after CleanForINI.
-                        If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI("MFME"), False) <> 0 Then
-                            If cuirrentFilterDatabaseCount < maxFilterDatabases Then
-                                cuirrentFilterDatabaseCount += 1
+                        ' database, so it is skipped here. Names are compared after ToLowerCase.
+                        If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase("MFME"), False) <> 0 Then
+                            If lastCustomListIndex < maxFilterDatabases Then
+                                lastCustomListIndex += 1
                                 ' lpszFilterGameList is written by index with no ReDim here. It
                                 ' must already have room for index maxFilterDatabases before this
                                 ' runs. Filter INIs also advance the counter but never write to
                                 ' this array, so their indices stay Nothing here.
-                                lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                                lpszFilterGameList(lastCustomListIndex) = fileName
                                 ShowStatus("Loading Custom Database: " & fileName)
                                 ReadGamelistFromXML(sCustomLoadFile, "MFME", "MFME", False, fileName, "MFME\" & fileName, True, True)
                             End If
@@ -463,11 +463,11 @@ Partial Public Class MainForm
                     For Each sCustomFilterFile As String In aCustomFilterFiles
                         ' get the ini file name
                         Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
-                        If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                        If lastCustomListIndex < maxFilterDatabases Then
                             Dim iniFilterFile As New IniFile(sCustomFilterFile)
 
                             If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
-                                cuirrentFilterDatabaseCount += 1
+                                lastCustomListIndex += 1
                                 ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
                                 ShowStatus("Loading Custom Filter Database: " & fileName)
                                 lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
@@ -487,10 +487,10 @@ Partial Public Class MainForm
                         ' load the custom gamelist like a system
                         ' get the xml file name
                         Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
-                        If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI("Zaccaria"), False) <> 0 Then
-                            If cuirrentFilterDatabaseCount < maxFilterDatabases Then
-                                cuirrentFilterDatabaseCount += 1
-                                lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                        If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase("Zaccaria"), False) <> 0 Then
+                            If lastCustomListIndex < maxFilterDatabases Then
+                                lastCustomListIndex += 1
+                                lpszFilterGameList(lastCustomListIndex) = fileName
                                 ShowStatus("Loading Custom Database: " & fileName)
                                 ReadGamelistFromXML(sCustomLoadFile, "Zaccaria", "Zaccaria", False, fileName, "Zaccaria\" & fileName, True, True)
                             End If
@@ -501,10 +501,10 @@ Partial Public Class MainForm
                     For Each sCustomFilterFile As String In aCustomFilterFiles
                         ' get the ini file name
                         Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
-                        If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                        If lastCustomListIndex < maxFilterDatabases Then
                             Dim iniFilterFile As New IniFile(sCustomFilterFile)
                             If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
-                                cuirrentFilterDatabaseCount += 1
+                                lastCustomListIndex += 1
                                 ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
                                 ShowStatus("Loading Custom Filter Database: " & fileName)
                                 lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
@@ -524,10 +524,10 @@ Partial Public Class MainForm
                         ' load the custom gamelist like a system
                         ' get the xml file name
                         Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
-                        If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI("Pinball FX2"), False) <> 0 Then
-                            If cuirrentFilterDatabaseCount < maxFilterDatabases Then
-                                cuirrentFilterDatabaseCount += 1
-                                lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                        If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase("Pinball FX2"), False) <> 0 Then
+                            If lastCustomListIndex < maxFilterDatabases Then
+                                lastCustomListIndex += 1
+                                lpszFilterGameList(lastCustomListIndex) = fileName
                                 ShowStatus("Loading Custom Database: " & fileName)
                                 ReadGamelistFromXML(sCustomLoadFile, "Pinball FX2", "Pinball FX2", False, fileName, "Pinball FX2\" & fileName, True, True)
                             End If
@@ -538,10 +538,10 @@ Partial Public Class MainForm
                     For Each sCustomFilterFile As String In aCustomFilterFiles
                         ' get the ini file name
                         Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
-                        If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                        If lastCustomListIndex < maxFilterDatabases Then
                             Dim iniFilterFile As New IniFile(sCustomFilterFile)
                             If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
-                                cuirrentFilterDatabaseCount += 1
+                                lastCustomListIndex += 1
                                 ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
                                 ShowStatus("Loading Custom Filter Database: " & fileName)
                                 lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
@@ -561,10 +561,10 @@ Partial Public Class MainForm
                         ' load the custom gamelist like a system
                         ' get the xml file name
                         Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
-                        If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI("Pinball FX3"), False) <> 0 Then
-                            If cuirrentFilterDatabaseCount < maxFilterDatabases Then
-                                cuirrentFilterDatabaseCount += 1
-                                lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                        If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase("Pinball FX3"), False) <> 0 Then
+                            If lastCustomListIndex < maxFilterDatabases Then
+                                lastCustomListIndex += 1
+                                lpszFilterGameList(lastCustomListIndex) = fileName
                                 ShowStatus("Loading Custom Database: " & fileName)
                                 ReadGamelistFromXML(sCustomLoadFile, "Pinball FX3", "Pinball FX3", False, fileName, "Pinball FX3\" & fileName, True, True)
                             End If
@@ -575,10 +575,10 @@ Partial Public Class MainForm
                     For Each sCustomFilterFile As String In aCustomFilterFiles
                         ' get the ini file name
                         Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
-                        If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                        If lastCustomListIndex < maxFilterDatabases Then
                             Dim iniFilterFile As New IniFile(sCustomFilterFile)
                             If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
-                                cuirrentFilterDatabaseCount += 1
+                                lastCustomListIndex += 1
                                 ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
                                 ShowStatus("Loading Custom Filter Database: " & fileName)
                                 lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
@@ -598,10 +598,10 @@ Partial Public Class MainForm
                         ' load the custom gamelist like a system
                         ' get the xml file name
                         Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
-                        If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI("Pinball Arcade"), False) <> 0 Then
-                            If cuirrentFilterDatabaseCount < maxFilterDatabases Then
-                                cuirrentFilterDatabaseCount += 1
-                                lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                        If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase("Pinball Arcade"), False) <> 0 Then
+                            If lastCustomListIndex < maxFilterDatabases Then
+                                lastCustomListIndex += 1
+                                lpszFilterGameList(lastCustomListIndex) = fileName
                                 ShowStatus("Loading Custom Database: " & fileName)
                                 ReadGamelistFromXML(sCustomLoadFile, "Pinball Arcade", "Pinball Arcade", False, fileName, "Pinball Arcade\" & fileName, True, True)
                             End If
@@ -612,11 +612,11 @@ Partial Public Class MainForm
                     For Each sCustomFilterFile As String In aCustomFilterFiles
                         ' get the ini file name
                         Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
-                        If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                        If lastCustomListIndex < maxFilterDatabases Then
                             Dim iniFilterFile As New IniFile(sCustomFilterFile)
 
                             If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
-                                cuirrentFilterDatabaseCount += 1
+                                lastCustomListIndex += 1
                                 ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
                                 ShowStatus("Loading Custom Filter Database: " & fileName)
                                 lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
@@ -639,10 +639,10 @@ Partial Public Class MainForm
                     ' load the custom gamelist like a system
                     ' get the xml file name
                     Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
-                    If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI("Future Pinball"), False) <> 0 Then
-                        If cuirrentFilterDatabaseCount < maxFilterDatabases Then
-                            cuirrentFilterDatabaseCount += 1
-                            lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                    If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase("Future Pinball"), False) <> 0 Then
+                        If lastCustomListIndex < maxFilterDatabases Then
+                            lastCustomListIndex += 1
+                            lpszFilterGameList(lastCustomListIndex) = fileName
                             ShowStatus("Loading Custom Database: " & fileName)
                             ReadGamelistFromXML(sCustomLoadFile, "FuturePinball", "Future Pinball", False, fileName, "Future Pinball\" & fileName, True, True)
                         End If
@@ -654,11 +654,11 @@ Partial Public Class MainForm
                 For Each sCustomFilterFile As String In aCustomFilterFiles
                     ' get the ini file name
                     Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
-                    If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                    If lastCustomListIndex < maxFilterDatabases Then
                         Dim iniFilterFile As New IniFile(sCustomFilterFile)
 
                         If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
-                            cuirrentFilterDatabaseCount += 1
+                            lastCustomListIndex += 1
                             ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
                             ShowStatus("Loading Custom Filter Database: " & fileName)
                             lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
@@ -678,10 +678,10 @@ Partial Public Class MainForm
                     ' load the custom gamelist like a system
                     ' get the xml file name
                     Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
-                    If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI("Visual Pinball"), False) <> 0 Then
-                        If cuirrentFilterDatabaseCount < maxFilterDatabases Then
-                            cuirrentFilterDatabaseCount += 1
-                            lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                    If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase("Visual Pinball"), False) <> 0 Then
+                        If lastCustomListIndex < maxFilterDatabases Then
+                            lastCustomListIndex += 1
+                            lpszFilterGameList(lastCustomListIndex) = fileName
                             ShowStatus("Loading Custom Database: " & fileName)
                             ReadGamelistFromXML(sCustomLoadFile, "VisualPinball", "Visual Pinball", False, fileName, "Visual Pinball\" & fileName, True, True)
                         End If
@@ -693,11 +693,11 @@ Partial Public Class MainForm
                 For Each sCustomFilterFile As String In aCustomFilterFiles
                     ' get the ini file name
                     Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
-                    If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                    If lastCustomListIndex < maxFilterDatabases Then
                         Dim iniFilterFile As New IniFile(sCustomFilterFile)
 
                         If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
-                            cuirrentFilterDatabaseCount += 1
+                            lastCustomListIndex += 1
                             ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
                             ShowStatus("Loading Custom Filter Database: " & fileName)
                             lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
@@ -709,54 +709,54 @@ Partial Public Class MainForm
             End If
 
             '20021006 cycle thru the systems in gamelist.ini
-            For iSysFoo As Integer = 1 To 60 'MaxDBCount
-                If ToBool(ConfigStore.GetValue("System_" & iSysFoo.ToString, "Enabled")) Then
-                    If TextCompare.Compare(ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", ""), "", False) <> 0 Then
-                        If FileExists(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo") & "\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo") & ".xml") Then
+            For systemNumber As Integer = 1 To 60 'MaxDBCount
+                If ToBool(ConfigStore.GetValue("System_" & systemNumber.ToString, "Enabled")) Then
+                    If TextCompare.Compare(ConfigStore.GetString("System_" & systemNumber.ToString, "Name", ""), "", False) <> 0 Then
+                        If FileExists(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo") & "\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo") & ".xml") Then
 
                             ' load the custom gamelists in the system db folder
-                            Dim aCustomLoadFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo"), "*.xml")
+                            Dim aCustomLoadFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo"), "*.xml")
                             For Each sCustomLoadFile As String In aCustomLoadFiles
                                 ' load the custom gamelist like a system
                                 ' get the xml file name
                                 Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomLoadFile)
 
-                                If TextCompare.Compare(StringHelper2.CleanForINI(fileName), StringHelper2.CleanForINI(ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo")), False) <> 0 Then
-                                    If cuirrentFilterDatabaseCount < maxFilterDatabases Then
-                                        cuirrentFilterDatabaseCount += 1
-                                        lpszFilterGameList(cuirrentFilterDatabaseCount) = fileName
+                                If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase(ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo")), False) <> 0 Then
+                                    If lastCustomListIndex < maxFilterDatabases Then
+                                        lastCustomListIndex += 1
+                                        lpszFilterGameList(lastCustomListIndex) = fileName
                                         ShowStatus("Loading Custom Database: " & fileName)
                                         Dim bVPOverride As Boolean = False
                                         Dim bFTOverride As Boolean = False
                                         ' SystemType of System_N: 1 makes the custom list load under
                                         ' the VisualPinball name, 2 under FuturePinball. Any other
                                         ' value keeps "System_" & N.
-                                        Select Case ConfigStore.GetInt("System_" & iSysFoo.ToString, "SystemType", 0)
+                                        Select Case ConfigStore.GetInt("System_" & systemNumber.ToString, "SystemType", 0)
                                             Case 1
                                                 bVPOverride = True
                                             Case 2
                                                 bFTOverride = True
                                         End Select
 
-                                        Dim sSysNameForXMLRead As String = "System_" & iSysFoo.ToString
+                                        Dim sSysNameForXMLRead As String = "System_" & systemNumber.ToString
                                         If bFTOverride Then sSysNameForXMLRead = "FuturePinball"
                                         If bVPOverride Then sSysNameForXMLRead = "VisualPinball"
 
-                                        ReadGamelistFromXML(sCustomLoadFile, sSysNameForXMLRead, ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo"), True, fileName, ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo") & "\" & fileName, True, True)
+                                        ReadGamelistFromXML(sCustomLoadFile, sSysNameForXMLRead, ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo"), True, fileName, ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo") & "\" & fileName, True, True)
                                     End If
                                 End If
 
                             Next
 
-                            Dim aCustomFilterFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & iSysFoo.ToString, "Name", "Galrivo"), "*.ini")
+                            Dim aCustomFilterFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo"), "*.ini")
                             For Each sCustomFilterFile As String In aCustomFilterFiles
                                 ' get the ini file name
                                 Dim fileName As String = Path.GetFileNameWithoutExtension(sCustomFilterFile)
-                                If cuirrentFilterDatabaseCount < maxFilterDatabases Then
+                                If lastCustomListIndex < maxFilterDatabases Then
                                     Dim iniFilterFile As New IniFile(sCustomFilterFile)
 
                                     If TextCompare.Compare(iniFilterFile.GetString("Filter", "System", ""), "", False) <> 0 Then
-                                        cuirrentFilterDatabaseCount += 1
+                                        lastCustomListIndex += 1
                                         ReDim Preserve lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList) + 1)
                                         ShowStatus("Loading Custom Filter Database: " & fileName)
                                         lpszCustomFilterGameList(StringHelper2.BackwardsCompatibleArrayBound(lpszCustomFilterGameList)) = sCustomFilterFile
@@ -768,7 +768,7 @@ Partial Public Class MainForm
                         End If
                     End If
                 End If
-            Next iSysFoo
+            Next systemNumber
 
             ' Logs how long the initial database load took, measured in milliseconds with
             ' Environment.TickCount.
@@ -776,7 +776,7 @@ Partial Public Class MainForm
             ' This trims lpszFilterGameList to the shared counter. With no custom files the
             ' counter is still -1 and the array becomes empty. Slots left Nothing by filter INIs
             ' are kept, and Array.Sort places them first.
-            ReDim Preserve lpszFilterGameList(cuirrentFilterDatabaseCount)
+            ReDim Preserve lpszFilterGameList(lastCustomListIndex)
             Array.Sort(lpszFilterGameList)
 
             'show filtercats again, so we set the cur filter sel only once
@@ -797,33 +797,33 @@ Partial Public Class MainForm
                 Dim tmpGameList() As GameEntry
                 ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
-                Dim iFoo As Integer = -1
+                Dim lastKeptIndex As Integer = -1
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
-                Dim tmpnum As Integer
+                Dim yearNumber As Integer
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
-                    tmpnum = 0
+                    yearNumber = 0
                     ' A year that is not numeric, or fails to parse, counts as 0. It passes the
                     ' range only when the range includes 0 or both bounds are 0.
                     If StringHelper2.IsNumber(tmpGameList(i).Year) Then
                         Try
-                            tmpnum = Integer.Parse(tmpGameList(i).Year)
+                            yearNumber = Integer.Parse(tmpGameList(i).Year)
                         Catch
                         End Try
                     End If
                     ' The filter file's System matches the cleaned sSystemName, or "all systems"
                     ' passes every system.
-                    If TextCompare.Compare(sFilterSystem, StringHelper2.CleanForINI(tmpGameList(i).SystemName), False) = 0 OrElse TextCompare.Compare(sFilterSystem, "all systems", False) = 0 Then
+                    If TextCompare.Compare(sFilterSystem, StringHelper2.ToLowerCase(tmpGameList(i).SystemName), False) = 0 OrElse TextCompare.Compare(sFilterSystem, "all systems", False) = 0 Then
                         ' Both bounds being 0 turns the year check off. This And does not
                         ' short-circuit.
-                        If (tmpnum >= iYearFrom And tmpnum <= iYearTo) OrElse (iYearFrom = 0 And iYearTo = 0) Then
+                        If (yearNumber >= iYearFrom And yearNumber <= iYearTo) OrElse (iYearFrom = 0 And iYearTo = 0) Then
                             ' A file, description, category or manufacturer pattern of "*" or
                             ' empty matches everything. Otherwise SearchItem decides.
-                            If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).TableName), lpszFile) OrElse TextCompare.Compare(lpszFile, "*", False) = 0 OrElse TextCompare.Compare(lpszFile, "", False) = 0 Then
-                                If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).Description), lpszDescription) OrElse TextCompare.Compare(lpszDescription, "*", False) = 0 OrElse TextCompare.Compare(lpszDescription, "", False) = 0 Then
-                                    If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).classification), lpszCategory) OrElse TextCompare.Compare(lpszCategory, "*", False) = 0 OrElse TextCompare.Compare(lpszCategory, "", False) = 0 Then
-                                        If SearchItem(StringHelper2.CleanForINI(tmpGameList(i).Manufacturer), lpszManufacturer) OrElse TextCompare.Compare(lpszManufacturer, "*", False) = 0 OrElse TextCompare.Compare(lpszManufacturer, "", False) = 0 Then
-                                            iFoo += 1
-                                            gameList(iFoo) = tmpGameList(i)
+                            If SearchItem(StringHelper2.ToLowerCase(tmpGameList(i).TableName), lpszFile) OrElse TextCompare.Compare(lpszFile, "*", False) = 0 OrElse TextCompare.Compare(lpszFile, "", False) = 0 Then
+                                If SearchItem(StringHelper2.ToLowerCase(tmpGameList(i).Description), lpszDescription) OrElse TextCompare.Compare(lpszDescription, "*", False) = 0 OrElse TextCompare.Compare(lpszDescription, "", False) = 0 Then
+                                    If SearchItem(StringHelper2.ToLowerCase(tmpGameList(i).classification), lpszCategory) OrElse TextCompare.Compare(lpszCategory, "*", False) = 0 OrElse TextCompare.Compare(lpszCategory, "", False) = 0 Then
+                                        If SearchItem(StringHelper2.ToLowerCase(tmpGameList(i).Manufacturer), lpszManufacturer) OrElse TextCompare.Compare(lpszManufacturer, "*", False) = 0 OrElse TextCompare.Compare(lpszManufacturer, "", False) = 0 Then
+                                            lastKeptIndex += 1
+                                            gameList(lastKeptIndex) = tmpGameList(i)
                                         End If
                                     End If
                                 End If
@@ -831,8 +831,8 @@ Partial Public Class MainForm
                         End If
                     End If
                 Next
-                If iFoo >= 0 Then
-                    ReDim Preserve gameList(iFoo)
+                If lastKeptIndex >= 0 Then
+                    ReDim Preserve gameList(lastKeptIndex)
                 Else
                     ReDim gameList(-1)
                 End If
@@ -844,18 +844,18 @@ Partial Public Class MainForm
                 Dim tmpGameList() As GameEntry
                 ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
-                Dim iFoo As Integer = -1
+                Dim lastKeptIndex As Integer = -1
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                     ' The year filter matches by prefix, so "198" keeps 1980 to 1989 and "19"
                     ' keeps the whole century.
                     If StringHelper2.StringBeginsWith(tmpGameList(i).Year, sYearFilter) Then
-                        iFoo += 1
-                        gameList(iFoo) = tmpGameList(i)
+                        lastKeptIndex += 1
+                        gameList(lastKeptIndex) = tmpGameList(i)
                     End If
                 Next
-                If iFoo >= 0 Then
-                    ReDim Preserve gameList(iFoo)
+                If lastKeptIndex >= 0 Then
+                    ReDim Preserve gameList(lastKeptIndex)
                 Else
                     ReDim gameList(-1)
                 End If
@@ -864,54 +864,54 @@ Partial Public Class MainForm
         If TextCompare.Compare(sSystemSelection, "||ALLSYS||", False) = 0 Then
             If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
                 ' For "||ALLSYS||" the table list is replaced by one entry per system that has a
-                ' non-empty sPBXDef. Fields are set directly on fresh elements after a ReDim
+                ' non-empty sSystemDisplayName. Fields are set directly on fresh elements after a ReDim
                 ' without Preserve, which needs GameEntry to be a value type.
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(alSystem))
-                Dim iFoo As Integer = -1
+                Dim lastKeptIndex As Integer = -1
                 For n As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(alSystem)
-                    If TextCompare.Compare(alSystem(n).sPBXDef, "", False) <> 0 Then
-                        iFoo += 1
-                        gameList(iFoo).Description = alSystem(n).sPBXDef
-                        ' sPBXSystem receives sLongName, which holds the config section name:
+                    If TextCompare.Compare(alSystem(n).sSystemDisplayName, "", False) <> 0 Then
+                        lastKeptIndex += 1
+                        gameList(lastKeptIndex).Description = alSystem(n).sSystemDisplayName
+                        ' sPBXSystem receives sSectionName, which holds the config section name:
                         ' "VisualPinball", or "System_" & N for numbered systems. sSystemName and
-                        ' sDescription receive sPBXDef, the folder and media name.
-                        gameList(iFoo).SystemSection = alSystem(n).sLongName
-                        gameList(iFoo).SystemName = alSystem(n).sPBXDef
-                        gameList(iFoo).IsSystem = True
-                        gameList(iFoo).WheelBitmap = Nothing
-                        gameList(iFoo).ShortName = gameList(iFoo).Description
+                        ' sDescription receive sSystemDisplayName, the folder and media name.
+                        gameList(lastKeptIndex).SystemSection = alSystem(n).sSectionName
+                        gameList(lastKeptIndex).SystemName = alSystem(n).sSystemDisplayName
+                        gameList(lastKeptIndex).IsSystem = True
+                        gameList(lastKeptIndex).WheelBitmap = Nothing
+                        gameList(lastKeptIndex).ShortName = gameList(lastKeptIndex).Description
                         ' The short name is cut before a "(" or "[" that appears after position 2.
                         ' For example, "MFME [UK]" finds "[" at 6, keeps characters 1 to 5 and
                         ' trims them to "MFME".
-                        If StringHelper2.InStrPos(gameList(iFoo).ShortName, "(") > 2 Then
-                            gameList(iFoo).ShortName = StringHelper2.TrimPart(StringHelper2.MidPart(gameList(iFoo).ShortName, 1, StringHelper2.InStrPos(gameList(iFoo).ShortName, "(") - 1))
+                        If StringHelper2.InStrPos(gameList(lastKeptIndex).ShortName, "(") > 2 Then
+                            gameList(lastKeptIndex).ShortName = StringHelper2.TrimPart(StringHelper2.MidPart(gameList(lastKeptIndex).ShortName, 1, StringHelper2.InStrPos(gameList(lastKeptIndex).ShortName, "(") - 1))
                         End If
-                        If StringHelper2.InStrPos(gameList(iFoo).ShortName, "[") > 2 Then
-                            gameList(iFoo).ShortName = StringHelper2.TrimPart(StringHelper2.MidPart(gameList(iFoo).ShortName, 1, StringHelper2.InStrPos(gameList(iFoo).ShortName, "[") - 1))
+                        If StringHelper2.InStrPos(gameList(lastKeptIndex).ShortName, "[") > 2 Then
+                            gameList(lastKeptIndex).ShortName = StringHelper2.TrimPart(StringHelper2.MidPart(gameList(lastKeptIndex).ShortName, 1, StringHelper2.InStrPos(gameList(lastKeptIndex).ShortName, "[") - 1))
                         End If
 
                         If FileExistsCached(AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".gif") Then
-                            gameList(iFoo).WheelFile = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".gif"
+                            gameList(lastKeptIndex).WheelFile = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".gif"
                         Else
                             If FileExistsCached(AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".apng") Then
-                                gameList(iFoo).WheelFile = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".apng"
+                                gameList(lastKeptIndex).WheelFile = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".apng"
                             Else
                                 If FileExistsCached(AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".png") Then
-                                    gameList(iFoo).WheelFile = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".png"
+                                    gameList(lastKeptIndex).WheelFile = AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".png"
                                 End If
                             End If
                         End If
 
                         ' The system audio is searched as .mp3, then .ogg, then .wav, and the
                         ' first file found wins.
-                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Audio\- system -.mp3") Then
-                            gameList(iFoo).TableAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Audio\- system -.mp3"
+                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Audio\- system -.mp3") Then
+                            gameList(lastKeptIndex).TableAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Audio\- system -.mp3"
                         Else
-                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Audio\- system -.ogg") Then
-                                gameList(iFoo).TableAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Audio\- system -.ogg"
+                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Audio\- system -.ogg") Then
+                                gameList(lastKeptIndex).TableAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Audio\- system -.ogg"
                             Else
-                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Audio\- system -.wav") Then
-                                    gameList(iFoo).TableAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Audio\- system -.wav"
+                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Audio\- system -.wav") Then
+                                    gameList(lastKeptIndex).TableAudio = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Audio\- system -.wav"
                                 End If
                             End If
                         End If
@@ -921,40 +921,40 @@ Partial Public Class MainForm
                         ' Images". With it set, the same order is used in the Desktop folders. The
                         ' first file found wins.
                         If Not gbHorizTableImage Then
-                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.mp4") Then
-                                gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.mp4"
+                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos\- system -.mp4") Then
+                                gameList(lastKeptIndex).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos\- system -.mp4"
                             Else
-                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.f4v") Then
-                                    gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.f4v"
+                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos\- system -.f4v") Then
+                                    gameList(lastKeptIndex).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos\- system -.f4v"
                                 Else
-                                    If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.avi") Then
-                                        gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.avi"
+                                    If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos\- system -.avi") Then
+                                        gameList(lastKeptIndex).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos\- system -.avi"
                                     Else
-                                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.apng") Then
-                                            gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos\- system -.apng"
+                                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos\- system -.apng") Then
+                                            gameList(lastKeptIndex).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos\- system -.apng"
                                         Else
-                                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Images\- system -.png") Then
-                                                gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Images\- system -.png"
+                                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Images\- system -.png") Then
+                                                gameList(lastKeptIndex).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Images\- system -.png"
                                             End If
                                         End If
                                     End If
                                 End If
                             End If
                         Else
-                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.mp4") Then
-                                gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.mp4"
+                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos Desktop\- system -.mp4") Then
+                                gameList(lastKeptIndex).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos Desktop\- system -.mp4"
                             Else
-                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.f4v") Then
-                                    gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.f4v"
+                                If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos Desktop\- system -.f4v") Then
+                                    gameList(lastKeptIndex).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos Desktop\- system -.f4v"
                                 Else
-                                    If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.avi") Then
-                                        gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.avi"
+                                    If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos Desktop\- system -.avi") Then
+                                        gameList(lastKeptIndex).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos Desktop\- system -.avi"
                                     Else
-                                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.apng") Then
-                                            gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Videos Desktop\- system -.apng"
+                                        If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos Desktop\- system -.apng") Then
+                                            gameList(lastKeptIndex).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos Desktop\- system -.apng"
                                         Else
-                                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Images Desktop\- system -.png") Then
-                                                gameList(iFoo).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(iFoo).Description) & "\Table Images Desktop\- system -.png"
+                                            If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Images Desktop\- system -.png") Then
+                                                gameList(lastKeptIndex).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Images Desktop\- system -.png"
                                             End If
                                         End If
                                     End If
@@ -964,16 +964,16 @@ Partial Public Class MainForm
 
                     End If
 
-                    gameList(iFoo).TableVideo = StringHelper2.CleanForINI(gameList(iFoo).TableVideo)
-                    gameList(iFoo).BackglassVideo = StringHelper2.CleanForINI(gameList(iFoo).BackglassVideo)
-                    gameList(iFoo).TopperVideo = StringHelper2.CleanForINI(gameList(iFoo).TopperVideo)
-                    gameList(iFoo).DmdVideo = StringHelper2.CleanForINI(gameList(iFoo).DmdVideo)
-                    gameList(iFoo).TableAudio = StringHelper2.CleanForINI(gameList(iFoo).TableAudio)
-                    gameList(iFoo).sINFO_Instructions = StringHelper2.CleanForINI(gameList(iFoo).sINFO_Instructions)
+                    gameList(lastKeptIndex).TableVideo = StringHelper2.ToLowerCase(gameList(lastKeptIndex).TableVideo)
+                    gameList(lastKeptIndex).BackglassVideo = StringHelper2.ToLowerCase(gameList(lastKeptIndex).BackglassVideo)
+                    gameList(lastKeptIndex).TopperVideo = StringHelper2.ToLowerCase(gameList(lastKeptIndex).TopperVideo)
+                    gameList(lastKeptIndex).DmdVideo = StringHelper2.ToLowerCase(gameList(lastKeptIndex).DmdVideo)
+                    gameList(lastKeptIndex).TableAudio = StringHelper2.ToLowerCase(gameList(lastKeptIndex).TableAudio)
+                    gameList(lastKeptIndex).sINFO_Instructions = StringHelper2.ToLowerCase(gameList(lastKeptIndex).sINFO_Instructions)
                 Next
 
                 ' This trims the list to the systems actually added.
-                ReDim Preserve gameList(iFoo)
+                ReDim Preserve gameList(lastKeptIndex)
             End If
         Else
             If TextCompare.Compare(sSystemSelection, "", False) <> 0 Then
@@ -981,17 +981,17 @@ Partial Public Class MainForm
                     Dim tmpGameList() As GameEntry
                     ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                     Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
-                    Dim iFoo As Integer = -1
+                    Dim lastKeptIndex As Integer = -1
                     ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                     For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                         ' This filter selects a single system by exact sSystemName.
                         If TextCompare.Compare(tmpGameList(i).SystemName, sSystemSelection, False) = 0 Then
-                            iFoo += 1
-                            gameList(iFoo) = tmpGameList(i)
+                            lastKeptIndex += 1
+                            gameList(lastKeptIndex) = tmpGameList(i)
                         End If
                     Next
-                    If iFoo >= 0 Then
-                        ReDim Preserve gameList(iFoo)
+                    If lastKeptIndex >= 0 Then
+                        ReDim Preserve gameList(lastKeptIndex)
                     Else
                         ReDim gameList(-1)
                     End If
@@ -1005,17 +1005,17 @@ Partial Public Class MainForm
                 Dim tmpGameList() As GameEntry
                 ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
-                Dim iFoo As Integer = -1
+                Dim lastKeptIndex As Integer = -1
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
-                    If tmpGameList(i).Added Then
-                        iFoo += 1
-                        gameList(iFoo) = tmpGameList(i)
+                    If tmpGameList(i).IsFavorite Then
+                        lastKeptIndex += 1
+                        gameList(lastKeptIndex) = tmpGameList(i)
                     End If
                 Next
 
-                If iFoo >= 0 Then
-                    ReDim Preserve gameList(iFoo)
+                If lastKeptIndex >= 0 Then
+                    ReDim Preserve gameList(lastKeptIndex)
                 Else
                     ReDim gameList(-1)
                 End If
@@ -1029,23 +1029,23 @@ Partial Public Class MainForm
                 Dim tmpGameList() As GameEntry
                 ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
-                Dim iFoo As Integer = -1
+                Dim lastKeptIndex As Integer = -1
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
 
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                     If tmpGameList(i).Rating = iRatingFilter Then
-                        iFoo += 1
-                        gameList(iFoo) = tmpGameList(i)
+                        lastKeptIndex += 1
+                        gameList(lastKeptIndex) = tmpGameList(i)
                     Else
                         If iRatingFilter = -2 AndAlso tmpGameList(i).Rating = 0 Then
-                            iFoo += 1
-                            gameList(iFoo) = tmpGameList(i)
+                            lastKeptIndex += 1
+                            gameList(lastKeptIndex) = tmpGameList(i)
                         End If
                     End If
                 Next
 
-                If iFoo >= 0 Then
-                    ReDim Preserve gameList(iFoo)
+                If lastKeptIndex >= 0 Then
+                    ReDim Preserve gameList(lastKeptIndex)
                 Else
                     ReDim gameList(-1)
                 End If
@@ -1060,37 +1060,37 @@ Partial Public Class MainForm
         If bMostPlayed Then
             If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
                 Dim tmpGameList() As GameEntry
-                Dim tmpArrayList() As String
+                Dim sortKeys() As String
                 ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
-                ReDim tmpArrayList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                ReDim sortKeys(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
-                Dim iFoo As Integer = -1
+                Dim lastKeptIndex As Integer = -1
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                     If tmpGameList(i).TimesPlayed > 0 Then
-                        iFoo += 1
-                        tmpArrayList(iFoo) = StringHelper2.RightPart("000000000000000000" & tmpGameList(i).TimesPlayed.ToString, 10) & "   " & i.ToString
+                        lastKeptIndex += 1
+                        sortKeys(lastKeptIndex) = StringHelper2.RightPart("000000000000000000" & tmpGameList(i).TimesPlayed.ToString, 10) & "   " & i.ToString
                     End If
                 Next
 
-                If iFoo >= 0 Then
-                    ReDim Preserve tmpArrayList(iFoo)
+                If lastKeptIndex >= 0 Then
+                    ReDim Preserve sortKeys(lastKeptIndex)
                     ' Sorting ascending and then reversing gives the most played first. Equal play
                     ' times are ordered by the index text, which is not padded, so "9" sorts after
                     ' "10".
-                    Array.Sort(tmpArrayList)
-                    Array.Reverse(tmpArrayList)
+                    Array.Sort(sortKeys)
+                    Array.Reverse(sortKeys)
                     ' The result is capped at 20 entries (indices 0 to 19). Fewer qualifying
                     ' entries are kept as they are.
-                    If iFoo > 19 Then
-                        iFoo = 19
+                    If lastKeptIndex > 19 Then
+                        lastKeptIndex = 19
                     End If
 
-                    ReDim gameList(iFoo)
+                    ReDim gameList(lastKeptIndex)
                     Dim sVals() As String
 
-                    For i As Integer = 0 To iFoo
-                        sVals = StringHelper2.SplitText(tmpArrayList(i), "   ") ' split the value
+                    For i As Integer = 0 To lastKeptIndex
+                        sVals = StringHelper2.SplitText(sortKeys(i), "   ") ' split the value
                         ' The three-space separator splits each key back into play time and source
                         ' index. The index picks the element to copy out of tmpGameList.
                         Array.Copy(tmpGameList, Integer.Parse(sVals(1)), gameList, i, 1)
@@ -1105,11 +1105,11 @@ Partial Public Class MainForm
         If bRecentlyPlayed Then
             If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
                 Dim tmpGameList() As GameEntry
-                Dim tmpArrayList() As String
+                Dim sortKeys() As String
                 ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
-                ReDim tmpArrayList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                ReDim sortKeys(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
-                Dim iFoo As Integer = -1
+                Dim lastKeptIndex As Integer = -1
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                     ' A Date compared with Nothing tests for the default DateTime value. Entries
@@ -1120,23 +1120,23 @@ Partial Public Class MainForm
                         ' second. Being fixed-width with the year first, it sorts as text in time
                         ' order. A four-digit year is needed for that to hold.
                         Dim sPlayedKey As String = dtPlayed.Year.ToString & StringHelper2.RightPart("0" & dtPlayed.Month.ToString, 2) & StringHelper2.RightPart("0" & dtPlayed.Day.ToString, 2) & StringHelper2.RightPart("0" & dtPlayed.Hour.ToString, 2) & StringHelper2.RightPart("0" & dtPlayed.Minute.ToString, 2) & StringHelper2.RightPart("0" & dtPlayed.Second.ToString, 2)
-                        iFoo += 1
-                        tmpArrayList(iFoo) = sPlayedKey & "   " & i.ToString
+                        lastKeptIndex += 1
+                        sortKeys(lastKeptIndex) = sPlayedKey & "   " & i.ToString
                     End If
                 Next
-                If iFoo >= 0 Then
-                    ReDim Preserve tmpArrayList(iFoo)
-                    Array.Sort(tmpArrayList)
-                    Array.Reverse(tmpArrayList)
+                If lastKeptIndex >= 0 Then
+                    ReDim Preserve sortKeys(lastKeptIndex)
+                    Array.Sort(sortKeys)
+                    Array.Reverse(sortKeys)
                     ' Recently played keeps the 20 newest entries after the descending sort.
-                    If iFoo > 19 Then
-                        iFoo = 19
+                    If lastKeptIndex > 19 Then
+                        lastKeptIndex = 19
                     End If
 
-                    ReDim gameList(iFoo)
+                    ReDim gameList(lastKeptIndex)
                     Dim sVals() As String
-                    For i As Integer = 0 To iFoo
-                        sVals = StringHelper2.SplitText(tmpArrayList(i), "   ") ' split the value
+                    For i As Integer = 0 To lastKeptIndex
+                        sVals = StringHelper2.SplitText(sortKeys(i), "   ") ' split the value
                         Array.Copy(tmpGameList, Integer.Parse(sVals(1)), gameList, i, 1)
                     Next
 
@@ -1149,11 +1149,11 @@ Partial Public Class MainForm
         If bRecentlyAdded Then
             If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
                 Dim tmpGameList() As GameEntry
-                Dim tmpArrayList() As String
+                Dim sortKeys() As String
                 ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
-                ReDim tmpArrayList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+                ReDim sortKeys(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
-                Dim iFoo As Integer = -1
+                Dim lastKeptIndex As Integer = -1
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                     ' Recently added only considers entries with an empty sCategory and a set
@@ -1163,26 +1163,26 @@ Partial Public Class MainForm
                         ' The month difference is compared with 1.1, so a whole-number difference
                         ' of 0 or 1 months in either direction passes.
                         If Math.Abs(StringHelper2.DateDiffValue(DateInterval.Month, tmpGameList(i).DateModified, StringHelper2.CurrentTime(), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)) < 1.1 Then
-                            Dim szGetTimeAdded As Date = tmpGameList(i).DateModified
-                            Dim sAddedKey As String = szGetTimeAdded.Year.ToString & StringHelper2.RightPart("0" & szGetTimeAdded.Month.ToString, 2) & StringHelper2.RightPart("0" & szGetTimeAdded.Day.ToString, 2) & StringHelper2.RightPart("0" & szGetTimeAdded.Hour.ToString, 2) & StringHelper2.RightPart("0" & szGetTimeAdded.Minute.ToString, 2) & StringHelper2.RightPart("0" & szGetTimeAdded.Second.ToString, 2)
-                            iFoo += 1
-                            tmpArrayList(iFoo) = sAddedKey & "   " & i.ToString
+                            Dim addedDate As Date = tmpGameList(i).DateModified
+                            Dim sAddedKey As String = addedDate.Year.ToString & StringHelper2.RightPart("0" & addedDate.Month.ToString, 2) & StringHelper2.RightPart("0" & addedDate.Day.ToString, 2) & StringHelper2.RightPart("0" & addedDate.Hour.ToString, 2) & StringHelper2.RightPart("0" & addedDate.Minute.ToString, 2) & StringHelper2.RightPart("0" & addedDate.Second.ToString, 2)
+                            lastKeptIndex += 1
+                            sortKeys(lastKeptIndex) = sAddedKey & "   " & i.ToString
                         End If
                     End If
                 Next
-                If iFoo >= 0 Then
-                    ReDim Preserve tmpArrayList(iFoo)
-                    Array.Sort(tmpArrayList)
-                    Array.Reverse(tmpArrayList)
+                If lastKeptIndex >= 0 Then
+                    ReDim Preserve sortKeys(lastKeptIndex)
+                    Array.Sort(sortKeys)
+                    Array.Reverse(sortKeys)
                     ' Recently added keeps up to 25 entries (indices 0 to 24), newest first.
-                    If iFoo > 24 Then
-                        iFoo = 24
+                    If lastKeptIndex > 24 Then
+                        lastKeptIndex = 24
                     End If
 
-                    ReDim gameList(iFoo)
+                    ReDim gameList(lastKeptIndex)
                     Dim sVals() As String
-                    For i As Integer = 0 To iFoo
-                        sVals = StringHelper2.SplitText(tmpArrayList(i), "   ") ' split the value
+                    For i As Integer = 0 To lastKeptIndex
+                        sVals = StringHelper2.SplitText(sortKeys(i), "   ") ' split the value
                         Array.Copy(tmpGameList, Integer.Parse(sVals(1)), gameList, i, 1)
                     Next
 
@@ -1198,20 +1198,20 @@ Partial Public Class MainForm
                 Dim tmpGameList() As GameEntry
                 ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
-                Dim iFoo As Integer = -1
+                Dim lastKeptIndex As Integer = -1
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
-                Dim sLookup As String = StringHelper2.CleanForINI(sManufacturerFilter)
+                Dim sLookup As String = StringHelper2.ToLowerCase(sManufacturerFilter)
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
-                    ' Manufacturer matches by prefix after CleanForINI on both sides, so "Will"
+                    ' Manufacturer matches by prefix after ToLowerCase on both sides, so "Will"
                     ' keeps every manufacturer that begins with it.
-                    If StringHelper2.StringBeginsWith(StringHelper2.CleanForINI(tmpGameList(i).Manufacturer), sLookup) Then
-                        iFoo += 1
-                        gameList(iFoo) = tmpGameList(i)
+                    If StringHelper2.StringBeginsWith(StringHelper2.ToLowerCase(tmpGameList(i).Manufacturer), sLookup) Then
+                        lastKeptIndex += 1
+                        gameList(lastKeptIndex) = tmpGameList(i)
                     End If
                 Next
 
-                If iFoo >= 0 Then
-                    ReDim Preserve gameList(iFoo)
+                If lastKeptIndex >= 0 Then
+                    ReDim Preserve gameList(lastKeptIndex)
                 Else
                     ReDim gameList(-1)
                 End If
@@ -1224,9 +1224,9 @@ Partial Public Class MainForm
                 Dim tmpGameList() As GameEntry
                 ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
-                Dim iFoo As Integer = -1
+                Dim lastKeptIndex As Integer = -1
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
-                sCategoryFilter = StringHelper2.CleanForINI(sCategoryFilter)
+                sCategoryFilter = StringHelper2.ToLowerCase(sCategoryFilter)
                 Dim lpszCategoryThemeOverrideList As String = ""
                 Dim lpszCategoryToFilterOn As String = ""
 
@@ -1234,9 +1234,9 @@ Partial Public Class MainForm
                 ' "||name||". Wrapping stops a theme from matching inside a longer name. For
                 ' example, subcategories "Space" and "Sci-Fi" give "||Space||||Sci-Fi||".
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(Categories)
-                    If TextCompare.Compare(StringHelper2.CleanForINI(Categories(i).Name), sCategoryFilter, False) = 0 Then
+                    If TextCompare.Compare(StringHelper2.ToLowerCase(Categories(i).Name), sCategoryFilter, False) = 0 Then
                         For q As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(Categories(i).Games)
-                            lpszCategoryThemeOverrideList &= "||" & StringHelper2.CleanForINI(Categories(i).Games(q).Name) & "||"
+                            lpszCategoryThemeOverrideList &= "||" & StringHelper2.ToLowerCase(Categories(i).Games(q).Name) & "||"
                         Next
                         Exit For
                     End If
@@ -1245,14 +1245,14 @@ Partial Public Class MainForm
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                     ' An entry passes when its own category equals the filter, or when its theme
                     ' is one of that category's subcategories.
-                    If TextCompare.Compare(StringHelper2.CleanForINI(tmpGameList(i).Group), sCategoryFilter, False) = 0 OrElse StringHelper2.InStrPos(lpszCategoryThemeOverrideList, StringHelper2.CleanForINI("||" & tmpGameList(i).Name) & "||") > 0 Then
-                        iFoo += 1
-                        gameList(iFoo) = tmpGameList(i)
+                    If TextCompare.Compare(StringHelper2.ToLowerCase(tmpGameList(i).Group), sCategoryFilter, False) = 0 OrElse StringHelper2.InStrPos(lpszCategoryThemeOverrideList, StringHelper2.ToLowerCase("||" & tmpGameList(i).Name) & "||") > 0 Then
+                        lastKeptIndex += 1
+                        gameList(lastKeptIndex) = tmpGameList(i)
                     End If
                 Next
 
-                If iFoo >= 0 Then
-                    ReDim Preserve gameList(iFoo)
+                If lastKeptIndex >= 0 Then
+                    ReDim Preserve gameList(lastKeptIndex)
                 Else
                     ReDim gameList(-1)
                 End If
@@ -1269,25 +1269,25 @@ Partial Public Class MainForm
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 ' These manufacturer flags are computed from the list as filtered so far, with BAK
                 ' files ignored. Each loop stops at the first hit.
-                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).Manufacturer), "bally") > 0 AndAlso Not gameList(t).Excluded Then
+                If StringHelper2.InStrPos(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "bally") > 0 AndAlso Not gameList(t).Excluded Then
                     bHasBally = True
                     Exit For
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).Manufacturer), "gottlieb") > 0 AndAlso Not gameList(t).Excluded Then
+                If StringHelper2.InStrPos(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "gottlieb") > 0 AndAlso Not gameList(t).Excluded Then
                     bHasGottlieb = True
                     Exit For
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).Manufacturer), "william") > 0 AndAlso Not gameList(t).Excluded Then
+                If StringHelper2.InStrPos(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "william") > 0 AndAlso Not gameList(t).Excluded Then
                     bHasWilliams = True
                     Exit For
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.InStrPos(StringHelper2.CleanForINI(gameList(t).Manufacturer), "stern") > 0 AndAlso Not gameList(t).Excluded Then
+                If StringHelper2.InStrPos(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "stern") > 0 AndAlso Not gameList(t).Excluded Then
                     bHasStern = True
                     Exit For
                 End If
@@ -1343,7 +1343,7 @@ Partial Public Class MainForm
             ' filesizeSum stays 0.
             If g_iWheelArtOption = 1 Or g_iWheelArtOption = 3 Then
                 For w As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(alSystem)
-                    Dim strCleanName As String = StringHelper2.CleanForINI(alSystem(w).sPBXDef)
+                    Dim strCleanName As String = StringHelper2.ToLowerCase(alSystem(w).sSystemDisplayName)
                     strSystemOverlayLogoNamesList(w) = strCleanName
                     ' The logo arrays are capped at indices 0 to 50. The name for index 51 is
                     ' written and then trimmed away, and systems beyond that get no overlay logo.
@@ -1381,7 +1381,7 @@ Partial Public Class MainForm
 
             ' The overlay list is built while the logo bitmaps are loaded, because they are
             ' disposed immediately after.
-            If bShowOverlays Then CreateOverlayGameList(False)
+            If matchArtwork Then CreateOverlayGameList(False)
 
             ' Each logo bitmap is disposed and its slot cleared, then the array is emptied. After
             ' this, no logo images stay in memory.
@@ -1408,14 +1408,14 @@ Partial Public Class MainForm
                 ' before now.
                 dtSaveDataDate = StringHelper2.DateAddValue(DateInterval.Year, -2, StringHelper2.CurrentTime())
                 If FileExists(SaveData.FilePath) Then
-                    Dim tFiled As New IO.FileInfo(SaveData.FilePath)
-                    If tFiled.LastWriteTime <> Nothing Then dtSaveDataDate = tFiled.LastWriteTime
+                    Dim statsFileInfo As New IO.FileInfo(SaveData.FilePath)
+                    If statsFileInfo.LastWriteTime <> Nothing Then dtSaveDataDate = statsFileInfo.LastWriteTime
                 End If
                 ' Statistics and scores are filled into gameList before it is copied into the
                 ' cache. That way later calls get them from alSysGameList without reading them
                 ' again.
-                For nnn As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                    GetDatesForGameFromDB(nnn, False, True)
+                For gameIndex As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                    GetDatesForGameFromDB(gameIndex, False, True)
                 Next
 
                 'increase version to cause all favs to removed if requested
@@ -1441,24 +1441,24 @@ Partial Public Class MainForm
 
         ' Without a category filter, only entries with an empty sCategory are kept, so entries
         ' that carry a category appear only under a category filter. sCategoryFilter was replaced
-        ' with its CleanForINI form above, but only when that branch ran.
+        ' with its ToLowerCase form above, but only when that branch ran.
         If TextCompare.Compare(sCategoryFilter, "", False) = 0 Then
             If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
                 Dim tmpGameList() As GameEntry
                 ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
-                Dim iFoo As Integer = -1
+                Dim lastKeptIndex As Integer = -1
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
 
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                     If TextCompare.Compare(tmpGameList(i).Group, "", False) = 0 Then
-                        iFoo += 1
-                        gameList(iFoo) = tmpGameList(i)
+                        lastKeptIndex += 1
+                        gameList(lastKeptIndex) = tmpGameList(i)
                     End If
                 Next
 
-                If iFoo >= 0 Then
-                    ReDim Preserve gameList(iFoo)
+                If lastKeptIndex >= 0 Then
+                    ReDim Preserve gameList(lastKeptIndex)
                 Else
                     ReDim gameList(-1)
                 End If
@@ -1466,22 +1466,22 @@ Partial Public Class MainForm
         End If
 
         ' While bShowingFavorites is set, entries without a table video are dropped. If none
-        ' remain, iFoo is -1 and the list becomes empty.
+        ' remain, lastKeptIndex is -1 and the list becomes empty.
         If bShowingFavorites Then
             If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
                 Dim tmpGameList() As GameEntry
                 ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
                 Array.Copy(gameList, tmpGameList, StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1)
-                Dim iFoo As Integer = -1
+                Dim lastKeptIndex As Integer = -1
                 ReDim gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
 
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                     If TextCompare.Compare(tmpGameList(i).TableVideo, "", False) <> 0 Then
-                        iFoo += 1
-                        gameList(iFoo) = tmpGameList(i)
+                        lastKeptIndex += 1
+                        gameList(lastKeptIndex) = tmpGameList(i)
                     End If
                 Next
-                ReDim Preserve gameList(iFoo)
+                ReDim Preserve gameList(lastKeptIndex)
             End If
         End If
 
@@ -1494,7 +1494,7 @@ Partial Public Class MainForm
         End If
 
         If StringHelper2.BackwardsCompatibleArrayBound(gameList) >= 0 Then
-            Dim apzleen21 As Integer = StringHelper2.BackwardsCompatibleArrayBound(gameList)
+            Dim boundBeforeDoubling As Integer = StringHelper2.BackwardsCompatibleArrayBound(gameList)
             ' Wheel media is forced to load before the padding. When this call runs, gameList
             ' holds only the real, unpadded entries.
             ForceWheelMediaToLoad()
@@ -1505,30 +1505,30 @@ Partial Public Class MainForm
             ' makes it 383, which is 384 entries. global_iNumFilesListed was set above, so it
             ' still holds the real count of 3.
             While StringHelper2.BackwardsCompatibleArrayBound(gameList) < 180
-                apzleen21 = StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                boundBeforeDoubling = StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 ' The new upper bound is old bound + 1 + old bound, which doubles the element
                 ' count. The loop below fills the second half from the first half.
                 ReDim Preserve gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1 + StringHelper2.BackwardsCompatibleArrayBound(gameList))
-                For rrt As Integer = 0 To apzleen21
-                    gameList(apzleen21 + rrt + 1) = gameList(rrt)
+                For copyIndex As Integer = 0 To boundBeforeDoubling
+                    gameList(boundBeforeDoubling + copyIndex + 1) = gameList(copyIndex)
                 Next
             End While
             ' A single extra doubling pass runs after the loop above, so the padded list is always
             ' more than 180 entries long.
             For tr As Integer = 1 To 1
-                apzleen21 = StringHelper2.BackwardsCompatibleArrayBound(gameList)
+                boundBeforeDoubling = StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 ReDim Preserve gameList(StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1 + StringHelper2.BackwardsCompatibleArrayBound(gameList))
-                For rrt As Integer = 0 To apzleen21
-                    gameList(apzleen21 + rrt + 1) = gameList(rrt)
+                For copyIndex As Integer = 0 To boundBeforeDoubling
+                    gameList(boundBeforeDoubling + copyIndex + 1) = gameList(copyIndex)
                 Next
             Next
             ' The padded copies share the same oBodyImage reference as their source element,
             ' because assigning a structure copies the reference and not the image. Clearing the
             ' field in every slot leaves no slot pointing at an image, so each one is loaded
             ' afresh later.
-            For rrt As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
+            For paddedIndex As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 'create new empty
-                gameList(rrt).WheelBitmap = Nothing
+                gameList(paddedIndex).WheelBitmap = Nothing
             Next
         End If
 

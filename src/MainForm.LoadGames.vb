@@ -8,13 +8,13 @@ Partial Public Class MainForm
     ''' then sorting and padding the result. On the first call it also loads every enabled database
     ''' and caches statistics and overlay data.
     ''' </summary>
-    Private Sub LoadGames(ByVal name_filter As String,
+    Private Sub LoadGames(ByVal year_prefix As String,
                           ByVal manufacturer As String,
                           ByVal category As String,
                           ByVal only_added As Boolean,
                           ByVal only_played As Boolean,
                           ByVal recently_played As Boolean,
-                          ByVal rotation As Integer,
+                          ByVal rating_filter As Integer,
                           ByVal system_filter As String,
                           ByVal match_artwork As Boolean,
                           ByVal recently_modified As Boolean,
@@ -22,14 +22,14 @@ Partial Public Class MainForm
 
         CurrentFilterText = ""
         CurrentSortKey = ""
-        NameFilter = name_filter
+        NameFilter = year_prefix
         ManufacturerFilter = manufacturer
         CategoryFilter = category
         OnlyAdded = only_added
         OnlyPlayed = only_played
         RecentlyPlayedOnly = recently_played
         RecentlyModifiedOnly = recently_modified
-        RotationFilter = rotation
+        RotationFilter = rating_filter
         SystemFilter = system_filter
         FilterSettingsText = custom_filter_ini
         ListLoaded = True
@@ -71,8 +71,8 @@ Partial Public Class MainForm
 
         ' Each wheel bitmap is disposed before the array is reset, while the entries still
         ' reference them.
-        For tt As Integer = 0 To UBound(GameList)
-            DisposeAndClear(GameList(tt).WheelBitmap)
+        For game_index As Integer = 0 To UBound(GameList)
+            DisposeAndClear(GameList(game_index).WheelBitmap)
         Next
 
         ReDim GameList(-1)
@@ -88,7 +88,7 @@ Partial Public Class MainForm
         If UBound(MasterGameList) < 0 Then
 
             ' The start tick is used to log how long the first load takes.
-            Dim st As Integer = Environment.TickCount
+            Dim load_start_tick As Integer = Environment.TickCount
 
             ' Databases is rebuilt in load order. Each system's index is its position in this
             ' array, and SysId always points at the entry just added.
@@ -106,9 +106,9 @@ Partial Public Class MainForm
                     ReDim Preserve Databases(UBound(Databases) + 1)
                     SysId = UBound(Databases)
                     Databases(SysId).systemname = "Zaccaria"
-                    ' sysdescription holds the lower-cased config section name. Later it becomes
+                    ' systemsectionname holds the lower-cased config section name. Later it becomes
                     ' SystemSection for the all-systems entries.
-                    Databases(SysId).sysdescription = LCase("Zaccaria")
+                    Databases(SysId).systemsectionname = LCase("Zaccaria")
                     ' Underlays and overlays are looked up in the order gif, apng, png, and the
                     ' first match wins. When none exists the field is left empty.
                     If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
@@ -136,7 +136,7 @@ Partial Public Class MainForm
                     ReDim Preserve Databases(UBound(Databases) + 1)
                     SysId = UBound(Databases)
                     Databases(SysId).systemname = "Pinball FX2"
-                    Databases(SysId).sysdescription = LCase("Pinball FX2")
+                    Databases(SysId).systemsectionname = LCase("Pinball FX2")
                     If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
                     ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
@@ -162,7 +162,7 @@ Partial Public Class MainForm
                     ReDim Preserve Databases(UBound(Databases) + 1)
                     SysId = UBound(Databases)
                     Databases(SysId).systemname = "Pinball FX3"
-                    Databases(SysId).sysdescription = LCase("Pinball FX3")
+                    Databases(SysId).systemsectionname = LCase("Pinball FX3")
                     If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
                     ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
@@ -188,7 +188,7 @@ Partial Public Class MainForm
                     ReDim Preserve Databases(UBound(Databases) + 1)
                     SysId = UBound(Databases)
                     Databases(SysId).systemname = "Pinball Arcade"
-                    Databases(SysId).sysdescription = LCase("Pinball Arcade")
+                    Databases(SysId).systemsectionname = LCase("Pinball Arcade")
                     If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
                     ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
@@ -210,14 +210,14 @@ Partial Public Class MainForm
             If ParseBoolean(ConfigReader.ReadString("FuturePinball", "Enabled", "true")) Then
                 If FileExists(AppPaths.AppPath & "\Databases\Future Pinball\Future Pinball.xml") Then
                     LogMessage("Loading Database: Future Pinball")
-                    AddFilteredEntry(AppPaths.AppPath & "\Databases\Future Pinball\Future Pinball.xml", "FuturePinball", "Future Pinball", False, "", "Future Pinball\Future Pinball")
+                    LoadDatabaseFile(AppPaths.AppPath & "\Databases\Future Pinball\Future Pinball.xml", "FuturePinball", "Future Pinball", False, "", "Future Pinball\Future Pinball")
                     ReDim Preserve Databases(UBound(Databases) + 1)
                     SysId = UBound(Databases)
                     Databases(SysId).systemname = "Future Pinball"
                     ' The section name here is "FuturePinball" without a space, while systemname
                     ' is "Future Pinball" with one. The two must not be swapped. Visual Pinball
                     ' follows the same rule.
-                    Databases(SysId).sysdescription = LCase("FuturePinball")
+                    Databases(SysId).systemsectionname = LCase("FuturePinball")
                     If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
                     ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
@@ -239,11 +239,11 @@ Partial Public Class MainForm
             If ParseBoolean(ConfigReader.ReadString("VisualPinball", "Enabled", "true")) Then
                 If FileExists(AppPaths.AppPath & "\Databases\Visual Pinball\Visual Pinball.xml") Then
                     LogMessage("Loading Database: Visual Pinball")
-                    AddFilteredEntry(AppPaths.AppPath & "\Databases\Visual Pinball\Visual Pinball.xml", "VisualPinball", "Visual Pinball", False, "", "Visual Pinball\Visual Pinball")
+                    LoadDatabaseFile(AppPaths.AppPath & "\Databases\Visual Pinball\Visual Pinball.xml", "VisualPinball", "Visual Pinball", False, "", "Visual Pinball\Visual Pinball")
                     ReDim Preserve Databases(UBound(Databases) + 1)
                     SysId = UBound(Databases)
                     Databases(SysId).systemname = "Visual Pinball"
-                    Databases(SysId).sysdescription = LCase("VisualPinball")
+                    Databases(SysId).systemsectionname = LCase("VisualPinball")
                     If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
                     ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
@@ -265,11 +265,11 @@ Partial Public Class MainForm
             If ParseBoolean(ConfigReader.ReadString("MFME", "Enabled", "true")) Then
                 If FileExists(AppPaths.AppPath & "\Databases\MFME\MFME.xml") Then
                     LogMessage("Loading Database: MFME")
-                    AddFilteredEntry(AppPaths.AppPath & "\Databases\MFME\MFME.xml", "MFME", "MFME", False, "", "MFME\MFME")
+                    LoadDatabaseFile(AppPaths.AppPath & "\Databases\MFME\MFME.xml", "MFME", "MFME", False, "", "MFME\MFME")
                     ReDim Preserve Databases(UBound(Databases) + 1)
                     SysId = UBound(Databases)
                     Databases(SysId).systemname = "MFME"
-                    Databases(SysId).sysdescription = LCase("MFME")
+                    Databases(SysId).systemsectionname = LCase("MFME")
                     If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
                     ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
@@ -288,21 +288,21 @@ Partial Public Class MainForm
             End If
 
             'Custom systems
-            For ttt As Integer = 1 To 60
+            For slot_number As Integer = 1 To 60
                 ' Custom systems use config sections System_1 to System_60. A slot is loaded only
                 ' when it is enabled, its Name is non-empty and the file <Name>\<Name>.xml exists
                 ' under Databases.
-                If ParseBoolean(ConfigReader.ReadValue("System_" & ttt.ToString, "Enabled")) Then
-                    If ConfigReader.ReadString("System_" & ttt.ToString, "Name", "") <> "" Then
-                        If FileExists(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & ttt.ToString, "Name", "Dufff") & "\" & ConfigReader.ReadString("System_" & ttt.ToString, "Name", "Dufff") & ".xml") Then
-                            LogMessage("Loading Database: " & ConfigReader.ReadString("System_" & ttt.ToString, "Name", ""))
-                            AddFilteredEntry(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & ttt.ToString, "Name", "") & "\" & ConfigReader.ReadString("System_" & ttt.ToString, "Name", "") & ".xml", "System_" & ttt.ToString, ConfigReader.ReadValue("System_" & ttt.ToString, "Name"), True, "", ConfigReader.ReadString("System_" & ttt.ToString, "Name", "") & "\" & ConfigReader.ReadString("System_" & ttt.ToString, "Name", ""))
+                If ParseBoolean(ConfigReader.ReadValue("System_" & slot_number.ToString, "Enabled")) Then
+                    If ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "") <> "" Then
+                        If FileExists(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff") & "\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff") & ".xml") Then
+                            LogMessage("Loading Database: " & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", ""))
+                            LoadDatabaseFile(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "") & "\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "") & ".xml", "System_" & slot_number.ToString, ConfigReader.ReadValue("System_" & slot_number.ToString, "Name"), True, "", ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "") & "\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", ""))
                             ReDim Preserve Databases(UBound(Databases) + 1)
                             SysId = UBound(Databases)
-                            Databases(SysId).systemname = ConfigReader.ReadString("System_" & ttt.ToString, "Name", "")
-                            ' For custom slots, sysdescription is the lower-cased section name,
+                            Databases(SysId).systemname = ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "")
+                            ' For custom slots, systemsectionname is the lower-cased section name,
                             ' such as "system_5", not the system's display name.
-                            Databases(SysId).sysdescription = LCase("System_" & ttt.ToString)
+                            Databases(SysId).systemsectionname = LCase("System_" & slot_number.ToString)
                             If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                                 Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
                             ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
@@ -324,80 +324,80 @@ Partial Public Class MainForm
 
             ' Default media is looked up per system. Entries with an empty system name get no
             ' defaults.
-            For ttt As Integer = 0 To UBound(Databases)
-                If Databases(ttt).systemname <> "" Then
+            For database_index As Integer = 0 To UBound(Databases)
+                If Databases(database_index).systemname <> "" Then
                     ' VB gives Not a higher precedence than And, and And a higher precedence than
                     ' Or. This test therefore reads: DesktopMode, or else no left/right rotation
                     ' together with Rotation = 0. The horizontal "No Table_Horiz" media is used in
                     ' either case, and "No Table" otherwise.
                     If DesktopMode Or Not (AppArgs.RotateLeft Or AppArgs.RotateRight) And AppArgs.Rotation = 0 Then
-                        Databases(ttt).sysdefaultvideotable = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Videos", "No Table_Horiz", "No Table_Horiz", ".mp4;.f4v", True)
+                        Databases(database_index).sysdefaultvideotable = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Videos", "No Table_Horiz", "No Table_Horiz", ".mp4;.f4v", True)
                     Else
-                        Databases(ttt).sysdefaultvideotable = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Videos", "No Table", "No Table", ".mp4;.f4v", True)
+                        Databases(database_index).sysdefaultvideotable = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Videos", "No Table", "No Table", ".mp4;.f4v", True)
                     End If
                     ' When no default table video exists, a default table image (.apng, then .png)
                     ' is tried instead.
-                    If Databases(ttt).sysdefaultvideotable = "" Then
+                    If Databases(database_index).sysdefaultvideotable = "" Then
                         If DesktopMode Or Not (AppArgs.RotateLeft Or AppArgs.RotateRight) And AppArgs.Rotation = 0 Then
-                            Databases(ttt).sysdefaultvideotable = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images", "No Table_Horiz", "No Table_Horiz", ".apng;.png", True)
+                            Databases(database_index).sysdefaultvideotable = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images", "No Table_Horiz", "No Table_Horiz", ".apng;.png", True)
                         Else
-                            Databases(ttt).sysdefaultvideotable = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images", "No Table", "No Table", ".apng;.png", True)
+                            Databases(database_index).sysdefaultvideotable = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images", "No Table", "No Table", ".apng;.png", True)
                         End If
                     End If
 
                     ' The backglass, topper and DMD defaults try a video first, then an .apng and
                     ' then a .png under Default Images. The field keeps whichever is found first
                     ' and stays empty if none exists.
-                    Databases(ttt).sysdefaultvideobg = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Videos", "No Back Glass", "No Back Glass", ".mp4;.f4v", True)
-                    If Databases(ttt).sysdefaultvideobg = "" Then
-                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No Back Glass.apng") Then
-                            Databases(ttt).sysdefaultvideobg = AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No Back Glass.apng"
-                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No Back Glass.png") Then
-                            Databases(ttt).sysdefaultvideobg = AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No Back Glass.png"
+                    Databases(database_index).sysdefaultvideobg = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Videos", "No Back Glass", "No Back Glass", ".mp4;.f4v", True)
+                    If Databases(database_index).sysdefaultvideobg = "" Then
+                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.apng") Then
+                            Databases(database_index).sysdefaultvideobg = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.apng"
+                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.png") Then
+                            Databases(database_index).sysdefaultvideobg = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.png"
                         End If
                     End If
                     ' sysdefaultimagebg is set from the .png alone, whether or not a backglass
                     ' video was found above. The topper and DMD image fields below follow the same
                     ' rule.
-                    If FileExists(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No Back Glass.png") Then Databases(ttt).sysdefaultimagebg = AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No Back Glass.png"
+                    If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.png") Then Databases(database_index).sysdefaultimagebg = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.png"
 
-                    Databases(ttt).sysdefaultvideotopper = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Videos", "No Topper", "No Topper", ".mp4;.f4v", True)
-                    If Databases(ttt).sysdefaultvideotopper = "" Then
-                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No Topper.apng") Then
-                            Databases(ttt).sysdefaultvideotopper = AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No Topper.apng"
-                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No Topper.png") Then
-                            Databases(ttt).sysdefaultvideotopper = AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No Topper.png"
+                    Databases(database_index).sysdefaultvideotopper = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Videos", "No Topper", "No Topper", ".mp4;.f4v", True)
+                    If Databases(database_index).sysdefaultvideotopper = "" Then
+                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.apng") Then
+                            Databases(database_index).sysdefaultvideotopper = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.apng"
+                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.png") Then
+                            Databases(database_index).sysdefaultvideotopper = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.png"
                         End If
                     End If
-                    If FileExists(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No Topper.png") Then Databases(ttt).sysdefaultimagetopper = AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No Topper.png"
+                    If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.png") Then Databases(database_index).sysdefaultimagetopper = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.png"
 
-                    Databases(ttt).sysdefaultvideodmd = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Videos", "No DMD", "No DMD", ".mp4;.f4v", True)
-                    If Databases(ttt).sysdefaultvideodmd = "" Then
-                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No DMD.apng") Then
-                            Databases(ttt).sysdefaultvideodmd = AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No DMD.apng"
-                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No DMD.png") Then
-                            Databases(ttt).sysdefaultvideodmd = AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No DMD.png"
+                    Databases(database_index).sysdefaultvideodmd = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Videos", "No DMD", "No DMD", ".mp4;.f4v", True)
+                    If Databases(database_index).sysdefaultvideodmd = "" Then
+                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.apng") Then
+                            Databases(database_index).sysdefaultvideodmd = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.apng"
+                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.png") Then
+                            Databases(database_index).sysdefaultvideodmd = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.png"
                         End If
                     End If
-                    If FileExists(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No DMD.png") Then Databases(ttt).sysdefaultimagedmd = AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No DMD.png"
+                    If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.png") Then Databases(database_index).sysdefaultimagedmd = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.png"
 
                     ' The real DMD defaults also accept .avi, which the table, backglass, topper
                     ' and DMD defaults do not.
-                    Databases(ttt).sysdefaultvideodmdreal = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Videos", "No real dmd", "No real dmd", ".mp4;.f4v;.avi", True)
-                    If Databases(ttt).sysdefaultvideodmdreal = "" Then
-                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No real dmd.apng") Then
-                            Databases(ttt).sysdefaultvideodmdreal = AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No real dmd.apng"
-                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No real dmd.png") Then
-                            Databases(ttt).sysdefaultvideodmdreal = AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No real dmd.png"
+                    Databases(database_index).sysdefaultvideodmdreal = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Videos", "No real dmd", "No real dmd", ".mp4;.f4v;.avi", True)
+                    If Databases(database_index).sysdefaultvideodmdreal = "" Then
+                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd.apng") Then
+                            Databases(database_index).sysdefaultvideodmdreal = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd.apng"
+                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd.png") Then
+                            Databases(database_index).sysdefaultvideodmdreal = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd.png"
                         End If
                     End If
 
-                    Databases(ttt).sysdefaultvideodmdrealc = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Videos", "No real dmd color", "No real dmd color", ".mp4;.f4v;.avi", True)
-                    If Databases(ttt).sysdefaultvideodmdrealc = "" Then
-                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No real dmd color.apng") Then
-                            Databases(ttt).sysdefaultvideodmdrealc = AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No real dmd color.apng"
-                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No real dmd color.png") Then
-                            Databases(ttt).sysdefaultvideodmdrealc = AppPaths.AppPath & "\Media\" & Databases(ttt).systemname & "\Default Images\No real dmd color.png"
+                    Databases(database_index).sysdefaultvideodmdrealc = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Videos", "No real dmd color", "No real dmd color", ".mp4;.f4v;.avi", True)
+                    If Databases(database_index).sysdefaultvideodmdrealc = "" Then
+                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd color.apng") Then
+                            Databases(database_index).sysdefaultvideodmdrealc = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd color.apng"
+                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd color.png") Then
+                            Databases(database_index).sysdefaultvideodmdrealc = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd color.png"
                         End If
                     End If
 
@@ -408,8 +408,8 @@ Partial Public Class MainForm
             ' Each new item is taken only while w < 700, so at most 701 are accepted in total and
             ' anything past that is skipped without a message.
             Dim w As Integer = -1
-            Dim numcounter As Integer = 4
-            numcounter = 700
+            Dim custom_item_limit As Integer = 4
+            custom_item_limit = 700
             ReDim CustomFilterFiles(-1)
 
             'INI files - custom filter files
@@ -419,8 +419,8 @@ Partial Public Class MainForm
                 ' system folders below add theirs only when that system's own scan runs.
                 Dim ini_files() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\All Systems", "*.ini")
                 For Each ini_file As String In ini_files
-                    Dim filedisplay As String = IO.Path.GetFileNameWithoutExtension(ini_file)
-                    If w < numcounter Then
+                    Dim filter_name As String = IO.Path.GetFileNameWithoutExtension(ini_file)
+                    If w < custom_item_limit Then
                         Dim Sett As New IniFile(ini_file)
                         ' An .ini file counts as a custom filter only when its Filter/System key
                         ' is non-empty. Other .ini files are skipped and do not count toward the
@@ -428,7 +428,7 @@ Partial Public Class MainForm
                         If Sett.ReadString("Filter", "System", "") <> "" Then
                             w = w + 1
                             ReDim Preserve CustomFilterFiles(UBound(CustomFilterFiles) + 1)
-                            LogMessage("Loading Custom Filter Database: " & filedisplay)
+                            LogMessage("Loading Custom Filter Database: " & filter_name)
                             CustomFilterFiles(UBound(CustomFilterFiles)) = ini_file
                         End If
                         Sett.Release()
@@ -441,31 +441,31 @@ Partial Public Class MainForm
                 If ParseBoolean(ConfigReader.ReadString("MFME", "Enabled", "true")) Then
                     Dim MFMEdatabases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\MFME", "*.xml")
                     For Each xml_file As String In MFMEdatabases
-                        Dim filedisplaymfme As String = IO.Path.GetFileNameWithoutExtension(xml_file)
+                        Dim database_name As String = IO.Path.GetFileNameWithoutExtension(xml_file)
                         ' The system's main XML is skipped here because it was already loaded
                         ' above. The name test ignores case, and every other XML in the folder
                         ' loads as an extra database named after its file.
-                        If LCase(filedisplaymfme) <> LCase("MFME") AndAlso w < numcounter Then
+                        If LCase(database_name) <> LCase("MFME") AndAlso w < custom_item_limit Then
                             w = w + 1
                             ' Only extra XML databases write their name at index w. A filter file
                             ' also advances w but leaves its slot unset, so CustomDatabaseNames
                             ' must already be long enough for every index w reaches.
-                            CustomDatabaseNames(w) = filedisplaymfme
-                            LogMessage("Loading Custom Database: " & filedisplaymfme)
-                            LoadGamesFromXml(xml_file, "MFME", "MFME", False, filedisplaymfme, "MFME\" & filedisplaymfme, True, True)
+                            CustomDatabaseNames(w) = database_name
+                            LogMessage("Loading Custom Database: " & database_name)
+                            LoadGamesFromXml(xml_file, "MFME", "MFME", False, database_name, "MFME\" & database_name, True, True)
                         End If
                     Next
 
                     'INI files - custom filter files
                     Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\MFME", "*.ini")
                     For Each ini_file As String In inis
-                        Dim fdmf As String = IO.Path.GetFileNameWithoutExtension(ini_file)
-                        If w < numcounter Then
+                        Dim filter_name As String = IO.Path.GetFileNameWithoutExtension(ini_file)
+                        If w < custom_item_limit Then
                             Dim Sett As New IniFile(ini_file)
                             If Sett.ReadString("Filter", "System", "") <> "" Then
                                 w = w + 1
                                 ReDim Preserve CustomFilterFiles(UBound(CustomFilterFiles) + 1)
-                                LogMessage("Loading Custom Filter Database: " & fdmf)
+                                LogMessage("Loading Custom Filter Database: " & filter_name)
                                 CustomFilterFiles(UBound(CustomFilterFiles)) = ini_file
                             End If
                             Sett.Release()
@@ -479,25 +479,25 @@ Partial Public Class MainForm
                 If ParseBoolean(ConfigReader.ReadString("Zaccaria", "Enabled", "false")) Then
                     Dim zaccariadatabases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Zaccaria", "*.xml")
                     For Each xml_file As String In zaccariadatabases
-                        Dim filedisplayz As String = IO.Path.GetFileNameWithoutExtension(xml_file)
-                        If LCase(filedisplayz) <> LCase("Zaccaria") AndAlso w < numcounter Then
+                        Dim database_name As String = IO.Path.GetFileNameWithoutExtension(xml_file)
+                        If LCase(database_name) <> LCase("Zaccaria") AndAlso w < custom_item_limit Then
                             w = w + 1
-                            CustomDatabaseNames(w) = filedisplayz
-                            LogMessage("Loading Custom Database: " & filedisplayz)
-                            LoadGamesFromXml(xml_file, "Zaccaria", "Zaccaria", False, filedisplayz, "Zaccaria\" & filedisplayz, True, True)
+                            CustomDatabaseNames(w) = database_name
+                            LogMessage("Loading Custom Database: " & database_name)
+                            LoadGamesFromXml(xml_file, "Zaccaria", "Zaccaria", False, database_name, "Zaccaria\" & database_name, True, True)
                         End If
                     Next
 
                     'INI files - custom filter files
                     Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Zaccaria", "*.ini")
                     For Each ini_file As String In inis
-                        Dim fdz As String = IO.Path.GetFileNameWithoutExtension(ini_file)
-                        If w < numcounter Then
+                        Dim filter_name As String = IO.Path.GetFileNameWithoutExtension(ini_file)
+                        If w < custom_item_limit Then
                             Dim Sett As New IniFile(ini_file)
                             If Sett.ReadString("Filter", "System", "") <> "" Then
                                 w = w + 1
                                 ReDim Preserve CustomFilterFiles(UBound(CustomFilterFiles) + 1)
-                                LogMessage("Loading Custom Filter Database: " & fdz)
+                                LogMessage("Loading Custom Filter Database: " & filter_name)
                                 CustomFilterFiles(UBound(CustomFilterFiles)) = ini_file
                             End If
                             Sett.Release()
@@ -511,24 +511,24 @@ Partial Public Class MainForm
                 If ParseBoolean(ConfigReader.ReadString("PinballFX2", "Enabled", "false")) Then
                     Dim PinballFX2databases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Pinball FX2", "*.xml")
                     For Each xml_file As String In PinballFX2databases
-                        Dim filedisplayz As String = IO.Path.GetFileNameWithoutExtension(xml_file)
-                        If LCase(filedisplayz) <> LCase("Pinball FX2") AndAlso w < numcounter Then
+                        Dim database_name As String = IO.Path.GetFileNameWithoutExtension(xml_file)
+                        If LCase(database_name) <> LCase("Pinball FX2") AndAlso w < custom_item_limit Then
                             w = w + 1
-                            CustomDatabaseNames(w) = filedisplayz
-                            LogMessage("Loading Custom Database: " & filedisplayz)
-                            LoadGamesFromXml(xml_file, "Pinball FX2", "Pinball FX2", False, filedisplayz, "Pinball FX2\" & filedisplayz, True, True)
+                            CustomDatabaseNames(w) = database_name
+                            LogMessage("Loading Custom Database: " & database_name)
+                            LoadGamesFromXml(xml_file, "Pinball FX2", "Pinball FX2", False, database_name, "Pinball FX2\" & database_name, True, True)
                         End If
                     Next
                     'INI files - custom filter files
                     Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Pinball FX2", "*.ini")
                     For Each ini_file As String In inis
-                        Dim fdpfx2 As String = IO.Path.GetFileNameWithoutExtension(ini_file)
-                        If w < numcounter Then
+                        Dim filter_name As String = IO.Path.GetFileNameWithoutExtension(ini_file)
+                        If w < custom_item_limit Then
                             Dim Sett As New IniFile(ini_file)
                             If Sett.ReadString("Filter", "System", "") <> "" Then
                                 w = w + 1
                                 ReDim Preserve CustomFilterFiles(UBound(CustomFilterFiles) + 1)
-                                LogMessage("Loading Custom Filter Database: " & fdpfx2)
+                                LogMessage("Loading Custom Filter Database: " & filter_name)
                                 CustomFilterFiles(UBound(CustomFilterFiles)) = ini_file
                             End If
                             Sett.Release()
@@ -542,24 +542,24 @@ Partial Public Class MainForm
                 If ParseBoolean(ConfigReader.ReadString("PinballFX3", "Enabled", "false")) Then
                     Dim PinballFX3databases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Pinball FX3", "*.xml")
                     For Each xml_file As String In PinballFX3databases
-                        Dim filedisplayz As String = IO.Path.GetFileNameWithoutExtension(xml_file)
-                        If LCase(filedisplayz) <> LCase("Pinball FX3") AndAlso w < numcounter Then
+                        Dim database_name As String = IO.Path.GetFileNameWithoutExtension(xml_file)
+                        If LCase(database_name) <> LCase("Pinball FX3") AndAlso w < custom_item_limit Then
                             w = w + 1
-                            CustomDatabaseNames(w) = filedisplayz
-                            LogMessage("Loading Custom Database: " & filedisplayz)
-                            LoadGamesFromXml(xml_file, "Pinball FX3", "Pinball FX3", False, filedisplayz, "Pinball FX3\" & filedisplayz, True, True)
+                            CustomDatabaseNames(w) = database_name
+                            LogMessage("Loading Custom Database: " & database_name)
+                            LoadGamesFromXml(xml_file, "Pinball FX3", "Pinball FX3", False, database_name, "Pinball FX3\" & database_name, True, True)
                         End If
                     Next
                     'INI files - custom filter files
                     Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Pinball FX3", "*.ini")
                     For Each ini_file As String In inis
-                        Dim fdpfx3 As String = IO.Path.GetFileNameWithoutExtension(ini_file)
-                        If w < numcounter Then
+                        Dim filter_name As String = IO.Path.GetFileNameWithoutExtension(ini_file)
+                        If w < custom_item_limit Then
                             Dim Sett As New IniFile(ini_file)
                             If Sett.ReadString("Filter", "System", "") <> "" Then
                                 w = w + 1
                                 ReDim Preserve CustomFilterFiles(UBound(CustomFilterFiles) + 1)
-                                LogMessage("Loading Custom Filter Database: " & fdpfx3)
+                                LogMessage("Loading Custom Filter Database: " & filter_name)
                                 CustomFilterFiles(UBound(CustomFilterFiles)) = ini_file
                             End If
                             Sett.Release()
@@ -573,24 +573,24 @@ Partial Public Class MainForm
                 If IsAccessibleDirectory(tmp_db_folder) Then
                     Dim PinballArcadedatabases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Pinball Arcade", "*.xml")
                     For Each xml_file As String In PinballArcadedatabases
-                        Dim filedisplayz As String = IO.Path.GetFileNameWithoutExtension(xml_file)
-                        If LCase(filedisplayz) <> LCase("Pinball Arcade") AndAlso w < numcounter Then
+                        Dim database_name As String = IO.Path.GetFileNameWithoutExtension(xml_file)
+                        If LCase(database_name) <> LCase("Pinball Arcade") AndAlso w < custom_item_limit Then
                             w = w + 1
-                            CustomDatabaseNames(w) = filedisplayz
-                            LogMessage("Loading Custom Database: " & filedisplayz)
-                            LoadGamesFromXml(xml_file, "Pinball Arcade", "Pinball Arcade", False, filedisplayz, "Pinball Arcade\" & filedisplayz, True, True)
+                            CustomDatabaseNames(w) = database_name
+                            LogMessage("Loading Custom Database: " & database_name)
+                            LoadGamesFromXml(xml_file, "Pinball Arcade", "Pinball Arcade", False, database_name, "Pinball Arcade\" & database_name, True, True)
                         End If
                     Next
                     'INI files - custom filter files
                     Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Pinball Arcade", "*.ini")
                     For Each ini_file As String In inis
-                        Dim fdpa As String = IO.Path.GetFileNameWithoutExtension(ini_file)
-                        If w < numcounter Then
+                        Dim filter_name As String = IO.Path.GetFileNameWithoutExtension(ini_file)
+                        If w < custom_item_limit Then
                             Dim Sett As New IniFile(ini_file)
                             If Sett.ReadString("Filter", "System", "") <> "" Then
                                 w = w + 1
                                 ReDim Preserve CustomFilterFiles(UBound(CustomFilterFiles) + 1)
-                                LogMessage("Loading Custom Filter Database: " & fdpa)
+                                LogMessage("Loading Custom Filter Database: " & filter_name)
                                 CustomFilterFiles(UBound(CustomFilterFiles)) = ini_file
                             End If
                             Sett.Release()
@@ -606,24 +606,24 @@ Partial Public Class MainForm
             If IsAccessibleDirectory(tmp_db_folder) Then
                 Dim fpdatabases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Future Pinball", "*.xml")
                 For Each xml_file As String In fpdatabases
-                    Dim filedisplayz As String = IO.Path.GetFileNameWithoutExtension(xml_file)
-                    If LCase(filedisplayz) <> LCase("Future Pinball") AndAlso w < numcounter Then
+                    Dim database_name As String = IO.Path.GetFileNameWithoutExtension(xml_file)
+                    If LCase(database_name) <> LCase("Future Pinball") AndAlso w < custom_item_limit Then
                         w = w + 1
-                        CustomDatabaseNames(w) = filedisplayz
-                        LogMessage("Loading Custom Database: " & filedisplayz)
-                        LoadGamesFromXml(xml_file, "FuturePinball", "Future Pinball", False, filedisplayz, "Future Pinball\" & filedisplayz, True, True)
+                        CustomDatabaseNames(w) = database_name
+                        LogMessage("Loading Custom Database: " & database_name)
+                        LoadGamesFromXml(xml_file, "FuturePinball", "Future Pinball", False, database_name, "Future Pinball\" & database_name, True, True)
                     End If
                 Next
                 'INI files - custom filter files
                 Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Future Pinball", "*.ini")
                 For Each ini_file As String In inis
-                    Dim fdfp As String = IO.Path.GetFileNameWithoutExtension(ini_file)
-                    If w < numcounter Then
+                    Dim filter_name As String = IO.Path.GetFileNameWithoutExtension(ini_file)
+                    If w < custom_item_limit Then
                         Dim Sett As New IniFile(ini_file)
                         If Sett.ReadString("Filter", "System", "") <> "" Then
                             w = w + 1
                             ReDim Preserve CustomFilterFiles(UBound(CustomFilterFiles) + 1)
-                            LogMessage("Loading Custom Filter Database: " & fdfp)
+                            LogMessage("Loading Custom Filter Database: " & filter_name)
                             CustomFilterFiles(UBound(CustomFilterFiles)) = ini_file
                         End If
                         Sett.Release()
@@ -635,24 +635,24 @@ Partial Public Class MainForm
             If IsAccessibleDirectory(tmp_db_folder) Then
                 Dim vpdatabases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Visual Pinball", "*.xml")
                 For Each xml_file As String In vpdatabases
-                    Dim filedisplayz As String = IO.Path.GetFileNameWithoutExtension(xml_file)
-                    If LCase(filedisplayz) <> LCase("Visual Pinball") AndAlso w < numcounter Then
+                    Dim database_name As String = IO.Path.GetFileNameWithoutExtension(xml_file)
+                    If LCase(database_name) <> LCase("Visual Pinball") AndAlso w < custom_item_limit Then
                         w = w + 1
-                        CustomDatabaseNames(w) = filedisplayz
-                        LogMessage("Loading Custom Database: " & filedisplayz)
-                        LoadGamesFromXml(xml_file, "VisualPinball", "Visual Pinball", False, filedisplayz, "Visual Pinball\" & filedisplayz, True, True)
+                        CustomDatabaseNames(w) = database_name
+                        LogMessage("Loading Custom Database: " & database_name)
+                        LoadGamesFromXml(xml_file, "VisualPinball", "Visual Pinball", False, database_name, "Visual Pinball\" & database_name, True, True)
                     End If
                 Next
                 'INI files - custom filter files
                 Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\Visual Pinball", "*.ini")
                 For Each ini_file As String In inis
-                    Dim fdvp As String = IO.Path.GetFileNameWithoutExtension(ini_file)
-                    If w < numcounter Then
+                    Dim filter_name As String = IO.Path.GetFileNameWithoutExtension(ini_file)
+                    If w < custom_item_limit Then
                         Dim Sett As New IniFile(ini_file)
                         If Sett.ReadString("Filter", "System", "") <> "" Then
                             w = w + 1
                             ReDim Preserve CustomFilterFiles(UBound(CustomFilterFiles) + 1)
-                            LogMessage("Loading Custom Filter Database: " & fdvp)
+                            LogMessage("Loading Custom Filter Database: " & filter_name)
                             CustomFilterFiles(UBound(CustomFilterFiles)) = ini_file
                         End If
                         Sett.Release()
@@ -661,49 +661,49 @@ Partial Public Class MainForm
             End If
 
             'Custom systems
-            For st3 As Integer = 1 To 60
-                If ParseBoolean(ConfigReader.ReadValue("System_" & st3.ToString, "Enabled")) Then
-                    If ConfigReader.ReadString("System_" & st3.ToString, "Name", "") <> "" Then
-                        If FileExists(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & st3.ToString, "Name", "Dufff") & "\" & ConfigReader.ReadString("System_" & st3.ToString, "Name", "Dufff") & ".xml") Then
-                            Dim mfdatabases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & st3.ToString, "Name", "Dufff"), "*.xml")
-                            For Each xml_file As String In mfdatabases
-                                Dim filedisplayz As String = IO.Path.GetFileNameWithoutExtension(xml_file)
-                                If LCase(filedisplayz) <> LCase(ConfigReader.ReadString("System_" & st3.ToString, "Name", "Dufff")) AndAlso w < numcounter Then
+            For slot_number As Integer = 1 To 60
+                If ParseBoolean(ConfigReader.ReadValue("System_" & slot_number.ToString, "Enabled")) Then
+                    If ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "") <> "" Then
+                        If FileExists(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff") & "\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff") & ".xml") Then
+                            Dim custom_system_databases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff"), "*.xml")
+                            For Each xml_file As String In custom_system_databases
+                                Dim database_name As String = IO.Path.GetFileNameWithoutExtension(xml_file)
+                                If LCase(database_name) <> LCase(ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff")) AndAlso w < custom_item_limit Then
                                     w = w + 1
-                                    CustomDatabaseNames(w) = filedisplayz
-                                    LogMessage("Loading Custom Database: " & filedisplayz)
+                                    CustomDatabaseNames(w) = database_name
+                                    LogMessage("Loading Custom Database: " & database_name)
                                     ' A SystemType of 1 or 2 in the config replaces the System_N
                                     ' section name passed to the loader. Any other value keeps
                                     ' System_N.
-                                    Dim tmp_uses_folder As Boolean = False
-                                    Dim use_video_orientation_folder As Boolean = False
-                                    Select Case ConfigReader.ReadInt("System_" & st3.ToString, "SystemType", 0)
+                                    Dim is_visual_pinball_type As Boolean = False
+                                    Dim is_future_pinball_type As Boolean = False
+                                    Select Case ConfigReader.ReadInt("System_" & slot_number.ToString, "SystemType", 0)
                                         Case 1
-                                            tmp_uses_folder = True
+                                            is_visual_pinball_type = True
                                         Case 2
-                                            use_video_orientation_folder = True
+                                            is_future_pinball_type = True
                                     End Select
-                                    Dim system_name As String = "System_" & st3.ToString
-                                    If use_video_orientation_folder Then
-                                        system_name = "FuturePinball"
+                                    Dim config_section As String = "System_" & slot_number.ToString
+                                    If is_future_pinball_type Then
+                                        config_section = "FuturePinball"
                                     End If
-                                    If tmp_uses_folder Then
-                                        system_name = "VisualPinball"
+                                    If is_visual_pinball_type Then
+                                        config_section = "VisualPinball"
                                     End If
-                                    LoadGamesFromXml(xml_file, system_name, ConfigReader.ReadString("System_" & st3.ToString, "Name", "Dufff"), True, filedisplayz, ConfigReader.ReadString("System_" & st3.ToString, "Name", "Dufff") & "\" & filedisplayz, True, True)
+                                    LoadGamesFromXml(xml_file, config_section, ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff"), True, database_name, ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff") & "\" & database_name, True, True)
                                 End If
                             Next
 
                             'INI files - custom filter files
-                            Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & st3.ToString, "Name", "Dufff"), "*.ini")
+                            Dim inis() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff"), "*.ini")
                             For Each ini_file As String In inis
-                                Dim fdini As String = IO.Path.GetFileNameWithoutExtension(ini_file)
-                                If w < numcounter Then
+                                Dim filter_name As String = IO.Path.GetFileNameWithoutExtension(ini_file)
+                                If w < custom_item_limit Then
                                     Dim Sett As New IniFile(ini_file)
                                     If Sett.ReadString("Filter", "System", "") <> "" Then
                                         w = w + 1
                                         ReDim Preserve CustomFilterFiles(UBound(CustomFilterFiles) + 1)
-                                        LogMessage("Loading Custom Filter Database: " & fdini)
+                                        LogMessage("Loading Custom Filter Database: " & filter_name)
                                         CustomFilterFiles(UBound(CustomFilterFiles)) = ini_file
                                     End If
                                     Sett.Release()
@@ -715,7 +715,7 @@ Partial Public Class MainForm
                 End If
             Next
 
-            LogMessage("Initial load gamelist took: " & (Environment.TickCount - st).ToString & "ms")
+            LogMessage("Initial load gamelist took: " & (Environment.TickCount - load_start_tick).ToString & "ms")
 
             ' The array is trimmed to the last index used and then sorted. Slots left unset by
             ' filter files are Nothing and sort to the front.
@@ -736,8 +736,8 @@ Partial Public Class MainForm
         ' holds at least two entries, so a list of one entry passes through them unchanged.
         If filt_system <> "" AndAlso UBound(GameList) > 0 Then
 
-            Dim TempGamesStats(UBound(GameList)) As GameEntry
-            Array.Copy(GameList, TempGamesStats, UBound(GameList) + 1)
+            Dim unfiltered_games(UBound(GameList)) As GameEntry
+            Array.Copy(GameList, unfiltered_games, UBound(GameList) + 1)
             Dim new_count As Integer = -1
 
             ' The list is resized to its old length and refilled from the front. new_count marks
@@ -745,34 +745,34 @@ Partial Public Class MainForm
             ' nothing matched. Every filter below uses the same pattern.
             ReDim GameList(UBound(GameList))
 
-            For myI As Integer = 0 To UBound(TempGamesStats)
-                Dim is_int_number As Integer = 0
+            For source_index As Integer = 0 To UBound(unfiltered_games)
+                Dim year_number As Integer = 0
                 ' IsNumeric accepts text such as "1993.5" that Integer.Parse rejects. The empty
                 ' Catch leaves such years at 0, and so does any non-numeric year.
-                If IsNumeric(TempGamesStats(myI).Year) Then
+                If IsNumeric(unfiltered_games(source_index).Year) Then
                     Try
-                        is_int_number = Integer.Parse(TempGamesStats(myI).Year)
+                        year_number = Integer.Parse(unfiltered_games(source_index).Year)
                     Catch
                     End Try
                 End If
 
-                If filt_system = LCase(TempGamesStats(myI).SystemName) OrElse filt_system = "all systems" Then
+                If filt_system = LCase(unfiltered_games(source_index).SystemName) OrElse filt_system = "all systems" Then
                     ' A year of 0 passes whenever Year_From is 0 or less. Setting both bounds to 0
                     ' turns the year test off. For example, "1987" with Year_From 1980 and Year_To
                     ' 1989 passes, but "1991" does not.
-                    If (is_int_number >= filt_year_from And is_int_number <= filt_year_to) OrElse (filt_year_from = 0 And filt_year_to = 0) Then
+                    If (year_number >= filt_year_from And year_number <= filt_year_to) OrElse (filt_year_from = 0 And filt_year_to = 0) Then
                         ' Each field passes if the pattern matches the lower-cased field, or if
                         ' the pattern is "*" or empty. The patterns were lower-cased when they
                         ' were read from the filter file.
-                        If MatchesSearchExpression(LCase(TempGamesStats(myI).TableName), filt_file) OrElse filt_file = "*" OrElse filt_file = "" Then
-                            If MatchesSearchExpression(LCase(TempGamesStats(myI).Description), filt_desc) OrElse filt_desc = "*" OrElse filt_desc = "" Then
-                                If MatchesSearchExpression(LCase(TempGamesStats(myI).classification), filt_cat) OrElse filt_cat = "*" OrElse filt_cat = "" Then
-                                    If MatchesSearchExpression(LCase(TempGamesStats(myI).Manufacturer), filt_manu) OrElse filt_manu = "*" OrElse filt_manu = "" Then
-                                        If MatchesSearchExpression(LCase(TempGamesStats(myI).GameComment), filt_comment) OrElse filt_comment = "*" OrElse filt_comment = "" Then
-                                            If MatchesSearchExpression(LCase(TempGamesStats(myI).Author), filt_author) OrElse filt_author = "*" OrElse filt_author = "" Then
-                                                If MatchesSearchExpression(LCase(TempGamesStats(myI).Theme), filt_theme) OrElse filt_theme = "*" OrElse filt_theme = "" Then
+                        If MatchesSearchExpression(LCase(unfiltered_games(source_index).TableName), filt_file) OrElse filt_file = "*" OrElse filt_file = "" Then
+                            If MatchesSearchExpression(LCase(unfiltered_games(source_index).Description), filt_desc) OrElse filt_desc = "*" OrElse filt_desc = "" Then
+                                If MatchesSearchExpression(LCase(unfiltered_games(source_index).classification), filt_cat) OrElse filt_cat = "*" OrElse filt_cat = "" Then
+                                    If MatchesSearchExpression(LCase(unfiltered_games(source_index).Manufacturer), filt_manu) OrElse filt_manu = "*" OrElse filt_manu = "" Then
+                                        If MatchesSearchExpression(LCase(unfiltered_games(source_index).GameComment), filt_comment) OrElse filt_comment = "*" OrElse filt_comment = "" Then
+                                            If MatchesSearchExpression(LCase(unfiltered_games(source_index).Author), filt_author) OrElse filt_author = "*" OrElse filt_author = "" Then
+                                                If MatchesSearchExpression(LCase(unfiltered_games(source_index).Theme), filt_theme) OrElse filt_theme = "*" OrElse filt_theme = "" Then
                                                     new_count += 1
-                                                    GameList(new_count) = TempGamesStats(myI)
+                                                    GameList(new_count) = unfiltered_games(source_index)
                                                 End If
                                             End If
                                         End If
@@ -792,21 +792,21 @@ Partial Public Class MainForm
 
         End If
 
-        ' name_filter is compared with the start of the Year text, not with the game name. For
+        ' year_prefix is compared with the start of the Year text, not with the game name. For
         ' example, "198" keeps 1980s tables. The comparison is case-sensitive, and Year must not
         ' be Nothing on any entry.
-        If name_filter <> "" AndAlso UBound(GameList) > 0 Then
+        If year_prefix <> "" AndAlso UBound(GameList) > 0 Then
 
-            Dim TempGamesStats(UBound(GameList)) As GameEntry
-            Array.Copy(GameList, TempGamesStats, UBound(GameList) + 1)
+            Dim unfiltered_games(UBound(GameList)) As GameEntry
+            Array.Copy(GameList, unfiltered_games, UBound(GameList) + 1)
             Dim new_count As Integer = -1
 
             ReDim GameList(UBound(GameList))
 
-            For myI As Integer = 0 To UBound(TempGamesStats)
-                If TempGamesStats(myI).Year.StartsWith(name_filter) Then
+            For source_index As Integer = 0 To UBound(unfiltered_games)
+                If unfiltered_games(source_index).Year.StartsWith(year_prefix) Then
                     new_count += 1
-                    GameList(new_count) = TempGamesStats(myI)
+                    GameList(new_count) = unfiltered_games(source_index)
                 End If
             Next
 
@@ -828,7 +828,7 @@ Partial Public Class MainForm
                     If Databases(sys).systemname <> "" Then
                         sys_count += 1
                         GameList(sys_count).Description = Databases(sys).systemname
-                        GameList(sys_count).SystemSection = Databases(sys).sysdescription
+                        GameList(sys_count).SystemSection = Databases(sys).systemsectionname
                         GameList(sys_count).SystemName = Databases(sys).systemname
                         GameList(sys_count).IsSystem = True
                         GameList(sys_count).WheelBitmap = Nothing
@@ -967,15 +967,15 @@ Partial Public Class MainForm
                 ReDim Preserve GameList(sys_count)
             End If
         ElseIf system_filter <> "" AndAlso UBound(GameList) > 0 Then
-            Dim myarr(UBound(GameList)) As GameEntry
-            Array.Copy(GameList, myarr, UBound(GameList) + 1)
+            Dim unfiltered_games(UBound(GameList)) As GameEntry
+            Array.Copy(GameList, unfiltered_games, UBound(GameList) + 1)
             Dim TempCount1 As Integer = -1
             ReDim GameList(UBound(GameList))
-            For singleval As Integer = 0 To UBound(myarr)
+            For source_index As Integer = 0 To UBound(unfiltered_games)
                 ' The system filter must equal SystemName exactly, including case.
-                If myarr(singleval).SystemName = system_filter Then
+                If unfiltered_games(source_index).SystemName = system_filter Then
                     TempCount1 += 1
-                    GameList(TempCount1) = myarr(singleval)
+                    GameList(TempCount1) = unfiltered_games(source_index)
                 End If
             Next
 
@@ -987,14 +987,14 @@ Partial Public Class MainForm
         End If
 
         If only_added AndAlso UBound(GameList) > 0 Then
-            Dim myarr(UBound(GameList)) As GameEntry
-            Array.Copy(GameList, myarr, UBound(GameList) + 1)
+            Dim unfiltered_games(UBound(GameList)) As GameEntry
+            Array.Copy(GameList, unfiltered_games, UBound(GameList) + 1)
             Dim TempCount1 As Integer = -1
             ReDim GameList(UBound(GameList))
-            For singleval As Integer = 0 To UBound(myarr)
-                If myarr(singleval).Added Then
+            For source_index As Integer = 0 To UBound(unfiltered_games)
+                If unfiltered_games(source_index).IsFavorite Then
                     TempCount1 += 1
-                    GameList(TempCount1) = myarr(singleval)
+                    GameList(TempCount1) = unfiltered_games(source_index)
                 End If
             Next
 
@@ -1007,18 +1007,18 @@ Partial Public Class MainForm
 
         ' Any rotation other than 0 keeps only entries with that exact value. The value -2 also
         ' keeps entries whose rotation is 0.
-        If rotation <> 0 AndAlso UBound(GameList) > 0 Then
-            Dim myarr(UBound(GameList)) As GameEntry
-            Array.Copy(GameList, myarr, UBound(GameList) + 1)
+        If rating_filter <> 0 AndAlso UBound(GameList) > 0 Then
+            Dim unfiltered_games(UBound(GameList)) As GameEntry
+            Array.Copy(GameList, unfiltered_games, UBound(GameList) + 1)
             Dim TempCount1 As Integer = -1
             ReDim GameList(UBound(GameList))
-            For singleval As Integer = 0 To UBound(myarr)
-                If myarr(singleval).Rating = rotation Then
+            For source_index As Integer = 0 To UBound(unfiltered_games)
+                If unfiltered_games(source_index).Rating = rating_filter Then
                     TempCount1 += 1
-                    GameList(TempCount1) = myarr(singleval)
-                ElseIf rotation = -2 AndAlso myarr(singleval).Rating = 0 Then
+                    GameList(TempCount1) = unfiltered_games(source_index)
+                ElseIf rating_filter = -2 AndAlso unfiltered_games(source_index).Rating = 0 Then
                     TempCount1 += 1
-                    GameList(TempCount1) = myarr(singleval)
+                    GameList(TempCount1) = unfiltered_games(source_index)
                 End If
             Next
 
@@ -1030,34 +1030,34 @@ Partial Public Class MainForm
         End If
 
         If only_played AndAlso UBound(GameList) > 0 Then
-            Dim MyProcessGamesStats(UBound(GameList)) As GameEntry
-            Dim PlayList(UBound(GameList)) As String
-            Array.Copy(GameList, MyProcessGamesStats, UBound(GameList) + 1)
+            Dim unfiltered_games(UBound(GameList)) As GameEntry
+            Dim sort_keys(UBound(GameList)) As String
+            Array.Copy(GameList, unfiltered_games, UBound(GameList) + 1)
             Dim TempCount As Integer = -1
             ReDim GameList(UBound(GameList))
-            For MyL As Integer = 0 To UBound(MyProcessGamesStats)
-                If MyProcessGamesStats(MyL).TimesPlayed > 0L Then
+            For source_index As Integer = 0 To UBound(unfiltered_games)
+                If unfiltered_games(source_index).TimesPlayed > 0L Then
                     TempCount += 1
                     ' Each sort key is the play count padded to 10 digits, three spaces, and the
                     ' entry's index. For example, 42 plays at index 7 gives "0000000042   7".
                     ' Sorting these strings and then reversing them puts the most played first.
                     ' Equal counts are ordered by the index text, not its numeric value.
-                    PlayList(TempCount) = Strings.Right("000000000000000000" & MyProcessGamesStats(MyL).TimesPlayed.ToString, 10) & "   " & MyL.ToString
+                    sort_keys(TempCount) = Strings.Right("000000000000000000" & unfiltered_games(source_index).TimesPlayed.ToString, 10) & "   " & source_index.ToString
                 End If
             Next
             If TempCount >= 0 Then
-                ReDim Preserve PlayList(TempCount)
-                Array.Sort(PlayList)
-                Array.Reverse(PlayList)
+                ReDim Preserve sort_keys(TempCount)
+                Array.Sort(sort_keys)
+                Array.Reverse(sort_keys)
                 ' At most 20 entries (indexes 0 to 19) are kept for the most-played view. The same
                 ' limit applies to recently played below.
                 If TempCount > 19 Then TempCount = 19
                 ReDim GameList(TempCount)
-                For o1 As Integer = 0 To TempCount
+                For sorted_position As Integer = 0 To TempCount
                     ' The key is split on the three-space separator to recover the entry's
                     ' original index in the copied array.
-                    Dim FLine() As String = Regex.Split(PlayList(o1), "   ")
-                    Array.Copy(MyProcessGamesStats, Integer.Parse(FLine(1)), GameList, o1, 1)
+                    Dim key_parts() As String = Regex.Split(sort_keys(sorted_position), "   ")
+                    Array.Copy(unfiltered_games, Integer.Parse(key_parts(1)), GameList, sorted_position, 1)
                 Next
             Else
                 ReDim GameList(-1)
@@ -1065,33 +1065,33 @@ Partial Public Class MainForm
         End If
 
         If recently_played AndAlso UBound(GameList) > 0 Then
-            Dim MyProcessGamesStats(UBound(GameList)) As GameEntry
-            Dim PlayList(UBound(GameList)) As String
-            Array.Copy(GameList, MyProcessGamesStats, UBound(GameList) + 1)
+            Dim unfiltered_games(UBound(GameList)) As GameEntry
+            Dim sort_keys(UBound(GameList)) As String
+            Array.Copy(GameList, unfiltered_games, UBound(GameList) + 1)
             Dim TempCount As Integer = -1
             ReDim GameList(UBound(GameList))
-            For MyL As Integer = 0 To UBound(MyProcessGamesStats)
+            For source_index As Integer = 0 To UBound(unfiltered_games)
                 ' A LastPlayed equal to Date.MinValue means the game was never played, so it is
                 ' left out.
-                If Date.Compare(MyProcessGamesStats(MyL).LastPlayed, Date.MinValue) <> 0 Then
-                    Dim TempPlayTime As Date = MyProcessGamesStats(MyL).LastPlayed
+                If Date.Compare(unfiltered_games(source_index).LastPlayed, Date.MinValue) <> 0 Then
+                    Dim TempPlayTime As Date = unfiltered_games(source_index).LastPlayed
                     ' The timestamp is the year followed by two digits each for month, day, hour,
                     ' minute and second. String order therefore matches time order for four-digit
                     ' years.
-                    Dim MyTime As String = TempPlayTime.Year.ToString & Strings.Right("0" & TempPlayTime.Month.ToString, 2) & Strings.Right("0" & TempPlayTime.Day.ToString, 2) & Strings.Right("0" & TempPlayTime.Hour.ToString, 2) & Strings.Right("0" & TempPlayTime.Minute.ToString, 2) & Strings.Right("0" & TempPlayTime.Second.ToString, 2)
+                    Dim time_key As String = TempPlayTime.Year.ToString & Strings.Right("0" & TempPlayTime.Month.ToString, 2) & Strings.Right("0" & TempPlayTime.Day.ToString, 2) & Strings.Right("0" & TempPlayTime.Hour.ToString, 2) & Strings.Right("0" & TempPlayTime.Minute.ToString, 2) & Strings.Right("0" & TempPlayTime.Second.ToString, 2)
                     TempCount += 1
-                    PlayList(TempCount) = MyTime & "   " & MyL.ToString
+                    sort_keys(TempCount) = time_key & "   " & source_index.ToString
                 End If
             Next
             If TempCount >= 0 Then
-                ReDim Preserve PlayList(TempCount)
-                Array.Sort(PlayList)
-                Array.Reverse(PlayList)
+                ReDim Preserve sort_keys(TempCount)
+                Array.Sort(sort_keys)
+                Array.Reverse(sort_keys)
                 If TempCount > 19 Then TempCount = 19
                 ReDim GameList(TempCount)
-                For o1 As Integer = 0 To TempCount
-                    Dim FLine() As String = Regex.Split(PlayList(o1), "   ")
-                    Array.Copy(MyProcessGamesStats, Integer.Parse(FLine(1)), GameList, o1, 1)
+                For sorted_position As Integer = 0 To TempCount
+                    Dim key_parts() As String = Regex.Split(sort_keys(sorted_position), "   ")
+                    Array.Copy(unfiltered_games, Integer.Parse(key_parts(1)), GameList, sorted_position, 1)
                 Next
             Else
                 ReDim GameList(-1)
@@ -1099,32 +1099,32 @@ Partial Public Class MainForm
         End If
 
         If recently_modified AndAlso UBound(GameList) > 0 Then
-            Dim MyProcessGamesStatsd(UBound(GameList)) As GameEntry
-            Dim NewList(UBound(GameList)) As String
-            Array.Copy(GameList, MyProcessGamesStatsd, UBound(GameList) + 1)
+            Dim unfiltered_games(UBound(GameList)) As GameEntry
+            Dim sort_keys(UBound(GameList)) As String
+            Array.Copy(GameList, unfiltered_games, UBound(GameList) + 1)
             Dim TempCount As Integer = -1
             ReDim GameList(UBound(GameList))
-            For MyL As Integer = 0 To UBound(MyProcessGamesStatsd)
+            For source_index As Integer = 0 To UBound(unfiltered_games)
                 ' Only ungrouped entries with a known modification date count as recently
                 ' modified. DateDiff with Month counts calendar-month boundaries, and Abs makes
                 ' future dates count too. A value below 1.1 means 0 or 1, so this calendar month
                 ' or the one before qualifies. Up to 25 newest entries are kept.
-                If (Date.Compare(MyProcessGamesStatsd(MyL).DateModified, Date.MinValue) <> 0 And MyProcessGamesStatsd(MyL).Group = "") AndAlso Math.Abs(DateDiff(DateInterval.Month, MyProcessGamesStatsd(MyL).DateModified, Now)) < 1.1 Then
-                    Dim TempModTime As Date = MyProcessGamesStatsd(MyL).DateModified
-                    Dim MyTime As String = TempModTime.Year.ToString & Strings.Right("0" & TempModTime.Month.ToString, 2) & Strings.Right("0" & TempModTime.Day.ToString, 2) & Strings.Right("0" & TempModTime.Hour.ToString, 2) & Strings.Right("0" & TempModTime.Minute.ToString, 2) & Strings.Right("0" & TempModTime.Second.ToString, 2)
+                If (Date.Compare(unfiltered_games(source_index).DateModified, Date.MinValue) <> 0 And unfiltered_games(source_index).Group = "") AndAlso Math.Abs(DateDiff(DateInterval.Month, unfiltered_games(source_index).DateModified, Now)) < 1.1 Then
+                    Dim TempModTime As Date = unfiltered_games(source_index).DateModified
+                    Dim time_key As String = TempModTime.Year.ToString & Strings.Right("0" & TempModTime.Month.ToString, 2) & Strings.Right("0" & TempModTime.Day.ToString, 2) & Strings.Right("0" & TempModTime.Hour.ToString, 2) & Strings.Right("0" & TempModTime.Minute.ToString, 2) & Strings.Right("0" & TempModTime.Second.ToString, 2)
                     TempCount += 1
-                    NewList(TempCount) = MyTime & "   " & MyL.ToString
+                    sort_keys(TempCount) = time_key & "   " & source_index.ToString
                 End If
             Next
             If TempCount >= 0 Then
-                ReDim Preserve NewList(TempCount)
-                Array.Sort(NewList)
-                Array.Reverse(NewList)
+                ReDim Preserve sort_keys(TempCount)
+                Array.Sort(sort_keys)
+                Array.Reverse(sort_keys)
                 If TempCount > 24 Then TempCount = 24
                 ReDim GameList(TempCount)
-                For o1 As Integer = 0 To TempCount
-                    Dim FLine() As String = Regex.Split(NewList(o1), "   ")
-                    Array.Copy(MyProcessGamesStatsd, Integer.Parse(FLine(1)), GameList, o1, 1)
+                For sorted_position As Integer = 0 To TempCount
+                    Dim key_parts() As String = Regex.Split(sort_keys(sorted_position), "   ")
+                    Array.Copy(unfiltered_games, Integer.Parse(key_parts(1)), GameList, sorted_position, 1)
                 Next
             Else
                 ReDim GameList(-1)
@@ -1132,17 +1132,17 @@ Partial Public Class MainForm
         End If
 
         If manufacturer <> "" AndAlso UBound(GameList) > 0 Then
-            Dim myarr(UBound(GameList)) As GameEntry
-            Array.Copy(GameList, myarr, UBound(GameList) + 1)
+            Dim unfiltered_games(UBound(GameList)) As GameEntry
+            Array.Copy(GameList, unfiltered_games, UBound(GameList) + 1)
             Dim TempCount1 As Integer = -1
             ReDim GameList(UBound(GameList))
             Dim manuStr As String = LCase(manufacturer)
-            For singleval As Integer = 0 To UBound(myarr)
+            For source_index As Integer = 0 To UBound(unfiltered_games)
                 ' The manufacturer must start with the filter text, ignoring case. For example,
                 ' "bally" keeps "Bally Midway".
-                If LCase(myarr(singleval).Manufacturer).StartsWith(manuStr) Then
+                If LCase(unfiltered_games(source_index).Manufacturer).StartsWith(manuStr) Then
                     TempCount1 += 1
-                    GameList(TempCount1) = myarr(singleval)
+                    GameList(TempCount1) = unfiltered_games(source_index)
                 End If
             Next
 
@@ -1154,8 +1154,8 @@ Partial Public Class MainForm
         End If
 
         If category <> "" AndAlso UBound(GameList) > 0 Then
-            Dim myarr(UBound(GameList)) As GameEntry
-            Array.Copy(GameList, myarr, UBound(GameList) + 1)
+            Dim unfiltered_games(UBound(GameList)) As GameEntry
+            Array.Copy(GameList, unfiltered_games, UBound(GameList) + 1)
             Dim TempCount1 As Integer = -1
             ReDim GameList(UBound(GameList))
             ' Lower-casing category here leaves it empty or non-empty as before, so the ungrouped
@@ -1172,10 +1172,10 @@ Partial Public Class MainForm
                     Exit For
                 End If
             Next
-            For singleval As Integer = 0 To UBound(myarr)
-                If LCase(myarr(singleval).Group) = category OrElse InStr(category_games, LCase("||" & myarr(singleval).Name) & "||") > 0 Then
+            For source_index As Integer = 0 To UBound(unfiltered_games)
+                If LCase(unfiltered_games(source_index).Group) = category OrElse InStr(category_games, LCase("||" & unfiltered_games(source_index).Name) & "||") > 0 Then
                     TempCount1 += 1
-                    GameList(TempCount1) = myarr(singleval)
+                    GameList(TempCount1) = unfiltered_games(source_index)
                 End If
             Next
 
@@ -1194,28 +1194,28 @@ Partial Public Class MainForm
             HasGottlieb = False
             HasWilliams = False
             HasStern = False
-            For cc As Integer = 0 To UBound(GameList)
+            For game_index As Integer = 0 To UBound(GameList)
                 ' These manufacturer flags use a case-insensitive substring test and ignore
                 ' excluded entries. "william" also matches "Williams".
-                If InStr(LCase(GameList(cc).Manufacturer), "bally") > 0 AndAlso Not GameList(cc).Excluded Then
+                If InStr(LCase(GameList(game_index).Manufacturer), "bally") > 0 AndAlso Not GameList(game_index).Excluded Then
                     HasBally = True
                     Exit For
                 End If
             Next
-            For cc As Integer = 0 To UBound(GameList)
-                If InStr(LCase(GameList(cc).Manufacturer), "gottlieb") > 0 AndAlso Not GameList(cc).Excluded Then
+            For game_index As Integer = 0 To UBound(GameList)
+                If InStr(LCase(GameList(game_index).Manufacturer), "gottlieb") > 0 AndAlso Not GameList(game_index).Excluded Then
                     HasGottlieb = True
                     Exit For
                 End If
             Next
-            For cc As Integer = 0 To UBound(GameList)
-                If InStr(LCase(GameList(cc).Manufacturer), "william") > 0 AndAlso Not GameList(cc).Excluded Then
+            For game_index As Integer = 0 To UBound(GameList)
+                If InStr(LCase(GameList(game_index).Manufacturer), "william") > 0 AndAlso Not GameList(game_index).Excluded Then
                     HasWilliams = True
                     Exit For
                 End If
             Next
-            For cc As Integer = 0 To UBound(GameList)
-                If InStr(LCase(GameList(cc).Manufacturer), "stern") > 0 AndAlso Not GameList(cc).Excluded Then
+            For game_index As Integer = 0 To UBound(GameList)
+                If InStr(LCase(GameList(game_index).Manufacturer), "stern") > 0 AndAlso Not GameList(game_index).Excluded Then
                     HasStern = True
                     Exit For
                 End If
@@ -1224,29 +1224,29 @@ Partial Public Class MainForm
             HasEightDigit = False
             HasNineDigit = False
             HasTwentyCode = False
-            For cc As Integer = 0 To UBound(GameList)
+            For game_index As Integer = 0 To UBound(GameList)
                 ' The decade flags look only at four-character years. The third character picks
                 ' the 1970s, 1980s or 1990s, and a "20" prefix marks the 2000s. For example,
                 ' "1987" sets HasEightDigit.
-                If Len(GameList(cc).Year) = 4 AndAlso Mid(GameList(cc).Year, 3, 1) = "7" Then
+                If Len(GameList(game_index).Year) = 4 AndAlso Mid(GameList(game_index).Year, 3, 1) = "7" Then
                     HasSevenDigit = True
                     Exit For
                 End If
             Next
-            For cc As Integer = 0 To UBound(GameList)
-                If Len(GameList(cc).Year) = 4 AndAlso Mid(GameList(cc).Year, 3, 1) = "8" Then
+            For game_index As Integer = 0 To UBound(GameList)
+                If Len(GameList(game_index).Year) = 4 AndAlso Mid(GameList(game_index).Year, 3, 1) = "8" Then
                     HasEightDigit = True
                     Exit For
                 End If
             Next
-            For cc As Integer = 0 To UBound(GameList)
-                If Len(GameList(cc).Year) = 4 AndAlso Mid(GameList(cc).Year, 3, 1) = "9" Then
+            For game_index As Integer = 0 To UBound(GameList)
+                If Len(GameList(game_index).Year) = 4 AndAlso Mid(GameList(game_index).Year, 3, 1) = "9" Then
                     HasNineDigit = True
                     Exit For
                 End If
             Next
-            For cc As Integer = 0 To UBound(GameList)
-                If Len(GameList(cc).Year) = 4 AndAlso Mid(GameList(cc).Year, 1, 2) = "20" Then
+            For game_index As Integer = 0 To UBound(GameList)
+                If Len(GameList(game_index).Year) = 4 AndAlso Mid(GameList(game_index).Year, 1, 2) = "20" Then
                     HasTwentyCode = True
                     Exit For
                 End If
@@ -1329,8 +1329,8 @@ Partial Public Class MainForm
                         CacheDate = stats_info.LastWriteTime
                     End If
                 End If
-                For cc As Integer = 0 To UBound(GameList)
-                    LoadGameStats(cc, False, True)
+                For game_index As Integer = 0 To UBound(GameList)
+                    LoadGameStats(game_index, False, True)
                 Next
                 ' A stats store still at version 1 is stamped version 2 and written. It is then
                 ' reloaded and written again with IsDirty set. Once the version is 2 this branch
@@ -1346,10 +1346,10 @@ Partial Public Class MainForm
                     StatsStore.SaveToFile()
                 End If
                 Array.Copy(GameList, MasterGameList, UBound(GameList) + 1)
-                For cc As Integer = 0 To UBound(GameList)
+                For game_index As Integer = 0 To UBound(GameList)
                     ' IsSystem is cleared only on the master copy. GameList keeps its own flags
                     ' for this call.
-                    MasterGameList(cc).IsSystem = False
+                    MasterGameList(game_index).IsSystem = False
                 Next
             End If
         End If
@@ -1357,14 +1357,14 @@ Partial Public Class MainForm
         ' With no category chosen, grouped entries (non-empty Group) are hidden. This runs after
         ' the master list is built, so the master list still holds them.
         If category = "" AndAlso UBound(GameList) > 0 Then
-            Dim myarr(UBound(GameList)) As GameEntry
-            Array.Copy(GameList, myarr, UBound(GameList) + 1)
+            Dim unfiltered_games(UBound(GameList)) As GameEntry
+            Array.Copy(GameList, unfiltered_games, UBound(GameList) + 1)
             Dim TempCount1 As Integer = -1
             ReDim GameList(UBound(GameList))
-            For singleval As Integer = 0 To UBound(myarr)
-                If myarr(singleval).Group = "" Then
+            For source_index As Integer = 0 To UBound(unfiltered_games)
+                If unfiltered_games(source_index).Group = "" Then
                     TempCount1 += 1
-                    GameList(TempCount1) = myarr(singleval)
+                    GameList(TempCount1) = unfiltered_games(source_index)
                 End If
             Next
 
@@ -1376,14 +1376,14 @@ Partial Public Class MainForm
         End If
 
         If RequireTableVideo AndAlso UBound(GameList) > 0 Then
-            Dim myarr(UBound(GameList)) As GameEntry
-            Array.Copy(GameList, myarr, UBound(GameList) + 1)
+            Dim unfiltered_games(UBound(GameList)) As GameEntry
+            Array.Copy(GameList, unfiltered_games, UBound(GameList) + 1)
             Dim TempCount1 As Integer = -1
             ReDim GameList(UBound(GameList))
-            For singleval As Integer = 0 To UBound(myarr)
-                If myarr(singleval).TableVideo <> "" Then
+            For source_index As Integer = 0 To UBound(unfiltered_games)
+                If unfiltered_games(source_index).TableVideo <> "" Then
                     TempCount1 += 1
-                    GameList(TempCount1) = myarr(singleval)
+                    GameList(TempCount1) = unfiltered_games(source_index)
                 End If
             Next
             ReDim Preserve GameList(TempCount1)
@@ -1410,8 +1410,8 @@ Partial Public Class MainForm
             Do While UBound(GameList) < 180
                 last_index = UBound(GameList)
                 ReDim Preserve GameList(UBound(GameList) + 1 + UBound(GameList))
-                For cc As Integer = 0 To last_index
-                    GameList(last_index + cc + 1) = GameList(cc)
+                For game_index As Integer = 0 To last_index
+                    GameList(last_index + game_index + 1) = GameList(game_index)
                 Next
             Loop
             ' This second doubling always runs, even when the list was already past 180. For 200
@@ -1419,14 +1419,14 @@ Partial Public Class MainForm
             For pass As Integer = 1 To 1
                 last_index = UBound(GameList)
                 ReDim Preserve GameList(UBound(GameList) + 1 + UBound(GameList))
-                For cc As Integer = 0 To last_index
-                    GameList(last_index + cc + 1) = GameList(cc)
+                For game_index As Integer = 0 To last_index
+                    GameList(last_index + game_index + 1) = GameList(game_index)
                 Next
             Next
             ' Every padded copy has its WheelBitmap cleared, so no entry keeps a bitmap from an
             ' earlier load.
-            For cc As Integer = 0 To UBound(GameList)
-                GameList(cc).WheelBitmap = Nothing
+            For game_index As Integer = 0 To UBound(GameList)
+                GameList(game_index).WheelBitmap = Nothing
             Next
         End If
 

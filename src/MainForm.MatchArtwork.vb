@@ -6,11 +6,11 @@ Partial Public Class MainForm
     Inherits Form
 
     ''' <summary>
-    ''' Fills every table's media paths from the per-system folders under Media. With SearchOnly
+    ''' Fills every table's media paths from the per-system folders under Media. With tableVideosOnly
     ''' True it only refreshes TableVideo on MasterGameList and returns early. Otherwise it runs the
     ''' full search on GameList, including manufacturer wheel matching and the wheel image cache.
     ''' </summary>
-    Private Sub MatchTableArtwork(SearchOnly As Boolean)
+    Private Sub MatchTableArtwork(tableVideosOnly As Boolean)
 
         ' Starts empty, so a leading run of games with an empty SystemName searches an empty table
         ' path without reading the config.
@@ -25,7 +25,7 @@ Partial Public Class MainForm
         Dim lsSavedMessage As String
 
         'If we are only refreshing the table videos of the master list
-        If SearchOnly = True Then
+        If tableVideosOnly = True Then
             ' In refresh mode only TableVideo of MasterGameList is recomputed; no other field is
             ' searched here.
             For lnIndex As Integer = 0 To UBound(MasterGameList)
@@ -82,10 +82,10 @@ Partial Public Class MainForm
                     End If
                 End If
             Next
-            ' Whatever AddGame leaves in LastMessage is replaced by the message from before the
+            ' Whatever LoadGamesFiltered leaves in LastMessage is replaced by the message from before the
             ' refresh.
             lsSavedMessage = LastMessage
-            AddGame(NameFilter, ManufacturerFilter, CategoryFilter)
+            LoadGamesFiltered(NameFilter, ManufacturerFilter, CategoryFilter)
             LastMessage = lsSavedMessage
             ' List position and progress restart at 0 before FindMatchPosition runs.
             ListPosition = 0
@@ -98,34 +98,34 @@ Partial Public Class MainForm
         'Set up to search everything 
         Dim lsFlyerImage As String = ""
         ' All three cache writers share this flag, so the log line appears at most once per run.
-        Dim bAlreadyFoundAColorWheel As Boolean = False
+        Dim bCacheMessageLogged As Boolean = False
         Dim lnSearchStartTime As Integer
 
-        If SearchOnly = False Then
+        If tableVideosOnly = False Then
             Call LogMessage("Finding and matching artwork and Videos")
         End If
 
         lnSearchStartTime = Environment.TickCount
 
         ' create a list of flyer folders that we check every table against
-        Dim alColorWheelOverrideFolders As New ArrayList
+        Dim alFlyerFolders As New ArrayList
         ' The eight folders are searched in this order for every table, and flyers are appended to
         ' ImageFlyers in the same order.
-        alColorWheelOverrideFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Front\")
-        alColorWheelOverrideFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Inside1\")
-        alColorWheelOverrideFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Inside2\")
-        alColorWheelOverrideFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Inside3\")
-        alColorWheelOverrideFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Inside4\")
-        alColorWheelOverrideFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Inside5\")
-        alColorWheelOverrideFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Inside6\")
-        alColorWheelOverrideFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Back\")
+        alFlyerFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Front\")
+        alFlyerFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Inside1\")
+        alFlyerFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Inside2\")
+        alFlyerFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Inside3\")
+        alFlyerFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Inside4\")
+        alFlyerFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Inside5\")
+        alFlyerFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Inside6\")
+        alFlyerFolders.Add(AppPaths.BaseDirectory & "\Media\Flyer Images\Back\")
 
         'establish a default for a 'no image' wheel for cases where no manufacturer wheel matches
         For lnIndex As Integer = 0 To UBound(WheelNoImageList)
             ' This is an exact, case-sensitive match, and only the file name is kept. If no entry
             ' is named "no image", sDefaultWheel is never assigned, and games that match no wheel
             ' get Nothing as ImageManufacturerLogo.
-            If WheelNoImageList(lnIndex).GameName = "no image" Then
+            If WheelNoImageList(lnIndex).LogoName = "no image" Then
                 sDefaultWheel = Path.GetFileName(WheelNoImageList(lnIndex).ImageFile)
                 Exit For
             End If
@@ -156,7 +156,7 @@ Partial Public Class MainForm
                     ' entry for 1978 to 1985. The entry's Manufacturer is compared as stored
                     ' against a trimmed, lowercased name, so it only matches when stored in
                     ' lowercase.
-                    If Not (WheelNoImageList(lnIndexB).ContainerRangeStartInt = 0 And WheelNoImageList(lnIndexB).ContainerRangeEndInt = 9999999) AndAlso lnYear >= WheelNoImageList(lnIndexB).ContainerRangeStartInt AndAlso lnYear <= WheelNoImageList(lnIndexB).ContainerRangeEndInt AndAlso WheelNoImageList(lnIndexB).Manufacturer = lsManufacturer Then
+                    If Not (WheelNoImageList(lnIndexB).FirstYear = 0 And WheelNoImageList(lnIndexB).LastYear = 9999999) AndAlso lnYear >= WheelNoImageList(lnIndexB).FirstYear AndAlso lnYear <= WheelNoImageList(lnIndexB).LastYear AndAlso WheelNoImageList(lnIndexB).Manufacturer = lsManufacturer Then
                         lbMatchMade = True
                         GameList(lnIndex).ImageManufacturerLogo = WheelNoImageList(lnIndexB).ImageFile
                         Exit For
@@ -174,7 +174,7 @@ Partial Public Class MainForm
                     ' lowercase entries can match. An entry that strips to an empty string matches
                     ' every non-empty manufacturer, because InStr returns 1 for an empty search
                     ' string. An empty manufacturer matches nothing.
-                    If InStr(lsBareManufacturer, Replace(Replace(Replace(WheelNoImageList(lnIndexB).GameName, "-", ""), " ", ""), ".", "")) > 0 Then
+                    If InStr(lsBareManufacturer, Replace(Replace(Replace(WheelNoImageList(lnIndexB).LogoName, "-", ""), " ", ""), ".", "")) > 0 Then
                         lbMatchMade = True
                         GameList(lnIndex).ImageManufacturerLogo = WheelNoImageList(lnIndexB).ImageFile
                         Exit For
@@ -276,11 +276,11 @@ Partial Public Class MainForm
                     ' changing either keeps reusing the existing file until the source wheel's
                     ' write time changes.
                     If FileExistsCached(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png") Then
-                        Dim PXcfn As New FileInfo(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png")
-                        Dim PXnew_wfi As FileInfo
-                        PXnew_wfi = New FileInfo(GameList(lnIndex).ImageWheel)
+                        Dim cacheFileInfo As New FileInfo(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png")
+                        Dim sourceFileInfo As FileInfo
+                        sourceFileInfo = New FileInfo(GameList(lnIndex).ImageWheel)
                         ' if the timestamps are the same then use the already generated wheel
-                        If PXcfn.LastWriteTime = PXnew_wfi.LastWriteTime Then
+                        If cacheFileInfo.LastWriteTime = sourceFileInfo.LastWriteTime Then
                             ' The cached file carries the same write time as the source, so it is
                             ' reused without a rebuild.
                             GameList(lnIndex).ImageWheel = GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png"
@@ -302,9 +302,9 @@ Partial Public Class MainForm
                             If OverlayMode = 0 Then
 
                                 ' resize image and save to the wheel cache folder
-                                If bAlreadyFoundAColorWheel = False Then
+                                If bCacheMessageLogged = False Then
                                     LogMessage("Also Creating and Caching Wheels for Overlays")
-                                    bAlreadyFoundAColorWheel = True
+                                    bCacheMessageLogged = True
                                 End If
                                 Dim platformWheelImage As Bitmap
                                 platformWheelImage = ResizeImageBmp(GameList(lnIndex).ImageWheel)
@@ -312,13 +312,13 @@ Partial Public Class MainForm
                                 platformWheelImage.Dispose()
                                 platformWheelImage = Nothing
 
-                                Dim cfn As New FileInfo(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png")
-                                Dim new_wfi As FileInfo
-                                new_wfi = New FileInfo(GameList(lnIndex).ImageWheel)
+                                Dim cacheFileInfo As New FileInfo(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png")
+                                Dim sourceFileInfo As FileInfo
+                                sourceFileInfo = New FileInfo(GameList(lnIndex).ImageWheel)
                                 ' Copying the source wheel's write time onto the cache file lets
                                 ' the time comparison above reuse this file on the next run.
                                 ' Without it, every run would rebuild every wheel.
-                                cfn.LastWriteTime = new_wfi.LastWriteTime
+                                cacheFileInfo.LastWriteTime = sourceFileInfo.LastWriteTime
 
                                 ' This reassignment must stay last. Every cache name above is
                                 ' built from the base name of ImageWheel, and after this line that
@@ -329,8 +329,8 @@ Partial Public Class MainForm
 
                                 Dim platformName As String = LCase(GameList(lnIndex).SystemName)
 
-                                Dim cachedPlatformLogoForBannerRibbons As Bitmap = Nothing
-                                Dim cachedPlatformLogoForPlatformLogos As Bitmap = Nothing
+                                Dim rightLogo As Bitmap = Nothing
+                                Dim leftLogo As Bitmap = Nothing
 
                                 ' system logo overlay
                                 If OverlayMode = 1 Then
@@ -339,7 +339,7 @@ Partial Public Class MainForm
                                     ' SystemNames must hold lowercase names.
                                     For lnIndexB As Integer = 0 To UBound(SystemNames)
                                         If SystemNames(lnIndexB) = platformName Then
-                                            cachedPlatformLogoForBannerRibbons = OverlayImages(lnIndexB)
+                                            rightLogo = OverlayImages(lnIndexB)
                                             Exit For
                                         End If
                                     Next
@@ -348,9 +348,9 @@ Partial Public Class MainForm
                                 ' manufacturer logo overlay
                                 If OverlayMode = 2 Or OverlayMode = 3 Then
                                     If GameList(lnIndex).ImageManufacturerLogo <> "" Then
-                                        If cachedPlatformLogoForBannerRibbons IsNot Nothing Then
-                                            cachedPlatformLogoForBannerRibbons.Dispose()
-                                            cachedPlatformLogoForBannerRibbons = Nothing
+                                        If rightLogo IsNot Nothing Then
+                                            rightLogo.Dispose()
+                                            rightLogo = Nothing
                                         End If
                                         ' For an animated manufacturer logo, a same-named .png in
                                         ' Company Logos is used when the check passes. Otherwise
@@ -358,12 +358,12 @@ Partial Public Class MainForm
                                         If LCase(Path.GetExtension(GameList(lnIndex).ImageManufacturerLogo)) = ".gif" Or LCase(Path.GetExtension(GameList(lnIndex).ImageManufacturerLogo)) = ".apng" Then
                                             ' for animated logos use a png of the same name if there is one
                                             If TryLoadDirectoryIndex(AppPaths.BaseDirectory & "\Media\Company Logos\" & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageManufacturerLogo) & ".png") Then
-                                                cachedPlatformLogoForBannerRibbons = ResizeCompanyImageBmp(LoadBitmapFile(AppPaths.BaseDirectory & "\Media\Company Logos\" & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageManufacturerLogo) & ".png"))
+                                                rightLogo = ResizeCompanyImageBmp(LoadBitmapFile(AppPaths.BaseDirectory & "\Media\Company Logos\" & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageManufacturerLogo) & ".png"))
                                             Else
-                                                cachedPlatformLogoForBannerRibbons = ResizeCompanyImageBmp(LoadBitmapFile(AppPaths.BaseDirectory & "\Media\Company Logos\" & GameList(lnIndex).ImageManufacturerLogo))
+                                                rightLogo = ResizeCompanyImageBmp(LoadBitmapFile(AppPaths.BaseDirectory & "\Media\Company Logos\" & GameList(lnIndex).ImageManufacturerLogo))
                                             End If
                                         Else
-                                            cachedPlatformLogoForBannerRibbons = ResizeCompanyImageBmp(LoadBitmapFile(AppPaths.BaseDirectory & "\Media\Company Logos\" & GameList(lnIndex).ImageManufacturerLogo))
+                                            rightLogo = ResizeCompanyImageBmp(LoadBitmapFile(AppPaths.BaseDirectory & "\Media\Company Logos\" & GameList(lnIndex).ImageManufacturerLogo))
                                         End If
                                     End If
 
@@ -373,17 +373,17 @@ Partial Public Class MainForm
                                         ' system logo alone on the right, the same as mode 1. With
                                         ' a manufacturer logo, the system logo takes the left
                                         ' slot.
-                                        If cachedPlatformLogoForBannerRibbons Is Nothing Then
+                                        If rightLogo Is Nothing Then
                                             For lnIndexB As Integer = 0 To UBound(SystemNames)
                                                 If SystemNames(lnIndexB) = platformName Then
-                                                    cachedPlatformLogoForBannerRibbons = OverlayImages(lnIndexB)
+                                                    rightLogo = OverlayImages(lnIndexB)
                                                     Exit For
                                                 End If
                                             Next
                                         Else
                                             For lnIndexB As Integer = 0 To UBound(SystemNames)
                                                 If SystemNames(lnIndexB) = platformName Then
-                                                    cachedPlatformLogoForPlatformLogos = OverlayImages(lnIndexB)
+                                                    leftLogo = OverlayImages(lnIndexB)
                                                     Exit For
                                                 End If
                                             Next
@@ -395,12 +395,12 @@ Partial Public Class MainForm
                                 ' cached under the same name. When resizing is off, nothing is
                                 ' written and ImageWheel keeps the source path, so the lookup
                                 ' repeats every run.
-                                If cachedPlatformLogoForBannerRibbons Is Nothing Then
+                                If rightLogo Is Nothing Then
                                     ' no logo found, so only cache the resized wheel
                                     If bResizeWheelImages Then
-                                        If bAlreadyFoundAColorWheel = False Then
+                                        If bCacheMessageLogged = False Then
                                             LogMessage("Also Creating and Caching Wheels for Overlays")
-                                            bAlreadyFoundAColorWheel = True
+                                            bCacheMessageLogged = True
                                         End If
                                         Dim platformWheelImage As Bitmap
                                         platformWheelImage = ResizeImageBmp(GameList(lnIndex).ImageWheel)
@@ -408,18 +408,18 @@ Partial Public Class MainForm
                                         platformWheelImage.Dispose()
                                         platformWheelImage = Nothing
 
-                                        Dim cfn As New FileInfo(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png")
-                                        Dim new_wfi As FileInfo
-                                        new_wfi = New FileInfo(GameList(lnIndex).ImageWheel)
-                                        cfn.LastWriteTime = new_wfi.LastWriteTime
+                                        Dim cacheFileInfo As New FileInfo(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png")
+                                        Dim sourceFileInfo As FileInfo
+                                        sourceFileInfo = New FileInfo(GameList(lnIndex).ImageWheel)
+                                        cacheFileInfo.LastWriteTime = sourceFileInfo.LastWriteTime
 
                                         GameList(lnIndex).ImageWheel = GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png"
                                     End If
                                 Else
 
-                                    If bAlreadyFoundAColorWheel = False Then
+                                    If bCacheMessageLogged = False Then
                                         LogMessage("Also Creating and Caching Wheels for Overlays")
-                                        bAlreadyFoundAColorWheel = True
+                                        bCacheMessageLogged = True
                                     End If
 
                                     Dim platformWheelImage As Bitmap
@@ -434,61 +434,61 @@ Partial Public Class MainForm
                                     End If
 
                                     ' scale the logo to 1/4 of the wheel width
-                                    Dim imgWidthHalf As Double
+                                    Dim rightLogoScale As Double
                                     ' This factor makes the logo a quarter of the wheel width. A
                                     ' 400 px logo on an 800 px wheel gives 800 / 4 / 400 = 0.5, so
                                     ' it is drawn 200 px wide. The same factor scales the height
                                     ' and later sets the band height.
-                                    imgWidthHalf = platformWheelImage.Width / 4 / cachedPlatformLogoForBannerRibbons.Width
-                                    Dim imgWidthDiffFactor As Double
-                                    imgWidthDiffFactor = 1
+                                    rightLogoScale = platformWheelImage.Width / 4 / rightLogo.Width
+                                    Dim heightMatchFactor As Double
+                                    heightMatchFactor = 1
 
-                                    If cachedPlatformLogoForPlatformLogos IsNot Nothing Then
-                                        Dim imgWidthPlatform As Double
-                                        imgWidthPlatform = platformWheelImage.Width / 4 / cachedPlatformLogoForPlatformLogos.Width
+                                    If leftLogo IsNot Nothing Then
+                                        Dim leftLogoScale As Double
+                                        leftLogoScale = platformWheelImage.Width / 4 / leftLogo.Width
                                         ' The two logos are matched by height only when the system
                                         ' logo is relatively narrower than the manufacturer logo.
                                         ' Otherwise the manufacturer logo keeps its own scale, and
                                         ' the system logo later copies its height.
-                                        If cachedPlatformLogoForPlatformLogos.Width / cachedPlatformLogoForPlatformLogos.Height < cachedPlatformLogoForBannerRibbons.Width / cachedPlatformLogoForBannerRibbons.Height Then
+                                        If leftLogo.Width / leftLogo.Height < rightLogo.Width / rightLogo.Height Then
                                             ' if the logo is taller than it is wide, limit it by its height
-                                            If cachedPlatformLogoForPlatformLogos.Height * 1.1 > cachedPlatformLogoForPlatformLogos.Width Then
+                                            If leftLogo.Height * 1.1 > leftLogo.Width Then
                                                 ' A logo that is near square or taller (height times
                                                 ' 1.1 above width) is sized by 1.2 times its height
                                                 ' instead. A 100 x 100 logo on an 800 px wheel gets
                                                 ' 800 / 4 / 120, about 1.67, so it is drawn about
                                                 ' 167 px high.
-                                                imgWidthPlatform = platformWheelImage.Width / 4 / (cachedPlatformLogoForPlatformLogos.Height * 1.2)
+                                                leftLogoScale = platformWheelImage.Width / 4 / (leftLogo.Height * 1.2)
                                             End If
-                                            Dim ribbonWheelWidth As Double = imgWidthPlatform * cachedPlatformLogoForPlatformLogos.Height
-                                            Dim ribbonImageWidth As Double
-                                            ribbonImageWidth = imgWidthHalf * cachedPlatformLogoForBannerRibbons.Height
+                                            Dim leftLogoHeight As Double = leftLogoScale * leftLogo.Height
+                                            Dim rightLogoHeight As Double
+                                            rightLogoHeight = rightLogoScale * rightLogo.Height
                                             ' Both products are drawn heights, so this ratio
                                             ' rescales the manufacturer logo to the system logo's
                                             ' height. For example, 167 px over 50 px gives about
                                             ' 3.3.
-                                            imgWidthDiffFactor = ribbonWheelWidth / ribbonImageWidth
-                                            Dim imgWidthModified As Double
-                                            imgWidthModified = imgWidthHalf * imgWidthDiffFactor
+                                            heightMatchFactor = leftLogoHeight / rightLogoHeight
+                                            Dim adjustedRightLogoScale As Double
+                                            adjustedRightLogoScale = rightLogoScale * heightMatchFactor
                                             ' shrink both logos until they fit next to each other
-                                            While (cachedPlatformLogoForBannerRibbons.Width * imgWidthModified + cachedPlatformLogoForPlatformLogos.Width * imgWidthModified) * 1.08 > platformWheelImage.Width
+                                            While (rightLogo.Width * adjustedRightLogoScale + leftLogo.Width * adjustedRightLogoScale) * 1.08 > platformWheelImage.Width
                                                 ' Each pass shrinks the factor by 5%, so the loop
                                                 ' ends for any positive widths. The test applies the
                                                 ' manufacturer's factor to both native widths and
                                                 ' adds an 8% margin against the wheel width.
-                                                imgWidthDiffFactor = imgWidthDiffFactor / 1.05
-                                                imgWidthModified = imgWidthHalf * imgWidthDiffFactor
+                                                heightMatchFactor = heightMatchFactor / 1.05
+                                                adjustedRightLogoScale = rightLogoScale * heightMatchFactor
                                             End While
                                             ' Only the manufacturer scale is kept. The system logo
                                             ' is sized from ribbonHeight when drawn, which keeps
                                             ' both logos at the same height.
-                                            imgWidthHalf = imgWidthModified
-                                        ElseIf cachedPlatformLogoForBannerRibbons.Height * 1.1 > cachedPlatformLogoForBannerRibbons.Width Then
-                                            imgWidthHalf = platformWheelImage.Width / 4 / (cachedPlatformLogoForBannerRibbons.Height * 1.2)
+                                            rightLogoScale = adjustedRightLogoScale
+                                        ElseIf rightLogo.Height * 1.1 > rightLogo.Width Then
+                                            rightLogoScale = platformWheelImage.Width / 4 / (rightLogo.Height * 1.2)
                                         End If
-                                    ElseIf cachedPlatformLogoForBannerRibbons.Height * 1.1 > cachedPlatformLogoForBannerRibbons.Width Then
+                                    ElseIf rightLogo.Height * 1.1 > rightLogo.Width Then
                                         ' if the logo is taller than it is wide, limit it by its height
-                                        imgWidthHalf = platformWheelImage.Width / 4 / (cachedPlatformLogoForBannerRibbons.Height * 1.2)
+                                        rightLogoScale = platformWheelImage.Width / 4 / (rightLogo.Height * 1.2)
                                     End If
 
                                     ' create new bitmap object to hold the new combined image with room for the logo above the wheel
@@ -499,7 +499,7 @@ Partial Public Class MainForm
                                     ' by 0.75, so a quarter of the band stays empty under the
                                     ' logos. A 300 px high wheel with a 100 px logo at 0.5 gives
                                     ' 300 + 50 / 0.75 = 366.67, rounded to 367.
-                                    hgt = Convert.ToInt32(platformWheelImage.Height + cachedPlatformLogoForBannerRibbons.Height * imgWidthHalf / 0.75)
+                                    hgt = Convert.ToInt32(platformWheelImage.Height + rightLogo.Height * rightLogoScale / 0.75)
                                     Dim bm As Bitmap
                                     ' A new Bitmap starts fully transparent, so the band stays
                                     ' clear except where logos are drawn.
@@ -516,26 +516,26 @@ Partial Public Class MainForm
                                     Dim ribbonHeight As Integer
                                     ' This is the drawn height of the right-hand logo; the
                                     ' left-hand logo is scaled to exactly this height.
-                                    ribbonHeight = Convert.ToInt32(cachedPlatformLogoForBannerRibbons.Height * imgWidthHalf)
+                                    ribbonHeight = Convert.ToInt32(rightLogo.Height * rightLogoScale)
 
                                     ' draw the logo at the top right
-                                    G.DrawImage(cachedPlatformLogoForBannerRibbons, platformWheelImage.Width - Convert.ToInt32(cachedPlatformLogoForBannerRibbons.Width * imgWidthHalf), 0, Convert.ToInt32(cachedPlatformLogoForBannerRibbons.Width * imgWidthHalf), Convert.ToInt32(cachedPlatformLogoForBannerRibbons.Height * imgWidthHalf))
+                                    G.DrawImage(rightLogo, platformWheelImage.Width - Convert.ToInt32(rightLogo.Width * rightLogoScale), 0, Convert.ToInt32(rightLogo.Width * rightLogoScale), Convert.ToInt32(rightLogo.Height * rightLogoScale))
 
                                     ' draw the system logo at the top left with the same height
-                                    If cachedPlatformLogoForPlatformLogos IsNot Nothing Then
-                                        Dim playfieldRibbonSizer As Double
+                                    If leftLogo IsNot Nothing Then
+                                        Dim leftLogoDrawScale As Double
                                         ' For example, a 120 x 80 system logo with ribbonHeight 50
                                         ' scales by 0.625 to 75 x 50 and sits at the top left.
-                                        playfieldRibbonSizer = CDbl(ribbonHeight) / CDbl(cachedPlatformLogoForPlatformLogos.Height)
-                                        G.DrawImage(cachedPlatformLogoForPlatformLogos, 0, 0, Convert.ToInt32(cachedPlatformLogoForPlatformLogos.Width * playfieldRibbonSizer), Convert.ToInt32(cachedPlatformLogoForPlatformLogos.Height * playfieldRibbonSizer))
+                                        leftLogoDrawScale = CDbl(ribbonHeight) / CDbl(leftLogo.Height)
+                                        G.DrawImage(leftLogo, 0, 0, Convert.ToInt32(leftLogo.Width * leftLogoDrawScale), Convert.ToInt32(leftLogo.Height * leftLogoDrawScale))
                                     End If
 
                                     SaveBitmapFile(bm, GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png", ImageFormat.Png)
 
-                                    Dim cfn As New FileInfo(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png")
-                                    Dim new_wfi As FileInfo
-                                    new_wfi = New FileInfo(GameList(lnIndex).ImageWheel)
-                                    cfn.LastWriteTime = new_wfi.LastWriteTime
+                                    Dim cacheFileInfo As New FileInfo(GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png")
+                                    Dim sourceFileInfo As FileInfo
+                                    sourceFileInfo = New FileInfo(GameList(lnIndex).ImageWheel)
+                                    cacheFileInfo.LastWriteTime = sourceFileInfo.LastWriteTime
                                     GameList(lnIndex).ImageWheel = GifsPathFolder & AppPaths.SafeFileName(GameList(lnIndex).SystemSection & GameList(lnIndex).Manufacturer) & Path.GetFileNameWithoutExtension(GameList(lnIndex).ImageWheel) & OverlayMode.ToString & ".png"
 
                                     ' clean up
@@ -813,7 +813,7 @@ Partial Public Class MainForm
             End If
 
             ' check for flyer images in all flyer folders
-            For Each lsSearchFolder In alColorWheelOverrideFolders
+            For Each lsSearchFolder In alFlyerFolders
                 lsFlyerImage = GetFileLoose(lsSearchFolder, GameList(lnIndex).TableName, GameList(lnIndex).Description, ".apng;.png;.jpg")
                 If lsFlyerImage = "" Then
                     lsFlyerImage = GetFileLoose(lsSearchFolder, GameList(lnIndex).AltTableName, GameList(lnIndex).AltGameName, ".apng;.png;.jpg")
@@ -852,7 +852,7 @@ Partial Public Class MainForm
             Next
         Next
 
-        If SearchOnly = True Then Array.Copy(GameList, MasterGameList, UBound(GameList) + 1)
+        If tableVideosOnly = True Then Array.Copy(GameList, MasterGameList, UBound(GameList) + 1)
 
         ' Elapsed milliseconds since the start of the full search.
         Call LogMessage("Took: " & (Environment.TickCount - lnSearchStartTime).ToString & "ms")

@@ -11,14 +11,14 @@ Partial Public Class MainForm
     Inherits Form
 
     Private Function RenderFramedImage() As Boolean
-        Dim bmpTest As Bitmap
+        Dim bmpSource As Bitmap
         Dim bmpTemp As Bitmap
         Dim g As Graphics
 
 
         Try
             ' If the image fails to load, MainImage is left as it was.
-            bmpTest = New Bitmap(GameList(SelectedIndex).MediaPaths(MediaIndex))
+            bmpSource = New Bitmap(GameList(SelectedIndex).MediaPaths(MediaIndex))
         Catch ex As Exception
             Return False
         End Try
@@ -29,65 +29,65 @@ Partial Public Class MainForm
         ' Alpha 120 black leaves the area outside the framed image partly see-through.
         g.Clear(Color.FromArgb(120, 0, 0, 0))
 
-        Using bInitGrad As New SolidBrush(Color.FromArgb(190, 255, 255, 255))
+        Using bFrameBrush As New SolidBrush(Color.FromArgb(190, 255, 255, 255))
             Dim dImageWidth As Integer
             Dim dScaleWidth As Double
             Dim dImageHeight As Integer
-            Dim dXCenter As Integer
-            Dim dYCenter As Integer
+            Dim dImageLeft As Integer
+            Dim dImageTop As Integer
             ' Cabinet, vertical or rotated output chooses by aspect ratio. An image with
             ' height/width under 1.3 is fitted to screen width and framed. Anything taller is
             ' stretched over the whole screen without a frame. For example, a 1600x1200 image on a
             ' 1080x1920 screen has ratio 0.75, so it is drawn 1080 wide and 810 high at y = 555.
             If AppArgs.IsCabinet Or AppArgs.IsVertical Or AppArgs.Rotation > 0 Then
-                Dim dOrig As Double
-                dOrig = CDbl(bmpTest.Height) / CDbl(bmpTest.Width)
-                If dOrig < 1.3 Then
+                Dim dAspectRatio As Double
+                dAspectRatio = CDbl(bmpSource.Height) / CDbl(bmpSource.Width)
+                If dAspectRatio < 1.3 Then
                     dImageWidth = bmpTemp.Width
-                    dScaleWidth = bmpTemp.Width / bmpTest.Width
-                    dImageHeight = Convert.ToInt32(bmpTest.Height * dScaleWidth)
-                    dXCenter = Convert.ToInt32(bmpTemp.Width / 2.0 - dImageWidth / 2.0)
-                    dYCenter = Convert.ToInt32(bmpTemp.Height / 2.0 - dImageHeight / 2.0)
+                    dScaleWidth = bmpTemp.Width / bmpSource.Width
+                    dImageHeight = Convert.ToInt32(bmpSource.Height * dScaleWidth)
+                    dImageLeft = Convert.ToInt32(bmpTemp.Width / 2.0 - dImageWidth / 2.0)
+                    dImageTop = Convert.ToInt32(bmpTemp.Height / 2.0 - dImageHeight / 2.0)
                     ' The frame is four 3-pixel bars: top, left, bottom, right. The side bars
                     ' start 3 pixels down and are 6 shorter, so they do not overlap the top and
                     ' bottom bars.
-                    g.FillRectangle(bInitGrad, New Rectangle(dXCenter, dYCenter, dImageWidth, 3))
-                    g.FillRectangle(bInitGrad, New Rectangle(dXCenter, dYCenter + 3, 3, dImageHeight - 6))
-                    g.FillRectangle(bInitGrad, New Rectangle(dXCenter, dYCenter + (dImageHeight - 3), dImageWidth, 3))
-                    g.FillRectangle(bInitGrad, New Rectangle(dXCenter + (dImageWidth - 3), dYCenter + 3, 3, dImageHeight - 6))
+                    g.FillRectangle(bFrameBrush, New Rectangle(dImageLeft, dImageTop, dImageWidth, 3))
+                    g.FillRectangle(bFrameBrush, New Rectangle(dImageLeft, dImageTop + 3, 3, dImageHeight - 6))
+                    g.FillRectangle(bFrameBrush, New Rectangle(dImageLeft, dImageTop + (dImageHeight - 3), dImageWidth, 3))
+                    g.FillRectangle(bFrameBrush, New Rectangle(dImageLeft + (dImageWidth - 3), dImageTop + 3, 3, dImageHeight - 6))
                     ' The image is inset 3 pixels on every side so it does not cover the frame.
-                    dXCenter += 3
-                    dYCenter += 3
+                    dImageLeft += 3
+                    dImageTop += 3
                     dImageWidth -= 6
                     dImageHeight -= 6
-                    g.DrawImage(bmpTest, New Rectangle(dXCenter, dYCenter, dImageWidth, dImageHeight))
+                    g.DrawImage(bmpSource, New Rectangle(dImageLeft, dImageTop, dImageWidth, dImageHeight))
                 Else
-                    g.DrawImage(bmpTest, New Rectangle(0, 0, bmpTemp.Width, bmpTemp.Height))
+                    g.DrawImage(bmpSource, New Rectangle(0, 0, bmpTemp.Width, bmpTemp.Height))
                 End If
             Else
                 dImageWidth = bmpTemp.Width
-                dScaleWidth = bmpTemp.Width / bmpTest.Width
-                dImageHeight = Convert.ToInt32(bmpTest.Height * dScaleWidth)
+                dScaleWidth = bmpTemp.Width / bmpSource.Width
+                dImageHeight = Convert.ToInt32(bmpSource.Height * dScaleWidth)
 
                 ' The image is fitted to width first, then to height if it would be too tall. For
                 ' example, 1000x800 on 1920x1080 gives 1920x1536 at first, then 1350x1080 centred
                 ' at x = 285.
                 If dImageHeight > bmpTemp.Height Then
                     dImageHeight = bmpTemp.Height
-                    dScaleWidth = bmpTemp.Height / bmpTest.Height
-                    dImageWidth = Convert.ToInt32(bmpTest.Width * dScaleWidth)
+                    dScaleWidth = bmpTemp.Height / bmpSource.Height
+                    dImageWidth = Convert.ToInt32(bmpSource.Width * dScaleWidth)
                 End If
-                dXCenter = Convert.ToInt32(bmpTemp.Width / 2.0 - dImageWidth / 2.0)
-                dYCenter = Convert.ToInt32(bmpTemp.Height / 2.0 - dImageHeight / 2.0)
-                g.FillRectangle(bInitGrad, New Rectangle(dXCenter, dYCenter, dImageWidth, 3))
-                g.FillRectangle(bInitGrad, New Rectangle(dXCenter, dYCenter + 3, 3, dImageHeight - 6))
-                g.FillRectangle(bInitGrad, New Rectangle(dXCenter, dYCenter + (dImageHeight - 3), dImageWidth, 3))
-                g.FillRectangle(bInitGrad, New Rectangle(dXCenter + (dImageWidth - 3), dYCenter + 3, 3, dImageHeight - 6))
-                dXCenter += 3
-                dYCenter += 3
+                dImageLeft = Convert.ToInt32(bmpTemp.Width / 2.0 - dImageWidth / 2.0)
+                dImageTop = Convert.ToInt32(bmpTemp.Height / 2.0 - dImageHeight / 2.0)
+                g.FillRectangle(bFrameBrush, New Rectangle(dImageLeft, dImageTop, dImageWidth, 3))
+                g.FillRectangle(bFrameBrush, New Rectangle(dImageLeft, dImageTop + 3, 3, dImageHeight - 6))
+                g.FillRectangle(bFrameBrush, New Rectangle(dImageLeft, dImageTop + (dImageHeight - 3), dImageWidth, 3))
+                g.FillRectangle(bFrameBrush, New Rectangle(dImageLeft + (dImageWidth - 3), dImageTop + 3, 3, dImageHeight - 6))
+                dImageLeft += 3
+                dImageTop += 3
                 dImageWidth -= 6
                 dImageHeight -= 6
-                g.DrawImage(bmpTest, New Rectangle(dXCenter, dYCenter, dImageWidth, dImageHeight))
+                g.DrawImage(bmpSource, New Rectangle(dImageLeft, dImageTop, dImageWidth, dImageHeight))
             End If
         End Using
 
@@ -99,7 +99,7 @@ Partial Public Class MainForm
         Catch ex As Exception
             g.Dispose()
             bmpTemp.Dispose()
-            bmpTest.Dispose()
+            bmpSource.Dispose()
 
             Call DisposeAndClear(MainImage)
 
@@ -109,7 +109,7 @@ Partial Public Class MainForm
         ' The texture from CreateTexture is kept after bmpTemp is disposed here.
         g.Dispose()
         bmpTemp.Dispose()
-        bmpTest.Dispose()
+        bmpSource.Dispose()
 
 
         Return True
@@ -117,7 +117,7 @@ Partial Public Class MainForm
 
     Private Sub StopBackgroundWork()
         Dim i As Integer
-        Dim iX As Integer
+        Dim iSleepCount As Integer
 
         ' stop threads
 
@@ -142,25 +142,25 @@ Partial Public Class MainForm
             DmdWorker = Nothing
         End If
 
-        ' Each wait counts 5 ms sleeps and gives up once iX * 5 passes 5000, after 1001 passes or
-        ' about 5 seconds. Shutdown then continues anyway. iX is reset before each wait, so the
+        ' Each wait counts 5 ms sleeps and gives up once iSleepCount * 5 passes 5000, after 1001 passes or
+        ' about 5 seconds. Shutdown then continues anyway. iSleepCount is reset before each wait, so the
         ' four waits can take about 20 seconds together.
-        iX = 0
+        iSleepCount = 0
 
         If LoadThread IsNot Nothing Then
             Do While LoadThread.IsAlive
 
                 Thread.Sleep(5)
 
-                iX += 1
-                If iX * 5 > 5000 Then
+                iSleepCount += 1
+                If iSleepCount * 5 > 5000 Then
 
                     Exit Do
                 End If
             Loop
         End If
 
-        iX = 0
+        iSleepCount = 0
 
         If Not MainHost.Screens.BackglassInstance Is Nothing Then
             If MainHost.Screens.Backglass.Created Then
@@ -177,8 +177,8 @@ Partial Public Class MainForm
 
                         Thread.Sleep(5)
 
-                        iX += 1
-                        If iX * 5 > 5000 Then
+                        iSleepCount += 1
+                        If iSleepCount * 5 > 5000 Then
 
                             Exit Do
                         End If
@@ -187,7 +187,7 @@ Partial Public Class MainForm
             End If
         End If
 
-        iX = 0
+        iSleepCount = 0
 
         If Not MainHost.Screens.DmdInstance Is Nothing Then
             If MainHost.Screens.Dmd.Created Then
@@ -202,8 +202,8 @@ Partial Public Class MainForm
 
                         Thread.Sleep(5)
 
-                        iX += 1
-                        If iX * 5 > 5000 Then
+                        iSleepCount += 1
+                        If iSleepCount * 5 > 5000 Then
 
                             Exit Do
                         End If
@@ -212,7 +212,7 @@ Partial Public Class MainForm
             End If
         End If
 
-        iX = 0
+        iSleepCount = 0
 
         If Not MainHost.Screens.TopperInstance Is Nothing Then
 
@@ -228,8 +228,8 @@ Partial Public Class MainForm
 
                         Thread.Sleep(5)
 
-                        iX += 1
-                        If iX * 5 > 5000 Then
+                        iSleepCount += 1
+                        If iSleepCount * 5 > 5000 Then
 
                             Exit Do
                         End If
@@ -262,14 +262,14 @@ Partial Public Class MainForm
 
         Call DisposeAndClear(SplashImage)
 
-        For i = 0 To StringHelper.UpperBound(kn)
+        For i = 0 To StringHelper.UpperBound(StillSlots)
 
-            Call DisposeAndClear(kn(i))
+            Call DisposeAndClear(StillSlots(i))
         Next
 
-        For i = 0 To StringHelper.UpperBound(jw)
+        For i = 0 To StringHelper.UpperBound(VideoFrameSlots)
 
-            Call DisposeAndClear(jw(i))
+            Call DisposeAndClear(VideoFrameSlots(i))
         Next
 
         ' GameEndedState is reset together with its image.
@@ -319,9 +319,9 @@ Partial Public Class MainForm
         Call DisposeAndClear(UnderlayImage)
 
         ' Indexes 0 to 2 are used directly here, so VideoFrames must hold at least three elements.
-        Call DisposeAndClear(jw(0))
-        Call DisposeAndClear(jw(1))
-        Call DisposeAndClear(jw(2))
+        Call DisposeAndClear(VideoFrameSlots(0))
+        Call DisposeAndClear(VideoFrameSlots(1))
+        Call DisposeAndClear(VideoFrameSlots(2))
 
         For i = 0 To StringHelper.UpperBound(GameList)
 
@@ -411,12 +411,12 @@ Partial Public Class MainForm
             Return False
         End If
 
-        Dim sTable As String
+        Dim sDatabaseName As String
 
-        sTable = StringHelper.TrimText(GameList(SelectedIndex).SystemSection)
+        sDatabaseName = StringHelper.TrimText(GameList(SelectedIndex).SystemSection)
 
         ' A repeat call for the same database does nothing and returns False.
-        If sTable = CurrentDatabase Then
+        If sDatabaseName = CurrentDatabase Then
 
             Return False
         End If
@@ -429,7 +429,7 @@ Partial Public Class MainForm
         ' The loop does not stop at a match, so the last database with this name wins.
         For i = 0 To StringHelper.UpperBound(Databases)
 
-            If Databases(i).sysdescription = StringHelper.ah(sTable) Then
+            If Databases(i).systemsectionname = StringHelper.InLowerCase(sDatabaseName) Then
 
                 iIndex = i
             End If
@@ -438,7 +438,7 @@ Partial Public Class MainForm
 
         ' CurrentDatabase is set before the index check, so an unknown database is not searched
         ' again until the selection changes.
-        CurrentDatabase = sTable
+        CurrentDatabase = sDatabaseName
 
         If iIndex < 0 Then
 
@@ -629,8 +629,8 @@ Partial Public Class MainForm
         End If
 
         Try
-            Dim bmpTest2 As RenderState
-            bmpTest2 = New RenderState
+            Dim frameState As RenderState
+            frameState = New RenderState
 
 
             ' "clear" is checked before the extension, so it stops and drops the player without
@@ -691,14 +691,14 @@ Partial Public Class MainForm
                     ' FrameSlot always points at the next slot to fill, so the latest frame sits
                     ' one slot behind it: slot 1 means frame 0, slot 2 means frame 1, slot 0 means
                     ' frame 2. And binds tighter than Or, so each line is one slot and frame pair.
-                    If Not jw(0) Is Nothing And FrameSlot = 1 Or _
-                    Not jw(1) Is Nothing And FrameSlot = 2 Or _
-                    Not jw(2) Is Nothing And FrameSlot = 0 Then
+                    If Not VideoFrameSlots(0) Is Nothing And FrameSlot = 1 Or _
+                    Not VideoFrameSlots(1) Is Nothing And FrameSlot = 2 Or _
+                    Not VideoFrameSlots(2) Is Nothing And FrameSlot = 0 Then
 
                         Return True
                     End If
 
-                    If Not kn(StillIndex) Is Nothing Then
+                    If Not StillSlots(StillIndex) Is Nothing Then
 
                         Return True
                     End If
@@ -725,11 +725,11 @@ Partial Public Class MainForm
 
             If CurrentMediaPath = StringHelper.TrimText(sPath) Then
 
-                Dim sExt10 As String
+                Dim sSameFileExt As String
 
-                sExt10 = StringHelper.ReplaceText(StringHelper.TrimText(Path.GetExtension(sPath)), ".", "")
-                If sExt10 = "apng" Or sExt10 = "png" Or _
-                sExt10 = "jpg" Or sExt10 = "jpeg" Then
+                sSameFileExt = StringHelper.ReplaceText(StringHelper.TrimText(Path.GetExtension(sPath)), ".", "")
+                If sSameFileExt = "apng" Or sSameFileExt = "png" Or _
+                sSameFileExt = "jpg" Or sSameFileExt = "jpeg" Then
 
                     ' Stills use their own ring of three, 0 to 2. Each load overwrites the oldest
                     ' slot and leaves the two earlier stills in place.
@@ -742,19 +742,19 @@ Partial Public Class MainForm
 
                     Try
 
-                        Call DisposeAndClear(kn(StillIndex))
+                        Call DisposeAndClear(StillSlots(StillIndex))
                     Catch
                     End Try
 
                     Try
 
-                        kn(StillIndex) = New AnimatedLayer(sPath, Device)
+                        StillSlots(StillIndex) = New AnimatedLayer(sPath, Device)
 
                         ' FrameSizes is indexed by StillIndex for stills and by FrameSlot for
                         ' video frames, so both rings share one size array.
-                        FrameSizes(StillIndex) = New Size(kn(StillIndex).State.GetOffsetX(), kn(StillIndex).State.GetOffsetY())
+                        FrameSizes(StillIndex) = New Size(StillSlots(StillIndex).State.GetContentWidth(), StillSlots(StillIndex).State.GetContentHeight())
                     Catch
-                        Call DisposeAndClear(kn(StillIndex))
+                        Call DisposeAndClear(StillSlots(StillIndex))
 
                         CurrentMediaPath = ""
 
@@ -813,11 +813,11 @@ Partial Public Class MainForm
                     End Try
                 End If
             Else
-                Dim sExt1 As String
+                Dim sNewFileExt As String
 
-                sExt1 = StringHelper.ReplaceText(StringHelper.TrimText(Path.GetExtension(sPath)), ".", "")
-                If sExt1 = "apng" Or sExt1 = "png" Or _
-                sExt1 = "jpg" Or sExt1 = "jpeg" Then
+                sNewFileExt = StringHelper.ReplaceText(StringHelper.TrimText(Path.GetExtension(sPath)), ".", "")
+                If sNewFileExt = "apng" Or sNewFileExt = "png" Or _
+                sNewFileExt = "jpg" Or sNewFileExt = "jpeg" Then
 
                     StillIndex += 1
 
@@ -828,17 +828,17 @@ Partial Public Class MainForm
 
                     Try
 
-                        Call DisposeAndClear(kn(StillIndex))
+                        Call DisposeAndClear(StillSlots(StillIndex))
                     Catch
                     End Try
 
                     Try
 
-                        kn(StillIndex) = New AnimatedLayer(sPath, Device)
+                        StillSlots(StillIndex) = New AnimatedLayer(sPath, Device)
 
-                        FrameSizes(StillIndex) = New Size(kn(StillIndex).State.GetOffsetX(), kn(StillIndex).State.GetOffsetY())
+                        FrameSizes(StillIndex) = New Size(StillSlots(StillIndex).State.GetContentWidth(), StillSlots(StillIndex).State.GetContentHeight())
                     Catch
-                        Call DisposeAndClear(kn(StillIndex))
+                        Call DisposeAndClear(StillSlots(StillIndex))
 
                         CurrentMediaPath = ""
 
@@ -893,9 +893,9 @@ Partial Public Class MainForm
 
 
             Try
-                ' Player.StringTools() is used as the frame height below. A width or height under
+                ' Player.VideoFrameHeight() is used as the frame height below. A width or height under
                 ' 2 is treated as a failed open.
-                If Player.VideoWidth() < 2 Or Player.StringTools() < 2 Then
+                If Player.VideoWidth() < 2 Or Player.VideoFrameHeight() < 2 Then
 
                     VideoFailed = True
                     CurrentMediaPath = ""
@@ -920,45 +920,45 @@ Partial Public Class MainForm
                     ' relies on.
                     If FrameSlot = 0 Then
                         Try
-                            Call DisposeAndClear(jw(0))
-                            bmpTest2.ResetDefaults()
-                            bmpTest2.SetOffsetX(Player.VideoWidth())
-                            bmpTest2.SetOffsetY(Player.StringTools())
-                            jw(0) = New AnimatedLayer(bmpTest2, Device, False, True)
+                            Call DisposeAndClear(VideoFrameSlots(0))
+                            frameState.ResetDefaults()
+                            frameState.SetContentWidth(Player.VideoWidth())
+                            frameState.SetContentHeight(Player.VideoFrameHeight())
+                            VideoFrameSlots(0) = New AnimatedLayer(frameState, Device, False, True)
 
 
                             FrameSizes(0) = Player.VideoSize
                             FrameSlot = 1
                         Catch
                             VideoFailed = True
-                            Call DisposeAndClear(jw(0))
-                            Call DisposeAndClear(jw(1))
-                            Call DisposeAndClear(jw(2))
+                            Call DisposeAndClear(VideoFrameSlots(0))
+                            Call DisposeAndClear(VideoFrameSlots(1))
+                            Call DisposeAndClear(VideoFrameSlots(2))
                         End Try
                     ElseIf FrameSlot = 1 Then
                         Try
-                            Call DisposeAndClear(jw(1))
-                            bmpTest2.ResetDefaults()
-                            bmpTest2.SetOffsetX(Player.VideoWidth())
-                            bmpTest2.SetOffsetY(Player.StringTools())
-                            jw(1) = New AnimatedLayer(bmpTest2, Device, False, True)
+                            Call DisposeAndClear(VideoFrameSlots(1))
+                            frameState.ResetDefaults()
+                            frameState.SetContentWidth(Player.VideoWidth())
+                            frameState.SetContentHeight(Player.VideoFrameHeight())
+                            VideoFrameSlots(1) = New AnimatedLayer(frameState, Device, False, True)
 
 
                             FrameSizes(1) = Player.VideoSize
                             FrameSlot = 2
                         Catch
                             VideoFailed = True
-                            Call DisposeAndClear(jw(0))
-                            Call DisposeAndClear(jw(1))
-                            Call DisposeAndClear(jw(2))
+                            Call DisposeAndClear(VideoFrameSlots(0))
+                            Call DisposeAndClear(VideoFrameSlots(1))
+                            Call DisposeAndClear(VideoFrameSlots(2))
                         End Try
                     Else
                         Try
-                            Call DisposeAndClear(jw(2))
-                            bmpTest2.ResetDefaults()
-                            bmpTest2.SetOffsetX(Player.VideoWidth())
-                            bmpTest2.SetOffsetY(Player.StringTools())
-                            jw(2) = New AnimatedLayer(bmpTest2, Device, False, True)
+                            Call DisposeAndClear(VideoFrameSlots(2))
+                            frameState.ResetDefaults()
+                            frameState.SetContentWidth(Player.VideoWidth())
+                            frameState.SetContentHeight(Player.VideoFrameHeight())
+                            VideoFrameSlots(2) = New AnimatedLayer(frameState, Device, False, True)
 
 
                             FrameSizes(2) = Player.VideoSize
@@ -966,9 +966,9 @@ Partial Public Class MainForm
 
                         Catch
                             VideoFailed = True
-                            Call DisposeAndClear(jw(0))
-                            Call DisposeAndClear(jw(1))
-                            Call DisposeAndClear(jw(2))
+                            Call DisposeAndClear(VideoFrameSlots(0))
+                            Call DisposeAndClear(VideoFrameSlots(1))
+                            Call DisposeAndClear(VideoFrameSlots(2))
                         End Try
                     End If
 
@@ -1268,8 +1268,8 @@ Partial Public Class MainForm
 
             Call ResetIdleTimer(True)
 
-            ' Any direction input sends ExitKeyCode and sets InputDelay to 10.
-            Call SendKeyCode(ExitKeyCode)
+            ' Any direction input sends NavigationSoundChannel and sets InputDelay to 10.
+            Call PlayNavigationSound(NavigationSoundChannel)
 
 
             InputDelay = 10

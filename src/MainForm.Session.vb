@@ -4,33 +4,33 @@ Partial Public Class MainForm
     ''' <summary>
     ''' Randomizes the order of the Folders
     ''' </summary>
-    Function ShuffleStrings(cat As String()) As String()
+    Function ShuffleStrings(folderNames As String()) As String()
         ' Empty and single-item arrays come back unchanged; larger ones are shuffled in place.
-        If UBound(cat) <= 0 Then Return cat
+        If UBound(folderNames) <= 0 Then Return folderNames
 
-        For i As Integer = 0 To UBound(cat) Step +1
-            Dim xx As Integer
+        For i As Integer = 0 To UBound(folderNames) Step +1
+            Dim swapIndex As Integer
             ' Rnd is below 1, so the product stays under UBound + 0.49 and rounding never gives an
             ' index past UBound; with UBound 4, indexes run 0 to 4.
-            xx = Convert.ToInt32(Math.Round(Rnd() * (UBound(cat) + 0.49), 0))
-            Dim xcat = cat(xx)
-            cat(xx) = cat(i)
-            cat(i) = xcat
+            swapIndex = Convert.ToInt32(Math.Round(Rnd() * (UBound(folderNames) + 0.49), 0))
+            Dim swapValue = folderNames(swapIndex)
+            folderNames(swapIndex) = folderNames(i)
+            folderNames(i) = swapValue
 
 
         Next i
-        Return cat
+        Return folderNames
     End Function
 
     Private Sub FindMatchPosition()
-        Dim load_string As String = Xgl.Xgl_Ver(LastMessage)
+        Dim load_string As String = ListEntryKey.FromText(LastMessage)
         Dim newindex As Integer
         If load_string = "" Then Return
         Dim count As Integer = -1
         For i As Integer = ListPosition + 5 To GameList.Count - 1 Step 1
             count += 1
-            Dim ss As String = GameList(i).Description & GameList(i).TableName & GameList(i).SystemSection
-            If Xgl.Xgl_Ver(ss) = load_string Then
+            Dim entryKey As String = GameList(i).Description & GameList(i).TableName & GameList(i).SystemSection
+            If ListEntryKey.FromText(entryKey) = load_string Then
                 ' The offset counts from five entries past list_pos; with ProgressStep 10, a match
                 ' at the third scanned entry gives 20.
                 newindex = ProgressStep * count
@@ -40,14 +40,14 @@ Partial Public Class MainForm
         Next
     End Sub
 
-    Private Sub DisposeAndClear(ByRef MySend As AnimatedLayer)
-        If MySend Is Nothing Then Return
+    Private Sub DisposeAndClear(ByRef layerToRelease As AnimatedLayer)
+        If layerToRelease Is Nothing Then Return
         ' ByRef lets this clear the caller's variable even when Kill throws.
         Try
-            MySend.Release()
-            MySend = Nothing
+            layerToRelease.Release()
+            layerToRelease = Nothing
         Catch
-            MySend = Nothing
+            layerToRelease = Nothing
         End Try
         Return
     End Sub

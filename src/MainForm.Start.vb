@@ -9,7 +9,7 @@ Partial Public Class MainForm
     ''' table video and DMD window, audio, input and the handlers, then draws and pumps the window's
     ''' messages until it is closed.
     ''' </summary>
-    Private Sub ac()
+    Private Sub RunFrontEnd()
         InitializeComponent()
         AppConstants.MainForm = Me
         EnsureDirectory(AppPaths.AppDirectory & "\LOG")
@@ -17,23 +17,23 @@ Partial Public Class MainForm
         AppArgs.ScreenWidth = ClientSize.Width
         AppArgs.ScreenHeight = ClientSize.Height
         ' The screen size the drawing scales by, unless the second constructor gave one.
-        If AppArgs.a = 0 Then AppArgs.a = ClientSize.Width
-        If AppArgs.b = 0 Then AppArgs.b = ClientSize.Height
+        If AppArgs.DrawingWidth = 0 Then AppArgs.DrawingWidth = ClientSize.Width
+        If AppArgs.DrawingHeight = 0 Then AppArgs.DrawingHeight = ClientSize.Height
         Device = New RenderContext(Me)
         ApplyRotation()
-        jj = New D3DTextRenderer(Font.Name, Device, Me, Font.Name, Font.Height, False, FontStyle.Regular)
+        ScreenTextRenderer = New D3DTextRenderer(Font.Name, Device, Me, Font.Name, Font.Height, False, FontStyle.Regular)
 
         Dim started As Date = Now
-        AddGame(NameFilter, ManufacturerFilter, CategoryFilter)
+        LoadGamesFiltered(NameFilter, ManufacturerFilter, CategoryFilter)
         LogMessage(GameCount & " games loaded in " & CInt((Now - started).TotalMilliseconds) & " ms")
         RefreshOverlays(True)
-        mm = 0
+        SelectedGamePosition = 0
         If GameCount > 0 Then
-            SelectedIndex = mm
+            SelectedIndex = SelectedGamePosition
             RefreshOverlays(False)
-            OpenMedia(GameList(mm).TableVideo)
+            OpenMedia(GameList(SelectedGamePosition).TableVideo)
             MainHost.Screens.Dmd.Show()
-            MainHost.Screens.Dmd.PlayMedia(If(GameList(mm).DmdVideo <> "", GameList(mm).DmdVideo, GameList(mm).ImageDMD))
+            MainHost.Screens.Dmd.PlayMedia(If(GameList(SelectedGamePosition).DmdVideo <> "", GameList(SelectedGamePosition).DmdVideo, GameList(SelectedGamePosition).ImageDMD))
         End If
 
         InitAudio(False)
@@ -41,7 +41,7 @@ Partial Public Class MainForm
         Joystick.InitializeDevices()
         AddHandler InputTimer.Tick, AddressOf OnInputTick
         AddHandler AudioEngine.Tick, AddressOf AdvancePlaylist
-        AddHandler AudioEngine.Tick, AddressOf OnAnimationTick
+        AddHandler AudioEngine.Tick, AddressOf OnVolumeFadeTick
         AddHandler Resize, AddressOf OnFormResized
         DisplayConfig.Windowed = ParseBoolean(ConfigReader.ReadString("Display", "Windowed", "False"))
         AddHandler Resize, Sub() HandleWindowStateChanged()
@@ -54,7 +54,7 @@ Partial Public Class MainForm
         Show()
         WindowReady = True
         PaintEnabled = True
-        akc = True
+        RenderReady = True
         InputTimer.Enabled = True
         If AppPaths.LaunchMode Then LaunchFromCommandLine()
         Do While Visible
@@ -63,7 +63,7 @@ Partial Public Class MainForm
             DrawSplashImage()
             DrawFadeOverlay()
             Application.DoEvents()
-            Threading.Thread.Sleep(1000 \ ahl)
+            Threading.Thread.Sleep(1000 \ FramesPerSecond)
         Loop
         ' The closed window's timers stop with the run, so they no longer act on keys and sounds.
         InputTimer.Enabled = False
@@ -85,23 +85,23 @@ Partial Public Class MainForm
 
 #Region "DMD window"
     ''' <summary>The option every DMD player is opened with (read by PinballDmdForm when it loads).</summary>
-    Friend amq As Boolean
-    ''' <summary>The DMD scrolls the selected game's manufacturer logo only while both aik and aoq are set.</summary>
-    Friend aik As Boolean
-    Friend aoq As Boolean
+    Friend DmdVideoWithAudio As Boolean
+    ''' <summary>The DMD scrolls the selected game's manufacturer logo only while both DmdLogoEnabled and DmdLogoScrollEnabled are set.</summary>
+    Friend DmdLogoEnabled As Boolean
+    Friend DmdLogoScrollEnabled As Boolean
     ''' <summary>Tick count at the end of the last logo scroll.</summary>
-    Friend aij As Integer
+    Friend LastLogoScrollTicks As Integer
 
     ''' <summary>The logo key of the selected game: its manufacturer.</summary>
-    Friend ReadOnly Property ale As String
+    Friend ReadOnly Property SelectedManufacturer As String
         Get
-            If mm < 0 OrElse mm > UBound(GameList) Then Return ""
-            Return GameList(mm).Manufacturer
+            If SelectedGamePosition < 0 OrElse SelectedGamePosition > UBound(GameList) Then Return ""
+            Return GameList(SelectedGamePosition).Manufacturer
         End Get
     End Property
 
     ''' <summary>The logo picture for a key, from Media\Company Logos; Nothing when there is none.</summary>
-    Friend Function gu(ByVal key As String) As Bitmap
+    Friend Function LoadCompanyLogo(ByVal key As String) As Bitmap
         For Each extension As String In New String() {".png", ".gif", ".jpg"}
             Dim file As String = AppPaths.BaseDirectory & "\Media\Company Logos\" & key & extension
             If key <> "" AndAlso FileExists(file) Then Return LoadBitmapFile(file)
@@ -114,69 +114,69 @@ Partial Public Class MainForm
     ''' <summary>The render context every layer of the main screen is made on and drawn through.</summary>
     Friend Device As RenderContext
     ''' <summary>True once the render device is ready; nothing is drawn before.</summary>
-    Friend akc As Boolean
+    Friend RenderReady As Boolean
     Private WindowReady As Boolean
     Private PaintEnabled As Boolean
     ''' <summary>Selected position in GameList.</summary>
-    Friend mm As Integer
-    ''' <summary>The table video; also the player that feeds the jw slots.</summary>
+    Friend SelectedGamePosition As Integer
+    ''' <summary>The table video; also the player that feeds the VideoFrameSlots.</summary>
     Private Player As MediaPlayer
     Private LoaderWorker As MediaPlayer
     Private MediaWorker As MediaPlayer
     Private DmdWorker As MediaPlayer
     Private LoadThread As Threading.Thread
     ''' <summary>Loader thread; while it runs, fades wait and centred drawing is skipped.</summary>
-    Private lu As Threading.Thread
-    Private akk As Boolean
+    Private MediaLoaderThread As Threading.Thread
+    Private LoaderBusy As Boolean
     ''' <summary>The three video frame slots and their frame sizes (also used for stills).</summary>
-    Private jw As AnimatedLayer() = New AnimatedLayer(2) {}
+    Private VideoFrameSlots As AnimatedLayer() = New AnimatedLayer(2) {}
     Private FrameSizes As Size() = New Size(2) {}
-    ''' <summary>Next video slot to fill (OpenMedia); ka is the slot drawn, in the same terms.</summary>
+    ''' <summary>Next video slot to fill (OpenMedia); DrawnFrameSlot is the slot drawn, in the same terms.</summary>
     Private FrameSlot As Integer
-    Private ka As Integer
-    ''' <summary>The ring of three stills; StillIndex is the last loaded, [of] the one drawn.</summary>
-    Private kn As AnimatedLayer() = New AnimatedLayer(2) {}
+    Private DrawnFrameSlot As Integer
+    ''' <summary>The ring of three stills; StillIndex is the last loaded, DrawnStillIndex the one drawn.</summary>
+    Private StillSlots As AnimatedLayer() = New AnimatedLayer(2) {}
     Private StillIndex As Integer
-    Private [of] As Integer
+    Private DrawnStillIndex As Integer
     ''' <summary>What OpenMedia left for the next frame: 1 a video, 2 cleared, 3 a still, 0 nothing.</summary>
     Private PreviewState As Integer
     Private CurrentMediaPath As String = ""
     Private VideoFailed As Boolean
     Private FadeStep As Integer
     Private FadeDone As Boolean
-    Private jz As Boolean
-    Private kb As Boolean
-    Private oe As Integer
+    Private HideStill As Boolean
+    Private VideoFrameArrived As Boolean
+    Private LastFrameTicks As Integer
     ''' <summary>The fade alpha of the main picture and the alpha it fades to.</summary>
-    Private mh As Integer
-    Private apa As Integer = 255
+    Private PictureAlpha As Integer
+    Private PictureTargetAlpha As Integer = 255
     Private NoLoop As Boolean
     Private AttractMode As Boolean
     Private AttractLoop As Boolean
     Private MediaIndex As Integer
     Private MainImage As AnimatedLayer
 
-    ''' <summary>The bottom fade band (kl), its alpha (nm), and the layout values it is placed by.</summary>
-    Private kl As AnimatedLayer
-    Private jv As AnimatedLayer
-    Private lq As Integer
-    Private nm As Integer
-    Private ahr As Boolean
+    ''' <summary>The bottom fade band (FadeBandImage), its alpha (FadeBandAlpha), and the layout values it is placed by.</summary>
+    Private FadeBandImage As AnimatedLayer
+    Private ListRowImage As AnimatedLayer
+    Private FadeBandLines As Integer
+    Private FadeBandAlpha As Integer
+    Private FadeBandFullScreen As Boolean
     ''' <summary>The splash layers, their alphas, and the entry they belong to.</summary>
-    Private ks As AnimatedLayer
-    Private jt As AnimatedLayer
-    Private kt As Integer
-    Private ku As Integer
-    Private mr As Integer
+    Private SplashForeground As AnimatedLayer
+    Private SplashBackground As AnimatedLayer
+    Private SplashForegroundAlpha As Integer
+    Private SplashBackgroundAlpha As Integer
+    Private SplashGamePosition As Integer
     ''' <summary>The popup menu: background, selected and normal row, selected item, fade, text.</summary>
-    Private ko As AnimatedLayer
-    Private kr As AnimatedLayer
-    Private kp As AnimatedLayer
-    Private mk As Integer
-    Private ml As Double
+    Private MenuBackground As AnimatedLayer
+    Private MenuSelectedRow As AnimatedLayer
+    Private MenuRow As AnimatedLayer
+    Private MenuSelectedItem As Integer
+    Private MenuFade As Double
     ''' <summary>Frames per second of the drawing loop.</summary>
-    Private ahl As Integer = 60
-    Private jj As D3DTextRenderer
+    Private FramesPerSecond As Integer = 60
+    Private ScreenTextRenderer As D3DTextRenderer
     Private TextEffectsEnabled As Boolean = True
     Private PrivateFonts As System.Drawing.Text.PrivateFontCollection
 
@@ -256,8 +256,8 @@ Partial Public Class MainForm
 
 #Region "Input"
     Private ProgressPosition As Integer
-    ''' <summary>The sound a direction plays (SendKeyCode): the channel of the select sound.</summary>
-    Private ReadOnly Property ExitKeyCode As Integer
+    ''' <summary>The sound a direction plays (PlayNavigationSound): the channel of the select sound.</summary>
+    Private ReadOnly Property NavigationSoundChannel As Integer
         Get
             Return SelectChannel
         End Get
@@ -476,14 +476,14 @@ Partial Public Class MainForm
 
     ''' <summary>
     ''' -launch: the game whose table name is AppPaths.TableName, or whose description is
-    ''' AppPaths.GameName, is selected and launched (SaveDisplaySettings); the front end then runs
+    ''' AppPaths.GameName, is selected and launched (RunGameSession); the front end then runs
     ''' on. When no game matches, nothing is launched.
     ''' </summary>
     Private Sub LaunchFromCommandLine()
         For i As Integer = 0 To GameCount - 1
             If StrComp(GameList(i).TableName, AppPaths.TableName, CompareMethod.Text) = 0 OrElse StrComp(GameList(i).Description, AppPaths.GameName, CompareMethod.Text) = 0 Then
                 CurrentGameIndex = i
-                SaveDisplaySettings()
+                RunGameSession()
                 Return
             End If
         Next
@@ -495,7 +495,7 @@ Partial Public Class MainForm
         ConfigChanged = False
         ConfigReader.Load()
         ReDim MasterGameList(-1)
-        AddGame(NameFilter, ManufacturerFilter, CategoryFilter)
+        LoadGamesFiltered(NameFilter, ManufacturerFilter, CategoryFilter)
         LogMessage(GameCount & " games loaded after a change")
     End Sub
 
@@ -541,7 +541,7 @@ Public NotInheritable Class Launcher
     ''' Runs once the front end has closed: where an exit program is set in [ExitProgram], the
     ''' program is started again with -launchonexit, which waits for this copy to end and runs it.
     ''' </summary>
-    Public Shared Sub b()
+    Public Shared Sub StartExitProgram()
         Dim settings As New ConfigStore()
         If settings.ReadString("ExitProgram", "Executable", "") = "" Then Return
         Process.Start(GetType(Launcher).Assembly.Location, "-launchonexit")

@@ -24,30 +24,30 @@ Partial Public Class MainForm
                 ForceImageNumber = 0
             End If
         End If
-        If ScrollOutComplete <> 10 Then ScrollOutComplete = 130
+        If CardScrollStep <> 10 Then CardScrollStep = 130
 
         Dim FileType As String = LCase(Replace(Path.GetExtension(TargetFileName), ".", ""))
         Select Case FileType
             Case "png"
-                DisposeAndClear(pGameVideo)
+                DisposeAndClear(InstructionCard)
                 BackBuffer.ResetDefaults()
-                pGameVideo = New AnimatedLayer(TargetFileName, Device)
+                InstructionCard = New AnimatedLayer(TargetFileName, Device)
                 Dim newimg As New Bitmap(DisplayConfig.RENDERWIDTH, DisplayConfig.RENDERHEIGHT)
                 Dim NewGraphics As Graphics = Graphics.FromImage(newimg)
                 ' A black layer at alpha 120 covering the full render size dims whatever lies
                 ' under the card.
                 NewGraphics.Clear(Color.FromArgb(120, 0, 0, 0))
-                DisposeAndClear(pStillImage)
-                pStillImage = StillImage(newimg)
+                DisposeAndClear(InstructionShade)
+                InstructionShade = StillImage(newimg)
                 newimg.Dispose()
                 NewGraphics.Dispose()
                 LastTableIndexLoaded = SelectedGameSelection
-                DisposeAndClear(pGameVideo)
-                pGameVideo = New AnimatedLayer(TargetFileName, Device)
+                DisposeAndClear(InstructionCard)
+                InstructionCard = New AnimatedLayer(TargetFileName, Device)
                 Exit Sub
             Case "swf"
                 Dim UseFlash As Boolean = True
-                DisposeAndClear(pGameVideo)
+                DisposeAndClear(InstructionCard)
                 If UseFlash Then
                     If Not SWFPlayer Is Nothing Then
                         ' bFlashReseted is True only after the previous load released the
@@ -114,8 +114,8 @@ Partial Public Class MainForm
                         imgNew.Save(Path.GetTempPath() & "\tmp_instructions.png", System.Drawing.Imaging.ImageFormat.Png)
                         TargetFileName = Path.GetTempPath() & "\tmp_instructions.png"
                         LastTableIndexLoaded = SelectedGameSelection
-                        DisposeAndClear(pGameVideo)
-                        pGameVideo = StillImage(imgNew)
+                        DisposeAndClear(InstructionCard)
+                        InstructionCard = StillImage(imgNew)
                         imgNew.Dispose()
                         imgNew = Nothing
                         SWFPlayer.ReleaseInterfaces()
@@ -124,8 +124,8 @@ Partial Public Class MainForm
                         Dim newimg As New Bitmap(DisplayConfig.RENDERWIDTH, DisplayConfig.RENDERHEIGHT)
                         Dim NewGraphics As Graphics = Graphics.FromImage(newimg)
                         NewGraphics.Clear(Color.FromArgb(120, 0, 0, 0))
-                        DisposeAndClear(pStillImage)
-                        pStillImage = StillImage(newimg)
+                        DisposeAndClear(InstructionShade)
+                        InstructionShade = StillImage(newimg)
                         newimg.Dispose()
                         NewGraphics.Dispose()
                         newimg = Nothing
@@ -152,14 +152,14 @@ Partial Public Class MainForm
             DisplayConfig.Windowed = False
             Me.WindowState = FormWindowState.Normal
             ConfigStore.WriteValue("Display", "Windowed", False)
-            ResetDisplay()
+            DrawPlainFrame()
             SetupDX()
         Else
             ' Not binds tighter than Or, so any change in width or height counts.
             If DisplayConfig.Windowed And (Not Me.Width = AppArgs.ScreenWidth Or Me.Height <> AppArgs.ScreenHeight) And Me.WindowState = FormWindowState.Normal Then
                 'change resolution windowed
                 LastWndState = 0
-                ResetDisplay()
+                DrawPlainFrame()
                 SetupDX()
             End If
         End If

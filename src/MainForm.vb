@@ -17,37 +17,37 @@ Partial Public Class MainForm
         Return Cursor.Position
     End Function
 
-    Private Sub SetCursorPosition(ByVal aVar As Point)
-        Cursor.Position = aVar
+    Private Sub SetCursorPosition(ByVal cursorPosition As Point)
+        Cursor.Position = cursorPosition
     End Sub
 #End Region
 
 #Region "Get Game information from  list"
-    Public Function GetEntryByIndex(ByVal aInt As Int32) As GameEntry ' get game information from assigned list by number 
+    Public Function GetEntryByIndex(ByVal entryPosition As Int32) As GameEntry ' get game information from assigned list by number 
 
         '--
-        Dim bVar_sd As GameEntry ' create a new gamelist dt
+        Dim foundEntry As GameEntry ' create a new gamelist dt
 
         Dim bInt_Counter_Favorite As Int32 = -1
 
         Dim bStrGame As String = ""
 
         ' --
-        Dim I As GameEntry = Nothing
+        Dim candidateGame As GameEntry = Nothing
 
         ' Index numbers count every non-favourite entry first and then go on into favourites. With
         ' 3 database games, index 3 is the first favourite. A negative or too-large index, or a
         ' match with an empty title, returns Nothing.
-        For I_gg = 0 To UBound(MasterGameList)
+        For masterIndex = 0 To UBound(MasterGameList)
             ' -- loop through the list
-            I = MasterGameList(I_gg)
+            candidateGame = MasterGameList(masterIndex)
 
-            If I.FavoriteGroup = "" Then
+            If candidateGame.FavoriteGroup = "" Then
                 ' -- search database games only
                 bInt_Counter_Favorite = bInt_Counter_Favorite + 1
 
-                If bInt_Counter_Favorite = aInt Then
-                    bStrGame = I.Description
+                If bInt_Counter_Favorite = entryPosition Then
+                    bStrGame = candidateGame.Description
                     Exit For
                 End If
             End If
@@ -55,14 +55,14 @@ Partial Public Class MainForm
 
         If bStrGame = "" Then
             ' -- try to search in favorites
-            For I_gg = 0 To UBound(MasterGameList)
-                I = MasterGameList(I_gg)
+            For masterIndex = 0 To UBound(MasterGameList)
+                candidateGame = MasterGameList(masterIndex)
 
-                If I.FavoriteGroup <> "" Then
+                If candidateGame.FavoriteGroup <> "" Then
                     bInt_Counter_Favorite = bInt_Counter_Favorite + 1
 
-                    If bInt_Counter_Favorite = aInt Then
-                        bStrGame = I.Description
+                    If bInt_Counter_Favorite = entryPosition Then
+                        bStrGame = candidateGame.Description
                         Exit For
                     End If
                 End If
@@ -70,15 +70,15 @@ Partial Public Class MainForm
         End If
 
         If (bStrGame = "") Then
-            bVar_sd = Nothing
+            foundEntry = Nothing
         Else
-            bVar_sd = I
+            foundEntry = candidateGame
         End If
 
-        Return bVar_sd
+        Return foundEntry
     End Function
 
-    Public Sub EnqueueRecord(ByVal aStrTBL As String, ByVal bStrMFN As String, ByVal bStrVolume As String, ByVal bStrSortby As String, ByVal bVar_Date As DateTime, _
+    Public Sub EnqueueRecord(ByVal aStrTBL As String, ByVal wantedManufacturer As String, ByVal wantedTableName As String, ByVal wantedDescription As String, ByVal bVar_Date As DateTime, _
 ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boolean)
         Dim aVar_cmd As PendingCommand
 
@@ -86,17 +86,17 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
         ' Flags and clears allow up to 200.
         If (CommandQueue.Count <= 100) AndAlso (RunState <> 4) Then
             ' --			   
-            Dim I_Counter = -1
+            Dim matchIndex = -1
 
             ' --
-            For I_gg = 0 To UBound(MasterGameList)
+            For masterIndex = 0 To UBound(MasterGameList)
                 ' -- loop through the list
-                Dim I As GameEntry = MasterGameList(I_gg)
+                Dim candidateGame As GameEntry = MasterGameList(masterIndex)
 
-                If (I.FavoriteGroup = "") Then
+                If (candidateGame.FavoriteGroup = "") Then
                     ' -- first search only in general and then in favorites			
-                    If (I.TableName = bStrVolume) And (I.Manufacturer = bStrMFN) And (I.Description = bStrSortby) Then
-                        I_Counter = I_gg
+                    If (candidateGame.TableName = wantedTableName) And (candidateGame.Manufacturer = wantedManufacturer) And (candidateGame.Description = wantedDescription) Then
+                        matchIndex = masterIndex
                         Exit For
                     End If
                 End If
@@ -104,16 +104,16 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
 
             ' Non-favourite entries win over favourites when both match. Index stays -1 when
             ' nothing matches, and the record is still queued.
-            If I_Counter = -1 Then
+            If matchIndex = -1 Then
                 ' -- Not found in general, search now inside favorites		
-                For I_gg = 0 To UBound(MasterGameList)
+                For masterIndex = 0 To UBound(MasterGameList)
                     ' -- loop through the list
-                    Dim I As GameEntry = MasterGameList(I_gg)
+                    Dim candidateGame As GameEntry = MasterGameList(masterIndex)
 
-                    If (I.FavoriteGroup <> "") Then
+                    If (candidateGame.FavoriteGroup <> "") Then
                         ' -- search only in favorites	
-                        If (I.TableName = bStrVolume) And (I.Manufacturer = bStrMFN) And (I.Description = bStrSortby) Then
-                            I_Counter = I_gg
+                        If (candidateGame.TableName = wantedTableName) And (candidateGame.Manufacturer = wantedManufacturer) And (candidateGame.Description = wantedDescription) Then
+                            matchIndex = masterIndex
                             Exit For
                         End If
                     End If
@@ -121,7 +121,7 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
             End If
 
             aVar_cmd.Text = aStrTBL
-            aVar_cmd.Index = I_Counter
+            aVar_cmd.Index = matchIndex
             aVar_cmd.Size = bLongBytes
             aVar_cmd.Stamp = bVar_Date
             aVar_cmd.SortValue = bLongSortValue
@@ -166,7 +166,7 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
             ' --    
             If UBound(aArrStrCommandLine) >= 0 Then
                 ' -- We have commandline params	
-                If StrComp(StringHelper.CheckString(aArrStrCommandLine(0)), "-launch") = 0 Then
+                If StrComp(StringHelper.TrimmedArgument(aArrStrCommandLine(0)), "-launch") = 0 Then
                     ' --				 
                     If UBound(aArrStrCommandLine) >= 2 Then
                         AppPaths.LaunchMode = True
@@ -174,7 +174,7 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
                         AppPaths.BackglassTable = "aa"
                         AppPaths.GameName = aArrStrCommandLine(2)
                     End If
-                ElseIf StrComp(StringHelper.CheckString(aArrStrCommandLine(0)), "-launchonexit") = 0 Then
+                ElseIf StrComp(StringHelper.TrimmedArgument(aArrStrCommandLine(0)), "-launchonexit") = 0 Then
                     Dim aVar_oInstanceConfig As IniFile
 
                     ' -- wait a little to allow PBX to exit
@@ -192,38 +192,38 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
                     End Try
 
                     Exit Sub
-                ElseIf (StrComp(StringHelper.CheckString(aArrStrCommandLine(0)), "-createVideos") = 0) Or (StrComp(StringHelper.CheckString(aArrStrCommandLine(0)), "-createVideosall") = 0) Then
+                ElseIf (StrComp(StringHelper.TrimmedArgument(aArrStrCommandLine(0)), "-createVideos") = 0) Or (StrComp(StringHelper.TrimmedArgument(aArrStrCommandLine(0)), "-createVideosall") = 0) Then
                     ' --				 
                     If UBound(aArrStrCommandLine) >= 4 Then
                         AppPaths.CreateVideos = True
 
-                        If (StrComp(StringHelper.CheckString(aArrStrCommandLine(0)), "-createVideosall") = 0) Then
+                        If (StrComp(StringHelper.TrimmedArgument(aArrStrCommandLine(0)), "-createVideosall") = 0) Then
                             ' -- re-encode all videos with "new" options
                             AppPaths.ReencodeAll = True
                             If UBound(aArrStrCommandLine) >= 5 Then AppPaths.FfmpegPath = aArrStrCommandLine(5) ' location of ffmpeg
                             ' "-na-" stands for no ffmpeg location.
-                            If StrComp(StringHelper.CheckString(AppPaths.FfmpegPath), "-na-") = 0 Then
+                            If StrComp(StringHelper.TrimmedArgument(AppPaths.FfmpegPath), "-na-") = 0 Then
                                 AppPaths.FfmpegPath = ""
                             End If
 
                             ' -- present made options
-                            Dim aVar As String
+                            Dim commandArgument As String
                             ' Every argument is scanned, including the positional ones, so the
                             ' word may appear in any position.
-                            For Each aVar In aArrStrCommandLine
-                                If StrComp(StringHelper.CheckString(aVar), "pfalse") = 0 Then
+                            For Each commandArgument In aArrStrCommandLine
+                                If StrComp(StringHelper.TrimmedArgument(commandArgument), "pfalse") = 0 Then
                                     AppPaths.NoPlayfield = True
                                 End If
 
-                                If StrComp(StringHelper.CheckString(aVar), "bfalse") = 0 Then
+                                If StrComp(StringHelper.TrimmedArgument(commandArgument), "bfalse") = 0 Then
                                     AppPaths.NoBackglass = True
                                 End If
 
-                                If StrComp(StringHelper.CheckString(aVar), "dfalse") = 0 Then
+                                If StrComp(StringHelper.TrimmedArgument(commandArgument), "dfalse") = 0 Then
                                     AppPaths.NoDmd = True
                                 End If
 
-                                If StrComp(StringHelper.CheckString(aVar), "tfalse") = 0 Then
+                                If StrComp(StringHelper.TrimmedArgument(commandArgument), "tfalse") = 0 Then
                                     AppPaths.NoTopper = True
                                 End If
                             Next
@@ -233,11 +233,11 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
                         AppPaths.BackglassTable = aArrStrCommandLine(2) ' possible backglass table
                         AppPaths.GameName = aArrStrCommandLine(3) ' name of db game
                         AppPaths.DeleteExisting = False ' delete existing videos?
-                        Dim aStr As String
-                        aStr = StringHelper.CheckString(aArrStrCommandLine(4))
+                        Dim deleteArgument As String
+                        deleteArgument = StringHelper.TrimmedArgument(aArrStrCommandLine(4))
                         ' Only these four words turn on deleting existing videos. Anything else
                         ' keeps them.
-                        If (StrComp(aStr, "1") = 0) Or (StrComp(aStr, "yes") = 0) Or (StrComp(aStr, "on") = 0) Or (StrComp(aStr, "true") = 0) Then
+                        If (StrComp(deleteArgument, "1") = 0) Or (StrComp(deleteArgument, "yes") = 0) Or (StrComp(deleteArgument, "on") = 0) Or (StrComp(deleteArgument, "true") = 0) Then
                             AppPaths.DeleteExisting = True
                         End If
                     End If
@@ -257,10 +257,10 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
 #End Region
 
 #Region "Audio main Instance Start Media"
-    Private Sub SendKeyCode(ByRef aInt As Int32)
+    Private Sub PlayNavigationSound(ByRef soundChannel As Int32)
         If (LastSoundTick <> 0) = True Then
             ' -- if the last played sound is the same and less than 150 ticks have passed, skip it 
-            If (LastSoundCode = aInt) And (Environment.TickCount() - LastSoundTick < 150) Then
+            If (LastSoundCode = soundChannel) And (Environment.TickCount() - LastSoundTick < 150) Then
                 LastSoundTick = Environment.TickCount
                 Return
             End If
@@ -269,11 +269,11 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
         Try
             ' The channel is rewound to the start so a repeat plays from the beginning, not from
             ' where it stopped.
-            OutputDevice.ChannelSetPosition(aInt, 0L, 0)
+            OutputDevice.ChannelSetPosition(soundChannel, 0L, 0)
 
             ' -- store the played sound
-            PlayChannel(aInt)
-            LastSoundCode = aInt
+            PlayChannel(soundChannel)
+            LastSoundCode = soundChannel
             LastSoundTick = Environment.TickCount
         Catch
         End Try
@@ -281,10 +281,10 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
 #End Region
 
 #Region "Audio main Instance Init Audio devices"
-    Private Function InitAudio(ByVal aBool As Boolean) As Boolean
+    Private Function InitAudio(ByVal forceRestart As Boolean) As Boolean
         Dim bBol_RetVal As Boolean
 
-        If (aBool) And (AudioAvailable) = True Then
+        If (forceRestart) And (AudioAvailable) = True Then
             Try
                 OutputDevice.Free()
             Catch
@@ -300,7 +300,7 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
         End If
 
         ' AudioInitialized is set even when the device fails, so later calls return False without
-        ' retrying unless aBool forces a fresh start.
+        ' retrying unless forceRestart forces a fresh start.
         If AudioInitialized = True Then
             ' -- already initialized			
             bBol_RetVal = AudioAvailable
@@ -383,16 +383,16 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
         ConfigChanged = True
     End Sub
 
-    Private Sub AddFilteredEntry(ByVal aStrWord As String, ByVal aStrNeedle As String, ByVal bStrStartCut As String, ByVal bBolParentheses As Boolean, ByVal bStrSides As String, ByVal bStrDelimSides As String)
-        Me.LoadGamesFromXml(aStrWord, aStrNeedle, bStrStartCut, bBolParentheses, bStrSides, bStrDelimSides, False, False)
+    Private Sub LoadDatabaseFile(ByVal databaseFile As String, ByVal systemConfigSection As String, ByVal systemDisplayName As String, ByVal addTable As Boolean, ByVal customMenuOption As String, ByVal databaseMenu As String)
+        Me.LoadGamesFromXml(databaseFile, systemConfigSection, systemDisplayName, addTable, customMenuOption, databaseMenu, False, False)
     End Sub
 
-    Private Function FindMatchIndex(ByVal aString As String, ByVal aString2 As String) As Integer
-        Return FindMatchIndexWithFilter(aString, aString2, "")
+    Private Function FindMatchIndex(ByVal xmlText As String, ByVal searchTag As String) As Integer
+        Return FindMatchIndexWithFilter(xmlText, searchTag, "")
     End Function
 
     ' -- Return Values                                                    : 0 unsuccesful, otherwise position of string
-    Private Function FindMatchIndexWithFilter(ByVal aString As String, ByVal aString2 As String, ByVal aStrStartCut As String) As Integer
+    Private Function FindMatchIndexWithFilter(ByVal xmlText As String, ByVal searchTag As String, ByVal aStrStartCut As String) As Integer
         ' Any non-empty start cut always gives 0. Positions are 1-based, so 0 always means no
         ' match.
         If StrComp(aStrStartCut, "") <> 0 Then
@@ -402,26 +402,26 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
         ' Spaces and the separator are removed from the text, and angle brackets and spaces from
         ' the needle. A plain containment test therefore ignores spacing before any position is
         ' worked out.
-        If aString.Replace(" ", "").Replace(StringHelper.Separator, "").Contains(aString2.Replace("<", "").Replace(">", "").Replace(" ", "")) = False Then
+        If xmlText.Replace(" ", "").Replace(StringHelper.Separator, "").Contains(searchTag.Replace("<", "").Replace(">", "").Replace(" ", "")) = False Then
             Return 0
         Else
-            If aString2.Contains("<") = True Then
-                If aString.Replace(" ", "").Replace(StringHelper.Separator, "").Contains(aString2.Replace(">", "").Replace(" ", "")) = False Then
+            If searchTag.Contains("<") = True Then
+                If xmlText.Replace(" ", "").Replace(StringHelper.Separator, "").Contains(searchTag.Replace(">", "").Replace(" ", "")) = False Then
                     Return 0
                 End If
             End If
         End If
 
         ' --
-        If aString2.Contains("=") = False Then
+        If searchTag.Contains("=") = False Then
             Dim aInt_numstart As Integer
 
-            If aString2.Contains("<") = False Then
-                aInt_numstart = InStr(aString, aString2)
+            If searchTag.Contains("<") = False Then
+                aInt_numstart = InStr(xmlText, searchTag)
             Else
                 ' The needle looks like "<tag>". The inner text is searched and 1 is subtracted so
                 ' the position points at the "<". For "<year>1990</year>" this gives 1.
-                aInt_numstart = InStr(aString, Mid(aString2, 2, Len(aString2) - 2)) - 1
+                aInt_numstart = InStr(xmlText, Mid(searchTag, 2, Len(searchTag) - 2)) - 1
             End If
 
             Dim aInt_numend As Integer
@@ -429,14 +429,14 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
             ' This finds the next "<" after the ">" that follows the match. For the example above,
             ' ">" is at 6 and "<" is at 11, so 1 is returned.
             ' A match found only without spaces, or with no ">" after it, is no match.
-            If aInt_numstart < 1 OrElse InStr(aInt_numstart, aString, ">") = 0 Then Return 0
-            aInt_numend = InStr(InStr(aInt_numstart, aString, ">"), aString, "<")
+            If aInt_numstart < 1 OrElse InStr(aInt_numstart, xmlText, ">") = 0 Then Return 0
+            aInt_numend = InStr(InStr(aInt_numstart, xmlText, ">"), xmlText, "<")
             If aInt_numend > aInt_numstart + 2 Then ' -- If the compared item section is empty, ignore it
                 Return aInt_numstart
             End If
         Else
             ' -- Variable with preceding =value, do not search closing tag and return its position
-            Return InStr(aString, Mid(Split(aString2, "=")(0), 2))
+            Return InStr(xmlText, Mid(Split(searchTag, "=")(0), 2))
         End If
 
         Return 0

@@ -29,7 +29,7 @@ Public Class MediaPlayer
   Public PlaybackThread As Thread = Nothing
   Private VideoThreadInitialized As Boolean = False
   Public Location As String
-  Private _no_z_lenght As Boolean = False
+  Private _lengthUnknown As Boolean = False
   Private ColorConvertFilter As IBaseFilter = Nothing
   Private DmoWrapper As IDMOWrapperFilter = Nothing
   Public CapturePlayer As CaptureVideoPlayer = Nothing
@@ -43,14 +43,14 @@ Public Class MediaPlayer
   ''' Positions and lengths are in 100 ns units, so 10,000,000 is one second.
   ''' </summary>
   Public LastPosition As Long
-  Private LastKnownTimeLock As Int32
+  Private PositionPollCounter As Int32
   Public IsVmrMode As Boolean
   Public IsLoaded As Boolean
   Public CurrentFile As String = ""
   Public SourceFilter As IBaseFilter = Nothing
   Private vmr9Notify As IVMRSurfaceAllocatorNotify9 = Nothing
-  Private LAVFilter As IBaseFilter = Nothing
-  Private LAVFilter2 As IBaseFilter = Nothing
+  Private LavVideoDecoder As IBaseFilter = Nothing
+  Private LavAudioDecoder As IBaseFilter = Nothing
   Private LAVFilter3 As IBaseFilter = Nothing
   Private _videoFPS As Double
   Private frameCounter As Int32 = 0
@@ -68,12 +68,12 @@ Public Class MediaPlayer
   Private MediaSeek As IMediaSeeking = Nothing
   Private MediaPos As IMediaPosition = Nothing
   Private d3dDevice As SharpDX.Direct3D9.Device = Nothing
-  Private currentThreadUserSettings As RenderContext = Nothing
-  Private currentThreadSettings_SelectedScreen As Int32 = 0
+  Private presenterContext As RenderContext = Nothing
+  Private presenterScreenIndex As Int32 = 0
   Private desiredVMR9FileName As String
   Private videoTextureReady As Boolean
   Private FileName As String
-  Private sMP4Handler As Boolean
+  Private playWithSound As Boolean
   Private sLocalVideo As Boolean
   Private hasVideoMixingRenderer9 As Boolean = False
   Public IsBuffering As Boolean = False
@@ -104,40 +104,41 @@ Public Class MediaPlayer
 
   End Sub
 
-  Public Function Open(ByVal mainFormp As Form, ByVal us As RenderContext, ByVal nr As Int32, ByVal desiredFileName As String,
-                       ByVal localVid As Boolean, ByVal mp4Handler As Boolean) As Boolean
-    ' The checks below run in order, so later ones win. A set `as` always forces ar on and at off.
-    ' at is also dropped in favour of ar when IsModernWindows is False.
-    If us.IsDeviceValid() Then
-      If us.SharedDevice Is Nothing Then
-        AppConstants.ar = True
+  Public Function Open(ByVal ownerForm As Form, ByVal screenContext As RenderContext, ByVal screenIndex As Int32, ByVal desiredFileName As String,
+                       ByVal localVid As Boolean, ByVal withSound As Boolean) As Boolean
+    ' The checks below run in order, so later ones win. A set SampleGrabberForced always forces SampleGrabberPlayback on and
+    ' MediaFoundationPlayback off.
+    ' MediaFoundationPlayback is also dropped in favour of SampleGrabberPlayback when IsModernWindows is False.
+    If screenContext.IsDeviceValid() Then
+      If screenContext.SharedDevice Is Nothing Then
+        AppConstants.SampleGrabberPlayback = True
       Else
-        AppConstants.ar = False
-        AppConstants.at = True
-        If AppConstants.[as] Then
-          AppConstants.ar = True
-          AppConstants.at = False
+        AppConstants.SampleGrabberPlayback = False
+        AppConstants.MediaFoundationPlayback = True
+        If AppConstants.SampleGrabberForced Then
+          AppConstants.SampleGrabberPlayback = True
+          AppConstants.MediaFoundationPlayback = False
         End If
       End If
     End If
-    If us.SharedDevice IsNot Nothing Then
-      AppConstants.ar = False
+    If screenContext.SharedDevice IsNot Nothing Then
+      AppConstants.SampleGrabberPlayback = False
     End If
-    If AppConstants.[as] Then
-      AppConstants.ar = True
-      AppConstants.at = False
+    If AppConstants.SampleGrabberForced Then
+      AppConstants.SampleGrabberPlayback = True
+      AppConstants.MediaFoundationPlayback = False
     End If
-    If AppConstants.at And Not IsModernWindows() Then
-      AppConstants.at = False
-      AppConstants.ar = True
+    If AppConstants.MediaFoundationPlayback And Not IsModernWindows() Then
+      AppConstants.MediaFoundationPlayback = False
+      AppConstants.SampleGrabberPlayback = True
     End If
-    ' The chosen mode is logged only on the first Open of the process, because av is never cleared
+    ' The chosen mode is logged only on the first Open of the process, because PlaybackModeWasLogged is never cleared
     ' here.
-    If Not AppConstants.av Then
-      AppConstants.av = True
-      If AppConstants.at Then
+    If Not AppConstants.PlaybackModeWasLogged Then
+      AppConstants.PlaybackModeWasLogged = True
+      If AppConstants.MediaFoundationPlayback Then
         AppConstants.MainForm.LogMessage("Using Media Foundation video playback")
-      ElseIf Not AppConstants.ar Then
+      ElseIf Not AppConstants.SampleGrabberPlayback Then
         AppConstants.MainForm.LogMessage("Using VMR 9 video playback")
       Else
         AppConstants.MainForm.LogMessage("Using sample grabber playback")
@@ -145,7 +146,7 @@ Public Class MediaPlayer
     End If
 
     FileName = desiredFileName
-    sMP4Handler = mp4Handler
+    playWithSound = withSound
     sLocalVideo = localVid
     _videoFPS = 0.0#
     IsPaused = False
@@ -157,7 +158,7 @@ Public Class MediaPlayer
     ' follows the mode flags as they were just set above.
     Dispose()
 
-    If AppConstants.ar Then
+    If AppConstants.SampleGrabberPlayback Then
       If CapturePlayer Is Nothing Then
         CapturePlayer = New CaptureVideoPlayer()
       Else
@@ -192,18 +193,18 @@ Public Class MediaPlayer
 
     CurrentFile = desiredFileName
     desiredVMR9FileName = desiredFileName
-    currentThreadUserSettings = us
-    currentThreadSettings_SelectedScreen = nr
+    presenterContext = screenContext
+    presenterScreenIndex = screenIndex
     IsVmrMode = False
     videoTextureReady = False
 
     Try
-      If AppConstants.at AndAlso MFPlayer Is Nothing Then
+      If AppConstants.MediaFoundationPlayback AndAlso MFPlayer Is Nothing Then
         Try
-          MFPlayer = New VideoPlayer(us)
+          MFPlayer = New VideoPlayer(screenContext)
         Catch ex As Exception
           Try
-            MFPlayer.Dispose2()
+            MFPlayer.DisposePlayer()
           Catch
           End Try
           Try
@@ -214,7 +215,7 @@ Public Class MediaPlayer
           Return False
         End Try
         Try
-          MFPlayer.Open(FileName, sMP4Handler, 0.0#)
+          MFPlayer.Open(FileName, playWithSound, 0.0#)
 
           Dim numTick As Int32 = Environment.TickCount
           ' This waits up to 20 seconds for the Media Foundation player to finish opening.
@@ -231,7 +232,7 @@ Public Class MediaPlayer
           End While
         Catch
           Try
-            MFPlayer.Dispose2()
+            MFPlayer.DisposePlayer()
           Catch
           End Try
           Try
@@ -243,7 +244,7 @@ Public Class MediaPlayer
         End Try
         Return True
       End If
-      d3dDevice = us.x()
+      d3dDevice = screenContext.GetDevice()
     Catch
       Return False
     End Try
@@ -251,7 +252,7 @@ Public Class MediaPlayer
     Try
       If CapturePlayer IsNot Nothing Then
         Try
-          If Not CapturePlayer.Open(desiredFileName, False, mp4Handler) Then
+          If Not CapturePlayer.Open(desiredFileName, False, withSound) Then
             Return False
           End If
         Catch
@@ -273,7 +274,7 @@ Public Class MediaPlayer
         End If
       End If
 
-      If InitializeVideo(desiredFileName, mp4Handler) = False Then
+      If InitializeVideo(desiredFileName, withSound) = False Then
         Try
           Dispose()
         Catch
@@ -281,23 +282,23 @@ Public Class MediaPlayer
         End Try
         If hasVideoMixingRenderer9 = False Then
           Try
-            If Not AppConstants.ar AndAlso AppConstants.MainForm.ed(desiredFileName) Then
-              If us.SharedDevice Is Nothing Then
-                AppConstants.ar = True
+            If Not AppConstants.SampleGrabberPlayback AndAlso AppConstants.MainForm.FileExistsAt(desiredFileName) Then
+              If screenContext.SharedDevice Is Nothing Then
+                AppConstants.SampleGrabberPlayback = True
                 AppConstants.MainForm.LogMessage("Detected no VMR 9. Switching to sample grabber")
               Else
-                AppConstants.at = True
-                If AppConstants.[as] Then
-                  AppConstants.ar = True
-                  AppConstants.at = False
+                AppConstants.MediaFoundationPlayback = True
+                If AppConstants.SampleGrabberForced Then
+                  AppConstants.SampleGrabberPlayback = True
+                  AppConstants.MediaFoundationPlayback = False
                 End If
                 AppConstants.MainForm.LogMessage("Detected no VMR 9. Switching to Media Foundation")
               End If
 
-              ' The retry happens only while ar is clear. Each fallback sets ar, or sets at when
-              ' `as` is clear, so the repeated call takes the capture or Media Foundation branch
+              ' The retry happens only while SampleGrabberPlayback is clear. Each fallback sets it, or sets MediaFoundationPlayback when
+              ' SampleGrabberForced is clear, so the repeated call takes the capture or Media Foundation branch
               ' instead of coming back here.
-              Return Open(mainFormp, us, nr, desiredFileName, localVid, mp4Handler)
+              Return Open(ownerForm, screenContext, screenIndex, desiredFileName, localVid, withSound)
             End If
           Catch
 
@@ -305,7 +306,7 @@ Public Class MediaPlayer
         End If
         Return False
       End If
-      SetBalance(Not mp4Handler)
+      SetMuted(Not withSound)
       Dim ticker As Int32 = Environment.TickCount
 
       Dim i As Int32 = 0
@@ -318,7 +319,7 @@ Public Class MediaPlayer
         i += 1
       End While
       HasVideoFrames()
-      If (VideoWidth() > 5 And StringTools() > 5) AndAlso Not IsRendererStalled() AndAlso IsRendererReady() Then
+      If (VideoWidth() > 5 And VideoFrameHeight() > 5) AndAlso Not IsRendererStalled() AndAlso IsRendererReady() Then
         Return True
       Else
         Try
@@ -339,19 +340,19 @@ Public Class MediaPlayer
       ' yet been added to the graph.
       If hasVideoMixingRenderer9 = False Then
         Try
-          If Not AppConstants.ar AndAlso AppConstants.MainForm.ed(desiredFileName) Then
-            If us.SharedDevice IsNot Nothing Then
-              AppConstants.at = True
-              If AppConstants.[as] Then
-                AppConstants.ar = True
-                AppConstants.at = False
+          If Not AppConstants.SampleGrabberPlayback AndAlso AppConstants.MainForm.FileExistsAt(desiredFileName) Then
+            If screenContext.SharedDevice IsNot Nothing Then
+              AppConstants.MediaFoundationPlayback = True
+              If AppConstants.SampleGrabberForced Then
+                AppConstants.SampleGrabberPlayback = True
+                AppConstants.MediaFoundationPlayback = False
               End If
               AppConstants.MainForm.LogMessage("Detected no VMR 9. Switching to Media Foundation")
             Else
-              AppConstants.ar = True
+              AppConstants.SampleGrabberPlayback = True
               AppConstants.MainForm.LogMessage("Detected no VMR 9. Switching to sample grabber")
             End If
-            Return Open(mainFormp, us, nr, desiredFileName, localVid, mp4Handler)
+            Return Open(ownerForm, screenContext, screenIndex, desiredFileName, localVid, withSound)
           End If
         Catch
 
@@ -380,7 +381,7 @@ Public Class MediaPlayer
   ''' </summary>
   Public Function UpdateFrame(ByRef dest As AnimatedLayer, ByVal freeOldData As Boolean) As Boolean
     If CapturePlayer IsNot Nothing Then
-      If VideoWidth() > 5 AndAlso StringTools() > 5 AndAlso IsRendererReady() _
+      If VideoWidth() > 5 AndAlso VideoFrameHeight() > 5 AndAlso IsRendererReady() _
         AndAlso IsRunning AndAlso dest IsNot Nothing Then
         ' The first call after playback starts returns without copying anything, which gives the
         ' capture player one call to settle.
@@ -392,7 +393,7 @@ Public Class MediaPlayer
         ' Both dimensions must be below 721 for the faster rate. Such frames are copied at most
         ' every 15 ms, about 66 per second. Anything larger is copied every 29 ms, about 34 per
         ' second. A 720x1280 clip uses the 29 ms rate.
-        If VideoWidth() < 721 And StringTools() < 721 Then
+        If VideoWidth() < 721 And VideoFrameHeight() < 721 Then
           If Environment.TickCount - lastVideoTickCount < 15 Then Return True
         Else
           If Environment.TickCount - lastVideoTickCount < 29 Then Return True
@@ -401,7 +402,7 @@ Public Class MediaPlayer
         Dim res As FrameBuffer = Nothing
         Try
           res = dest.LockBuffer()
-          If Not dest.u.e Then dest.u.e = True
+          If Not dest.SurfaceInfo.UpsideDown Then dest.SurfaceInfo.UpsideDown = True
           Try
             CapturePlayer.GrabSampleToMemory(res.Pointer, Convert.ToInt32(res.Length))
           Catch
@@ -417,7 +418,7 @@ Public Class MediaPlayer
         End Try
       End If
       Return True
-    ElseIf AppConstants.at Then
+    ElseIf AppConstants.MediaFoundationPlayback Then
       If MFPlayer IsNot Nothing Then
         If VideoWidth() < 6 Then Return False
         If Not MFPlayer.CanPlay() Or Not MFPlayer.IsPlaying() Then
@@ -451,22 +452,22 @@ Public Class MediaPlayer
 
 #Region "DirectShow"
 
-  Private Function InitializeVideo(ByVal sourceFile As String, ByVal mp4Handler As Boolean) As Boolean
+  Private Function InitializeVideo(ByVal sourceFile As String, ByVal withSound As Boolean) As Boolean
     IsVmrMode = False
     If sourceFile = String.Empty Then
       Return False
     End If
-    StringHelper.ac(sourceFile, "?")
+    StringHelper.FindPosition(sourceFile, "?")
     Try
       grFilterGraph = DirectCast(New FilterGraph(), IFilterGraph2)
       ' Files with a cdg or kar extension are rendered without adding the decoders by name.
-      If StringHelper.ah(StringHelper.am(Path.GetExtension(sourceFile), ".", "")) <> "cdg" And StringHelper.ah(StringHelper.am(Path.GetExtension(sourceFile), ".", "")) <> "kar" Then
+      If StringHelper.InLowerCase(StringHelper.ReplaceAll(Path.GetExtension(sourceFile), ".", "")) <> "cdg" And StringHelper.InLowerCase(StringHelper.ReplaceAll(Path.GetExtension(sourceFile), ".", "")) <> "kar" Then
         ' The probe results are shared by all instances. A decoder that was probed and not found
         ' is never looked up again, while a found one is added to every new graph.
         If Not VideoDecoderProbed OrElse VideoDecoderFound Then
           Try
-            LAVFilter = GraphTools.AddFilterByName(DirectCast(grFilterGraph, IGraphBuilder), FilterCategory.LegacyAmFilterCategory, "LAV Video Decoder")
-            If LAVFilter IsNot Nothing Then
+            LavVideoDecoder = GraphTools.AddFilterByName(DirectCast(grFilterGraph, IGraphBuilder), FilterCategory.LegacyAmFilterCategory, "LAV Video Decoder")
+            If LavVideoDecoder IsNot Nothing Then
               VideoDecoderFound = True
             End If
           Catch
@@ -475,8 +476,8 @@ Public Class MediaPlayer
         End If
         If Not AudioDecoderProbed OrElse AudioDecoderFound Then
           Try
-            LAVFilter2 = GraphTools.AddFilterByName(DirectCast(grFilterGraph, IGraphBuilder), FilterCategory.LegacyAmFilterCategory, "LAV Audio Decoder")
-            If LAVFilter2 IsNot Nothing Then
+            LavAudioDecoder = GraphTools.AddFilterByName(DirectCast(grFilterGraph, IGraphBuilder), FilterCategory.LegacyAmFilterCategory, "LAV Audio Decoder")
+            If LavAudioDecoder IsNot Nothing Then
               AudioDecoderFound = True
             End If
           Catch
@@ -503,7 +504,7 @@ Public Class MediaPlayer
 
       ' In this mode the renderer is never added to the graph and the file is not rendered.
       ' hasVideoMixingRenderer9 therefore stays False.
-      If AppConstants.ar Then
+      If AppConstants.SampleGrabberPlayback Then
         Return True
       End If
 
@@ -572,18 +573,18 @@ Public Class MediaPlayer
       m_vmr9Filter = Nothing
     End If
     Try
-      If LAVFilter2 IsNot Nothing Then
-        Do While Marshal.ReleaseComObject(LAVFilter2) > 0
+      If LavAudioDecoder IsNot Nothing Then
+        Do While Marshal.ReleaseComObject(LavAudioDecoder) > 0
         Loop
-        LAVFilter2 = Nothing
+        LavAudioDecoder = Nothing
       End If
     Catch
     End Try
     Try
-      If LAVFilter IsNot Nothing Then
-        Do While Marshal.ReleaseComObject(LAVFilter) > 0
+      If LavVideoDecoder IsNot Nothing Then
+        Do While Marshal.ReleaseComObject(LavVideoDecoder) > 0
         Loop
-        LAVFilter = Nothing
+        LavVideoDecoder = Nothing
       End If
     Catch
     End Try
@@ -608,18 +609,18 @@ Public Class MediaPlayer
       grFilterGraph = Nothing
     Else
       Try
-        If LAVFilter2 IsNot Nothing Then
-          Do While Marshal.ReleaseComObject(LAVFilter2) > 0
+        If LavAudioDecoder IsNot Nothing Then
+          Do While Marshal.ReleaseComObject(LavAudioDecoder) > 0
           Loop
-          LAVFilter2 = Nothing
+          LavAudioDecoder = Nothing
         End If
       Catch
       End Try
       Try
-        If LAVFilter IsNot Nothing Then
-          Do While Marshal.ReleaseComObject(LAVFilter) > 0
+        If LavVideoDecoder IsNot Nothing Then
+          Do While Marshal.ReleaseComObject(LavVideoDecoder) > 0
           Loop
-          LAVFilter = Nothing
+          LavVideoDecoder = Nothing
         End If
       Catch
       End Try
@@ -694,7 +695,7 @@ Public Class MediaPlayer
   Public Function StartPresenter() As Boolean
     Try
       vmr9Notify = DirectCast(m_vmr9Filter, IVMRSurfaceAllocatorNotify9)
-      vmr9 = New Vmr9SurfacePresenter(d3dDevice, currentThreadUserSettings, currentThreadSettings_SelectedScreen)
+      vmr9 = New Vmr9SurfacePresenter(d3dDevice, presenterContext, presenterScreenIndex)
       DsError.ThrowExceptionForHR(vmr9Notify.AdviseSurfaceAllocator(IntPtr.Zero, DirectCast(vmr9, IVMRSurfaceAllocator9)))
       DsError.ThrowExceptionForHR(vmr9.AdviseNotify(vmr9Notify))
       Return True
@@ -711,7 +712,7 @@ Public Class MediaPlayer
 
   Public ReadOnly Property TextureSurface As SharpDX.Direct3D9.Texture
     Get
-      If AppConstants.at And Not IsVmrMode Then
+      If AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
         Return MFPlayer.GetFrameTexture()
       Else
         Return vmr9.Texture
@@ -725,7 +726,7 @@ Public Class MediaPlayer
     SyncLock _vmrLock
       Try
         vmr9Notify = DirectCast(m_vmr9Filter, IVMRSurfaceAllocatorNotify9)
-        If vmr9 Is Nothing Then vmr9 = New Vmr9SurfacePresenter(d3dDevice, currentThreadUserSettings, currentThreadSettings_SelectedScreen)
+        If vmr9 Is Nothing Then vmr9 = New Vmr9SurfacePresenter(d3dDevice, presenterContext, presenterScreenIndex)
         DsError.ThrowExceptionForHR(vmr9Notify.AdviseSurfaceAllocator(IntPtr.Zero, DirectCast(vmr9, IVMRSurfaceAllocator9)))
         DsError.ThrowExceptionForHR(vmr9.AdviseNotify(vmr9Notify))
         Return True
@@ -751,12 +752,12 @@ Public Class MediaPlayer
     vmr9.AdviseNotify(vmrNotify)
   End Sub
 
-  Public Function FilterFactory() As Boolean
+  Public Function BeginPlayback() As Boolean
     Return PlayInternal()
   End Function
 
   Public Function PlayInternal() As Boolean
-    If AppConstants.at And Not IsVmrMode Then
+    If AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
       If IsRunning Then Return False
       Try
         If Not MFPlayer.TryPlay() Then
@@ -767,7 +768,7 @@ Public Class MediaPlayer
 
         ' Media Foundation gets up to 6 seconds to report ready with a positive width before
         ' start-up is treated as failed and the player is disposed.
-        While Not MFPlayer.IsPlaying() Or Not MFPlayer.CanPlay() Or MFPlayer.VideoSize().Width <= 0 Or Not MFPlayer.HasEnded()
+        While Not MFPlayer.IsPlaying() Or Not MFPlayer.CanPlay() Or MFPlayer.VideoSize().Width <= 0 Or Not MFPlayer.IsFirstFrameReady()
           Thread.Sleep(0)
           If Environment.TickCount - numTick > 6000 Then
             Try : Dispose() : Catch : End Try
@@ -800,7 +801,7 @@ Public Class MediaPlayer
         End If
 
         If MediaCtrl Is Nothing Then Return False
-        If Not (IsRendererReady() And VideoWidth() > 5 And StringTools() > 5) Then Return False
+        If Not (IsRendererReady() And VideoWidth() > 5 And VideoFrameHeight() > 5) Then Return False
         If IsRunning Then Return False
 
         Dim state As FilterState
@@ -849,7 +850,7 @@ Public Class MediaPlayer
   End Sub
 
   Public Sub StopPlayback(ByVal cleanupDR As Boolean)
-    If (AppConstants.at And Not IsVmrMode) AndAlso MFPlayer IsNot Nothing Then
+    If (AppConstants.MediaFoundationPlayback And Not IsVmrMode) AndAlso MFPlayer IsNot Nothing Then
       Try
         If IsRunning Or IsPaused Then
           MFPlayer.Stop()
@@ -876,7 +877,7 @@ Public Class MediaPlayer
       If MediaCtrl Is Nothing Then Exit Sub
       ' While the size or renderer is not yet known, this returns without touching the graph or
       ' the running flags.
-      If VideoWidth() < 2 OrElse StringTools() < 2 OrElse Not IsRendererReady() Then Exit Sub
+      If VideoWidth() < 2 OrElse VideoFrameHeight() < 2 OrElse Not IsRendererReady() Then Exit Sub
 
       IsRunning = False
       IsPaused = False
@@ -913,16 +914,16 @@ Public Class MediaPlayer
         Exit Sub
       End If
     Else
-      If AppConstants.at And Not IsVmrMode Then
+      If AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
         If Not IsRunning Then Exit Sub
         IsRunning = False
         IsPaused = True
-        MFPlayer.Pause2()
+        MFPlayer.PausePlayback()
       End If
       SyncLock _vmrLock
         If MediaCtrl Is Nothing Then Exit Sub
         If Not IsRunning Then Exit Sub
-        If VideoWidth() < 5 OrElse StringTools() < 5 OrElse Not IsRendererReady() Then Exit Sub
+        If VideoWidth() < 5 OrElse VideoFrameHeight() < 5 OrElse Not IsRendererReady() Then Exit Sub
         If Not IsVmrMode AndAlso vmr9 Is Nothing Then Exit Sub
         If IsPaused Then Exit Sub
         IsRunning = False
@@ -954,7 +955,7 @@ Public Class MediaPlayer
       SyncLock _vmrLock
         If MediaCtrl Is Nothing Then Exit Sub
         If Not IsRunning Then Exit Sub
-        If VideoWidth() < 5 OrElse StringTools() < 5 OrElse Not IsRendererReady() Then Exit Sub
+        If VideoWidth() < 5 OrElse VideoFrameHeight() < 5 OrElse Not IsRendererReady() Then Exit Sub
         If Not IsVmrMode AndAlso vmr9 Is Nothing Then Exit Sub
         If IsPaused Then
           IsRunning = False
@@ -980,9 +981,9 @@ Public Class MediaPlayer
         IsRunning = True
       Catch
       End Try
-    ElseIf AppConstants.at And Not IsVmrMode Then
+    ElseIf AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
       Try
-        If Not FilterFactory() Then Exit Sub
+        If Not BeginPlayback() Then Exit Sub
         IsPaused = False
         IsRunning = True
       Catch
@@ -1025,7 +1026,7 @@ Public Class MediaPlayer
 
   End Function
 
-  Private Function SetBalance(ByVal mute As Boolean) As Int32
+  Private Function SetMuted(ByVal mute As Boolean) As Int32
     If mute Then
       ' Volume runs from -10000 (silent) to 0 (full) in hundredths of a decibel. This method mutes
       ' or restores the volume and leaves the balance unchanged.
@@ -1037,21 +1038,21 @@ Public Class MediaPlayer
 
   Public ReadOnly Property LengthInSeconds As Int32
     Get
-      If VideoWidth() < 2 OrElse StringTools() < 2 Then
+      If VideoWidth() < 2 OrElse VideoFrameHeight() < 2 Then
         Return 0
       ElseIf Not IsRendererReady() Then
         Return 0
       Else
-        Dim durationz As Double = 0
-        If MediaPos IsNot Nothing Then MediaPos.get_Duration(durationz)
-        Return Convert.ToInt32(Math.Truncate(durationz))
+        Dim durationInSeconds As Double = 0
+        If MediaPos IsNot Nothing Then MediaPos.get_Duration(durationInSeconds)
+        Return Convert.ToInt32(Math.Truncate(durationInSeconds))
       End If
     End Get
   End Property
 
   Public ReadOnly Property Length As Long
     Get
-      If VideoWidth() < 2 OrElse StringTools() < 2 Then
+      If VideoWidth() < 2 OrElse VideoFrameHeight() < 2 Then
         Return 0
       ElseIf CapturePlayer IsNot Nothing Then
         Try
@@ -1061,10 +1062,10 @@ Public Class MediaPlayer
         End Try
       ElseIf Not IsRendererReady() Then
         Return 0
-      ElseIf (Not AppConstants.at Or IsVmrMode) AndAlso Not IsVmrMode AndAlso vmr9 Is Nothing Then
+      ElseIf (Not AppConstants.MediaFoundationPlayback Or IsVmrMode) AndAlso Not IsVmrMode AndAlso vmr9 Is Nothing Then
         Return 0
-      ElseIf AppConstants.at And Not IsVmrMode Then
-        If _no_z_lenght Then
+      ElseIf AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
+        If _lengthUnknown Then
           Return 0
         ElseIf CachedDuration > 0.0# Then
           ' Durations are cached in seconds and returned in 100 ns units, so 12.5 s gives
@@ -1076,7 +1077,7 @@ Public Class MediaPlayer
         End If
       ElseIf Not IsVmrMode AndAlso vmr9 Is Nothing Then
         Return 0
-      ElseIf _no_z_lenght Then
+      ElseIf _lengthUnknown Then
         Return 0
       ElseIf CachedDuration > 0.0# Then
         Return Convert.ToInt64(Math.Truncate(CachedDuration * 10000000.0#))
@@ -1100,7 +1101,7 @@ Public Class MediaPlayer
         End If
         Return False
       End If
-      If AppConstants.at And Not IsVmrMode Then
+      If AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
         If Position() / 5000000.0# >= (Length - 3000L) / 5000000.0# Then
           Return True
         End If
@@ -1187,7 +1188,7 @@ Public Class MediaPlayer
       Else
         Return False
       End If
-    ElseIf AppConstants.at And Not IsVmrMode Then
+    ElseIf AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
       If VideoWidth() > 6 Then
         Return True
       Else
@@ -1196,12 +1197,12 @@ Public Class MediaPlayer
     ElseIf vmr9 Is Nothing Then
       Return False
     Else
-      Return vmr9.NeedsRedraw
+      Return vmr9.HasStartedRendering
     End If
   End Function
 
   Public Function Position() As Long
-    If VideoWidth() < 2 OrElse StringTools() < 2 Then Return 0L
+    If VideoWidth() < 2 OrElse VideoFrameHeight() < 2 Then Return 0L
     If Not IsRendererReady() Then Return 0L
     If CapturePlayer IsNot Nothing Then
       Try
@@ -1210,7 +1211,7 @@ Public Class MediaPlayer
         Return 0L
       End Try
     End If
-    If Not AppConstants.at Or IsVmrMode Then
+    If Not AppConstants.MediaFoundationPlayback Or IsVmrMode Then
       If MediaCtrl Is Nothing Then Return 0L
       If Not IsVmrMode AndAlso vmr9 Is Nothing Then Return 0L
       If MediaSeek Is Nothing Then Return 0L
@@ -1219,35 +1220,35 @@ Public Class MediaPlayer
     ' The position source is queried on one call in five, and the other calls return the cached
     ' LastPosition. The counter goes 0 to 1 (query), then 2, 3 and 4, then 5 wraps to 0, and those
     ' four return the cache. While LastPosition is still 0, every call queries.
-    If LastKnownTimeLock = 0 Then
-      LastKnownTimeLock += 1
+    If PositionPollCounter = 0 Then
+      PositionPollCounter += 1
     Else
-      LastKnownTimeLock += 1
-      If LastKnownTimeLock > 4 Then LastKnownTimeLock = 0
+      PositionPollCounter += 1
+      If PositionPollCounter > 4 Then PositionPollCounter = 0
       If LastPosition > 0L Then
         Return LastPosition
       End If
     End If
 
-    Dim ert As Long = 0
+    Dim queriedPosition As Long = 0
 
-    If AppConstants.at And Not IsVmrMode Then
-      ert = CLng(Math.Truncate(MFPlayer.GetPosition() * 10000000.0#))
+    If AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
+      queriedPosition = CLng(Math.Truncate(MFPlayer.GetPosition() * 10000000.0#))
     Else
-      MediaSeek.GetCurrentPosition(ert)
+      MediaSeek.GetCurrentPosition(queriedPosition)
     End If
 
     ' A reading that moves backwards is handled per mode. Media Foundation takes the smaller value
     ' as is. DirectShow pins LastPosition to Length. A zero reading never overwrites a cached
     ' position.
-    If LastPosition > ert Then
-      If AppConstants.at And Not IsVmrMode Then
-        LastPosition = ert
+    If LastPosition > queriedPosition Then
+      If AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
+        LastPosition = queriedPosition
       Else
         LastPosition = Length
       End If
     Else
-      If ert > 0 Then LastPosition = ert
+      If queriedPosition > 0 Then LastPosition = queriedPosition
     End If
     Return LastPosition
   End Function
@@ -1258,14 +1259,14 @@ Public Class MediaPlayer
 
   Public Function SeekInternal(ByVal targetTime As Long) As Boolean
     If CapturePlayer IsNot Nothing Then
-      If VideoWidth() < 2 OrElse StringTools() < 2 Then Return False
+      If VideoWidth() < 2 OrElse VideoFrameHeight() < 2 Then Return False
       Try
-        Return StringHelper.az(CapturePlayer.SeekWait(targetTime))
+        Return StringHelper.AsBoolean(CapturePlayer.SeekWait(targetTime))
       Catch
         Return False
       End Try
     End If
-    If AppConstants.at And Not IsVmrMode Then
+    If AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
       If targetTime < 0L Then Return False
       Dim res As Double = 0
       Try
@@ -1284,39 +1285,39 @@ Public Class MediaPlayer
 
     SyncLock _vmrLock
       If MediaCtrl Is Nothing Then Return False
-      If VideoWidth() < 2 OrElse StringTools() < 2 Then Return False
+      If VideoWidth() < 2 OrElse VideoFrameHeight() < 2 Then Return False
       If Not IsRendererReady() Then Return False
       If Length <= 0L Then Return False
       Try
         Dim i As Int32 = 0
         Dim n As Int32 = 0
-        Dim cr As Int64 = 0L
-        If StringHelper.ac(StringHelper.ah(desiredVMR9FileName), "http:") = 1 Then
-          SetBalance(True)
-          cr = Position()
+        Dim stepPosition As Int64 = 0L
+        If StringHelper.FindPosition(StringHelper.InLowerCase(desiredVMR9FileName), "http:") = 1 Then
+          SetMuted(True)
+          stepPosition = Position()
           ' This loop steps forward from the current position in fixed 17 s jumps (170,000,000
           ' units), muted, for at most 1000 steps. From 0 to a 60 s target it seeks to 17, 34 and
           ' 51 s, then stops because the next jump would pass targetTime - 17 s. The seek below
           ' then goes to targetTime itself, also when it lies behind the current position.
-          While cr < targetTime - 170000001L
+          While stepPosition < targetTime - 170000001L
             i += 1
-            If MediaSeek.SetPositions(cr + 170000000L, AMSeekingSeekingFlags.AbsolutePositioning, Nothing, AMSeekingSeekingFlags.NoPositioning) < 0 Then
+            If MediaSeek.SetPositions(stepPosition + 170000000L, AMSeekingSeekingFlags.AbsolutePositioning, Nothing, AMSeekingSeekingFlags.NoPositioning) < 0 Then
               Exit While
             End If
             Thread.Sleep(1)
             Dim state As FilterState
             MediaCtrl.GetState(10000, state)
-            cr += 170000000L
+            stepPosition += 170000000L
             If i > 1000 Then
               Exit While
             End If
             n += 1
             If n = 4 Then
-              AppConstants.MainForm.hk()
+              AppConstants.MainForm.ProcessPendingEvents()
               n = 0
             End If
           End While
-          SetBalance(Not sMP4Handler)
+          SetMuted(Not playWithSound)
           i = 0
         End If
 
@@ -1343,8 +1344,8 @@ Public Class MediaPlayer
     Get
       Return GetVolume()
     End Get
-    Set(ByVal Levelz As Int32)
-      SetVolume(Levelz)
+    Set(ByVal newVolume As Int32)
+      SetVolume(newVolume)
     End Set
   End Property
 #End Region
@@ -1361,7 +1362,7 @@ Public Class MediaPlayer
       End If
       ' The frame rate comes from the capture player, then Media Foundation, then the value
       ' PlayInternal computed. That last value stays 0 until the graph has run once.
-      If (AppConstants.at And Not IsVmrMode) AndAlso Not IsVmrMode Then
+      If (AppConstants.MediaFoundationPlayback And Not IsVmrMode) AndAlso Not IsVmrMode Then
         Return MFPlayer.GetFrameRate()
       End If
       Return _videoFPS
@@ -1372,9 +1373,9 @@ Public Class MediaPlayer
   Public ReadOnly Property VideoSize() As Size
     Get
       If CapturePlayer IsNot Nothing Then
-        Return New Size(VideoWidth(), StringTools())
+        Return New Size(VideoWidth(), VideoFrameHeight())
       End If
-      If AppConstants.at And Not IsVmrMode Then
+      If AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
         Return New Size(MFPlayer.VideoSize().Width, MFPlayer.VideoSize().Height)
       ElseIf Not IsVmrMode Then
         If vmr9 Is Nothing Then
@@ -1413,13 +1414,13 @@ Public Class MediaPlayer
         Catch
         End Try
         Return New Size(0, 0)
-      ElseIf AppConstants.at And Not IsVmrMode Then
+      ElseIf AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
         If MFPlayer Is Nothing Then
           Return New Size(0, 0)
         ElseIf MFPlayer.AspectRatio() = 0.0# Then
-          Return New Size(VideoWidth(), StringTools())
+          Return New Size(VideoWidth(), VideoFrameHeight())
         Else
-          ' The height is the width divided by MFPlayer.f(), so a width of 1280 with f() = 2.0
+          ' The height is the width divided by MFPlayer.AspectRatio(), so a width of 1280 with a ratio of 2.0
           ' gives 640.
           Return New Size(VideoWidth(), CInt(VideoWidth() / MFPlayer.AspectRatio()))
         End If
@@ -1457,11 +1458,11 @@ Public Class MediaPlayer
         Catch
           Return New Size(0, 0)
         End Try
-      ElseIf AppConstants.at And Not IsVmrMode Then
+      ElseIf AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
         If MFPlayer Is Nothing Then
           Return New Size(0, 0)
         ElseIf MFPlayer.GetAspectRatio() = 0.0# Then
-          Return New Size(VideoWidth(), StringTools())
+          Return New Size(VideoWidth(), VideoFrameHeight())
         Else
           Return New Size(VideoWidth(), CInt(VideoWidth() / MFPlayer.AspectRatio()))
         End If
@@ -1489,7 +1490,7 @@ Public Class MediaPlayer
     If CapturePlayer IsNot Nothing Then
       Return currentVideoWidth
     End If
-    If AppConstants.at And Not IsVmrMode Then
+    If AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
       If MFPlayer Is Nothing Then Return 0
       Return MFPlayer.VideoSize().Width
     ElseIf Not IsVmrMode Then
@@ -1509,11 +1510,11 @@ Public Class MediaPlayer
     End If
   End Function
 
-  Public Function StringTools() As Int32
+  Public Function VideoFrameHeight() As Int32
     If CapturePlayer IsNot Nothing Then
       Return currentVideoHeight
     End If
-    If AppConstants.at And Not IsVmrMode Then
+    If AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
       If MFPlayer Is Nothing Then Return 0
       Return MFPlayer.VideoSize().Height
     ElseIf Not IsVmrMode Then
@@ -1540,7 +1541,7 @@ Public Class MediaPlayer
       Else
         Return False
       End If
-    ElseIf AppConstants.at And Not IsVmrMode Then
+    ElseIf AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
       If VideoWidth() > 6 Then
         Return True
       Else
@@ -1556,7 +1557,7 @@ Public Class MediaPlayer
   Public Function HasRenderedFrame() As Boolean
     If IsVmrMode Then
       Return True
-    ElseIf AppConstants.at And Not IsVmrMode Then
+    ElseIf AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
       If VideoWidth() > 6 Then
         Return True
       Else
@@ -1576,7 +1577,7 @@ Public Class MediaPlayer
       Else
         Return False
       End If
-    ElseIf AppConstants.at And Not IsVmrMode Then
+    ElseIf AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
       If VideoWidth() > 6 Then
         Return True
       Else
@@ -1609,7 +1610,7 @@ Public Class MediaPlayer
       If IsPaused Then Return FilterState.Paused
       If IsRunning Then Return FilterState.Running
     End If
-    If (AppConstants.at And Not IsVmrMode) AndAlso VideoWidth() > 0 Then
+    If (AppConstants.MediaFoundationPlayback And Not IsVmrMode) AndAlso VideoWidth() > 0 Then
       If IsPaused Then Return FilterState.Paused
       If IsRunning Then Return FilterState.Running
     End If
@@ -1617,7 +1618,7 @@ Public Class MediaPlayer
       Return FilterState.Stopped
     ElseIf vmr9 Is Nothing And Not IsVmrMode Then
       Return FilterState.Stopped
-    ElseIf VideoWidth() < 2 Or StringTools() < 2 Then
+    ElseIf VideoWidth() < 2 Or VideoFrameHeight() < 2 Then
       Return FilterState.Stopped
     ElseIf Not IsRendererReady() Then
       Return FilterState.Stopped
@@ -1638,10 +1639,10 @@ Public Class MediaPlayer
 
   Public Function ResetDevice(ByVal deviceIN As SharpDX.Direct3D9.Device, ByVal screen As Int32) As Int32
     d3dDevice = deviceIN
-    currentThreadSettings_SelectedScreen = screen
+    presenterScreenIndex = screen
     ' The new presenter is not advised to the renderer here. That is done by
     ' AttachSurfaceAllocator, StartPresenter or SetDevice.
-    vmr9 = New Vmr9SurfacePresenter(d3dDevice, currentThreadUserSettings, currentThreadSettings_SelectedScreen)
+    vmr9 = New Vmr9SurfacePresenter(d3dDevice, presenterContext, presenterScreenIndex)
     Return 0
   End Function
 
@@ -1663,7 +1664,7 @@ Public Class MediaPlayer
       ' Enumeration fetches one filter per call and stops on the first non-zero result. Only
       ' thrown exceptions count as retries, with at most 11 allowed.
       While hr = 0 And retries <= 10
-        For idx As Integer = 0 To StringHelper.ax(filters)
+        For idx As Integer = 0 To StringHelper.HighestIndex(filters)
           Try
             filterList.Add(filters(idx))
           Catch
@@ -1715,10 +1716,10 @@ Public Class MediaPlayer
   End Sub
 
   Public Sub Dispose() Implements IDisposable.Dispose
-    If AppConstants.at And Not IsVmrMode Then
+    If AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
       If MFPlayer IsNot Nothing Then
         Try
-          MFPlayer.Dispose2()
+          MFPlayer.DisposePlayer()
         Catch
         End Try
         Try
@@ -1737,10 +1738,10 @@ Public Class MediaPlayer
   End Sub
 
   Public Sub ReleaseResources()
-    If AppConstants.at And Not IsVmrMode Then
+    If AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
       If MFPlayer IsNot Nothing Then
         Try
-          MFPlayer.Dispose2()
+          MFPlayer.DisposePlayer()
         Catch
         End Try
         Try
@@ -1814,7 +1815,7 @@ Public Class MediaPlayer
       Else
         Return False
       End If
-    ElseIf AppConstants.at And Not IsVmrMode Then
+    ElseIf AppConstants.MediaFoundationPlayback And Not IsVmrMode Then
       If VideoWidth() > 6 Then
         Return True
       Else

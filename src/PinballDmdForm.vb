@@ -26,7 +26,7 @@ Partial Public Class PinballDmdForm
     Friend mediaRenderer As AnimatedLayer = Nothing
     Dim renderDevice As RenderContext = Nothing
     Public Frame As New RenderState
-    Dim playerOption As Boolean
+    Dim videoSoundEnabled As Boolean
     Dim showingImage As Boolean
     ''' <summary>
     ''' Zero means the canvas must be resized from DisplayBox before the next still image is drawn.
@@ -35,16 +35,16 @@ Partial Public Class PinballDmdForm
     Dim canvasHeight As Integer
     Private Sub DMD_Load(sender As Object, e As EventArgs) Handles Me.Load
         ' Read once when the form loads and passed to every player.Open call.
-        playerOption = AppConstants.MainForm.amq
+        videoSoundEnabled = AppConstants.MainForm.DmdVideoWithAudio
     End Sub
-    Public Sub PlayMedia(a As String)
+    Public Sub PlayMedia(mediaFile As String)
         Try
             ' A hidden form ignores the request. Loading is left untouched and any running worker
             ' keeps going.
             If Me.Visible = False Then Exit Sub
             StopAtEnd = False
             Loading = True
-            mediaPath = a
+            mediaPath = mediaFile
             ' The previous worker must finish before this one starts, since both share player, the
             ' renderers and renderDevice. StopRequested is set again on every pass so that nothing
             ' can clear it while the wait goes on.
@@ -66,7 +66,7 @@ Partial Public Class PinballDmdForm
             workerThread.Start()
         Catch ex As Exception
             workerBusy = False
-            AppConstants.MainForm.LogMessage(ex.Message & StringHelper.aut & ex.StackTrace)
+            AppConstants.MainForm.LogMessage(ex.Message & StringHelper.LineEnding & ex.StackTrace)
             Loading = False
         End Try
     End Sub
@@ -91,12 +91,12 @@ Partial Public Class PinballDmdForm
             workerThread.Start()
         Catch ex As Exception
             workerBusy = False
-            AppConstants.MainForm.LogMessage(ex.Message & StringHelper.aut & ex.StackTrace)
+            AppConstants.MainForm.LogMessage(ex.Message & StringHelper.LineEnding & ex.StackTrace)
             Loading = False
         End Try
     End Sub
-    Public Sub RunPlayback(a As Object)
-        Dim e1 As Integer
+    Public Sub RunPlayback(threadArgument As Object)
+        Dim endCheckCounter As Integer
         Try
             workerBusy = True
             ' A single-space path means "show nothing": the picture box is hidden, and the player
@@ -126,14 +126,14 @@ Partial Public Class PinballDmdForm
                 ' media is drawn.
                 If logoRenderer IsNot Nothing Then
                     Try
-                        logoRenderer.c()
+                        logoRenderer.Release()
                     Catch
                     End Try
                     logoRenderer = Nothing
                 End If
 
-                Dim epp As String = StringHelper.am(StringHelper.ah(Path.GetExtension(mediaPath)), ".", "")
-                Select Case epp
+                Dim mediaExtension As String = StringHelper.ReplaceAll(StringHelper.InLowerCase(Path.GetExtension(mediaPath)), ".", "")
+                Select Case mediaExtension
                     Case "flv", "m4v", "mp4", "f4v"
                         showingImage = False
                         If renderDevice Is Nothing Then renderDevice = New RenderContext(Me)
@@ -149,26 +149,26 @@ Partial Public Class PinballDmdForm
                         ' jumps to cleanup.
                         Select Case False
                             Case Not StopRequested
-                                GoTo Line2311
-                            ' When Open returns False the code jumps to Line2459, which falls
-                            ' through into the same cleanup at Line2311.
-                            Case player.Open(Me, renderDevice, 0, mediaPath, False, playerOption)
-                                GoTo Line2459
+                                GoTo CleanupAndExit
+                            ' When Open returns False the code jumps to StartFailed, which falls
+                            ' through into the same cleanup at CleanupAndExit.
+                            Case player.Open(Me, renderDevice, 0, mediaPath, False, videoSoundEnabled)
+                                GoTo StartFailed
                         End Select
                         System.Threading.Thread.Sleep(1)
                         Select Case False
                             Case Not StopRequested
-                                GoTo Line2311
-                            ' Playback goes on only when StringTools() and VideoWidth() are both
+                                GoTo CleanupAndExit
+                            ' Playback goes on only when VideoFrameHeight() and VideoWidth() are both
                             ' above 1. And, unlike AndAlso, calls both of them.
-                            Case (player.StringTools() > 1 And player.VideoWidth() > 1)
-                                GoTo Line2459
+                            Case (player.VideoFrameHeight() > 1 And player.VideoWidth() > 1)
+                                GoTo StartFailed
                             Case player.PlayInternal()
-                                GoTo Line2459
+                                GoTo StartFailed
                         End Select
                         Select Case False
                             Case Not StopRequested
-                                GoTo Line2311
+                                GoTo CleanupAndExit
                             Case Else
                                 System.Threading.Thread.Sleep(2)
                                 Loading = False
@@ -176,35 +176,35 @@ Partial Public Class PinballDmdForm
                         DisposeRenderer(mediaRenderer)
                         If DisplayBox.Visible Then DisplayBox.Visible = False
                         Frame.ResetDefaults()
-                        Frame.SetOffsetX(player.VideoWidth())
-                        Frame.SetOffsetY(player.StringTools())
+                        Frame.SetContentWidth(player.VideoWidth())
+                        Frame.SetContentHeight(player.VideoFrameHeight())
                         Try
                             DisposeRenderer(mediaRenderer)
                             mediaRenderer = New AnimatedLayer(Frame, renderDevice, False, True)
-                            Dim Milliseconds As Integer = 40
+                            Dim targetFrameRate As Integer = 40
                             Dim MilliSecondsSleep As Integer
                             Dim MillisecondStart As Integer
                             Dim WorkOutSleep As Integer
                             Select Case False
                                 ' Rates outside 20..120 fall back to 60. With the fixed 40,
                                 ' MilliSecondsSleep = round(1000 / 40) - 4 = 21.
-                                Case Not (Milliseconds > 120 Or Milliseconds < 20)
-                                    Milliseconds = 60
+                                Case Not (targetFrameRate > 120 Or targetFrameRate < 20)
+                                    targetFrameRate = 60
                             End Select
-                            MilliSecondsSleep = System.Convert.ToInt32(1000 / Milliseconds) - 4
+                            MilliSecondsSleep = System.Convert.ToInt32(1000 / targetFrameRate) - 4
                             While Not StopRequested
-                                ' While akc is False no frame is drawn; the loop only sleeps 8 ms
+                                ' While RenderReady is False no frame is drawn; the loop only sleeps 8 ms
                                 ' and polls StopRequested again.
-                                Select Case AppConstants.MainForm.akc
+                                Select Case AppConstants.MainForm.RenderReady
                                     Case False
                                         Thread.Sleep(8)
                                     Case Else
-                                        ' e1 counts frames. The first end check happens on frame
-                                        ' 17. Resetting e1 to 15 then repeats the check every
+                                        ' endCheckCounter counts frames. The first end check happens on frame
+                                        ' 17. Resetting endCheckCounter to 15 then repeats the check every
                                         ' second frame: 17, 19, 21 and so on.
-                                        e1 += 1
-                                        If e1 > 16 Then
-                                            e1 = 15
+                                        endCheckCounter += 1
+                                        If endCheckCounter > 16 Then
+                                            endCheckCounter = 15
                                             Select Case False
                                                 ' This matches once Position() reaches a - 2 or
                                                 ' more.
@@ -214,7 +214,7 @@ Partial Public Class PinballDmdForm
                                                         ' of looping.
                                                         Case Not StopAtEnd
                                                             Exit While
-                                                        Case Not (AppConstants.MainForm.aik AndAlso AppConstants.MainForm.aoq AndAlso AppConstants.MainForm.GameList(AppConstants.MainForm.mm).Manufacturer <> "")
+                                                        Case Not (AppConstants.MainForm.DmdLogoEnabled AndAlso AppConstants.MainForm.DmdLogoScrollEnabled AndAlso AppConstants.MainForm.GameList(AppConstants.MainForm.SelectedGamePosition).Manufacturer <> "")
                                                             ' The logo scroll runs on this thread, so no video
                                                             ' frames are drawn until it finishes or a stop is
                                                             ' requested. The clip then restarts from 0.
@@ -231,20 +231,20 @@ Partial Public Class PinballDmdForm
                                         MillisecondStart = Environment.TickCount
 
 
-                                        renderDevice.ah(True)
-                                        If AppConstants.ar Then mediaRenderer.u.e = True
+                                        renderDevice.BeginFrame(True)
+                                        If AppConstants.SampleGrabberPlayback Then mediaRenderer.SurfaceInfo.UpsideDown = True
                                         player.UpdateFrame(mediaRenderer, False)
                                         Select Case keepAspect
                                             Case False
-                                                mediaRenderer.a(New Rectangle(0, 0, Me.Width, Me.Height), StringHelper.g(255))
+                                                mediaRenderer.DrawScaled(New Rectangle(0, 0, Me.Width, Me.Height), StringHelper.AlphaFromInteger(255))
                                             Case Else
                                                 ' Letterbox: the height is scaled by form width /
                                                 ' source width and the frame is centred vertically.
                                                 ' Example: a 1280x720 source on a 711x660 form gives
                                                 ' a height of 711 * 720 / 1280 = 399.9, rounded to
                                                 ' 400, and a top of 330 - 200 = 130.
-                                                Dim ImageHeight As Integer = System.Convert.ToInt32(mediaRenderer.u.b * (Me.Width / mediaRenderer.u.a))
-                                                mediaRenderer.a(New Rectangle(0, System.Convert.ToInt32((Me.Height / 2) - (ImageHeight / 2)), Me.Width, ImageHeight), StringHelper.g(255))
+                                                Dim ImageHeight As Integer = System.Convert.ToInt32(mediaRenderer.SurfaceInfo.LayerHeight * (Me.Width / mediaRenderer.SurfaceInfo.LayerWidth))
+                                                mediaRenderer.DrawScaled(New Rectangle(0, System.Convert.ToInt32((Me.Height / 2) - (ImageHeight / 2)), Me.Width, ImageHeight), StringHelper.AlphaFromInteger(255))
                                         End Select
 
 
@@ -261,7 +261,7 @@ Partial Public Class PinballDmdForm
                                         End Select
 
                                         System.Threading.Thread.Sleep(7)
-                                        renderDevice.an()
+                                        renderDevice.EndFrame()
 
 
                                 End Select
@@ -307,7 +307,7 @@ Partial Public Class PinballDmdForm
                             End Select
                             Select False
                                 ' This branch runs when renderDevice exists and always ends at
-                                ' Line2311. The GDI+ drawing below is reached only when
+                                ' CleanupAndExit. The GDI+ drawing below is reached only when
                                 ' renderDevice is Nothing.
                                 Case renderDevice Is Nothing
                                     Try
@@ -323,36 +323,36 @@ Partial Public Class PinballDmdForm
                                         Loading = False
                                         Select Case False
                                             Case Not StopRequested
-                                                GoTo Line2311
+                                                GoTo CleanupAndExit
                                         End Select
-                                        Dim xl As Integer
-                                        xl = 0
+                                        Dim fadeAlpha As Integer
+                                        fadeAlpha = 0
 
                                         While Not StopRequested
                                             ' 366 already exceeds 255, so the value passed to
                                             ' StringHelper.g is 255 from the first frame.
-                                            xl = xl + 366
-                                            If xl > 255 Then xl = 255
-                                            renderDevice.ah(True)
+                                            fadeAlpha = fadeAlpha + 366
+                                            If fadeAlpha > 255 Then fadeAlpha = 255
+                                            renderDevice.BeginFrame(True)
                                             Select Case False
                                                 Case Else
                                                     Select Case keepAspect
                                                         Case False
-                                                            mediaRenderer.a(New Rectangle(0, 0, canvasWidth, canvasHeight), StringHelper.g(xl))
+                                                            mediaRenderer.DrawScaled(New Rectangle(0, 0, canvasWidth, canvasHeight), StringHelper.AlphaFromInteger(fadeAlpha))
                                                         Case Else
-                                                            Dim ImageHeight As Integer = System.Convert.ToInt32(mediaRenderer.u.b * (canvasWidth / mediaRenderer.u.a))
-                                                            mediaRenderer.a(New Rectangle(0, System.Convert.ToInt32((canvasHeight / 2) - (ImageHeight / 2)), canvasWidth, ImageHeight), StringHelper.g(xl))
+                                                            Dim ImageHeight As Integer = System.Convert.ToInt32(mediaRenderer.SurfaceInfo.LayerHeight * (canvasWidth / mediaRenderer.SurfaceInfo.LayerWidth))
+                                                            mediaRenderer.DrawScaled(New Rectangle(0, System.Convert.ToInt32((canvasHeight / 2) - (ImageHeight / 2)), canvasWidth, ImageHeight), StringHelper.AlphaFromInteger(fadeAlpha))
                                                     End Select
                                             End Select
 
                                             System.Threading.Thread.Sleep(13)
-                                            ' When stopping, an() is still called before leaving,
-                                            ' so every ah(True) above has a matching an().
+                                            ' When stopping, EndFrame() is still called before leaving,
+                                            ' so every BeginFrame(True) above has a matching EndFrame().
                                             Select Case False
                                                 Case Not StopRequested
                                                     Try
 
-                                                        renderDevice.an()
+                                                        renderDevice.EndFrame()
 
                                                         Exit While
                                                     Catch
@@ -360,11 +360,11 @@ Partial Public Class PinballDmdForm
                                                     End Try
                                             End Select
 
-                                            ' The first Case matches when bbs is True and does
-                                            ' nothing. When bbs is False, the frame takes two more
+                                            ' The first Case matches when IsAnimated is True and does
+                                            ' nothing. When IsAnimated is False, the frame takes two more
                                             ' 13 ms waits with a stop check between them.
                                             Select Case False
-                                                Case Not mediaRenderer.bbs
+                                                Case Not mediaRenderer.IsAnimated
                                                 Case Else
                                                     System.Threading.Thread.Sleep(13)
 
@@ -372,7 +372,7 @@ Partial Public Class PinballDmdForm
                                                         Case Not StopRequested
                                                             Try
 
-                                                                renderDevice.an()
+                                                                renderDevice.EndFrame()
 
                                                                 Exit While
                                                             Catch
@@ -384,18 +384,18 @@ Partial Public Class PinballDmdForm
 
 
                                             End Select
-                                            renderDevice.an()
+                                            renderDevice.EndFrame()
 
-                                            ' The logo scrolls only when aoq, aik and a non-empty
-                                            ' lm(mm).ao all hold and more than 8000 ms have passed
-                                            ' since aij. ScrollLogo stamps aij again when it ends,
+                                            ' The logo scrolls only when DmdLogoScrollEnabled, DmdLogoEnabled and a non-empty
+                                            ' manufacturer of the selected game all hold and more than 8000 ms have passed
+                                            ' since LastLogoScrollTicks. ScrollLogo stamps LastLogoScrollTicks again when it ends,
                                             ' so the gap is counted from the end of the last
                                             ' scroll.
                                             Select Case False
-                                                Case AppConstants.MainForm.aoq AndAlso AppConstants.MainForm.aik AndAlso AppConstants.MainForm.GameList(AppConstants.MainForm.mm).Manufacturer <> ""
-                                                Case System.Environment.TickCount - AppConstants.MainForm.aij > 8000
+                                                Case AppConstants.MainForm.DmdLogoScrollEnabled AndAlso AppConstants.MainForm.DmdLogoEnabled AndAlso AppConstants.MainForm.GameList(AppConstants.MainForm.SelectedGamePosition).Manufacturer <> ""
+                                                Case System.Environment.TickCount - AppConstants.MainForm.LastLogoScrollTicks > 8000
                                                 Case Else
-                                                    AppConstants.MainForm.aij = Environment.TickCount
+                                                    AppConstants.MainForm.LastLogoScrollTicks = Environment.TickCount
 
                                                     ScrollLogo()
                                             End Select
@@ -405,7 +405,7 @@ Partial Public Class PinballDmdForm
                                     End Try
                                     DisposeRenderer(mediaRenderer)
 
-                                    GoTo Line2311
+                                    GoTo CleanupAndExit
                             End Select
 
                             Try
@@ -419,7 +419,7 @@ Partial Public Class PinballDmdForm
                                     ' dimension raises "Bad Image". The Catch at the end of this
                                     ' branch absorbs it, so the thread still reaches cleanup.
                                     Case sourceImage IsNot Nothing
-                                        GoTo Line2311
+                                        GoTo CleanupAndExit
                                     Case Not ((sourceImage.Width < 1) OrElse (sourceImage.Height < 1))
                                         Try
                                             sourceImage.Dispose()
@@ -531,7 +531,7 @@ Partial Public Class PinballDmdForm
                                         DisplayBox.Refresh()
                                     Catch
                                     End Try
-                                    GoTo Line1706
+                                    GoTo StillShown
                             End Select
                             Select Case False
                                 Case Else
@@ -541,9 +541,9 @@ Partial Public Class PinballDmdForm
                                         Me.Refresh()
                                     Catch
                                     End Try
-                                    GoTo Line1706
+                                    GoTo StillShown
                             End Select
-Line1706:
+StillShown:
                             Select Case False
                                 Case Else
                                     frameReady = True
@@ -559,13 +559,13 @@ Line1706:
                         End If
                 End Select
             End If
-Line2459:
+StartFailed:
         Catch
         End Try
 ' Cleanup runs on every exit path. workerBusy is cleared last because PlayMedia and StartFadeOut
 ' spin until it is False. Clearing it earlier would let a new worker start while this one is still
 ' disposing.
-Line2311:
+CleanupAndExit:
         Try
             If player IsNot Nothing Then
                 player.Dispose()
@@ -588,10 +588,10 @@ Line2311:
     ''' ByRef clears the caller's field, so repeated calls on the same field are harmless and
     ''' Nothing is skipped.
     ''' </summary>
-    Public Sub DisposeRenderer(ByRef a As AnimatedLayer)
-        If a IsNot Nothing Then
-            a.c()
-            a = Nothing
+    Public Sub DisposeRenderer(ByRef renderLayer As AnimatedLayer)
+        If renderLayer IsNot Nothing Then
+            renderLayer.Release()
+            renderLayer = Nothing
         End If
     End Sub
     Private Sub DisplayBox_Click(sender As Object, e As EventArgs) Handles DisplayBox.Click
@@ -608,59 +608,59 @@ Line2311:
         Try
             Select Case False
                 Case logoRenderer Is Nothing
-                    logoRenderer.c()
+                    logoRenderer.Release()
                     logoRenderer = Nothing
             End Select
 
             DisplayBox.Visible = False
-            Dim logoImage As Bitmap = AppConstants.MainForm.gu(AppConstants.MainForm.ale)
+            Dim logoImage As Bitmap = AppConstants.MainForm.LoadCompanyLogo(AppConstants.MainForm.SelectedManufacturer)
             Dim scalefactor As Double
             ' scalefactor fits the logo to the box width. Example: a 256-pixel logo in a 711-pixel
             ' box gives about 2.78, so the logo rises about 1.97 pixels per frame.
             scalefactor = DisplayBox.Width / logoImage.Width
-            Dim alfx As Integer
-            alfx = 0
-            Dim llpos As Double
-            llpos = DisplayBox.Height
+            Dim logoAlpha As Integer
+            logoAlpha = 0
+            Dim logoTop As Double
+            logoTop = DisplayBox.Height
             logoRenderer = New AnimatedLayer(logoImage, renderDevice)
             Loading = False
             While Not StopRequested
 
                 Select Case False
-                    Case AppConstants.MainForm.akc
+                    Case AppConstants.MainForm.RenderReady
                         Thread.Sleep(8)
                     Case Else
-                        renderDevice.ah(True)
-                        logoRenderer.a(New RectangleF(DisplayBox.Left, DisplayBox.Top + llpos, DisplayBox.Width, logoRenderer.u.b * scalefactor), New Rectangle(0, 0, logoRenderer.u.a, logoRenderer.u.b), StringHelper.g(alfx))
-                        alfx += 6
+                        renderDevice.BeginFrame(True)
+                        logoRenderer.DrawScaled(New RectangleF(DisplayBox.Left, DisplayBox.Top + logoTop, DisplayBox.Width, logoRenderer.SurfaceInfo.LayerHeight * scalefactor), New Rectangle(0, 0, logoRenderer.SurfaceInfo.LayerWidth, logoRenderer.SurfaceInfo.LayerHeight), StringHelper.AlphaFromInteger(logoAlpha))
+                        logoAlpha += 6
                         Select Case False
-                            Case Not alfx >= 255
-                                alfx = 255
+                            Case Not logoAlpha >= 255
+                                logoAlpha = 255
                         End Select
-                        llpos -= scalefactor * 0.71
+                        logoTop -= scalefactor * 0.71
                         Select Case False
                             ' The end test uses the scaled logo height, so the scroll finishes
                             ' exactly when the logo's bottom edge passes y = 0.
-                            Case Not llpos < -logoRenderer.u.b * scalefactor
-                                logoRenderer.c()
+                            Case Not logoTop < -logoRenderer.SurfaceInfo.LayerHeight * scalefactor
+                                logoRenderer.Release()
                                 logoRenderer = Nothing
-                                renderDevice.an()
+                                renderDevice.EndFrame()
                                 Exit While
                         End Select
                         Thread.Sleep(4)
-                        renderDevice.an()
+                        renderDevice.EndFrame()
                 End Select
             End While
         Catch ex As Exception
 
 
-            AppConstants.MainForm.LogMessage(ex.Message & StringHelper.aut & ex.StackTrace)
+            AppConstants.MainForm.LogMessage(ex.Message & StringHelper.LineEnding & ex.StackTrace)
 
         End Try
         Try
 
             If logoRenderer IsNot Nothing Then
-                logoRenderer.c()
+                logoRenderer.Release()
                 logoRenderer = Nothing
             End If
         Catch
@@ -674,14 +674,14 @@ Line2311:
         Try
             ' The timestamp is taken after the scroll ends, so the 8000 ms gap in RunPlayback
             ' counts from here.
-            AppConstants.MainForm.aij = Environment.TickCount
+            AppConstants.MainForm.LastLogoScrollTicks = Environment.TickCount
 
         Catch
         End Try
         Loading = False
         workerBusy = False
     End Sub
-    Public Sub LoadImage(a As String)
+    Public Sub LoadImage(stillImageFile As String)
         Try
             Try
                 Select Case False
@@ -701,7 +701,7 @@ Line2311:
             End Try
             ' The whole file is read into memory first, so the file itself is closed before
             ' decoding starts. The stream stays open with the bitmap, which GDI+ may read later.
-            Dim ms As New MemoryStream(File.ReadAllBytes(a))
+            Dim ms As New MemoryStream(File.ReadAllBytes(stillImageFile))
                 sourceImage = New Bitmap(ms)
         Catch ex As OutOfMemoryException
             outOfMemoryCount += 1

@@ -4,17 +4,17 @@ Imports SharpDX.Mathematics.Interop
 ''' The program's Direct3D9 render context for one window: it owns the device, sized to the
 ''' window's client area when the context is made, and converts the layout's coordinates into the
 ''' device's, which differ when the screen is turned by 90 or 270 degrees. The layout sees a
-''' screen e() wide and f() high; the device is af() wide and ag() high.
+''' screen LayoutWidth() wide and LayoutHeight() high; the device is DeviceWidth() wide and DeviceHeight() high.
 ''' </summary>
 Public Class RenderContext
     Implements IDisposable
 
     ''' <summary>No Direct3D font is made while this is set; text then goes through other paths.</summary>
-    Public avv As Boolean
+    Public Direct3DFontDisabled As Boolean
     ''' <summary>Set by the text renderer when it draws a string.</summary>
-    Public avp As Boolean
+    Public TextDrawn As Boolean
     ''' <summary>The texture the text renderer draws under each string; Nothing draws no texture.</summary>
-    Public aww As SharpDX.Direct3D9.Texture
+    Public TextBackground As SharpDX.Direct3D9.Texture
     ''' <summary>The global alpha, 0 to 255, that i() applies to every alpha given to it.</summary>
     Public GlobalAlpha As Integer = 255
 
@@ -28,7 +28,7 @@ Public Class RenderContext
 
     ''' <summary>
     ''' Makes the device for the client area of owner. If no device can be made, the context is
-    ''' still made: Device stays Nothing, IsDeviceValid() is False and avv is set.
+    ''' still made: Device stays Nothing, IsDeviceValid() is False and Direct3DFontDisabled is set.
     ''' </summary>
     Public Sub New(ByVal owner As Control)
         Me.New(owner, 0)
@@ -53,7 +53,7 @@ Public Class RenderContext
             _device = Nothing
             If _direct3D IsNot Nothing Then _direct3D.Dispose()
             _direct3D = Nothing
-            avv = True
+            Direct3DFontDisabled = True
         End Try
     End Sub
 
@@ -96,15 +96,11 @@ Public Class RenderContext
     End Function
 
     ''' <summary>True while the device is valid and its window still exists.</summary>
-    Public Function z() As Boolean
+    Public Function CanDraw() As Boolean
         Return IsDeviceValid() AndAlso Not _owner.IsDisposed
     End Function
 
     Public Function GetDevice() As SharpDX.Direct3D9.Device
-        Return Device
-    End Function
-
-    Public Function x() As SharpDX.Direct3D9.Device
         Return Device
     End Function
 
@@ -123,7 +119,7 @@ Public Class RenderContext
         End Set
     End Property
 
-    Public Function aa() As Integer
+    Public Function GetRotation() As Integer
         Return _rotation
     End Function
 
@@ -135,47 +131,47 @@ Public Class RenderContext
     End Property
 
     ''' <summary>The layout width: the device width, or its height when the screen is turned.</summary>
-    Public Function e() As Integer
+    Public Function LayoutWidth() As Integer
         Return If(IsTurned, _height, _width)
     End Function
 
     ''' <summary>The layout height: the device height, or its width when the screen is turned.</summary>
-    Public Function f() As Integer
+    Public Function LayoutHeight() As Integer
         Return If(IsTurned, _width, _height)
     End Function
 
     ''' <summary>The device width, the extent a 90 degree turn maps layout y across.</summary>
-    Public Function af() As Integer
+    Public Function DeviceWidth() As Integer
         Return _width
     End Function
 
     ''' <summary>The device height, the extent a 270 degree turn maps layout x across.</summary>
-    Public Function ag() As Integer
+    Public Function DeviceHeight() As Integer
         Return _height
     End Function
 
     ''' <summary>The size on the device of a box of the given layout size: swapped when turned.</summary>
-    Public Function ax(ByVal size As SizeF) As SizeF
+    Public Function ToDeviceSize(ByVal size As SizeF) As SizeF
         If IsTurned Then Return New SizeF(size.Height, size.Width)
         Return size
     End Function
 
     ''' <summary>
     ''' The device top-left corner of the layout box at position with the given size. A 90 degree
-    ''' turn maps layout (x, y) to device (af() - y, x), and 270 degrees maps it to (y, ag() - x).
+    ''' turn maps layout (x, y) to device (DeviceWidth() - y, x), and 270 degrees maps it to (y, DeviceHeight() - x).
     ''' </summary>
-    Public Function az(ByVal position As PointF, ByVal size As SizeF) As PointF
+    Public Function ToDevicePosition(ByVal position As PointF, ByVal size As SizeF) As PointF
         Select Case _rotation
             Case 90
-                Return New PointF(af() - position.Y - size.Height, position.X)
+                Return New PointF(DeviceWidth() - position.Y - size.Height, position.X)
             Case 270
-                Return New PointF(position.Y, ag() - position.X - size.Width)
+                Return New PointF(position.Y, DeviceHeight() - position.X - size.Width)
             Case Else
                 Return position
         End Select
     End Function
 
-    Public Function ak(ByVal rect As RawRectangle) As Rectangle
+    Public Function ToRectangle(ByVal rect As RawRectangle) As Rectangle
         Return Rectangle.FromLTRB(rect.Left, rect.Top, rect.Right, rect.Bottom)
     End Function
 
@@ -184,14 +180,14 @@ Public Class RenderContext
 #Region " Colours "
 
     ''' <summary>alpha (0 to 255) scaled by GlobalAlpha, rounded.</summary>
-    Public Function i(ByVal alpha As Integer) As Integer
+    Public Function ApplyGlobalAlpha(ByVal alpha As Integer) As Integer
         Dim a As Integer = Math.Max(0, Math.Min(255, alpha))
         Dim g As Integer = Math.Max(0, Math.Min(255, GlobalAlpha))
         Return (a * g + 127) \ 255
     End Function
 
     ''' <summary>The colour as Direct3D takes it.</summary>
-    Public Function ai(ByVal color As System.Drawing.Color) As RawColorBGRA
+    Public Function ToRawColor(ByVal color As System.Drawing.Color) As RawColorBGRA
         Return New RawColorBGRA(color.B, color.G, color.R, color.A)
     End Function
 
@@ -201,27 +197,27 @@ Public Class RenderContext
 
     ''' <summary>
     ''' Draws the source rectangle of texture through sprite into the device box at position with
-    ''' size dstSize (both as az() and ax() give them), turned with the screen. The sprite keeps the
+    ''' size dstSize (both as ToDevicePosition() and ToDeviceSize() give them), turned with the screen. The sprite keeps the
     ''' transform, so text drawn through it at (0, 0) lands in the same box. dst gives the size used
     ''' when dstSize is empty; the state's offsets, when set, limit the part of the source drawn.
     ''' </summary>
-    Public Sub ar(ByVal sprite As SharpDX.Direct3D9.Sprite, ByVal texture As SharpDX.Direct3D9.Texture, ByVal src As Rectangle, ByVal dst As Rectangle, ByVal dstSize As SizeF, ByVal position As PointF, ByVal color As System.Drawing.Color, ByVal state As RenderState)
-        at(sprite, texture, src, dst, dstSize, New PointF(0.0F, 0.0F), Convert.ToSingle(_rotation * Math.PI / 180.0), position, color, state)
+    Public Sub DrawTexture(ByVal sprite As SharpDX.Direct3D9.Sprite, ByVal texture As SharpDX.Direct3D9.Texture, ByVal src As Rectangle, ByVal dst As Rectangle, ByVal dstSize As SizeF, ByVal position As PointF, ByVal color As System.Drawing.Color, ByVal state As RenderState)
+        DrawTextureRotated(sprite, texture, src, dst, dstSize, New PointF(0.0F, 0.0F), Convert.ToSingle(_rotation * Math.PI / 180.0), position, color, state)
     End Sub
 
     ''' <summary>
-    ''' As ar, turned by angle radians in all. The part of the angle beyond the screen's own turn
+    ''' As DrawTexture, turned by angle radians in all. The part of the angle beyond the screen's own turn
     ''' rotates the box about center, given in source pixels from the source's top-left corner.
     ''' </summary>
-    Public Sub at(ByVal sprite As SharpDX.Direct3D9.Sprite, ByVal texture As SharpDX.Direct3D9.Texture, ByVal src As Rectangle, ByVal dst As Rectangle, ByVal dstSize As SizeF, ByVal center As PointF, ByVal angle As Single, ByVal position As PointF, ByVal color As System.Drawing.Color, ByVal state As RenderState)
+    Public Sub DrawTextureRotated(ByVal sprite As SharpDX.Direct3D9.Sprite, ByVal texture As SharpDX.Direct3D9.Texture, ByVal src As Rectangle, ByVal dst As Rectangle, ByVal dstSize As SizeF, ByVal center As PointF, ByVal angle As Single, ByVal position As PointF, ByVal color As System.Drawing.Color, ByVal state As RenderState)
         If sprite Is Nothing Then Throw New ArgumentNullException(NameOf(sprite))
         src = VisibleSource(texture, src, state)
         If src.Width <= 0 OrElse src.Height <= 0 Then Return
-        If dstSize.Width <= 0 OrElse dstSize.Height <= 0 Then dstSize = ax(New SizeF(dst.Width, dst.Height))
+        If dstSize.Width <= 0 OrElse dstSize.Height <= 0 Then dstSize = ToDeviceSize(New SizeF(dst.Width, dst.Height))
         If dstSize.Width <= 0 OrElse dstSize.Height <= 0 Then Return
         sprite.Transform = BuildTransform(New SizeF(src.Width, src.Height), dstSize, center, angle, position, False)
         If texture IsNot Nothing Then
-            sprite.Draw(texture, ai(color), New RawRectangle(src.Left, src.Top, src.Right, src.Bottom), Nothing, Nothing)
+            sprite.Draw(texture, ToRawColor(color), New RawRectangle(src.Left, src.Top, src.Right, src.Bottom), Nothing, Nothing)
         End If
     End Sub
 
@@ -234,8 +230,8 @@ Public Class RenderContext
             Dim description As SharpDX.Direct3D9.SurfaceDescription = texture.GetLevelDescription(0)
             src = Rectangle.Intersect(src, New Rectangle(0, 0, description.Width, description.Height))
         End If
-        If state IsNot Nothing AndAlso state.GetOffsetX() > 0 AndAlso state.GetOffsetY() > 0 Then
-            src = Rectangle.Intersect(src, New Rectangle(0, 0, state.GetOffsetX(), state.GetOffsetY()))
+        If state IsNot Nothing AndAlso state.GetContentWidth() > 0 AndAlso state.GetContentHeight() > 0 Then
+            src = Rectangle.Intersect(src, New Rectangle(0, 0, state.GetContentWidth(), state.GetContentHeight()))
         End If
         Return src
     End Function
@@ -248,7 +244,7 @@ Public Class RenderContext
     ''' </summary>
     Friend Function BuildTransform(ByVal srcSize As SizeF, ByVal dstSize As SizeF, ByVal center As PointF, ByVal angle As Single, ByVal position As PointF, ByVal flipVertical As Boolean, Optional ByVal flipHorizontal As Boolean = False) As RawMatrix
         ' The box's own size, along the source's axes.
-        Dim boxSize As SizeF = ax(dstSize)
+        Dim boxSize As SizeF = ToDeviceSize(dstSize)
         Dim sx As Double = boxSize.Width / srcSize.Width
         Dim sy As Double = boxSize.Height / srcSize.Height
 
@@ -325,16 +321,16 @@ Public Class RenderContext
 
     ''' <summary>
     ''' Begins a frame on the device, first filling the back buffer with black when clear is set.
-    ''' Every ah is matched by an an(), which ends the frame and presents it.
+    ''' Every BeginFrame is matched by an EndFrame(), which ends the frame and presents it.
     ''' </summary>
-    Public Sub ah(ByVal clear As Boolean)
+    Public Sub BeginFrame(ByVal clear As Boolean)
         If Not IsDeviceValid() Then Throw New ObjectDisposedException(NameOf(RenderContext))
         If clear Then _device.Clear(SharpDX.Direct3D9.ClearFlags.Target, New RawColorBGRA(0, 0, 0, 255), 1.0F, 0)
         _device.BeginScene()
     End Sub
 
-    ''' <summary>Ends the frame ah began and presents the back buffer in the window.</summary>
-    Public Sub an()
+    ''' <summary>Ends the frame BeginFrame began and presents the back buffer in the window.</summary>
+    Public Sub EndFrame()
         If Not IsDeviceValid() Then Throw New ObjectDisposedException(NameOf(RenderContext))
         _device.EndScene()
         _device.Present()

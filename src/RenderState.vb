@@ -11,8 +11,8 @@ Public NotInheritable Class RenderState
     Public _shadowEnabled As Boolean
     Public _outlineEnabled As Boolean
     Public _italicEnabled As Boolean
-    Private _offsetX As Integer
-    Private _offsetY As Integer
+    Private _contentWidth As Integer
+    Private _contentHeight As Integer
     Public _underlineEnabled As Boolean
     Public _strikeEnabled As Boolean
     Public _kerningEnabled As Boolean
@@ -24,20 +24,20 @@ Public NotInheritable Class RenderState
         ResetDefaults()
     End Sub
 
-    Public Function GetOffsetX() As Integer
-        Return _offsetX
+    Public Function GetContentWidth() As Integer
+        Return _contentWidth
     End Function
 
-    Public Sub SetOffsetX(value As Integer)
-        _offsetX = value
+    Public Sub SetContentWidth(value As Integer)
+        _contentWidth = value
     End Sub
 
-    Public Function GetOffsetY() As Integer
-        Return _offsetY
+    Public Function GetContentHeight() As Integer
+        Return _contentHeight
     End Function
 
-    Public Sub SetOffsetY(value As Integer)
-        _offsetY = value
+    Public Sub SetContentHeight(value As Integer)
+        _contentHeight = value
     End Sub
 
     ''' <summary>
@@ -48,8 +48,8 @@ Public NotInheritable Class RenderState
         _clipEnabled = False
         _wrapEnabled = False
         _underlineEnabled = False
-        _offsetX = 0
-        _offsetY = 0
+        _contentWidth = 0
+        _contentHeight = 0
         _lineSpacing = 0
         _isLocked = False
         _italicEnabled = False

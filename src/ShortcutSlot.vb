@@ -3,6 +3,6 @@
 ''' optional text drawn at the left. A Structure, so an unfilled slot reads as empty text.
 ''' </summary>
 Public Structure ShortcutSlot
-    Public a As String
-    Public d As String
+    Public CaptionText As String
+    Public SideText As String
 End Structure

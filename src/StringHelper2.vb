@@ -11,11 +11,7 @@ Public NotInheritable Class StringHelper2
         Return UBound(items)
     End Function
 
-    Public Shared Function CleanForINI(ByVal text As String) As String
-        Return LCase(text)
-    End Function
-
-    Public Shared Function GetWOE(ByVal text As String) As String
+    Public Shared Function ToLowerCase(ByVal text As String) As String
         Return LCase(text)
     End Function
 

@@ -186,7 +186,7 @@ Public Class VideoPlaybackController
                         _mfPlayer = New VideoPlayer(context)
                     Catch
                         Try
-                            _mfPlayer.Dispose2()
+                            _mfPlayer.DisposePlayer()
                         Catch
                         End Try
                         Try
@@ -213,7 +213,7 @@ Public Class VideoPlaybackController
                         Return True
                     Catch
                         Try
-                            _mfPlayer.Dispose2()
+                            _mfPlayer.DisposePlayer()
                         Catch
                         End Try
                         Try
@@ -262,7 +262,7 @@ Public Class VideoPlaybackController
                 If Not _graphBuilt Then
                     Try
                         If Not Globals.UseSampleGrabber Then
-                            If Globals.Frontend.ed(file) Then
+                            If Globals.Frontend.FileExistsAt(file) Then
                                 If context.SharedDevice Is Nothing Then
                                     Globals.UseSampleGrabber = True
                                     Globals.Frontend.LogMessage("Detected no VMR 9. Switching to sample grabber")
@@ -291,9 +291,9 @@ Public Class VideoPlaybackController
             Dim waitCount As Integer = 0
             Do
                 ' And binds tighter than OrElse. The loop ends when the frame is wider than 5 and
-                ' the presenter is ready, or when HasEnded reports the presenter failed. 15000
+                ' the presenter is ready, or when IsFirstFrameReady reports the presenter failed. 15000
                 ' sleeps of at least 1 ms each make this wait 15 s or longer.
-                If GetVideoWidth() > 5 And IsGraphReady() OrElse HasEnded() Then
+                If GetVideoWidth() > 5 And IsGraphReady() OrElse HasPlaybackFailed() Then
                     Exit Do
                 End If
                 Thread.Sleep(1)
@@ -301,7 +301,7 @@ Public Class VideoPlaybackController
             Loop While waitCount <= 15000
             ' A side of 5 pixels or less, a failed presenter or an unready presenter tears the
             ' graph down and fails the open.
-            If Not (GetVideoWidth() > 5 And GetVideoHeight() > 5 AndAlso Not HasEnded()) OrElse Not IsGraphReady() Then
+            If Not (GetVideoWidth() > 5 And GetVideoHeight() > 5 AndAlso Not HasPlaybackFailed()) OrElse Not IsGraphReady() Then
                 Try
                     Dispose()
                 Catch
@@ -317,7 +317,7 @@ Public Class VideoPlaybackController
             If Not _graphBuilt Then
                 Try
                     If Not Globals.UseSampleGrabber Then
-                        If Globals.Frontend.ed(file) Then
+                        If Globals.Frontend.FileExistsAt(file) Then
                             If context.SharedDevice IsNot Nothing Then
                                 Globals.UseMediaFoundation = True
                                 If Globals.ForceSampleGrabber Then
@@ -377,8 +377,8 @@ Public Class VideoPlaybackController
                 buffer = Nothing
                 Try
                     buffer = frame.LockBuffer()
-                    If Not frame.u.e Then
-                        frame.u.e = True
+                    If Not frame.SurfaceInfo.UpsideDown Then
+                        frame.SurfaceInfo.UpsideDown = True
                     End If
                     ' A failed grab is swallowed so the buffer below is still unlocked.
                     Try
@@ -680,7 +680,7 @@ Public Class VideoPlaybackController
     ''' existing one under the lock. Registration goes both ways: the VMR gets the presenter, and
     ''' the presenter gets the VMR's notify interface.
     ''' </summary>
-    Public Function FilterLoader() As Boolean
+    Public Function AttachNewAllocator() As Boolean
         Dim hr As Integer = 0
         Try
             _allocatorNotify = CType(_vmrFilter, IVMRSurfaceAllocatorNotify9)
@@ -768,7 +768,7 @@ Public Class VideoPlaybackController
                         Return False
                     End If
                     startTick = Environment.TickCount
-                    Do While Not _mfPlayer.IsPlaying() Or Not _mfPlayer.CanPlay() Or _mfPlayer.VideoSize().Width <= 0 Or Not _mfPlayer.HasEnded()
+                    Do While Not _mfPlayer.IsPlaying() Or Not _mfPlayer.CanPlay() Or _mfPlayer.VideoSize().Width <= 0 Or Not _mfPlayer.IsFirstFrameReady()
                         Thread.Sleep(0)
                         ' Gives up after 6 s and disposes the player.
                         If Environment.TickCount - startTick > 6000 Then
@@ -922,7 +922,7 @@ Public Class VideoPlaybackController
                 If Not _isPlaying Then Return
                 _isPlaying = False
                 _isPaused = True
-                _mfPlayer.Pause2()
+                _mfPlayer.PausePlayback()
             End If
             SyncLock GlobalLock
                 If _mediaControl Is Nothing Then Return
@@ -979,7 +979,7 @@ Public Class VideoPlaybackController
         End If
     End Sub
 
-    Public Sub PlaybackConfig()
+    Public Sub ResumePlayback()
         Dim state As FilterState
         If _samplePlayer IsNot Nothing Then
             Try
@@ -1232,7 +1232,7 @@ Public Class VideoPlaybackController
                 If _presenter Is Nothing Then
                     Return False
                 Else
-                    Return _presenter.NeedsRedraw
+                    Return _presenter.HasStartedRendering
                 End If
             End If
         End If
@@ -1384,7 +1384,7 @@ Public Class VideoPlaybackController
                                 ' Frontend.ProcessEvents runs every fourth hop, so a long stepped
                                 ' seek does not hold it off for the whole loop.
                                 If pumpCounter = 4 Then
-                                    Globals.Frontend.hk()
+                                    Globals.Frontend.ProcessPendingEvents()
                                     pumpCounter = 0
                                 End If
                             Loop
@@ -1896,7 +1896,7 @@ Public Class VideoPlaybackController
         If Globals.UseMediaFoundation And Not _usesVmrSurface Then
             If _mfPlayer IsNot Nothing Then
                 Try
-                    _mfPlayer.Dispose2()
+                    _mfPlayer.DisposePlayer()
                 Catch
                 End Try
                 Try
@@ -1915,7 +1915,7 @@ Public Class VideoPlaybackController
         If Globals.UseMediaFoundation And Not _usesVmrSurface Then
             If _mfPlayer IsNot Nothing Then
                 Try
-                    _mfPlayer.Dispose2()
+                    _mfPlayer.DisposePlayer()
                 Catch
                 End Try
                 Try
@@ -2024,7 +2024,7 @@ Public Class VideoPlaybackController
     ''' For the sample grabber, a width of 0 counts as ended. In the DirectShow path this reports
     ''' presenter failure.
     ''' </summary>
-    Public Function HasEnded() As Boolean
+    Public Function HasPlaybackFailed() As Boolean
         If _samplePlayer IsNot Nothing Then
             If GetVideoWidth() > 0 Then
                 Return False

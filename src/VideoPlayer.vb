@@ -61,12 +61,12 @@ Friend NotInheritable Class VideoPlayer
             Throw New System.PlatformNotSupportedException("This playback engine requires a Direct3D9Ex device because the video path uses a shared Direct3D9Ex/Direct3D11 texture.", ex)
         End Try
 
-        ' If engine creation fails, Dispose2 releases what was built before the exception is
+        ' If engine creation fails, DisposePlayer releases what was built before the exception is
         ' rethrown.
         Try
             CreateEngine()
         Catch
-            Dispose2()
+            DisposePlayer()
             Throw
         End Try
 
@@ -76,7 +76,7 @@ Friend NotInheritable Class VideoPlayer
         Return _isLoaded
     End Function
 
-    Public Function HasEnded() As Boolean
+    Public Function IsFirstFrameReady() As Boolean
         Return _firstFrameReady
     End Function
 
@@ -202,7 +202,7 @@ Friend NotInheritable Class VideoPlayer
         Return True
     End Function
 
-    Public Sub Pause2()
+    Public Sub PausePlayback()
         ThrowIfDisposed()
 
         _playPending = False
@@ -291,24 +291,24 @@ Friend NotInheritable Class VideoPlayer
             ReleaseSurfaces()
             EnsureTexture(VideoSize().Width, VideoSize().Height)
             Dim state As RenderState = New RenderState()
-            state.SetOffsetX(VideoSize().Width)
-            state.SetOffsetY(VideoSize().Height)
+            state.SetContentWidth(VideoSize().Width)
+            state.SetContentHeight(VideoSize().Height)
             layer.Release()
             layer = New AnimatedLayer(state, _context, False, True)
         ElseIf Not (_dxgiSurface.Description.Width = VideoSize().Width) Or Not (_dxgiSurface.Description.Height = VideoSize().Height) Then
             ReleaseSurfaces()
             EnsureTexture(VideoSize().Width, VideoSize().Height)
             Dim state As RenderState = New RenderState()
-            state.SetOffsetX(VideoSize().Width)
-            state.SetOffsetY(VideoSize().Height)
+            state.SetContentWidth(VideoSize().Width)
+            state.SetContentHeight(VideoSize().Height)
             layer.Release()
             layer = New AnimatedLayer(state, _context, False, True)
-        ElseIf Not (_dxgiSurface.Description.Width = layer.State.GetOffsetX()) Or Not (_dxgiSurface.Description.Height = layer.State.GetOffsetY()) Then
+        ElseIf Not (_dxgiSurface.Description.Width = layer.State.GetContentWidth()) Or Not (_dxgiSurface.Description.Height = layer.State.GetContentHeight()) Then
             ReleaseSurfaces()
             EnsureTexture(VideoSize().Width, VideoSize().Height)
             Dim state As RenderState = New RenderState()
-            state.SetOffsetX(VideoSize().Width)
-            state.SetOffsetY(VideoSize().Height)
+            state.SetContentWidth(VideoSize().Width)
+            state.SetContentHeight(VideoSize().Height)
             layer.Release()
             layer = New AnimatedLayer(state, _context, False, True)
         End If
@@ -746,7 +746,7 @@ Friend NotInheritable Class VideoPlayer
         If _disposed Then Throw New System.ObjectDisposedException(Me.GetType().FullName)
     End Sub
 
-    Public Sub Dispose2()
+    Public Sub DisposePlayer()
         If _disposed Then Return
         ' Set first so engine callbacks that arrive during or after teardown return early. A
         ' second call does nothing.

@@ -33,7 +33,7 @@ Partial Public Class Vmr9SurfacePresenter
   Public FrameRequested As Boolean
   Public IsRenderTargetSet As Boolean
   Public IsPresentPending As Boolean
-  Public NeedsRedraw As Boolean
+  Public HasStartedRendering As Boolean
   Public IsPreviousReleased As Boolean
   Public LastPresentTick As Integer = 0
   Public FrameCounter As Integer = 0
@@ -61,10 +61,10 @@ Partial Public Class Vmr9SurfacePresenter
   ' Implements IVMRSurfaceAllocatorNotify9
   Public AllocatorNotify As IVMRSurfaceAllocatorNotify9 = Nothing
   Private m_Disposed As Boolean = False
-  Private m_SimpleRenderer As RenderContext = Nothing
+  Private m_RenderContext As RenderContext = Nothing
   Public AllocationInfo As VMR9AllocationInfo = Nothing
-  Public InitFlags As Integer
-  Public MonitorHandle As IntPtr
+  Public RequestedBufferCount As Integer
+  Public AllocatorUserId As IntPtr
   ' For safety in multi-threaded scenarios
   Private Shared m_SyncRoot As New Object
 
@@ -73,7 +73,7 @@ Partial Public Class Vmr9SurfacePresenter
     FrameRequested = False
     IsRenderTargetSet = False
     IsPresentPending = False
-    NeedsRedraw = False
+    HasStartedRendering = False
     IsPreviousReleased = False
     LastPresentTick = 0
     m_PresentedBuffer = 0
@@ -85,8 +85,8 @@ Partial Public Class Vmr9SurfacePresenter
   ''' <summary>
   ''' Constructor
   ''' </summary>
-  Public Sub New(ByVal device As SharpDX.Direct3D9.Device, ByVal videorenderer As RenderContext, ByVal _AdapterNumber As Integer)
-    Me.m_SimpleRenderer = videorenderer
+  Public Sub New(ByVal device As SharpDX.Direct3D9.Device, ByVal layerContext As RenderContext, ByVal _AdapterNumber As Integer)
+    Me.m_RenderContext = layerContext
     AllocatorNotify = Nothing
     IsReady = False
     HasFailed = False
@@ -290,16 +290,16 @@ Partial Public Class Vmr9SurfacePresenter
       FrameRequested = False
       IsRenderTargetSet = False
       IsPresentPending = False
-      NeedsRedraw = False
+      HasStartedRendering = False
       IsPreviousReleased = False
       LastPresentTick = 0
       m_PresentedBuffer = 0
       m_Presented = False
       m_SourceVideoSize = New System.Drawing.Size(0, 0)
       AllocationInfo = allocInfo
-      ' InitFlags keeps the buffer count the VMR asked for, since numBuffers is overwritten below.
-      InitFlags = numBuffers
-      MonitorHandle = dwUserID
+      ' RequestedBufferCount keeps the buffer count the VMR asked for, since numBuffers is overwritten below.
+      RequestedBufferCount = numBuffers
+      AllocatorUserId = dwUserID
       ' Surfaces from an earlier call are released before new ones replace them in the arrays.
       ReleaseSurfaces()
       Dim pd3dDevice As IntPtr
@@ -317,16 +317,16 @@ Partial Public Class Vmr9SurfacePresenter
       If (allocInfo.Format > 808464432 And Not (allocInfo.Format = 842094158)) Or True Then
         ' allocInfo is ByRef, so this flag change is seen by the caller.
         allocInfo.dwFlags = allocInfo.dwFlags Or VMR9SurfaceAllocationFlags.ThreeDRenderTarget
-        Dim drp As New RenderState
-        drp.SetOffsetX(allocInfo.dwWidth)
-        drp.SetOffsetY(allocInfo.dwHeight)
-        drp._visibleEnabled = True
-        drp._kerningEnabled = True
+        Dim layerState As New RenderState
+        layerState.SetContentWidth(allocInfo.dwWidth)
+        layerState.SetContentHeight(allocInfo.dwHeight)
+        layerState._visibleEnabled = True
+        layerState._kerningEnabled = True
         Dim count As Integer = UBound(m_Surfaces)
         Dim i As Integer
 
         For i = 0 To count
-          m_Surfaces(i) = New AnimatedLayer(drp, m_SimpleRenderer, False, True)
+          m_Surfaces(i) = New AnimatedLayer(layerState, m_RenderContext, False, True)
           ' The native surface pointer of each layer is kept alongside the layer.
           m_SurfaceIntPtrs(i) = m_Surfaces(i).GetD3DSurface().NativePointer
         Next
@@ -394,7 +394,7 @@ Partial Public Class Vmr9SurfacePresenter
     Return 0
   End Function
 
-  Public Function RenderSurface(ByVal filter As AnimatedLayer, ByVal forceRedraw As Boolean) As Boolean
+  Public Function RenderSurface(ByVal targetLayer As AnimatedLayer, ByVal forceRedraw As Boolean) As Boolean
     Dim buf As Integer = m_PresentedBuffer
     ' Same slot arithmetic as Texture: m_PresentedBuffer 0 gives 2, and 2 gives 1.
     Dim lastbuffer As Integer = m_PresentedBuffer - 1
@@ -410,10 +410,10 @@ Partial Public Class Vmr9SurfacePresenter
       Return False
     ElseIf Not m_Presented OrElse Not IsReady Then
       Return False
-    ElseIf filter Is Nothing Then
+    ElseIf targetLayer Is Nothing Then
       Return False
     ElseIf (FrameRequested And IsRenderTargetSet) Then
-      NeedsRedraw = True
+      HasStartedRendering = True
 
       'Check if the back buffer has been changed
       If (m_LastRenderedBuffer = lastbuffer And forceRedraw) Then Return False
@@ -424,7 +424,7 @@ Partial Public Class Vmr9SurfacePresenter
         If (Not (forceRedraw)) Then
           If (m_SurfaceAllocated(lastbuffer) And m_SurfaceCopied(lastbuffer)) Then
             ' Copy the surface from the VMR to the D3D surface
-            m_D3DDev.StretchRectangle(m_Surfaces(lastbuffer).GetD3DSurface(), m_SourceRectangle, filter.GetD3DSurface(), m_SourceRectangle, SharpDX.Direct3D9.TextureFilter.None)
+            m_D3DDev.StretchRectangle(m_Surfaces(lastbuffer).GetD3DSurface(), m_SourceRectangle, targetLayer.GetD3DSurface(), m_SourceRectangle, SharpDX.Direct3D9.TextureFilter.None)
             m_SurfaceAllocated(lastbuffer) = False
             m_SurfaceCopied(lastbuffer) = False
           End If
@@ -437,16 +437,16 @@ Partial Public Class Vmr9SurfacePresenter
           ' The layer's own texture is disposed only once per device initialisation. Reset and
           ' InitializeDevice clear this flag.
           IsPreviousReleased = True
-          If filter.m_Surface IsNot Nothing Then
-            filter.m_Surface.Dispose()
-            filter.m_Surface = Nothing
+          If targetLayer.m_Surface IsNot Nothing Then
+            targetLayer.m_Surface.Dispose()
+            targetLayer.m_Surface = Nothing
           End If
         End If
         ' Hand the presented texture to the layer
         If m_SurfaceAllocated(lastbuffer) And m_SurfaceCopied(lastbuffer) Then
           ' The layer now shares the texture object with m_Surfaces, so disposing either side
           ' affects both.
-          filter.m_Surface = Me.m_Surfaces(lastbuffer).m_Surface
+          targetLayer.m_Surface = Me.m_Surfaces(lastbuffer).m_Surface
           m_SurfaceAllocated(lastbuffer) = False
           m_SurfaceCopied(lastbuffer) = False
         End If

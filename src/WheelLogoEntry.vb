@@ -5,12 +5,12 @@
 ''' </summary>
 Public Structure WheelLogoEntry
     ''' <summary>The name the logo is matched by, in lower case.</summary>
-    Public GameName As String
+    Public LogoName As String
     ''' <summary>The manufacturer a year-range logo belongs to, in lower case.</summary>
     Public Manufacturer As String
     ''' <summary>The file name inside Company Logos.</summary>
     Public ImageFile As String
     ''' <summary>The years the logo was used, both inclusive; 0 to 9999999 means no limit.</summary>
-    Public ContainerRangeStartInt As Integer
-    Public ContainerRangeEndInt As Integer
+    Public FirstYear As Integer
+    Public LastYear As Integer
 End Structure

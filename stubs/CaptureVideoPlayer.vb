@@ -87,7 +87,7 @@ Namespace NetVideoPlayer
         ''' stride = width * 4, at most length bytes. Rows are written BOTTOM-UP (the last picture
         ''' row first), as a DirectShow sample grabber delivers RGB32 frames: the program sets an
         ''' extra flip flag on the layer before every grabber copy and before drawing in grabber
-        ''' mode (MainForm.Drawing.vb, the AppConstants.ar branches toggle u.e against the flags used for
+        ''' mode (MainForm.Drawing.vb, the AppConstants.SampleGrabberPlayback branches toggle SurfaceInfo.UpsideDown against the flags used for
         ''' the top-down renderer surfaces), so it expects grabbed frames upside down.
         ''' </summary>
         Public Sub GrabSampleToMemory(ByVal ptr As IntPtr, ByVal length As Integer)

@@ -79,19 +79,19 @@ Public Class DrawingTests
                                            ' What nothing in the program makes yet: the layers and one menu item.
                                            menuText = CacheFile(form, 17)
                                            DeleteCache(menuText)
-                                           For Each layer As String In {"ks", "jt", "kl", "ko", "kr", "kp", "jv"}
-                                               Dim size As Size = If(layer = "ko", New Size(200, 100), If(layer = "jv", New Size(10, 20), New Size(200, 30)))
+                                           For Each layer As String In {"SplashForeground", "SplashBackground", "FadeBandImage", "MenuBackground", "MenuSelectedRow", "MenuRow", "ListRowImage"}
+                                               Dim size As Size = If(layer = "MenuBackground", New Size(200, 100), If(layer = "ListRowImage", New Size(10, 20), New Size(200, 30)))
                                                SetField(form, layer, New AnimatedLayer(New Bitmap(size.Width, size.Height), form.Device))
                                            Next
-                                           SetField(form, "Shortcuts", New ShortcutSlot() {New ShortcutSlot With {.a = "Play", .d = "F1"}})
+                                           SetField(form, "Shortcuts", New ShortcutSlot() {New ShortcutSlot With {.CaptionText = "Play", .SideText = "F1"}})
                                            timer.Interval = 3000
                                            Return
                                        End If
                                        timer.Stop()
-                                       Assert.Equal(255, CInt(GetField(form, "kt")))
-                                       Assert.Equal(255, CInt(GetField(form, "ku")))
-                                       Assert.Equal(1.0, CDbl(GetField(form, "ml")))
-                                       Assert.Equal(255, CInt(GetField(form, "nm")))
+                                       Assert.Equal(255, CInt(GetField(form, "SplashForegroundAlpha")))
+                                       Assert.Equal(255, CInt(GetField(form, "SplashBackgroundAlpha")))
+                                       Assert.Equal(1.0, CDbl(GetField(form, "MenuFade")))
+                                       Assert.Equal(255, CInt(GetField(form, "FadeBandAlpha")))
                                    Catch ex As Exception
                                        timer.Stop()
                                        failure = ex
@@ -102,7 +102,7 @@ Public Class DrawingTests
         Dim program As New MainForm()
         timer.Dispose()
         If failure IsNot Nothing Then Throw New Exception("The test failed inside the running program.", failure)
-        ' The menu text at full size (0.85 of jv's 20 pixel height) went through a glyph atlas.
+        ' The menu text at full size (0.85 of ListRowImage's 20 pixel height) went through a glyph atlas.
         Assert.True(HoldsGlyphs(menuText))
     End Sub
 
@@ -110,7 +110,7 @@ Public Class DrawingTests
     Public Sub OutlinedAndShadowedTextGoThroughTheTextRendererOnlyWithTextEffects()
         WriteBaseFolder(VisualPinballOnly)
         Run(Sub(form)
-                Dim renderer As Object = GetField(form, "jj")
+                Dim renderer As Object = GetField(form, "ScreenTextRenderer")
                 Dim outlined As String = CacheFile(form, 13)
                 Dim shadowed As String = CacheFile(form, 14)
                 DeleteCache(outlined)

@@ -9,8 +9,8 @@ Public Class JoystickInputTests
         DirectInput.Attach(state)
         WriteBaseFolder("[JoyCodes]" & vbLf & "Left=300" & vbLf & "Right=201" & vbLf & "Select=3" & vbLf & "Launch=202" & vbLf)
         Run(Sub(form)
-            form.agv = 300
-            form.agw = 100
+            form.JoystickRepeatDelay = 300
+            form.JoystickRepeatInterval = 100
             Dim joystick As New JoystickInput()
             joystick.LoadButtonMappings()
             Assert.Equal(300, joystick.ButtonMap.Left)
@@ -20,7 +20,7 @@ Public Class JoystickInputTests
             state.PointOfViewControllers(0) = 27000
             joystick.PollInput()
             Assert.True(joystick.IsButtonPressed(joystick.ButtonMap.Left))
-            Assert.True(InputState.i)
+            Assert.True(InputState.ControllerInputSeen)
 
             ' Held: not again before the repeat delay, then again once it has passed.
             joystick.PollInput()

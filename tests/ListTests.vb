@@ -28,7 +28,7 @@ Public Class ListTests
                 Assert.Equal(5 * 128, form.GameList.Length)
                 Assert.Equal("Blaster", form.GameList(5).TableName)
                 Dim rocket As GameEntry = form.GameList(3)
-                Assert.True(rocket.NotOnDisk)
+                Assert.True(rocket.NotInDatabase)
                 Assert.Equal({"Orbit", "1979", "Visual Pinball", "VisualPinball"}, {rocket.Manufacturer, rocket.Year, rocket.SystemName, rocket.SystemSection})
                 Assert.Equal({"Arcade", "System_1", "Zed", "1983", "Blaster"}, {form.GameList(0).SystemName, form.GameList(0).SystemSection, form.GameList(0).Manufacturer, form.GameList(0).Year, form.GameList(0).AltGameName})
                 Assert.Equal(4, form.GameList(2).Rating)
@@ -129,7 +129,7 @@ Public Class ListTests
                 ' Nothing in the program sets OverlayMode; the list is loaded again from the databases with it set.
                 form.MasterGameList = New GameEntry(-1) {}
                 form.OverlayMode = 3
-                CallMethod(form, "AddGame", form.NameFilter, form.ManufacturerFilter, form.CategoryFilter)
+                CallMethod(form, "LoadGamesFiltered", form.NameFilter, form.ManufacturerFilter, form.CategoryFilter)
                 Assert.Equal(ProgramFolder & "\Cache\Wheels\VisualPinballAcmeSpace Race (Acme 1980)3.png", form.GameList(4).ImageWheel)
                 Assert.EndsWith("Comet (Orbit 1985).gif", form.GameList(1).ImageWheel)
             End Sub)

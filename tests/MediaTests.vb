@@ -91,7 +91,7 @@ Public Class MediaTests
                 ' The first game's manufacturer logo scrolls through the window, then is gone.
                 dmd.StartFadeOut()
                 Assert.True(PumpUntil(Function() logo.GetValue(dmd) IsNot Nothing, 10000))
-                Assert.Equal(64, CType(logo.GetValue(dmd), AnimatedLayer).State.GetOffsetX())
+                Assert.Equal(64, CType(logo.GetValue(dmd), AnimatedLayer).State.GetContentWidth())
                 Assert.True(PumpUntil(Function() logo.GetValue(dmd) Is Nothing, 10000))
                 ' PlayMedia waits for this before it starts the next picture, which now goes
                 ' through the window's render device.
@@ -121,7 +121,7 @@ Public Class MediaTests
 
                 ' A still lands in the ring of stills with its pixels.
                 Assert.True(CBool(CallMethod(form, "OpenMedia", Path.Combine(BaseFolder, "Media", "still.png"))))
-                Dim stills As AnimatedLayer() = CType(GetField(form, "kn"), AnimatedLayer())
+                Dim stills As AnimatedLayer() = CType(GetField(form, "StillSlots"), AnimatedLayer())
                 Using picture As Bitmap = stills(CInt(GetField(form, "StillIndex"))).ToBitmap()
                     Assert.Equal(New Size(40, 30), picture.Size)
                     Assert.True(picture.GetPixel(20, 15).B > 200)
@@ -188,10 +188,10 @@ Public Class MediaTests
         Assert.True(steps.Distinct().Count() >= 12, text)
     End Sub
 
-    ''' <summary>The video slot UpdateDisplayFrame draws (ka 0 draws slot 2, 1 slot 0, 2 slot 1).</summary>
+    ''' <summary>The video slot UpdateDisplayFrame draws (DrawnFrameSlot 0 draws slot 2, 1 slot 0, 2 slot 1).</summary>
     Private Shared Function DrawnSlot(ByVal form As MainForm) As AnimatedLayer
-        Dim slots As AnimatedLayer() = CType(GetField(form, "jw"), AnimatedLayer())
-        Return slots((CInt(GetField(form, "ka")) + 2) Mod 3)
+        Dim slots As AnimatedLayer() = CType(GetField(form, "VideoFrameSlots"), AnimatedLayer())
+        Return slots((CInt(GetField(form, "DrawnFrameSlot")) + 2) Mod 3)
     End Function
 
 End Class
