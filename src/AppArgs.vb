@@ -19,7 +19,7 @@ Public NotInheritable Class AppArgs
 End Class
 
 ''' <summary>
-''' The other half's names for the display layout. The names it shares with AppArgs read the same
+''' The display layout under the names LoadGameList and the game image code use. The names it shares with AppArgs read the same
 ''' values; Windowed and the render and display widths are its own.
 ''' </summary>
 Public NotInheritable Class DisplayConfig

@@ -28,14 +28,14 @@ Public NotInheritable Class AppPaths
         Return folder
     End Function
 
-    ''' <summary>The program folder (the other half calls it BasePath).</summary>
+    ''' <summary>The program folder (also read as BasePath).</summary>
     Public Shared ReadOnly Property AppPath As String
         Get
             Return ProgramFolder
         End Get
     End Property
 
-    ''' <summary>The program folder (the other half calls it ProgramDirectory).</summary>
+    ''' <summary>The program folder (also read as ProgramDirectory).</summary>
     Public Shared ReadOnly Property BasePath As String
         Get
             Return ProgramFolder

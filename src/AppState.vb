@@ -1,13 +1,7 @@
 ''' <summary>
-''' Keyboard state: key codes as stored in the settings, the keys held down now, and the mouse-click
-''' flag the main window sets.
+''' Keyboard state: the keys held down now, and the mouse-click flag the main window sets.
 ''' </summary>
 Public NotInheritable Class AppState
-    ''' <summary>A stored key code is the Keys value itself.</summary>
-    Public Shared Function KeyFromStoredCode(ByVal code As Integer) As Integer
-        Return code
-    End Function
-
     ''' <summary>Set when the main window receives a left mouse button press.</summary>
     Public Shared MouseClicked As Boolean
 

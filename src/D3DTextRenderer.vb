@@ -162,7 +162,7 @@ Partial Friend NotInheritable Class D3DTextRenderer
 
         ' Names are compared only after both pass through the same StringHelper calls. If several
         ' families match, the last one is kept.
-        If StringHelper.FontNameKey(StringHelper.TrimmedName(item.Name)) = StringHelper.FontNameKey(StringHelper.TrimmedName(nombre)) Then GdiFont = New Font(item, System.Convert.ToSingle(tam - 1.25), fst, GraphicsUnit.Pixel)
+        If StringHelper.FontNameKey(StringHelper.TrimmedText(item.Name)) = StringHelper.FontNameKey(StringHelper.TrimmedText(nombre)) Then GdiFont = New Font(item, System.Convert.ToSingle(tam - 1.25), fst, GraphicsUnit.Pixel)
 
       Next
     End If

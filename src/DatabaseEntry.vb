@@ -23,7 +23,7 @@ Public Structure DatabaseEntry
     ''' <summary>Default media for a real colour DMD.</summary>
     Public sysdefaultvideodmdrealc As String
 
-    ''' <summary>The names the repeat LoadGameList (002 MainForm.vb) uses for the fields above.</summary>
+    ''' <summary>The names LoadGameList (MainForm.LoadGameList.vb) uses for the fields above.</summary>
     Public Property sSystemDisplayName As String
         Get
             Return systemname

@@ -92,6 +92,6 @@ Public Structure GameEntry
     Public ImageDefaultBackglassPossible As String
     Public ImageDefaultDMD As String
     Public ImageDefaultTopper As String
-    ''' <summary>Instructions text (used only by the second LoadGameList copy).</summary>
+    ''' <summary>Instructions text (used only by LoadGameList).</summary>
     Public sINFO_Instructions As String
 End Structure

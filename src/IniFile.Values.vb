@@ -2,7 +2,7 @@ Imports System.Text
 
 ''' <summary>
 ''' Holds an ini file as two parallel arrays. Lines keeps each line's text and LineKeys keeps that
-''' line's lookup form, so both must always have the same length and order. ValueMap caches every
+''' line's lookup form, so both must always have the same length and order. ValueCache caches every
 ''' value under "[section]key" in lowercase; for example, section General and key Width give
 ''' "[general]width".
 ''' </summary>
@@ -144,13 +144,13 @@ Partial Public Class IniFile
         Array.Copy(newLines, Lines, StringHelper.HighestIndex(newLines) + 1)
         For lineIndex = 0 To StringHelper.HighestIndex(Lines)
             If StringHelper.FindPosition(Lines(lineIndex), "=") > 1 Then
-                LineKeys(lineIndex) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToString().ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
+                LineKeys(lineIndex) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
             Else
                 LineKeys(lineIndex) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(lineIndex), StringHelper.TabCharacter, "")))
             End If
         Next
         ' Every section starting after the insertion point moves down one line, including the end
-        ' marker. SectionNames does not change.
+        ' marker. SectionKeys does not change.
         For startIndex = 0 To SectionOffsets.Count - 1 Step 1
             If (Convert.ToInt32(SectionOffsets(startIndex)) > startLine) Then SectionOffsets(startIndex) = Convert.ToInt32(SectionOffsets(startIndex)) + 1
         Next
@@ -226,7 +226,7 @@ Partial Public Class IniFile
         Array.Copy(newLines, Lines, StringHelper.HighestIndex(newLines) + 1)
         For lineIndex = 0 To StringHelper.HighestIndex(Lines) Step 1
             If StringHelper.FindPosition(Lines(lineIndex), "=") > 1 Then
-                LineKeys(lineIndex) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToString().ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
+                LineKeys(lineIndex) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
             Else
                 LineKeys(lineIndex) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(lineIndex), StringHelper.TabCharacter, "")))
             End If
@@ -327,9 +327,9 @@ Partial Public Class IniFile
         Try
             ' File.Create replaces an existing file, and Encoding.UTF8 makes the writer emit a
             ' byte order mark. Lines are joined with CR LF and end with one.
-            Dim fileStream As System.IO.Stream = System.IO.File.Create(AppConstants.UnchangedPath(m_FilePath))
+            Dim fileStream As System.IO.Stream = System.IO.File.Create(m_FilePath)
             writer = New System.IO.StreamWriter(fileStream, Encoding.UTF8)
-            writer.Write(String.Join(StringHelper.CharacterString(13) & StringHelper.CharacterString(10), Lines) & StringHelper.CharacterString(13) & StringHelper.CharacterString(10))
+            writer.Write(String.Join(vbCrLf, Lines) & vbCrLf)
             writer.Flush()
             writer.Close()
             Try
@@ -365,11 +365,11 @@ Partial Public Class IniFile
         IsDirty = False
         If (StringHelper.HighestIndex(Lines) < 0) Then Return True
         Try
-            Dim fileStream As System.IO.Stream = System.IO.File.Create(AppConstants.UnchangedPath(m_FilePath))
+            Dim fileStream As System.IO.Stream = System.IO.File.Create(m_FilePath)
             writer = New System.IO.StreamWriter(fileStream, Encoding.UTF8)
             ' Lines are still joined with CR LF; only the final terminator follows
             ' Environment.NewLine.
-            writer.Write(String.Join(StringHelper.CharacterString(13) & StringHelper.CharacterString(10), Lines) & Environment.NewLine)
+            writer.Write(String.Join(vbCrLf, Lines) & Environment.NewLine)
             writer.Flush()
             writer.Close()
             Try

@@ -21,7 +21,7 @@ Partial Public Class IniFile
     Private m_FilePath As String
 
     Public Sub New(ByVal path As String)
-        path = AppConstants.UnchangedPath(StringHelper.ReplaceAll(path, "\", AppConstants.DirectorySeparator))
+        path = StringHelper.ReplaceAll(path, "\", AppConstants.PathSeparator)
         m_FilePath = path
         Sections = New ArrayList()
         SectionOffsets = New ArrayList()
@@ -33,7 +33,6 @@ Partial Public Class IniFile
         Dim result As Integer
         current = CInt(value)
         result = ReadInt(section, key, current)
-        result = AppState.KeyFromStoredCode(result)
         ' Only a positive result replaces value, so zero or a negative number keeps the caller's
         ' key.
         If result > 0 Then
@@ -43,7 +42,7 @@ Partial Public Class IniFile
     End Sub
 
     Public Sub New(ByVal path As String, ByVal flag As Boolean)
-        path = AppConstants.UnchangedPath(StringHelper.ReplaceAll(path, "\", AppConstants.DirectorySeparator))
+        path = StringHelper.ReplaceAll(path, "\", AppConstants.PathSeparator)
         m_FilePath = path
         m_Flag = flag
 
@@ -223,7 +222,7 @@ Partial Public Class IniFile
                             ' AndAlso binds tighter than OrElse. The new pair therefore goes in
                             ' before the next section header, or before the final line when the
                             ' section runs to the end.
-                            If lineIndex = StringHelper.HighestIndex(Lines) OrElse TextCompare.CompareStrings(StringHelper.FirstCharacters(LineKeys(lineIndex), 1), "[", False) = 0 AndAlso TextCompare.CompareStrings(StringHelper.LastCharacters(LineKeys(lineIndex), 1), "]", False) = 0 Then
+                            If lineIndex = StringHelper.HighestIndex(Lines) OrElse TextCompare.Compare(StringHelper.FirstCharacters(LineKeys(lineIndex), 1), "[", False) = 0 AndAlso TextCompare.Compare(StringHelper.LastCharacters(LineKeys(lineIndex), 1), "]", False) = 0 Then
                                 inserted = True
                                 newLines(target) = key & "=" & value
                                 target += 1
@@ -244,7 +243,7 @@ Partial Public Class IniFile
 
                 For lineIndex As Integer = 0 To StringHelper.HighestIndex(Lines)
                     If StringHelper.FindPosition(Lines(lineIndex), "=") > 1 Then
-                        LineKeys(lineIndex) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToString().ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
+                        LineKeys(lineIndex) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
                     Else
                         LineKeys(lineIndex) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(lineIndex), StringHelper.TabCharacter, "")))
                     End If
@@ -345,7 +344,7 @@ Partial Public Class IniFile
 
             For index = 0 To StringHelper.HighestIndex(Lines)
                 If StringHelper.FindPosition(Lines(index), "=") > 1 Then
-                    LineKeys(index) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(index).ToString().ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
+                    LineKeys(index) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(index).ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
                 Else
                     LineKeys(index) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(index), StringHelper.TabCharacter, "")))
                 End If
@@ -428,13 +427,13 @@ Partial Public Class IniFile
             Dim line As String = (" " & rawLine).Trim()
             ' A line counts as a header only when it starts with "[" and ends with "]". The
             ' brackets are stripped to get the name.
-            If TextCompare.CompareStrings(StringHelper.PartOfText(line, 1, 1), "[", False) = 0 And TextCompare.CompareStrings(StringHelper.LastCharacters(line, 1), "]", False) = 0 Then
+            If TextCompare.Compare(StringHelper.PartOfText(line, 1, 1), "[", False) = 0 And TextCompare.Compare(StringHelper.LastCharacters(line, 1), "]", False) = 0 Then
                 section = StringHelper.ReplaceAll(StringHelper.ReplaceAll(line, "[", ""), "]", "")
                 Continue For
             End If
 
             ' Pairs above the first header are ignored.
-            If TextCompare.CompareStrings(section, "", False) <> 0 Then
+            If TextCompare.Compare(section, "", False) <> 0 Then
                 ' Search for equal sign.
                 Dim separator As Integer = StringHelper.FindPosition(line, "=")
                 ' A separator past position 1 means the key has at least one character.
@@ -472,10 +471,10 @@ Partial Public Class IniFile
                 result = True
             Else
                 Try
-                    Dim stream As System.IO.Stream = System.IO.File.Create(AppConstants.UnchangedPath(m_FilePath))
+                    Dim stream As System.IO.Stream = System.IO.File.Create(m_FilePath)
                     writer = New System.IO.StreamWriter(stream, System.Text.Encoding.UTF8)
                     ' Lines are joined with CR LF, and the file ends with one more CR LF.
-                    writer.Write(String.Join(StringHelper.CharacterString(13) & StringHelper.CharacterString(10), Lines) & StringHelper.CharacterString(13) & StringHelper.CharacterString(10))
+                    writer.Write(String.Join(vbCrLf, Lines) & vbCrLf)
                     writer.Flush()
                     writer.Close()
                     result = True
@@ -521,11 +520,11 @@ Partial Public Class IniFile
                 result = True
             Else
                 Try
-                    Dim stream As System.IO.Stream = System.IO.File.Create(AppConstants.UnchangedPath(m_FilePath))
+                    Dim stream As System.IO.Stream = System.IO.File.Create(m_FilePath)
                     writer = New System.IO.StreamWriter(stream, System.Text.Encoding.UTF8)
                     ' This matches SaveToFile except that the final line ending is
                     ' Environment.NewLine.
-                    writer.Write(String.Join(StringHelper.CharacterString(13) & StringHelper.CharacterString(10), Lines) & Environment.NewLine)
+                    writer.Write(String.Join(vbCrLf, Lines) & Environment.NewLine)
                     writer.Flush()
                     writer.Close()
                     result = True
@@ -594,7 +593,7 @@ Partial Public Class IniFile
             reader = AppConstants.MainForm.OpenTextFile(m_FilePath)
             content = reader.ReadToEnd()
 
-            If TextCompare.CompareStrings(Environment.NewLine, StringHelper.LineEnding, False) <> 0 And TextCompare.CompareStrings(StringHelper.InLowerCase(System.IO.Path.GetFileName(m_FilePath)), "gameex.ini", False) <> 0 And TextCompare.CompareStrings(StringHelper.InLowerCase(System.IO.Path.GetFileName(m_FilePath)), "pinballx.ini", False) <> 0 Then
+            If TextCompare.Compare(Environment.NewLine, StringHelper.LineEnding, False) <> 0 And TextCompare.Compare(StringHelper.InLowerCase(System.IO.Path.GetFileName(m_FilePath)), "gameex.ini", False) <> 0 And TextCompare.Compare(StringHelper.InLowerCase(System.IO.Path.GetFileName(m_FilePath)), "pinballx.ini", False) <> 0 Then
                 ' The marker keeps separators already in the text apart while NewLine is replaced,
                 ' then they are restored, so both end up as the same separator.
                 content = StringHelper.ReplaceAll(content, StringHelper.LineEnding, "=|vbnln|=")
@@ -675,7 +674,7 @@ Partial Public Class IniFile
         Dim fileName As String
         fileName = StringHelper.InLowerCase(System.IO.Path.GetFileName(FilePath))
         ' Only these file names get duplicate lines removed.
-        If TextCompare.CompareStrings(fileName, "gameex.ini", False) = 0 Or TextCompare.CompareStrings(fileName, "pinballx.ini", False) = 0 Or TextCompare.CompareStrings(fileName, "touchplay.ini", False) = 0 Then
+        If TextCompare.Compare(fileName, "gameex.ini", False) = 0 Or TextCompare.Compare(fileName, "pinballx.ini", False) = 0 Or TextCompare.Compare(fileName, "touchplay.ini", False) = 0 Then
             isMainIni = True
         End If
 

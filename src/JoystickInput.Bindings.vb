@@ -234,9 +234,9 @@ Partial Public Class JoystickInput
         If System.Environment.TickCount < lastRepeat Then lastRepeat = 0
         If System.Environment.TickCount < lastFire Then lastFire = 0
         If found = True And (lastRepeat = 0 Or (System.Environment.TickCount - lastRepeat) > AppConstants.MainForm.JoystickRepeatDelay) Then
-            ' While input is held, lastRepeat stays at the first-press time, so once q.au.aep has
-            ' passed only q.au.aeq paces repeats. With AppPaths.anm set, lastRepeat is restamped
-            ' on every pass, so the q.au.aep wait applies each time.
+            ' While input is held, lastRepeat stays at the first-press time, so once JoystickRepeatDelay has
+            ' passed only JoystickRepeatInterval paces repeats. With AppPaths.FullDelayEveryRepeat set, lastRepeat is restamped
+            ' on every pass, so the JoystickRepeatDelay wait applies each time.
             If (repeating = False) Or (lastRepeat = 0) Or (AppPaths.FullDelayEveryRepeat = True) Then lastRepeat = System.Environment.TickCount
 
             If lastFire = 0 Or (System.Environment.TickCount - lastFire) > AppConstants.MainForm.JoystickRepeatInterval Then

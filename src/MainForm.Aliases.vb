@@ -1,5 +1,5 @@
 ''' <summary>
-''' The names that the second copies of the list loader and of the info, art and background code
+''' The names that the list loader LoadGameList and the info, art and background code
 ''' (MainForm.LoadGameList.vb, MainForm.GameImages.vb) and the instruction-card and window code
 ''' (MainForm.Window.vb) use.
 ''' Each one stands for the member of the other files that holds the same thing, so that both

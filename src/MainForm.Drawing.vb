@@ -771,7 +771,7 @@ Partial Public Class MainForm
             If StatsStore.ReadLong(statsKey, "SecondsPlayed", 0L) > 61 Then
                 Dim secondsPlayed As Long = StatsStore.ReadLong(statsKey, "SecondsPlayed", 0L)
                 Dim baseDate As New Date(2000, 1, 1)
-                Dim playTime As Date = StringHelper.AddToDate(9, secondsPlayed, baseDate)
+                Dim playTime As Date = DateAdd(DateInterval.Second, secondsPlayed, baseDate)
                 Dim playedFor As String = ""
 
                 ' Month and day count from the 1 January base, so month 3 means two months and day
@@ -784,7 +784,7 @@ Partial Public Class MainForm
                         Case Else
                             playedFor = playedFor & (playTime.Month - 1).ToString & " months, "
                     End Select
-                    playTime = StringHelper.AddToDate(2, 1 - playTime.Month, playTime)
+                    playTime = DateAdd(DateInterval.Month, 1 - playTime.Month, playTime)
                 End If
 
                 If playTime.Day > 1 Then
@@ -794,7 +794,7 @@ Partial Public Class MainForm
                         Case Else
                             playedFor = playedFor & (playTime.Day - 1).ToString & " days, "
                     End Select
-                    playTime = StringHelper.AddToDate(4, 1 - playTime.Day, playTime)
+                    playTime = DateAdd(DateInterval.Day, 1 - playTime.Day, playTime)
                 End If
 
                 If playTime.Hour > 0 Then
@@ -804,7 +804,7 @@ Partial Public Class MainForm
                         Case Else
                             playedFor = playedFor & playTime.Hour.ToString() & " hours, "
                     End Select
-                    playTime = StringHelper.AddToDate(7, 0 - playTime.Hour, playTime)
+                    playTime = DateAdd(DateInterval.Hour, 0 - playTime.Hour, playTime)
                 End If
 
                 If playTime.Minute > 0 Then

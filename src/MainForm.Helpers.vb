@@ -10,7 +10,7 @@ Partial Public Class MainForm
     ''' </summary>
     Public Function TryFindFile(ByVal folder As String, ByVal fileName As String, ByVal extension As String, ByRef foundPath As String) As Boolean
 
-        If StringHelper.TextLength(fileName) < 4 Then
+        If StringHelper.LengthOf(fileName) < 4 Then
             TryFindFile = False
             Exit Function
         End If
@@ -24,7 +24,7 @@ Partial Public Class MainForm
 
 
 
-        fileName = StringHelper.LowerText(fileName)
+        fileName = StringHelper.InLowerCase(fileName)
         If intFolderIndex > -1 Then
             ' DirectoryEntries is reused from the previous call when the same folder is asked for
             ' again. In this branch it holds search entries, not the raw names it holds while an
@@ -38,7 +38,7 @@ Partial Public Class MainForm
                 DirectoryEntries = CType(DirectorySearchLists(intFolderIndex), String())
             End If
 
-            If StringHelper.UpperBound(DirectoryEntries) < 0 Then
+            If StringHelper.HighestIndex(DirectoryEntries) < 0 Then
                 TryFindFile = False
                 Exit Function
             End If
@@ -46,19 +46,19 @@ Partial Public Class MainForm
 
             ' Builds the same key form as the stored entries, so ".PNG" becomes "png" and the key
             ' is "png|" plus the cleaned title.
-            extension = StringHelper.ReplaceText(StringHelper.LowerText(extension), ".", "")
-            fileName = extension & "|" & StringHelper.ReplaceText(CleanTitle(fileName), "the", "")
+            extension = StringHelper.ReplaceAll(StringHelper.InLowerCase(extension), ".", "")
+            fileName = extension & "|" & StringHelper.ReplaceAll(CleanTitle(fileName), "the", "")
             Dim intEntryIndex As Integer = Array.BinarySearch(DirectoryEntries, fileName)
             ' Stored entries always carry a NUL and the file name after the title, so a plain key
             ' normally misses and lands on its insertion point.
             If intEntryIndex >= 0 Then
                 ' The part after the NUL is the lowered on-disk name, so the returned file name is
                 ' lower case.
-                foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitText(DirectoryEntries(intEntryIndex), StringHelper.CharText(0))(1)
+                foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitAt(DirectoryEntries(intEntryIndex), StringHelper.CharText(0))(1)
                 TryFindFile = True
-            ElseIf (Not intEntryIndex) <= StringHelper.UpperBound(DirectoryEntries) Then
+            ElseIf (Not intEntryIndex) <= StringHelper.HighestIndex(DirectoryEntries) Then
                 If DirectoryEntries(Not intEntryIndex).StartsWith(fileName, StringComparison.Ordinal) Then
-                    foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitText(DirectoryEntries(Not intEntryIndex), StringHelper.CharText(0))(1)
+                    foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitAt(DirectoryEntries(Not intEntryIndex), StringHelper.CharText(0))(1)
                     TryFindFile = True
                 Else
                     TryFindFile = False
@@ -74,10 +74,10 @@ Partial Public Class MainForm
             LastDirectory = ""
             If IsAccessibleDirectory(strDisplayPath) = True Then
                 DirectoryEntries = Me.ListFiles(strDisplayPath)
-                For intCtr1 = 0 To StringHelper.UpperBound(DirectoryEntries)
+                For intCtr1 = 0 To StringHelper.HighestIndex(DirectoryEntries)
                     DirectoryEntries(intCtr1) = Path.GetFileName(DirectoryEntries(intCtr1).ToLower)
                 Next intCtr1
-                If StringHelper.UpperBound(DirectoryEntries) > 0 Then
+                If StringHelper.HighestIndex(DirectoryEntries) > 0 Then
                     Array.Sort(DirectoryEntries)
                 End If
             Else
@@ -91,13 +91,13 @@ Partial Public Class MainForm
             ' DirectoryOrder depends on this.
             DirectoryFileLists.Add(DirectoryEntries)
 
-            Dim strSearchEntries(StringHelper.UpperBound(DirectoryEntries)) As String
-            For intCtr1 = 0 To StringHelper.UpperBound(DirectoryEntries)
+            Dim strSearchEntries(StringHelper.HighestIndex(DirectoryEntries)) As String
+            For intCtr1 = 0 To StringHelper.HighestIndex(DirectoryEntries)
                 ' An entry is the extension without its dot, "|", the cleaned title with "the"
                 ' removed, a NUL, then the lowered file name. Array.Sort and BinarySearch both use
                 ' the default string comparer and must stay matched; only the StartsWith test is
                 ' ordinal.
-                strSearchEntries(intCtr1) = StringHelper.ReplaceText(Path.GetExtension(DirectoryEntries(intCtr1)), ".", "") & "|" & StringHelper.ReplaceText(CleanTitle(Path.GetFileNameWithoutExtension(DirectoryEntries(intCtr1))), "the", "") & StringHelper.CharText(0) & DirectoryEntries(intCtr1)
+                strSearchEntries(intCtr1) = StringHelper.ReplaceAll(Path.GetExtension(DirectoryEntries(intCtr1)), ".", "") & "|" & StringHelper.ReplaceAll(CleanTitle(Path.GetFileNameWithoutExtension(DirectoryEntries(intCtr1))), "the", "") & StringHelper.CharText(0) & DirectoryEntries(intCtr1)
             Next intCtr1
             Array.Sort(strSearchEntries)
 
@@ -106,8 +106,8 @@ Partial Public Class MainForm
             DirectoryKeyList.Add(folder & "|")
             DirectoryKeys = CType(DirectoryKeyList.ToArray(GetType(String)), String())
 
-            ReDim DirectoryKeyOrder(StringHelper.UpperBound(DirectoryKeys))
-            For intCtr1 = 0 To StringHelper.UpperBound(DirectoryKeys)
+            ReDim DirectoryKeyOrder(StringHelper.HighestIndex(DirectoryKeys))
+            For intCtr1 = 0 To StringHelper.HighestIndex(DirectoryKeys)
                 ' Each DirectoryKeyOrder entry is the key, a NUL, "00" plus the insertion index, a
                 ' NUL and a folder. Because each entry begins with its key, it sorts into the same
                 ' order as DirectoryKeys, and field 1 then gives the insertion index. For example,
@@ -118,26 +118,26 @@ Partial Public Class MainForm
             ' Keys stay unique because one is added only after BinarySearch failed to find it.
             Array.Sort(DirectoryKeys)
             Array.Sort(DirectoryKeyOrder)
-            ReDim DirectoryOrder(StringHelper.UpperBound(DirectoryKeys))
-            For intCtr1 = 0 To StringHelper.UpperBound(DirectoryKeys)
-                DirectoryOrder(intCtr1) = Integer.Parse(StringHelper.SplitText(DirectoryKeyOrder(intCtr1), StringHelper.CharText(0))(1))
+            ReDim DirectoryOrder(StringHelper.HighestIndex(DirectoryKeys))
+            For intCtr1 = 0 To StringHelper.HighestIndex(DirectoryKeys)
+                DirectoryOrder(intCtr1) = Integer.Parse(StringHelper.SplitAt(DirectoryKeyOrder(intCtr1), StringHelper.CharText(0))(1))
             Next intCtr1
 
 
-            If StringHelper.UpperBound(strSearchEntries) < 0 Then
+            If StringHelper.HighestIndex(strSearchEntries) < 0 Then
                 TryFindFile = False
                 Exit Function
             End If
 
-            extension = StringHelper.ReplaceText(StringHelper.LowerText(extension), ".", "")
-            fileName = extension & "|" & StringHelper.ReplaceText(CleanTitle(fileName), "the", "")
+            extension = StringHelper.ReplaceAll(StringHelper.InLowerCase(extension), ".", "")
+            fileName = extension & "|" & StringHelper.ReplaceAll(CleanTitle(fileName), "the", "")
             Dim intEntryIndex As Integer = Array.BinarySearch(strSearchEntries, fileName)
             If intEntryIndex >= 0 Then
-                foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitText(strSearchEntries(intEntryIndex), StringHelper.CharText(0))(1)
+                foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitAt(strSearchEntries(intEntryIndex), StringHelper.CharText(0))(1)
                 TryFindFile = True
-            ElseIf (Not intEntryIndex) <= StringHelper.UpperBound(strSearchEntries) Then
+            ElseIf (Not intEntryIndex) <= StringHelper.HighestIndex(strSearchEntries) Then
                 If strSearchEntries(Not intEntryIndex).StartsWith(fileName, StringComparison.Ordinal) Then
-                    foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitText(strSearchEntries(Not intEntryIndex), StringHelper.CharText(0))(1)
+                    foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitAt(strSearchEntries(Not intEntryIndex), StringHelper.CharText(0))(1)
                     TryFindFile = True
                 Else
                     TryFindFile = False
@@ -168,19 +168,19 @@ Partial Public Class MainForm
         ' Only the presence of the folder key matters here. The stored value is never read, and
         ' intFolderIndex is overwritten by the file lookup.
         If IndexedDirectories.TryGetValue(strFileDirectory & "|", intUnusedValue) Then
-            Return IndexedFiles.TryGetValue(StringHelper.LowerText(StringHelper.TrimText(filePath)), intUnusedValue)
+            Return IndexedFiles.TryGetValue(StringHelper.InLowerCase(StringHelper.TrimmedText(filePath)), intUnusedValue)
         End If
 
         Dim intCtr1 As Integer
         'Check if this folder is indexed
         If IsAccessibleDirectory(strFolderPath) = True Then
             IndexedEntries = Me.ListFiles(strFolderPath)
-            For intCtr1 = 0 To StringHelper.UpperBound(IndexedEntries)
+            For intCtr1 = 0 To StringHelper.HighestIndex(IndexedEntries)
                 ' The stored value is the position before sorting, so it does not index the sorted
                 ' IndexedEntries.
-                IndexedFiles.Add(StringHelper.LowerText(StringHelper.TrimText(IndexedEntries(intCtr1))), intCtr1)
+                IndexedFiles.Add(StringHelper.InLowerCase(StringHelper.TrimmedText(IndexedEntries(intCtr1))), intCtr1)
             Next intCtr1
-            For intCtr1 = 0 To StringHelper.UpperBound(IndexedEntries)
+            For intCtr1 = 0 To StringHelper.HighestIndex(IndexedEntries)
                 IndexedEntries(intCtr1) = Path.GetFileName(IndexedEntries(intCtr1).ToLower)
             Next intCtr1
             Array.Sort(IndexedEntries)
@@ -192,9 +192,9 @@ Partial Public Class MainForm
         DirectoryFileLists.Add(IndexedEntries)
 
         'Build search names array
-        Dim strSearchEntries(StringHelper.UpperBound(IndexedEntries)) As String
-        For intCtr1 = 0 To StringHelper.UpperBound(IndexedEntries)
-            strSearchEntries(intCtr1) = StringHelper.ReplaceText(Path.GetExtension(IndexedEntries(intCtr1)), ".", "") & "|" & StringHelper.ReplaceText(CleanTitle(Path.GetFileNameWithoutExtension(IndexedEntries(intCtr1))), "the", "") & StringHelper.CharText(0) & IndexedEntries(intCtr1)
+        Dim strSearchEntries(StringHelper.HighestIndex(IndexedEntries)) As String
+        For intCtr1 = 0 To StringHelper.HighestIndex(IndexedEntries)
+            strSearchEntries(intCtr1) = StringHelper.ReplaceAll(Path.GetExtension(IndexedEntries(intCtr1)), ".", "") & "|" & StringHelper.ReplaceAll(CleanTitle(Path.GetFileNameWithoutExtension(IndexedEntries(intCtr1))), "the", "") & StringHelper.CharText(0) & IndexedEntries(intCtr1)
         Next intCtr1
         Array.Sort(strSearchEntries)
 
@@ -204,19 +204,19 @@ Partial Public Class MainForm
 
         IndexedDirectories.Add(strFileDirectory & "|", 7)
         DirectoryKeys = CType(DirectoryKeyList.ToArray(GetType(String)), String())
-        ReDim DirectoryKeyOrder(StringHelper.UpperBound(DirectoryKeys))
-        For intCtr1 = 0 To StringHelper.UpperBound(DirectoryKeys)
+        ReDim DirectoryKeyOrder(StringHelper.HighestIndex(DirectoryKeys))
+        For intCtr1 = 0 To StringHelper.HighestIndex(DirectoryKeys)
             DirectoryKeyOrder(intCtr1) = DirectoryKeys(intCtr1) & StringHelper.CharText(0) & "00" & intCtr1.ToString & StringHelper.CharText(0) & strFileDirectory
         Next intCtr1
         Array.Sort(DirectoryKeys)
         Array.Sort(DirectoryKeyOrder)
-        ReDim DirectoryOrder(StringHelper.UpperBound(DirectoryKeys))
-        For intCtr1 = 0 To StringHelper.UpperBound(DirectoryKeys)
-            DirectoryOrder(intCtr1) = Integer.Parse(StringHelper.SplitText(DirectoryKeyOrder(intCtr1), StringHelper.CharText(0))(1))
+        ReDim DirectoryOrder(StringHelper.HighestIndex(DirectoryKeys))
+        For intCtr1 = 0 To StringHelper.HighestIndex(DirectoryKeys)
+            DirectoryOrder(intCtr1) = Integer.Parse(StringHelper.SplitAt(DirectoryKeyOrder(intCtr1), StringHelper.CharText(0))(1))
         Next intCtr1
 
         'Get index for requested file
-        Return IndexedFiles.TryGetValue(StringHelper.LowerText(StringHelper.TrimText(filePath)), intUnusedValue)
+        Return IndexedFiles.TryGetValue(StringHelper.InLowerCase(StringHelper.TrimmedText(filePath)), intUnusedValue)
 
     End Function
 
@@ -228,21 +228,21 @@ Partial Public Class MainForm
     ''' </summary>
     Private Function IsAccessibleDirectory(ByRef folderPath As String) As Boolean
 
-        If StringHelper.TextLength(folderPath) < 2 Then
-            LastCheckedDirectory = StringHelper.TrimText(StringHelper.LowerText(folderPath))
+        If StringHelper.LengthOf(folderPath) < 2 Then
+            LastCheckedDirectory = StringHelper.TrimmedText(StringHelper.InLowerCase(folderPath))
             LastDirectoryAccessible = False
             Return LastDirectoryAccessible
         End If
 
         Dim boolRetry As Boolean = False
 
-        If LastCheckedDirectory = StringHelper.TrimText(StringHelper.LowerText(folderPath)) Then
+        If LastCheckedDirectory = StringHelper.TrimmedText(StringHelper.InLowerCase(folderPath)) Then
             Return LastDirectoryAccessible
         End If
 
-        LastCheckedDirectory = StringHelper.TrimText(StringHelper.LowerText(folderPath))
+        LastCheckedDirectory = StringHelper.TrimmedText(StringHelper.InLowerCase(folderPath))
 
-        If (StringHelper.MidText(folderPath, 1, 2) <> "\\" And Not boolRetry) AndAlso StringHelper.MidText(folderPath, 2, 1) <> StringHelper.CharText(58).ToString Then
+        If (StringHelper.PartOfText(folderPath, 1, 2) <> "\\" And Not boolRetry) AndAlso StringHelper.PartOfText(folderPath, 2, 1) <> StringHelper.CharText(58).ToString Then
             LastDirectoryAccessible = False
             Return LastDirectoryAccessible
         End If
@@ -287,28 +287,28 @@ Partial Public Class MainForm
     Private Function TryMapNetworkDrive(ByVal drive As String) As Boolean
 
 
-        If StringHelper.TextLength(drive) < 2 Then
+        If StringHelper.LengthOf(drive) < 2 Then
             Return False
         End If
 
-        If StringHelper.MidText(drive, 2, 1) <> StringHelper.CharText(58) Then
+        If StringHelper.PartOfText(drive, 2, 1) <> StringHelper.CharText(58) Then
             Return False
 
         End If
 
-        drive = StringHelper.MidText(drive, 1, 1)
+        drive = StringHelper.PartOfText(drive, 1, 1)
 
 
-        If StringHelper.FindText(TriedDrives, "---0-|" & StringHelper.LowerText(drive) & "---0-|") > 0 Then
+        If StringHelper.FindPosition(TriedDrives, "---0-|" & StringHelper.InLowerCase(drive) & "---0-|") > 0 Then
             Return False
         End If
 
         ' The letter is recorded before the app-drive test, so that drive is never tested again
         ' either.
-        TriedDrives &= "---0-|" & StringHelper.LowerText(drive) & "---0-|"
+        TriedDrives &= "---0-|" & StringHelper.InLowerCase(drive) & "---0-|"
 
         ' The drive the application runs from is never remapped.
-        If StringHelper.LowerText(drive) = StringHelper.MidText(StringHelper.LowerText(AppPaths.AppDirectory), 1, 1) Then
+        If StringHelper.InLowerCase(drive) = StringHelper.PartOfText(StringHelper.InLowerCase(AppPaths.AppDirectory), 1, 1) Then
             Return False
         End If
 
@@ -374,7 +374,7 @@ Partial Public Class MainForm
         If PrivateFonts Is Nothing Then
             Exit Function
         End If
-        Return CType(PrivateFonts, System.Drawing.Text.FontCollection).Families(StringHelper.UpperBound(CType(PrivateFonts, System.Drawing.Text.FontCollection).Families)).Name
+        Return CType(PrivateFonts, System.Drawing.Text.FontCollection).Families(StringHelper.HighestIndex(CType(PrivateFonts, System.Drawing.Text.FontCollection).Families)).Name
 
     End Function
 
@@ -387,12 +387,12 @@ Partial Public Class MainForm
     Public Function ReplaceRepeatedly(ByVal text As String, ByVal find As String, ByVal replacement As String) As String
 
         Dim intPassCount As Integer = 0
-        Dim strLowerFind As String = StringHelper.LowerText(find)
+        Dim strLowerFind As String = StringHelper.InLowerCase(find)
 
-        While StringHelper.LowerText(text).Contains(strLowerFind)
+        While StringHelper.InLowerCase(text).Contains(strLowerFind)
             intPassCount += 1
-            Dim intMatchStart As Integer = StringHelper.FindText(StringHelper.LowerText(text), strLowerFind)
-            Dim strMatchedText As String = StringHelper.MidText(text, intMatchStart, strLowerFind.Length)
+            Dim intMatchStart As Integer = StringHelper.FindPosition(StringHelper.InLowerCase(text), strLowerFind)
+            Dim strMatchedText As String = StringHelper.PartOfText(text, intMatchStart, strLowerFind.Length)
             text = text.Replace(strMatchedText, replacement)
             If intPassCount > 5000 Then
                 Exit While
@@ -413,10 +413,10 @@ Partial Public Class MainForm
     Private Sub WriteLogLine(ByVal message As String)
 
         Try
-            LogWriter = File.AppendText(StringHelper.ReplaceText(AppPaths.AppDirectory & "\LOG\log.txt", "\", AppConstants.PathSeparator))
+            LogWriter = File.AppendText(StringHelper.ReplaceAll(AppPaths.AppDirectory & "\LOG\log.txt", "\", AppConstants.PathSeparator))
 
             Dim tmeCurrent As DateTime = DateTime.Now
-            LogWriter.WriteLine(StringHelper.RightText("0" & tmeCurrent.Hour.ToString, 2) & ":" & StringHelper.RightText("0" & tmeCurrent.Minute.ToString, 2) & ":" & StringHelper.RightText("0" & tmeCurrent.Second.ToString, 2) & "." & StringHelper.RightText("0000" & Convert.ToInt32(Math.Floor(tmeCurrent.Millisecond / 10)).ToString, 2) & "  " & tmeCurrent.ToShortDateString() & ":  " & message)
+            LogWriter.WriteLine(StringHelper.LastCharacters("0" & tmeCurrent.Hour.ToString, 2) & ":" & StringHelper.LastCharacters("0" & tmeCurrent.Minute.ToString, 2) & ":" & StringHelper.LastCharacters("0" & tmeCurrent.Second.ToString, 2) & "." & StringHelper.LastCharacters("0000" & Convert.ToInt32(Math.Floor(tmeCurrent.Millisecond / 10)).ToString, 2) & "  " & tmeCurrent.ToShortDateString() & ":  " & message)
 
             LogWriter.Flush()
 
@@ -459,7 +459,7 @@ Partial Public Class MainForm
             LaunchSelected()
 
         Catch ex As Exception
-            LogMessage(ex.Message & StringHelper.LineBreak & ex.StackTrace)
+            LogMessage(ex.Message & StringHelper.LineEnding & ex.StackTrace)
 
         End Try
 
@@ -570,9 +570,9 @@ Partial Public Class MainForm
 
         GameRunning = False
 
-        Dim savedGameList(StringHelper.UpperBound(GameList)) As GameEntry
-        If StringHelper.UpperBound(savedGameList) >= 0 Then
-            Array.Copy(GameList, savedGameList, StringHelper.UpperBound(savedGameList) + 1)
+        Dim savedGameList(StringHelper.HighestIndex(GameList)) As GameEntry
+        If StringHelper.HighestIndex(savedGameList) >= 0 Then
+            Array.Copy(GameList, savedGameList, StringHelper.HighestIndex(savedGameList) + 1)
         End If
 
         Dim intBackUp As Integer = CurrentGameIndex
@@ -597,16 +597,16 @@ Partial Public Class MainForm
             LaunchSelected()
 
         Catch ex As Exception
-            LogMessage(ex.Message & StringHelper.LineBreak & ex.StackTrace)
+            LogMessage(ex.Message & StringHelper.LineEnding & ex.StackTrace)
 
         End Try
 
         CurrentGameIndex = intBackUp
 
 
-        If StringHelper.UpperBound(savedGameList) >= 0 Then
-            ReDim GameList(StringHelper.UpperBound(savedGameList))
-            Array.Copy(savedGameList, GameList, StringHelper.UpperBound(savedGameList) + 1)
+        If StringHelper.HighestIndex(savedGameList) >= 0 Then
+            ReDim GameList(StringHelper.HighestIndex(savedGameList))
+            Array.Copy(savedGameList, GameList, StringHelper.HighestIndex(savedGameList) + 1)
         End If
 
         ps.PriorityBoostEnabled = SavedPriorityBoost
@@ -632,7 +632,7 @@ Partial Public Class MainForm
 
     Private Function ParseBoolean(ByVal value As String) As Boolean
 
-        Select Case StringHelper.LowerText(value)
+        Select Case StringHelper.InLowerCase(value)
             Case "true", "on", "yes", "1"
                 Return True
             Case Else
@@ -643,7 +643,7 @@ Partial Public Class MainForm
 
     Private Shared Function ParseFlag(ByVal value As String) As Boolean
 
-        Select Case StringHelper.LowerText(value)
+        Select Case StringHelper.InLowerCase(value)
             Case "true", "on", "yes", "1"
                 Return True
             Case Else
@@ -705,7 +705,7 @@ Partial Public Class MainForm
 
 
         Try
-            If StringHelper.UpperBound(Directory.GetDirectories(folderPath)) < 0 Then
+            If StringHelper.HighestIndex(Directory.GetDirectories(folderPath)) < 0 Then
 
                 Try
                     Directory.Delete(folderPath)
@@ -764,7 +764,7 @@ Partial Public Class MainForm
         SyncLock LogLock
 
             Try
-                For Each messageLine As String In StringHelper.SplitText(message, StringHelper.LineBreak)
+                For Each messageLine As String In StringHelper.SplitAt(message, StringHelper.LineEnding)
                     WriteLogLine(messageLine)
                 Next
                 Exit Sub
@@ -1014,7 +1014,7 @@ Partial Public Class MainForm
     ''' </summary>
     Private Function ParseHexColor(ByVal hex As String, ByVal fallback As Color) As Color
 
-        If StringHelper.TextLength(hex) <> 8 Then
+        If StringHelper.LengthOf(hex) <> 8 Then
             Return fallback
 
         End If
@@ -1024,9 +1024,9 @@ Partial Public Class MainForm
         Dim intB As Byte = 0
 
         Try
-            intR = StringHelper.ToByte("&H" & StringHelper.MidText(hex, 3, 2))
-            intG = StringHelper.ToByte("&H" & StringHelper.MidText(hex, 5, 2))
-            intB = StringHelper.ToByte("&H" & StringHelper.MidText(hex, 7, 2))
+            intR = StringHelper.ToByte("&H" & StringHelper.PartOfText(hex, 3, 2))
+            intG = StringHelper.ToByte("&H" & StringHelper.PartOfText(hex, 5, 2))
+            intB = StringHelper.ToByte("&H" & StringHelper.PartOfText(hex, 7, 2))
         Catch ex As Exception
             Return fallback
 
@@ -1039,7 +1039,7 @@ Partial Public Class MainForm
 
     Private Function ParseHexColorFallback(ByVal hex As String, ByVal fallback As Color) As Color
 
-        If StringHelper.TextLength(hex) <> 8 Then
+        If StringHelper.LengthOf(hex) <> 8 Then
             Return fallback
 
         End If
@@ -1049,9 +1049,9 @@ Partial Public Class MainForm
         Dim intB As Byte = 0
 
         Try
-            intR = StringHelper.ToByte("&H" & StringHelper.MidText(hex, 3, 2))
-            intG = StringHelper.ToByte("&H" & StringHelper.MidText(hex, 5, 2))
-            intB = StringHelper.ToByte("&H" & StringHelper.MidText(hex, 7, 2))
+            intR = StringHelper.ToByte("&H" & StringHelper.PartOfText(hex, 3, 2))
+            intG = StringHelper.ToByte("&H" & StringHelper.PartOfText(hex, 5, 2))
+            intB = StringHelper.ToByte("&H" & StringHelper.PartOfText(hex, 7, 2))
         Catch ex As Exception
             Return fallback
 

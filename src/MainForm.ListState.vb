@@ -165,7 +165,7 @@ Partial Public Class MainForm
         Dim watchers As New List(Of IO.FileSystemWatcher)
         For Each folder As String In folders
             Try
-                Dim watcher As New IO.FileSystemWatcher(StringHelper.ReplaceText(folder, "\", AppConstants.PathSeparator), "*.xml")
+                Dim watcher As New IO.FileSystemWatcher(StringHelper.ReplaceAll(folder, "\", AppConstants.PathSeparator), "*.xml")
                 watcher.NotifyFilter = IO.NotifyFilters.LastWrite Or IO.NotifyFilters.FileName
                 AddHandler watcher.Changed, AddressOf OnConfigChanged
                 AddHandler watcher.Created, AddressOf OnConfigChanged

@@ -1090,7 +1090,7 @@ Partial Public Class MainForm
                     Dim sVals() As String
 
                     For i As Integer = 0 To lastKeptIndex
-                        sVals = StringHelper2.SplitText(sortKeys(i), "   ") ' split the value
+                        sVals = StringHelper2.SplitAt(sortKeys(i), "   ") ' split the value
                         ' The three-space separator splits each key back into play time and source
                         ' index. The index picks the element to copy out of tmpGameList.
                         Array.Copy(tmpGameList, Integer.Parse(sVals(1)), gameList, i, 1)
@@ -1136,7 +1136,7 @@ Partial Public Class MainForm
                     ReDim gameList(lastKeptIndex)
                     Dim sVals() As String
                     For i As Integer = 0 To lastKeptIndex
-                        sVals = StringHelper2.SplitText(sortKeys(i), "   ") ' split the value
+                        sVals = StringHelper2.SplitAt(sortKeys(i), "   ") ' split the value
                         Array.Copy(tmpGameList, Integer.Parse(sVals(1)), gameList, i, 1)
                     Next
 
@@ -1182,7 +1182,7 @@ Partial Public Class MainForm
                     ReDim gameList(lastKeptIndex)
                     Dim sVals() As String
                     For i As Integer = 0 To lastKeptIndex
-                        sVals = StringHelper2.SplitText(sortKeys(i), "   ") ' split the value
+                        sVals = StringHelper2.SplitAt(sortKeys(i), "   ") ' split the value
                         Array.Copy(tmpGameList, Integer.Parse(sVals(1)), gameList, i, 1)
                     Next
 
@@ -1299,7 +1299,7 @@ Partial Public Class MainForm
             bHas90s = False
             bHas2000s = False
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.TextLength(gameList(t).Year) = 4 Then
+                If StringHelper2.LengthOf(gameList(t).Year) = 4 Then
                     ' A decade flag is set from the third character of a four-character year:
                     ' "1978" gives "7", which marks the 70s, and so does any year such as 2075.
                     ' The 2000s flag checks instead that the first two characters are "20".
@@ -1310,7 +1310,7 @@ Partial Public Class MainForm
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.TextLength(gameList(t).Year) = 4 Then
+                If StringHelper2.LengthOf(gameList(t).Year) = 4 Then
                     If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 3, 1), "8", False) = 0 Then
                         bHas80s = True
                         Exit For
@@ -1318,7 +1318,7 @@ Partial Public Class MainForm
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.TextLength(gameList(t).Year) = 4 Then
+                If StringHelper2.LengthOf(gameList(t).Year) = 4 Then
                     If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 3, 1), "9", False) = 0 Then
                         bHas90s = True
                         Exit For
@@ -1326,7 +1326,7 @@ Partial Public Class MainForm
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.TextLength(gameList(t).Year) = 4 Then
+                If StringHelper2.LengthOf(gameList(t).Year) = 4 Then
                     If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 1, 2), "20", False) = 0 Then
                         bHas2000s = True
                         Exit For

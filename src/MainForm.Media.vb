@@ -262,12 +262,12 @@ Partial Public Class MainForm
 
         Call DisposeAndClear(SplashImage)
 
-        For i = 0 To StringHelper.UpperBound(StillSlots)
+        For i = 0 To StringHelper.HighestIndex(StillSlots)
 
             Call DisposeAndClear(StillSlots(i))
         Next
 
-        For i = 0 To StringHelper.UpperBound(VideoFrameSlots)
+        For i = 0 To StringHelper.HighestIndex(VideoFrameSlots)
 
             Call DisposeAndClear(VideoFrameSlots(i))
         Next
@@ -323,13 +323,13 @@ Partial Public Class MainForm
         Call DisposeAndClear(VideoFrameSlots(1))
         Call DisposeAndClear(VideoFrameSlots(2))
 
-        For i = 0 To StringHelper.UpperBound(GameList)
+        For i = 0 To StringHelper.HighestIndex(GameList)
 
             Call DisposeAndClear(GameList(i).Thumbnail)
         Next
 
         If EffectImages IsNot Nothing Then
-            For i = 0 To StringHelper.UpperBound(EffectImages)
+            For i = 0 To StringHelper.HighestIndex(EffectImages)
 
                 Call DisposeAndClear(EffectImages(i))
             Next
@@ -373,7 +373,7 @@ Partial Public Class MainForm
             End If
 
             Dim iDb As Integer
-            For iDb = 0 To StringHelper.UpperBound(Databases)
+            For iDb = 0 To StringHelper.HighestIndex(Databases)
 
                 Databases(iDb).systemunderlay = ""
                 Databases(iDb).systemoverlay = ""
@@ -406,14 +406,14 @@ Partial Public Class MainForm
             Return False
         End If
 
-        If SelectedIndex < 0 Or SelectedIndex > StringHelper.UpperBound(GameList) Then
+        If SelectedIndex < 0 Or SelectedIndex > StringHelper.HighestIndex(GameList) Then
 
             Return False
         End If
 
         Dim sDatabaseName As String
 
-        sDatabaseName = StringHelper.TrimText(GameList(SelectedIndex).SystemSection)
+        sDatabaseName = StringHelper.TrimmedText(GameList(SelectedIndex).SystemSection)
 
         ' A repeat call for the same database does nothing and returns False.
         If sDatabaseName = CurrentDatabase Then
@@ -427,7 +427,7 @@ Partial Public Class MainForm
 
         Dim i As Integer
         ' The loop does not stop at a match, so the last database with this name wins.
-        For i = 0 To StringHelper.UpperBound(Databases)
+        For i = 0 To StringHelper.HighestIndex(Databases)
 
             If Databases(i).systemsectionname = StringHelper.InLowerCase(sDatabaseName) Then
 
@@ -616,7 +616,7 @@ Partial Public Class MainForm
         ' .mp4. This lets the extension check accept it as video. The random folder, from 0 to
         ' 30000 (for example 0.5 gives "C:\15000\httpfilename.mp4"), keeps it from matching
         ' CurrentMediaPath. The URL itself is only used at the Player.Open calls.
-        If StringHelper.TrimText(Path.GetExtension(sPath)) = ".url" Then
+        If StringHelper.TrimmedText(Path.GetExtension(sPath)) = ".url" Then
             Dim shortcut As IniFile
 
             shortcut = New IniFile(sPath)
@@ -635,7 +635,7 @@ Partial Public Class MainForm
 
             ' "clear" is checked before the extension, so it stops and drops the player without
             ' being rejected as an unknown type.
-            If StringHelper.TrimText(sPath) = "clear" Then
+            If StringHelper.TrimmedText(sPath) = "clear" Then
 
                 PreviewState = 2
 
@@ -655,7 +655,7 @@ Partial Public Class MainForm
 
             Dim sExt As String
 
-            sExt = StringHelper.TrimText(StringHelper.ReplaceText(Path.GetExtension(sPath), ".", ""))
+            sExt = StringHelper.TrimmedText(StringHelper.ReplaceAll(Path.GetExtension(sPath), ".", ""))
 
             ' Video types keep the current player here, because it is replaced below. Still types
             ' dispose it, and any other extension returns False.
@@ -687,7 +687,7 @@ Partial Public Class MainForm
 
 
             Try
-                If CurrentMediaPath = StringHelper.TrimText(sPath) Then
+                If CurrentMediaPath = StringHelper.TrimmedText(sPath) Then
                     ' FrameSlot always points at the next slot to fill, so the latest frame sits
                     ' one slot behind it: slot 1 means frame 0, slot 2 means frame 1, slot 0 means
                     ' frame 2. And binds tighter than Or, so each line is one slot and frame pair.
@@ -723,11 +723,11 @@ Partial Public Class MainForm
 
             Dim bNoLoop As Boolean
 
-            If CurrentMediaPath = StringHelper.TrimText(sPath) Then
+            If CurrentMediaPath = StringHelper.TrimmedText(sPath) Then
 
                 Dim sSameFileExt As String
 
-                sSameFileExt = StringHelper.ReplaceText(StringHelper.TrimText(Path.GetExtension(sPath)), ".", "")
+                sSameFileExt = StringHelper.ReplaceAll(StringHelper.TrimmedText(Path.GetExtension(sPath)), ".", "")
                 If sSameFileExt = "apng" Or sSameFileExt = "png" Or _
                 sSameFileExt = "jpg" Or sSameFileExt = "jpeg" Then
 
@@ -771,7 +771,7 @@ Partial Public Class MainForm
 
                     FadeDone = False
 
-                    CurrentMediaPath = StringHelper.TrimText(sPath)
+                    CurrentMediaPath = StringHelper.TrimmedText(sPath)
                     Return True
                 Else
                     Try
@@ -815,7 +815,7 @@ Partial Public Class MainForm
             Else
                 Dim sNewFileExt As String
 
-                sNewFileExt = StringHelper.ReplaceText(StringHelper.TrimText(Path.GetExtension(sPath)), ".", "")
+                sNewFileExt = StringHelper.ReplaceAll(StringHelper.TrimmedText(Path.GetExtension(sPath)), ".", "")
                 If sNewFileExt = "apng" Or sNewFileExt = "png" Or _
                 sNewFileExt = "jpg" Or sNewFileExt = "jpeg" Then
 
@@ -852,7 +852,7 @@ Partial Public Class MainForm
 
                     FadeDone = False
 
-                    CurrentMediaPath = StringHelper.TrimText(sPath)
+                    CurrentMediaPath = StringHelper.TrimmedText(sPath)
                     Return True
                 End If
 
@@ -974,7 +974,7 @@ Partial Public Class MainForm
 
                     PreviewState = 1
 
-                    CurrentMediaPath = StringHelper.TrimText(sPath)
+                    CurrentMediaPath = StringHelper.TrimmedText(sPath)
 
                     FadeStep = 50
                     FadeDone = False
@@ -1042,13 +1042,13 @@ Partial Public Class MainForm
             ' moves from 1 to 2.
             If PlaylistIndex = 1 Then
 
-                ' Playlist entries are "file||tag". An UpperBound of 0 means there is no
+                ' Playlist entries are "file||tag". An upper bound of 0 means there is no
                 ' separator, and the handler returns without playing anything.
-                If StringHelper.UpperBound(StringHelper.SplitText(Playlist(0).ToString, "||")) = 0 Then
+                If StringHelper.HighestIndex(StringHelper.SplitAt(Playlist(0).ToString, "||")) = 0 Then
                     Return
                 End If
 
-                If StringHelper.TrimText(StringHelper.SplitText(Playlist(0).ToString, "||")(1)) = "startup" Then
+                If StringHelper.TrimmedText(StringHelper.SplitAt(Playlist(0).ToString, "||")(1)) = "startup" Then
 
                     If StartupState = 1 Then
 
@@ -1071,7 +1071,7 @@ Partial Public Class MainForm
                 PlaylistIndex = 0
             End If
 
-            If StringHelper.UpperBound(StringHelper.SplitText(Playlist(0).ToString, "||")) = 0 Then
+            If StringHelper.HighestIndex(StringHelper.SplitAt(Playlist(0).ToString, "||")) = 0 Then
                 Return
             End If
 
@@ -1091,7 +1091,7 @@ Partial Public Class MainForm
 
             Try
 
-                If StringHelper.SplitText(Playlist(PlaylistIndex).ToString, "||")(0) <> "" Then
+                If StringHelper.SplitAt(Playlist(PlaylistIndex).ToString, "||")(0) <> "" Then
                     Do While IsBusy
 
 
@@ -1103,7 +1103,7 @@ Partial Public Class MainForm
 
                     OutputDevice.FreeStream(PreviousStream)
 
-                    CurrentStream = OutputDevice.CreateStream(OutputDevice.StreamSource.File, StringHelper.SplitText(Playlist(PlaylistIndex).ToString, "||")(0), 0L, 0L, OutputDevice.StreamFlags.AutoFree)
+                    CurrentStream = OutputDevice.CreateStream(OutputDevice.StreamSource.File, StringHelper.SplitAt(Playlist(PlaylistIndex).ToString, "||")(0), 0L, 0L, OutputDevice.StreamFlags.AutoFree)
                     If CurrentStream <> 0 Then
 
                         PlayStream(CurrentStream, 0)

@@ -46,7 +46,7 @@ Partial Public Class MainForm
         DisplayConfig.Windowed = ParseBoolean(ConfigReader.ReadString("Display", "Windowed", "False"))
         AddHandler Resize, Sub() HandleWindowStateChanged()
         AddHandler FormClosing, Sub() SaveWindowBounds()
-        SettingsWatcher = New IO.FileSystemWatcher(StringHelper.ReplaceText(AppPaths.AppDirectory & "\Config", "\", AppConstants.PathSeparator), "*.ini")
+        SettingsWatcher = New IO.FileSystemWatcher(StringHelper.ReplaceAll(AppPaths.AppDirectory & "\Config", "\", AppConstants.PathSeparator), "*.ini")
         AddHandler SettingsWatcher.Changed, AddressOf OnConfigChanged
         SettingsWatcher.EnableRaisingEvents = True
 
@@ -448,7 +448,7 @@ Partial Public Class MainForm
     Private Sub LaunchSelected()
         Dim entry As GameEntry = GameList(CurrentGameIndex)
         Dim section As String = entry.SystemSection
-        If StringHelper.LowerText(entry.TableName).StartsWith("app_") Then section = entry.TableName
+        If StringHelper.InLowerCase(entry.TableName).StartsWith("app_") Then section = entry.TableName
         Dim executable As String = ConfigReader.ReadString(section, "Executable", "")
         Dim parameters As String = ConfigReader.ReadString(section, "Parameters", "")
         If section = entry.SystemSection Then

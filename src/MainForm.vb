@@ -166,7 +166,7 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
             ' --    
             If UBound(aArrStrCommandLine) >= 0 Then
                 ' -- We have commandline params	
-                If StrComp(StringHelper.TrimmedArgument(aArrStrCommandLine(0)), "-launch") = 0 Then
+                If StrComp(StringHelper.TrimmedText(aArrStrCommandLine(0)), "-launch") = 0 Then
                     ' --				 
                     If UBound(aArrStrCommandLine) >= 2 Then
                         AppPaths.LaunchMode = True
@@ -174,7 +174,7 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
                         AppPaths.BackglassTable = "aa"
                         AppPaths.GameName = aArrStrCommandLine(2)
                     End If
-                ElseIf StrComp(StringHelper.TrimmedArgument(aArrStrCommandLine(0)), "-launchonexit") = 0 Then
+                ElseIf StrComp(StringHelper.TrimmedText(aArrStrCommandLine(0)), "-launchonexit") = 0 Then
                     Dim aVar_oInstanceConfig As IniFile
 
                     ' -- wait a little to allow PBX to exit
@@ -192,17 +192,17 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
                     End Try
 
                     Exit Sub
-                ElseIf (StrComp(StringHelper.TrimmedArgument(aArrStrCommandLine(0)), "-createVideos") = 0) Or (StrComp(StringHelper.TrimmedArgument(aArrStrCommandLine(0)), "-createVideosall") = 0) Then
+                ElseIf (StrComp(StringHelper.TrimmedText(aArrStrCommandLine(0)), "-createVideos") = 0) Or (StrComp(StringHelper.TrimmedText(aArrStrCommandLine(0)), "-createVideosall") = 0) Then
                     ' --				 
                     If UBound(aArrStrCommandLine) >= 4 Then
                         AppPaths.CreateVideos = True
 
-                        If (StrComp(StringHelper.TrimmedArgument(aArrStrCommandLine(0)), "-createVideosall") = 0) Then
+                        If (StrComp(StringHelper.TrimmedText(aArrStrCommandLine(0)), "-createVideosall") = 0) Then
                             ' -- re-encode all videos with "new" options
                             AppPaths.ReencodeAll = True
                             If UBound(aArrStrCommandLine) >= 5 Then AppPaths.FfmpegPath = aArrStrCommandLine(5) ' location of ffmpeg
                             ' "-na-" stands for no ffmpeg location.
-                            If StrComp(StringHelper.TrimmedArgument(AppPaths.FfmpegPath), "-na-") = 0 Then
+                            If StrComp(StringHelper.TrimmedText(AppPaths.FfmpegPath), "-na-") = 0 Then
                                 AppPaths.FfmpegPath = ""
                             End If
 
@@ -211,19 +211,19 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
                             ' Every argument is scanned, including the positional ones, so the
                             ' word may appear in any position.
                             For Each commandArgument In aArrStrCommandLine
-                                If StrComp(StringHelper.TrimmedArgument(commandArgument), "pfalse") = 0 Then
+                                If StrComp(StringHelper.TrimmedText(commandArgument), "pfalse") = 0 Then
                                     AppPaths.NoPlayfield = True
                                 End If
 
-                                If StrComp(StringHelper.TrimmedArgument(commandArgument), "bfalse") = 0 Then
+                                If StrComp(StringHelper.TrimmedText(commandArgument), "bfalse") = 0 Then
                                     AppPaths.NoBackglass = True
                                 End If
 
-                                If StrComp(StringHelper.TrimmedArgument(commandArgument), "dfalse") = 0 Then
+                                If StrComp(StringHelper.TrimmedText(commandArgument), "dfalse") = 0 Then
                                     AppPaths.NoDmd = True
                                 End If
 
-                                If StrComp(StringHelper.TrimmedArgument(commandArgument), "tfalse") = 0 Then
+                                If StrComp(StringHelper.TrimmedText(commandArgument), "tfalse") = 0 Then
                                     AppPaths.NoTopper = True
                                 End If
                             Next
@@ -234,7 +234,7 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
                         AppPaths.GameName = aArrStrCommandLine(3) ' name of db game
                         AppPaths.DeleteExisting = False ' delete existing videos?
                         Dim deleteArgument As String
-                        deleteArgument = StringHelper.TrimmedArgument(aArrStrCommandLine(4))
+                        deleteArgument = StringHelper.TrimmedText(aArrStrCommandLine(4))
                         ' Only these four words turn on deleting existing videos. Anything else
                         ' keeps them.
                         If (StrComp(deleteArgument, "1") = 0) Or (StrComp(deleteArgument, "yes") = 0) Or (StrComp(deleteArgument, "on") = 0) Or (StrComp(deleteArgument, "true") = 0) Then
@@ -402,11 +402,11 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
         ' Spaces and the separator are removed from the text, and angle brackets and spaces from
         ' the needle. A plain containment test therefore ignores spacing before any position is
         ' worked out.
-        If xmlText.Replace(" ", "").Replace(StringHelper.Separator, "").Contains(searchTag.Replace("<", "").Replace(">", "").Replace(" ", "")) = False Then
+        If xmlText.Replace(" ", "").Replace(StringHelper.TabCharacter, "").Contains(searchTag.Replace("<", "").Replace(">", "").Replace(" ", "")) = False Then
             Return 0
         Else
             If searchTag.Contains("<") = True Then
-                If xmlText.Replace(" ", "").Replace(StringHelper.Separator, "").Contains(searchTag.Replace(">", "").Replace(" ", "")) = False Then
+                If xmlText.Replace(" ", "").Replace(StringHelper.TabCharacter, "").Contains(searchTag.Replace(">", "").Replace(" ", "")) = False Then
                     Return 0
                 End If
             End If

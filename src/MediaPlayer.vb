@@ -1261,7 +1261,7 @@ Public Class MediaPlayer
     If CapturePlayer IsNot Nothing Then
       If VideoWidth() < 2 OrElse VideoFrameHeight() < 2 Then Return False
       Try
-        Return StringHelper.AsBoolean(CapturePlayer.SeekWait(targetTime))
+        Return CapturePlayer.SeekWait(targetTime)
       Catch
         Return False
       End Try

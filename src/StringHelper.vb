@@ -5,10 +5,6 @@ Public NotInheritable Class StringHelper
     Public Const LineEnding As String = vbCrLf
     Public Const TabCharacter As String = vbTab
 
-    Public Shared Function CharacterString(ByVal code As Integer) As String
-        Return Chr(code)
-    End Function
-
     Public Shared Function FindPosition(ByVal text As String, ByVal find As String) As Integer
         Return InStr(text, find)
     End Function
@@ -57,10 +53,6 @@ Public NotInheritable Class StringHelper
         Return UBound(items)
     End Function
 
-    Public Const LineBreak As String = vbCrLf
-    ''' <summary>Stripped, together with spaces, from a database line before its tag is searched.</summary>
-    Public Const Separator As String = vbTab
-
     Public Shared Function CharText(ByVal code As Integer) As Char
         Return Chr(code)
     End Function
@@ -71,47 +63,6 @@ Public NotInheritable Class StringHelper
 
     Public Shared Function TextToChar(ByVal text As String) As Char
         Return CChar(text)
-    End Function
-
-    Public Shared Function FindText(ByVal text As String, ByVal find As String) As Integer
-        Return InStr(text, find)
-    End Function
-
-    Public Shared Function TextLength(ByVal text As String) As Integer
-        Return Len(text)
-    End Function
-
-    Public Shared Function MidText(ByVal text As String, ByVal start As Integer, ByVal length As Integer) As String
-        Return Mid(text, start, length)
-    End Function
-
-    Public Shared Function RightText(ByVal text As String, ByVal length As Integer) As String
-        Return Right(text, length)
-    End Function
-
-    Public Shared Function LowerText(ByVal text As String) As String
-        Return LCase(text)
-    End Function
-
-    Public Shared Function TrimText(ByVal text As String) As String
-        Return Trim(text)
-    End Function
-
-    Public Shared Function ReplaceText(ByVal text As String, ByVal find As String, ByVal replacement As String) As String
-        Return Replace(text, find, replacement)
-    End Function
-
-    Public Shared Function SplitText(ByVal text As String, ByVal delimiter As String) As String()
-        Return Split(text, delimiter)
-    End Function
-
-    Public Shared Function UpperBound(ByVal items As Array) As Integer
-        Return UBound(items)
-    End Function
-
-    ''' <summary>A command-line argument without surrounding spaces; Nothing gives "".</summary>
-    Public Shared Function TrimmedArgument(ByVal argument As String) As String
-        Return Trim(argument)
     End Function
 
     ''' <summary>One filter term matched with the Like operator, so "*" matches any text.</summary>
@@ -137,21 +88,8 @@ Public NotInheritable Class StringHelper
         Return CByte(alpha)
     End Function
 
-    ''' <summary>DateAdd with the interval given as its DateInterval number: 9 seconds, 2 months, 4 days, 7 hours.</summary>
-    Public Shared Function AddToDate(ByVal interval As Integer, ByVal number As Double, ByVal dateValue As Date) As Date
-        Return DateAdd(CType(interval, DateInterval), number, dateValue)
-    End Function
-
-    Public Shared Function AsBoolean(ByVal value As Object) As Boolean
-        Return CBool(value)
-    End Function
-
     ''' <summary>A font or family name in the form that names are compared in.</summary>
     Public Shared Function FontNameKey(ByVal name As String) As String
         Return LCase(name)
-    End Function
-
-    Public Shared Function TrimmedName(ByVal name As String) As String
-        Return Trim(name)
     End Function
 End Class

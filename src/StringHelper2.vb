@@ -1,6 +1,6 @@
 ''' <summary>
-''' The second half's names for the Visual Basic string and date functions. They stay apart from
-''' StringHelper because the same short names stand for other functions there.
+''' More short names for the Visual Basic string and date functions, as the list loader LoadGameList,
+''' the game image code and the window code call them.
 ''' </summary>
 Public NotInheritable Class StringHelper2
     ''' <summary>UBound; an array that was never made counts as empty (-1).</summary>
@@ -27,11 +27,11 @@ Public NotInheritable Class StringHelper2
         Return Mid(text, start, length)
     End Function
 
-    Public Shared Function TextLength(ByVal text As String) As Integer
+    Public Shared Function LengthOf(ByVal text As String) As Integer
         Return Len(text)
     End Function
 
-    Public Shared Function SplitText(ByVal text As String, ByVal delimiter As String) As String()
+    Public Shared Function SplitAt(ByVal text As String, ByVal delimiter As String) As String()
         Return Split(text, delimiter)
     End Function
 

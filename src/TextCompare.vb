@@ -2,10 +2,6 @@
 ''' Visual Basic string comparison: 0 when equal, Nothing counts as "".
 ''' </summary>
 Public NotInheritable Class TextCompare
-    Public Shared Function CompareStrings(ByVal left As String, ByVal right As String, ByVal textCompare As Boolean) As Integer
-        Return CompilerServices.Operators.CompareString(left, right, textCompare)
-    End Function
-
     Public Shared Function Compare(ByVal left As String, ByVal right As String, ByVal textCompare As Boolean) As Integer
         Return CompilerServices.Operators.CompareString(left, right, textCompare)
     End Function

@@ -138,7 +138,7 @@ Public Class MediaTests
                 Next
                 Assert.True(frames.Max() >= 5, String.Join(",", frames))
 
-                ' 002's video controller opens the clip through its sample grabber and keeps its size.
+                ' VideoPlaybackController opens the clip through its sample grabber and keeps its size.
                 Dim controller As New VideoPlaybackController()
                 Assert.True(controller.Open(form, form.Device, 0, Path.Combine(BaseFolder, "Media", "clip.mp4"), False, False))
                 Assert.Equal(New Size(32, 24), New Size(controller.GetVideoWidth(), controller.GetVideoHeight()))
