@@ -27,10 +27,11 @@ Public Class AnimatedLayer
     Private _lockedPitch As Integer
 
     ''' <summary>
-    ''' The flags the drawing and the video copy keep on the layer, and its size. While e is set
-    ''' a() draws the layer upside down (the sample-grabber copy sets it before every frame, its
-    ''' frames arriving bottom-up); while f is set a() mirrors it left to right. c asks the caller
-    ''' to invert e for a single draw. a and b are the layer's width and height.
+    ''' The flags the drawing and the video copy keep on the layer, and its size. While UpsideDown is set
+    ''' DrawScaled() draws the layer upside down (the sample-grabber copy sets it before every frame, its
+    ''' frames arriving bottom-up); while MirroredLeftRight is set DrawScaled() mirrors it left to
+    ''' right. InvertUpsideDownOnce asks the caller to invert UpsideDown for a single draw. LayerWidth and
+    ''' LayerHeight are the layer's width and height.
     ''' </summary>
     Public NotInheritable Class LayerSurface
         Private ReadOnly _layer As AnimatedLayer
@@ -238,10 +239,6 @@ Public Class AnimatedLayer
     End Function
 
     ''' <summary>The same surface, as the VMR presenter hands it to the video renderer.</summary>
-    Public Function GetD3DSurface() As SharpDX.Direct3D9.Surface
-        Return GetSurface()
-    End Function
-
 #End Region
 
 #Region " Pixels "
@@ -298,7 +295,7 @@ Public Class AnimatedLayer
 
 #Region " Drawing "
 
-    ''' <summary>Begins a batch of draws through the layer's sprite. Batches may nest; g() ends one.</summary>
+    ''' <summary>Begins a batch of draws through the layer's sprite. Batches may nest; EndBatch() ends one.</summary>
     Public Sub BeginBatch()
         If m_Surface Is Nothing Then Throw New ObjectDisposedException(NameOf(AnimatedLayer))
         If _sprite Is Nothing Then _sprite = New SharpDX.Direct3D9.Sprite(_context.Device)
@@ -331,7 +328,7 @@ Public Class AnimatedLayer
             Dim tint As System.Drawing.Color = System.Drawing.Color.FromArgb(opacity, ToByte(red), ToByte(green), ToByte(blue))
             Dim size As New SizeF(dst.Width, dst.Height)
             Dim center As New PointF(visible.Width / 2.0F, visible.Height / 2.0F)
-            Dim turn As Double = (angle + _context.GetRotation()) * Math.PI / 180.0
+            Dim turn As Double = (angle + _context.Rotation) * Math.PI / 180.0
             _sprite.Transform = _context.BuildTransform(New SizeF(visible.Width, visible.Height), _context.ToDeviceSize(size), center, CSng(turn), _context.ToDevicePosition(dst.Location, size), _surface.UpsideDown, _surface.MirroredLeftRight)
             _sprite.Draw(m_Surface, _context.ToRawColor(tint), New RawRectangle(visible.Left, visible.Top, visible.Right, visible.Bottom), Nothing, Nothing)
         Finally
@@ -375,10 +372,6 @@ Public Class AnimatedLayer
             m_Surface.Dispose()
             m_Surface = Nothing
         End If
-    End Sub
-
-    Public Sub DisposeFunction()
-        Release()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

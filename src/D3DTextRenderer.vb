@@ -415,7 +415,7 @@ Partial Friend NotInheritable Class D3DTextRenderer
       If soloMedir Then
         ' A measure-only call returns before Begin, so the sprite is never left open. The width is
         ' scaled to the requested height: a 120x20 measure at height 30 returns 180.
-        Return System.Convert.ToInt32(LastDrawnBounds.Width * (altura / LastDrawnBounds.Height) / 1.0F)
+        Return System.Convert.ToInt32(LastDrawnBounds.Width * (altura / LastDrawnBounds.Height))
       End If
       UltimoTextoPintado = texto
     End If
@@ -445,33 +445,33 @@ Partial Friend NotInheritable Class D3DTextRenderer
 
     ' At 90 or 270 with no explicit angle, a fixed quarter turn (pi/2 or 3pi/2 radians) is applied
     ' about the origin (0,0).
-    If MyGraphicContext.GetRotation() = 90 And Not rotar Then
+    If MyGraphicContext.Rotation = 90 And Not rotar Then
       Dim temporal As Single = x
       x = MyGraphicContext.DeviceWidth() - y
       y = temporal
-      MyGraphicContext.DrawTextureRotated(FontSprite, MyGraphicContext.TextBackground, New Rectangle(0, 0, LastDrawnBounds.Width, LastDrawnBounds.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), LastDrawnBounds.Width, LastDrawnBounds.Height), tamanoDestino, New PointF(0.0F, 0.0F), System.Convert.ToSingle(1.5707963267948966), posicion, Color.White, _options)
-    ElseIf MyGraphicContext.GetRotation() = 270 And Not rotar Then
+      MyGraphicContext.DrawTextureRotated(FontSprite, MyGraphicContext.TextBackground, New Rectangle(0, 0, LastDrawnBounds.Width, LastDrawnBounds.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), LastDrawnBounds.Width, LastDrawnBounds.Height), tamanoDestino, New PointF(0.0F, 0.0F), System.Convert.ToSingle(Math.PI / 2), posicion, Color.White, _options)
+    ElseIf MyGraphicContext.Rotation = 270 And Not rotar Then
       Dim temporal As Single = x
       x = y
       y = MyGraphicContext.DeviceHeight() - temporal
-      MyGraphicContext.DrawTextureRotated(FontSprite, MyGraphicContext.TextBackground, New Rectangle(0, 0, LastDrawnBounds.Width, LastDrawnBounds.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), LastDrawnBounds.Width, LastDrawnBounds.Height), tamanoDestino, New PointF(0.0F, 0.0F), System.Convert.ToSingle(4.71238898038469), posicion, Color.White, _options)
+      MyGraphicContext.DrawTextureRotated(FontSprite, MyGraphicContext.TextBackground, New Rectangle(0, 0, LastDrawnBounds.Width, LastDrawnBounds.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), LastDrawnBounds.Width, LastDrawnBounds.Height), tamanoDestino, New PointF(0.0F, 0.0F), System.Convert.ToSingle(3 * Math.PI / 2), posicion, Color.White, _options)
     ElseIf rotar Then
       ' An explicit angle in degrees gets the 90 or 270 offset added, then becomes radians through
       ' pi/180. It turns about the centre of the measured text, so 30 at 90 gives 120 degrees,
       ' about 2.094 radians.
-      If MyGraphicContext.GetRotation() = 90 Then
+      If MyGraphicContext.Rotation = 90 Then
         angulo = angulo + 90.0F
       End If
-      If MyGraphicContext.GetRotation() = 270 Then
+      If MyGraphicContext.Rotation = 270 Then
         angulo = angulo + 270.0F
       End If
-      MyGraphicContext.DrawTextureRotated(FontSprite, MyGraphicContext.TextBackground, New Rectangle(0, 0, LastDrawnBounds.Width, LastDrawnBounds.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), LastDrawnBounds.Width, LastDrawnBounds.Height), tamanoDestino, New PointF(System.Convert.ToSingle(LastDrawnBounds.Width / 2), System.Convert.ToSingle(LastDrawnBounds.Height / 2)), System.Convert.ToSingle(angulo * 0.017453292519943295), posicion, Color.White, _options)
+      MyGraphicContext.DrawTextureRotated(FontSprite, MyGraphicContext.TextBackground, New Rectangle(0, 0, LastDrawnBounds.Width, LastDrawnBounds.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), LastDrawnBounds.Width, LastDrawnBounds.Height), tamanoDestino, New PointF(System.Convert.ToSingle(LastDrawnBounds.Width / 2), System.Convert.ToSingle(LastDrawnBounds.Height / 2)), System.Convert.ToSingle(angulo * (Math.PI / 180)), posicion, Color.White, _options)
     Else
       MyGraphicContext.DrawTexture(FontSprite, MyGraphicContext.TextBackground, New Rectangle(0, 0, LastDrawnBounds.Width, LastDrawnBounds.Height), New Rectangle(System.Convert.ToInt32(posicion.X), System.Convert.ToInt32(posicion.Y), LastDrawnBounds.Width, LastDrawnBounds.Height), tamanoDestino, posicion, Color.White, _options)
     End If
     MyD3DFont.DrawText(FontSprite, texto, 0, 0, MyGraphicContext.ToRawColor(colorTexto))
     FontSprite.End()
-    Return System.Convert.ToInt32(LastDrawnBounds.Width * (altura / LastDrawnBounds.Height) / 1.0F)
+    Return System.Convert.ToInt32(LastDrawnBounds.Width * (altura / LastDrawnBounds.Height))
   End Function
 
   ''' <summary>

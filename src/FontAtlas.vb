@@ -237,7 +237,7 @@ Friend NotInheritable Class FontAtlas
                     ' One brush per row, running from ypos down to ypos + rowHeight - 1, so every row
                     ' shades the same way from top to bottom.
                     If bGradientBrush Is Nothing Then
-                        bGradientBrush = New Drawing.Drawing2D.LinearGradientBrush(New Drawing.Point(1, ypos), New Drawing.Point(1, ypos + (rowHeight - 1)), Drawing.Color.FromArgb(CType(outlineA, Integer), reducedR, reducedG, reducedB), Drawing.Color.FromArgb(CType(outlineA, Integer), CType(outlineR, Integer), CType(outlineG, Integer), CType(outlineB, Integer)))
+                        bGradientBrush = New Drawing.Drawing2D.LinearGradientBrush(New Drawing.Point(1, ypos), New Drawing.Point(1, ypos + (rowHeight - 1)), Drawing.Color.FromArgb(outlineA, reducedR, reducedG, reducedB), Drawing.Color.FromArgb(outlineA, outlineR, outlineG, outlineB))
                     End If
                     gfx.DrawString(aChar, aFont, bGradientBrush, xpos, ypos - yinc)
                 Else
@@ -386,7 +386,7 @@ Friend NotInheritable Class FontAtlas
     ''' </summary>
     Public Function GetGlyphRects(nStr As String) As RectangleF()
         Dim newRect(0) As RectangleF
-        newRect(0) = New RectangleF(glyphRects(Asc(" ")).X, glyphRects(Asc(" ")).Y, glyphRects(Asc(" ")).Width, glyphRects(Asc(" ")).Height)
+        newRect(0) = glyphRects(Asc(" "))
 
         If nStr Is Nothing Then Return newRect
         If nStr = "" Then Return newRect
@@ -399,7 +399,7 @@ Friend NotInheritable Class FontAtlas
             Dim x As Integer = Asc(Mid(nStr, i, 1))
             If x >= 0 And x <= 255 Then
                 lastFilledIndex += 1
-                newRect(lastFilledIndex) = New RectangleF(glyphRects(x).X, glyphRects(x).Y, glyphRects(x).Width, glyphRects(x).Height)
+                newRect(lastFilledIndex) = glyphRects(x)
             End If
         Next
 

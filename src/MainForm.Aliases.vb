@@ -771,13 +771,6 @@ Partial Public Class MainForm
         End Set
     End Property
 
-    ''' <summary>The layer device that new layers are made on.</summary>
-    Private ReadOnly Property FadeSpeed As RenderContext
-        Get
-            Return Device
-        End Get
-    End Property
-
     ''' <summary>The main settings (Config\<App>.ini).</summary>
     Private ReadOnly Property ConfigStore As ConfigStore
         Get

@@ -585,7 +585,7 @@ Partial Public Class MainForm
                     If VBFDIC = True Then
                         ' The fade counter restarts with each new layer.
                         BGFadeCounter_Music = 0
-                        MUSIC_BACKGROUND = New AnimatedLayer(UnderlayToLoad, FadeSpeed)
+                        MUSIC_BACKGROUND = New AnimatedLayer(UnderlayToLoad, Device)
                         ReturnValue = True
                     End If
                 End If
@@ -594,7 +594,7 @@ Partial Public Class MainForm
                     BGFadeCounter_Music = 0
                     TEXTURE_BACKGROUND_LOADED_VERTICAL = SystemsDB(MatchedDatabaseIndex).systemunderlay
                     ReleaseImage(MUSIC_BACKGROUND)
-                    MUSIC_BACKGROUND = New AnimatedLayer(SystemsDB(MatchedDatabaseIndex).systemunderlay, FadeSpeed)
+                    MUSIC_BACKGROUND = New AnimatedLayer(SystemsDB(MatchedDatabaseIndex).systemunderlay, Device)
                     ReturnValue = True
                 End If
             End If
@@ -614,7 +614,7 @@ Partial Public Class MainForm
                     End If
                     If HFDIC = True Then
                         BGFadeCounter_Music_Horiz = 0
-                        MUSIC_BACKGROUND_Horiz = New AnimatedLayer(OverlayToLoad, FadeSpeed)
+                        MUSIC_BACKGROUND_Horiz = New AnimatedLayer(OverlayToLoad, Device)
                         ReturnValue = True
                     End If
                 End If
@@ -623,7 +623,7 @@ Partial Public Class MainForm
                     BGFadeCounter_Music_Horiz = 0
                     TEXTURE_BACKGROUND_LOADED_HORIZ = SystemsDB(MatchedDatabaseIndex).systemoverlay
                     ReleaseImage(MUSIC_BACKGROUND_Horiz)
-                    MUSIC_BACKGROUND_Horiz = New AnimatedLayer(SystemsDB(MatchedDatabaseIndex).systemoverlay, FadeSpeed)
+                    MUSIC_BACKGROUND_Horiz = New AnimatedLayer(SystemsDB(MatchedDatabaseIndex).systemoverlay, Device)
                     ReturnValue = True
                 End If
             End If

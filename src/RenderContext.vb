@@ -15,7 +15,7 @@ Public Class RenderContext
     Public TextDrawn As Boolean
     ''' <summary>The texture the text renderer draws under each string; Nothing draws no texture.</summary>
     Public TextBackground As SharpDX.Direct3D9.Texture
-    ''' <summary>The global alpha, 0 to 255, that i() applies to every alpha given to it.</summary>
+    ''' <summary>The global alpha, 0 to 255, that ApplyGlobalAlpha() applies to every alpha given to it.</summary>
     Public GlobalAlpha As Integer = 255
 
     Private ReadOnly _owner As Control
@@ -118,10 +118,6 @@ Public Class RenderContext
             _rotation = value
         End Set
     End Property
-
-    Public Function GetRotation() As Integer
-        Return _rotation
-    End Function
 
     ''' <summary>True when the layout's axes are the device's axes swapped.</summary>
     Private ReadOnly Property IsTurned As Boolean

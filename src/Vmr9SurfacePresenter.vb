@@ -262,7 +262,7 @@ Partial Public Class Vmr9SurfacePresenter
             If m_Surfaces(i) IsNot Nothing Then
               ' Each layer is disposed in its own Try, so one failure does not stop the rest being
               ' released.
-              m_Surfaces(i).DisposeFunction()
+              m_Surfaces(i).Release()
               m_Surfaces(i) = Nothing
             End If
           Catch
@@ -328,7 +328,7 @@ Partial Public Class Vmr9SurfacePresenter
         For i = 0 To count
           m_Surfaces(i) = New AnimatedLayer(layerState, m_RenderContext, False, True)
           ' The native surface pointer of each layer is kept alongside the layer.
-          m_SurfaceIntPtrs(i) = m_Surfaces(i).GetD3DSurface().NativePointer
+          m_SurfaceIntPtrs(i) = m_Surfaces(i).GetSurface().NativePointer
         Next
       End If
 
@@ -424,7 +424,7 @@ Partial Public Class Vmr9SurfacePresenter
         If (Not (forceRedraw)) Then
           If (m_SurfaceAllocated(lastbuffer) And m_SurfaceCopied(lastbuffer)) Then
             ' Copy the surface from the VMR to the D3D surface
-            m_D3DDev.StretchRectangle(m_Surfaces(lastbuffer).GetD3DSurface(), m_SourceRectangle, targetLayer.GetD3DSurface(), m_SourceRectangle, SharpDX.Direct3D9.TextureFilter.None)
+            m_D3DDev.StretchRectangle(m_Surfaces(lastbuffer).GetSurface(), m_SourceRectangle, targetLayer.GetSurface(), m_SourceRectangle, SharpDX.Direct3D9.TextureFilter.None)
             m_SurfaceAllocated(lastbuffer) = False
             m_SurfaceCopied(lastbuffer) = False
           End If
