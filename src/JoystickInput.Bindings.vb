@@ -14,16 +14,16 @@ Partial Public Class JoystickInput
 #Region "Functions"
 
     ''' <summary>
-    ''' An index outside Buttons returns False instead of throwing.
+    ''' An index outside PressedButtons returns False instead of throwing.
     ''' </summary>
     Public Function IsPressed(ByVal index As Integer) As Boolean
-        If AppPaths.ControllerInputSuspended = True And AppPaths.ControllerInputAllowed = False Then Return Nothing
-        If PressedButtons Is Nothing = True Then Return Nothing
-        If (index < 0) Or (index > StringHelper.HighestIndex(PressedButtons)) Then Return Nothing
+        If AppPaths.ControllerInputSuspended = True And AppPaths.ControllerInputAllowed = False Then Return False
+        If PressedButtons Is Nothing = True Then Return False
+        If (index < 0) Or (index > StringHelper.HighestIndex(PressedButtons)) Then Return False
         If PressedButtons(index) = True Then
             Return True
         End If
-        Return Nothing
+        Return False
     End Function
 
     Public Function AnyPressed() As Boolean
@@ -116,12 +116,12 @@ Partial Public Class JoystickInput
             Next
         Catch
         End Try
-        Return Nothing
+        Return False
     End Function
 
     ''' <summary>
     ''' Only the first input found is reported, checked in the order buttons, hat, stick, and once
-    ''' something is found the remaining devices are not polled. Buttons is emptied on each call, so
+    ''' something is found the remaining devices are not polled. PressedButtons is emptied on each call, so
     ''' a press appears only on calls that fire; between fires IsPressed returns False.
     ''' </summary>
     Public Sub UpdateButtons()
@@ -137,7 +137,7 @@ Partial Public Class JoystickInput
         For deviceIndex = 0 To StringHelper.HighestIndex(Devices)
             If PollDevice(deviceIndex, False) = True Then
                 RawButtons = CurrentState.Buttons
-                ' Buttons is sized only when a device responds; with no working device it stays
+                ' PressedButtons is sized only when a device responds; with no working device it stays
                 ' empty.
                 ReDim PressedButtons(303)
                 For Each pressed As Boolean In RawButtons
@@ -150,7 +150,7 @@ Partial Public Class JoystickInput
 
                 ' The Exit For above leaves only the button loop; this one leaves the device loop.
                 If found = True Then Exit For
-                ' From here CurrentButtons holds only the synthetic codes, so real buttons are
+                ' From here RawButtons holds only the synthetic codes, so real buttons are
                 ' never mixed with them.
                 RawButtons = New Boolean(303) {}
 
@@ -223,7 +223,7 @@ Partial Public Class JoystickInput
         Next
 
         ' Releasing everything resets lastRepeat but not lastFire, so a quick new press still
-        ' waits out q.au.aeq.
+        ' waits out JoystickRepeatInterval.
         If found = False Then
             lastRepeat = 0
             repeating = False
@@ -255,7 +255,7 @@ Partial Public Class JoystickInput
     ''' <summary>
     ''' Drops every existing device, then opens each game controller found. A controller that fails
     ''' setup is removed from the array, so indexes stay contiguous. Returns False only if
-    ''' enumeration itself fails; _acquired is True once at least one device has been opened.
+    ''' enumeration itself fails; HasDevices is True once at least one device has been opened.
     ''' </summary>
     Public Function AcquireDevices() As Boolean
         HasDevices = False

@@ -175,11 +175,11 @@ Partial Public Class MainForm
                     Dim fitRatio As Double = 0
 
                     fitWidth = AppArgs.ScreenWidth
-                    fitRatio = AppArgs.ScreenWidth / CDbl(StillSlots(DrawnStillIndex).SurfaceInfo.LayerWidth)
+                    fitRatio = AppArgs.ScreenWidth / StillSlots(DrawnStillIndex).SurfaceInfo.LayerWidth
                     fitHeight = CInt(StillSlots(DrawnStillIndex).SurfaceInfo.LayerHeight * fitRatio)
                     If fitHeight > AppArgs.ScreenHeight Then
                         fitHeight = AppArgs.ScreenHeight
-                        fitRatio = AppArgs.ScreenHeight / CDbl(StillSlots(DrawnStillIndex).SurfaceInfo.LayerHeight)
+                        fitRatio = AppArgs.ScreenHeight / StillSlots(DrawnStillIndex).SurfaceInfo.LayerHeight
                         fitWidth = CInt(StillSlots(DrawnStillIndex).SurfaceInfo.LayerWidth * fitRatio)
                     End If
 
@@ -357,11 +357,11 @@ Partial Public Class MainForm
                                     Dim center_h As Integer = 0
                                     Dim center_s As Double = 0
                                     center_w = AppArgs.ScreenWidth
-                                    center_s = AppArgs.ScreenWidth / CDbl(Player.VideoWidth())
+                                    center_s = AppArgs.ScreenWidth / Player.VideoWidth()
                                     center_h = CInt(Player.VideoFrameHeight() * center_s)
                                     If center_h > AppArgs.ScreenHeight Then
                                         center_h = AppArgs.ScreenHeight
-                                        center_s = AppArgs.ScreenHeight / CDbl(Player.VideoFrameHeight())
+                                        center_s = AppArgs.ScreenHeight / Player.VideoFrameHeight()
                                         center_w = CInt(Player.VideoWidth() * center_s)
                                     End If
                                     Dim bounds As New Rectangle(CInt(AppArgs.ScreenWidth / 2.0 - center_w / 2.0), CInt(AppArgs.ScreenHeight / 2.0 - center_h / 2.0), center_w, center_h)
@@ -525,7 +525,7 @@ Partial Public Class MainForm
             ' The image fills the width and keeps its aspect ratio; drawTop goes negative when the
             ' scaled height exceeds AppArgs.ScreenHeight, and top and bottom fall off screen.
             drawWidth = AppArgs.ScreenWidth
-            ratio = AppArgs.ScreenWidth / CDbl(SplashForeground.SurfaceInfo.LayerWidth)
+            ratio = AppArgs.ScreenWidth / SplashForeground.SurfaceInfo.LayerWidth
             drawHeight = CInt(SplashForeground.SurfaceInfo.LayerHeight * ratio)
             drawTop = CInt(AppArgs.ScreenHeight / 2.0 - drawHeight / 2.0)
 
@@ -670,7 +670,7 @@ Partial Public Class MainForm
     End Sub
 
     ''' <summary>
-    ''' Rebuilds ms from scores, play statistics, most played tables and rating; always returns
+    ''' Rebuilds MainImage from scores, play statistics, most played tables and rating; always returns
     ''' True.
     ''' </summary>
     Private Function BuildGameInfoImage() As Boolean
@@ -898,7 +898,7 @@ Partial Public Class MainForm
         If GameList(SelectedGamePosition).Rating > 0 Then
             info = GameList(SelectedGamePosition).Description & StringHelper.LineEnding & "Rated " & GameList(SelectedGamePosition).Rating.ToString & "/5" & StringHelper.LineEnding & StringHelper.LineEnding & StringHelper.LineEnding & info
         ElseIf GameList(SelectedGamePosition).Rating = -1 Then
-            info = GameList(SelectedGamePosition).Description & StringHelper.LineEnding & "Rated " & 0.ToString & "/5" & StringHelper.LineEnding & StringHelper.LineEnding & StringHelper.LineEnding & info
+            info = GameList(SelectedGamePosition).Description & StringHelper.LineEnding & "Rated 0/5" & StringHelper.LineEnding & StringHelper.LineEnding & StringHelper.LineEnding & info
         Else
             info = GameList(SelectedGamePosition).Description & StringHelper.LineEnding & StringHelper.LineEnding & StringHelper.LineEnding & info
         End If
@@ -931,7 +931,7 @@ Partial Public Class MainForm
 
         DisposeAndClear(MainImage)
         BackBuffer.ResetDefaults()
-        ' canvas is disposed right after b returns, so ms must not depend on the bitmap staying
+        ' canvas is disposed right after CreateTexture returns, so MainImage must not depend on the bitmap staying
         ' alive.
         MainImage = CreateTexture(canvas)
 

@@ -1268,8 +1268,8 @@ Partial Public Class MainForm
 
             Call ResetIdleTimer(True)
 
-            ' Any direction input sends NavigationSoundChannel and sets InputDelay to 10.
-            Call PlayNavigationSound(NavigationSoundChannel)
+            ' Any direction input plays SelectChannel and sets InputDelay to 10.
+            Call PlayNavigationSound(SelectChannel)
 
 
             InputDelay = 10

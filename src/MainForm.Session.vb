@@ -31,7 +31,7 @@ Partial Public Class MainForm
             count += 1
             Dim entryKey As String = GameList(i).Description & GameList(i).TableName & GameList(i).SystemSection
             If ListEntryKey.FromText(entryKey) = load_string Then
-                ' The offset counts from five entries past list_pos; with ProgressStep 10, a match
+                ' The offset counts from five entries past ListPosition; with ProgressStep 10, a match
                 ' at the third scanned entry gives 20.
                 newindex = ProgressStep * count
                 ProgressValue = newindex
@@ -42,7 +42,7 @@ Partial Public Class MainForm
 
     Private Sub DisposeAndClear(ByRef layerToRelease As AnimatedLayer)
         If layerToRelease Is Nothing Then Return
-        ' ByRef lets this clear the caller's variable even when Kill throws.
+        ' ByRef lets this clear the caller's variable even when Release throws.
         Try
             layerToRelease.Release()
             layerToRelease = Nothing

@@ -256,12 +256,6 @@ Partial Public Class MainForm
 
 #Region "Input"
     Private ProgressPosition As Integer
-    ''' <summary>The sound a direction plays (PlayNavigationSound): the channel of the select sound.</summary>
-    Private ReadOnly Property NavigationSoundChannel As Integer
-        Get
-            Return SelectChannel
-        End Get
-    End Property
     Private InputDelay As Integer
 
     ''' <summary>On user activity: with leaveAttract, attract mode ends.</summary>

@@ -188,7 +188,6 @@ Public Class MediaPlayer
     ' the next release for this Open would skip the graph entirely.
     _hasBeenDisposed = False
     IsRunning = False
-    IsRunning = False
     IsPaused = False
 
     CurrentFile = desiredFileName
@@ -307,7 +306,6 @@ Public Class MediaPlayer
         Return False
       End If
       SetMuted(Not withSound)
-      Dim ticker As Int32 = Environment.TickCount
 
       Dim i As Int32 = 0
       While i <= 15000
@@ -457,7 +455,6 @@ Public Class MediaPlayer
     If sourceFile = String.Empty Then
       Return False
     End If
-    StringHelper.FindPosition(sourceFile, "?")
     Try
       grFilterGraph = DirectCast(New FilterGraph(), IFilterGraph2)
       ' Files with a cdg or kar extension are rendered without adding the decoders by name.
@@ -466,7 +463,7 @@ Public Class MediaPlayer
         ' is never looked up again, while a found one is added to every new graph.
         If Not VideoDecoderProbed OrElse VideoDecoderFound Then
           Try
-            LavVideoDecoder = GraphTools.AddFilterByName(DirectCast(grFilterGraph, IGraphBuilder), FilterCategory.LegacyAmFilterCategory, "LAV Video Decoder")
+            LavVideoDecoder = GraphTools.AddFilterByName(grFilterGraph, FilterCategory.LegacyAmFilterCategory, "LAV Video Decoder")
             If LavVideoDecoder IsNot Nothing Then
               VideoDecoderFound = True
             End If
@@ -476,7 +473,7 @@ Public Class MediaPlayer
         End If
         If Not AudioDecoderProbed OrElse AudioDecoderFound Then
           Try
-            LavAudioDecoder = GraphTools.AddFilterByName(DirectCast(grFilterGraph, IGraphBuilder), FilterCategory.LegacyAmFilterCategory, "LAV Audio Decoder")
+            LavAudioDecoder = GraphTools.AddFilterByName(grFilterGraph, FilterCategory.LegacyAmFilterCategory, "LAV Audio Decoder")
             If LavAudioDecoder IsNot Nothing Then
               AudioDecoderFound = True
             End If
@@ -696,7 +693,7 @@ Public Class MediaPlayer
     Try
       vmr9Notify = DirectCast(m_vmr9Filter, IVMRSurfaceAllocatorNotify9)
       vmr9 = New Vmr9SurfacePresenter(d3dDevice, presenterContext, presenterScreenIndex)
-      DsError.ThrowExceptionForHR(vmr9Notify.AdviseSurfaceAllocator(IntPtr.Zero, DirectCast(vmr9, IVMRSurfaceAllocator9)))
+      DsError.ThrowExceptionForHR(vmr9Notify.AdviseSurfaceAllocator(IntPtr.Zero, vmr9))
       DsError.ThrowExceptionForHR(vmr9.AdviseNotify(vmr9Notify))
       Return True
     Catch
@@ -727,7 +724,7 @@ Public Class MediaPlayer
       Try
         vmr9Notify = DirectCast(m_vmr9Filter, IVMRSurfaceAllocatorNotify9)
         If vmr9 Is Nothing Then vmr9 = New Vmr9SurfacePresenter(d3dDevice, presenterContext, presenterScreenIndex)
-        DsError.ThrowExceptionForHR(vmr9Notify.AdviseSurfaceAllocator(IntPtr.Zero, DirectCast(vmr9, IVMRSurfaceAllocator9)))
+        DsError.ThrowExceptionForHR(vmr9Notify.AdviseSurfaceAllocator(IntPtr.Zero, vmr9))
         DsError.ThrowExceptionForHR(vmr9.AdviseNotify(vmr9Notify))
         Return True
       Catch
@@ -893,7 +890,7 @@ Public Class MediaPlayer
         MediaCtrl.GetState(20000, state)
       Catch
       End Try
-      ' Clearing vmr9.p turns off the 25 s and 5 s checks in Ended and EndedWMP.
+      ' Clearing vmr9.LastPresentTick turns off the 25 s and 5 s checks in Ended and EndedWMP.
       If vmr9 IsNot Nothing Then vmr9.LastPresentTick = 0
       LastPosition = 0L
 
@@ -1472,8 +1469,8 @@ Public Class MediaPlayer
         ElseIf vmr9.ARRatio.Width = 0 Then
           Return vmr9.SourceSize
         ElseIf vmr9.ARRatio.Width < 20 And vmr9.ARRatio.Height < 20 Then
-          ' Small values of vmr9.d are used as a ratio against vmr9.b. With b = 720x480 and d =
-          ' 16x9 the width becomes 720 * (1.778 / 1.5), about 853, and the height stays 480.
+          ' Small values of vmr9.ARRatio are used as a ratio against vmr9.SourceSize. With a source
+          ' size of 720x480 and a ratio of 16x9 the width becomes 720 * (1.778 / 1.5), about 853, and the height stays 480.
           Return New Size(Convert.ToInt32(vmr9.SourceSize.Width * (vmr9.ARRatio.Width / vmr9.ARRatio.Height / (vmr9.SourceSize.Width / vmr9.SourceSize.Height))), vmr9.SourceSize.Height)
         Else
           Return vmr9.ARRatio

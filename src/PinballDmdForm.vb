@@ -206,7 +206,7 @@ Partial Public Class PinballDmdForm
                                         If endCheckCounter > 16 Then
                                             endCheckCounter = 15
                                             Select Case False
-                                                ' This matches once Position() reaches a - 2 or
+                                                ' This matches once Position() reaches Length - 2 or
                                                 ' more.
                                                 Case Not player.Position() >= player.Length - 2L
                                                     Select Case False

@@ -143,7 +143,6 @@ Public Class VideoPlaybackController
         ' Dispose picks its teardown path from the mode flags, so it must come after the selection
         ' above.
         Dispose()
-        Dim muteResult As Integer
         If Globals.UseSampleGrabber Then
             If _samplePlayer Is Nothing Then
                 _samplePlayer = New CaptureVideoPlayer
@@ -170,7 +169,6 @@ Public Class VideoPlaybackController
             End If
         End If
         _isReleased = False
-        _isPlaying = False
         _isPlaying = False
         _isPaused = False
         SourceUri = file
@@ -228,7 +226,6 @@ Public Class VideoPlaybackController
         Catch
             Return False
         End Try
-        muteResult = 0
         Try
             Dim startTick As Integer
             If _samplePlayer IsNot Nothing Then
@@ -286,7 +283,7 @@ Public Class VideoPlaybackController
                 Return False
             End If
             ' Volume is set once here: −10000 (silent) without audio, 0 (full) with it.
-            muteResult = SetMute(Not withAudio)
+            SetMute(Not withAudio)
             startTick = Environment.TickCount
             Dim waitCount As Integer = 0
             Do
@@ -456,7 +453,7 @@ Public Class VideoPlaybackController
                     ' it is never tried again; after a hit the decoder is added to every graph.
                     If Not _videoDecoderTried OrElse _videoDecoderLoaded Then
                         Try
-                            _lavVideoDecoder = GraphTools.AddFilterByName(CType(_graph, IGraphBuilder), FilterCategory.LegacyAmFilterCategory, "LAV Video Decoder")
+                            _lavVideoDecoder = GraphTools.AddFilterByName(_graph, FilterCategory.LegacyAmFilterCategory, "LAV Video Decoder")
                             If _lavVideoDecoder IsNot Nothing Then _videoDecoderLoaded = True
                         Catch
                         End Try
@@ -464,7 +461,7 @@ Public Class VideoPlaybackController
                     End If
                     If Not _audioDecoderTried OrElse _audioDecoderLoaded Then
                         Try
-                            _lavAudioDecoder = GraphTools.AddFilterByName(CType(_graph, IGraphBuilder), FilterCategory.LegacyAmFilterCategory, "LAV Audio Decoder")
+                            _lavAudioDecoder = GraphTools.AddFilterByName(_graph, FilterCategory.LegacyAmFilterCategory, "LAV Audio Decoder")
                             If _lavAudioDecoder IsNot Nothing Then _audioDecoderLoaded = True
                         Catch
                         End Try
@@ -1006,12 +1003,10 @@ Public Class VideoPlaybackController
     End Sub
 
     Private Function SetVolume(ByVal volume As Integer) As Integer
-        Dim hr As Integer = 0
         If _graph Is Nothing OrElse _basicAudio Is Nothing Then
             Return 0
         Else
-            hr = _basicAudio.put_Volume(volume)
-            Return hr
+            Return _basicAudio.put_Volume(volume)
         End If
     End Function
 
@@ -1316,7 +1311,7 @@ Public Class VideoPlaybackController
                 Return False
             Else
                 Try
-                    Return CBool(_samplePlayer.SeekWait(position))
+                    Return _samplePlayer.SeekWait(position)
                 Catch
                     Return False
                 End Try
@@ -1390,7 +1385,6 @@ Public Class VideoPlaybackController
                             Loop
                             hr = _mediaSeeking.SetPositions(New DsLong(position), AMSeekingSeekingFlags.AbsolutePositioning, Nothing, AMSeekingSeekingFlags.NoPositioning)
                             SetMute(Not _pendingAudio)
-                            steps = 0
                             ' The target is recorded once the last seek reached it.
                             If hr < 0 Then Return False
                             _lastPosition = position

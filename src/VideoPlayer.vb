@@ -147,10 +147,7 @@ Friend NotInheritable Class VideoPlayer
         ' when the frame size is already known.
         ReadMediaInfo(normalized)
 
-        Dim width = _width
-        Dim height = _height
-
-        If width > 0 AndAlso height > 0 Then EnsureTexture(width, height)
+        If _width > 0 AndAlso _height > 0 Then EnsureTexture(_width, _height)
 
         _engineEx.Muted = Not audioEnabled
         _engineEx.Source = normalized
@@ -404,7 +401,7 @@ Friend NotInheritable Class VideoPlayer
                             _nativeWidth = _width
                             _nativeHeight = _height
                             _hasVideo = _width > 0 AndAlso _height > 0
-                            If VideoPlayer.TryGetPackedPair(mediaType, SharpDX.MediaFoundation.MediaTypeAttributeKeys.FrameRate, high, low) AndAlso high > 0 AndAlso low > 0 Then _frameRate = CDbl(high) / CDbl(low)
+                            If VideoPlayer.TryGetPackedPair(mediaType, SharpDX.MediaFoundation.MediaTypeAttributeKeys.FrameRate, high, low) AndAlso high > 0 AndAlso low > 0 Then _frameRate = high / low
                             If VideoPlayer.TryGetPackedPair(mediaType, SharpDX.MediaFoundation.MediaTypeAttributeKeys.PixelAspectRatio, high, low) AndAlso high > 0 AndAlso low > 0 Then
                                 _pixelAspectX = CInt(high)
                                 _pixelAspectY = CInt(low)
@@ -537,7 +534,7 @@ Friend NotInheritable Class VideoPlayer
     Private Function ComputeAspectRatio() As Double
         ' Returns 0 while the size is unknown. Otherwise an aspect of 16:9 yields about 1.778.
         If _width <= 0 OrElse _height <= 0 Then Return 0
-        If _aspectY > 0 Then Return CDbl(_aspectX) / CDbl(_aspectY)
+        If _aspectY > 0 Then Return _aspectX / _aspectY
         Return (CDbl(_width) * Math.Max(_pixelAspectX, 1)) / (CDbl(_height) * Math.Max(_pixelAspectY, 1))
     End Function
 
@@ -555,8 +552,6 @@ Friend NotInheritable Class VideoPlayer
         Dim uri As Uri = Nothing
         If Uri.TryCreate(trimmed, UriKind.Absolute, uri) Then
             If uri.IsFile Then Return uri.AbsoluteUri
-            Dim scheme = uri.Scheme.ToLowerInvariant()
-            If (scheme = Uri.UriSchemeHttp OrElse scheme = Uri.UriSchemeHttps) Then Return uri.AbsoluteUri
             Return uri.AbsoluteUri
         End If
 

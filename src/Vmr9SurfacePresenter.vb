@@ -293,8 +293,6 @@ Partial Public Class Vmr9SurfacePresenter
       HasStartedRendering = False
       IsPreviousReleased = False
       LastPresentTick = 0
-      m_PresentedBuffer = 0
-      m_Presented = False
       m_SourceVideoSize = New System.Drawing.Size(0, 0)
       AllocationInfo = allocInfo
       ' RequestedBufferCount keeps the buffer count the VMR asked for, since numBuffers is overwritten below.
@@ -395,7 +393,6 @@ Partial Public Class Vmr9SurfacePresenter
   End Function
 
   Public Function RenderSurface(ByVal targetLayer As AnimatedLayer, ByVal forceRedraw As Boolean) As Boolean
-    Dim buf As Integer = m_PresentedBuffer
     ' Same slot arithmetic as Texture: m_PresentedBuffer 0 gives 2, and 2 gives 1.
     Dim lastbuffer As Integer = m_PresentedBuffer - 1
     If lastbuffer < -1 Then
