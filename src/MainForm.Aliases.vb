@@ -29,15 +29,6 @@ Partial Public Class MainForm
         End Set
     End Property
 
-    Private Property sLastYearFilter As String
-        Get
-            Return NameFilter
-        End Get
-        Set(value As String)
-            NameFilter = value
-        End Set
-    End Property
-
     Private Property sLastManufacturerFilter As String
         Get
             Return ManufacturerFilter
@@ -56,48 +47,12 @@ Partial Public Class MainForm
         End Set
     End Property
 
-    Private Property bLastFavoritesOnly As Boolean
-        Get
-            Return OnlyAdded
-        End Get
-        Set(value As Boolean)
-            OnlyAdded = value
-        End Set
-    End Property
-
-    Private Property bLastMostPlayed As Boolean
-        Get
-            Return OnlyPlayed
-        End Get
-        Set(value As Boolean)
-            OnlyPlayed = value
-        End Set
-    End Property
-
     Private Property bLastRecentlyPlayed As Boolean
         Get
             Return RecentlyPlayedOnly
         End Get
         Set(value As Boolean)
             RecentlyPlayedOnly = value
-        End Set
-    End Property
-
-    Private Property bLastRecentlyAdded As Boolean
-        Get
-            Return RecentlyModifiedOnly
-        End Get
-        Set(value As Boolean)
-            RecentlyModifiedOnly = value
-        End Set
-    End Property
-
-    Private Property iLastRatingFilter As Integer
-        Get
-            Return RotationFilter
-        End Get
-        Set(value As Integer)
-            RotationFilter = value
         End Set
     End Property
 
@@ -128,15 +83,6 @@ Partial Public Class MainForm
         End Set
     End Property
 
-    Private Property sDoneSystems As String
-        Get
-            Return LastMessage
-        End Get
-        Set(value As String)
-            LastMessage = value
-        End Set
-    End Property
-
     Private Property alSysGameList As GameEntry()
         Get
             Return MasterGameList
@@ -161,24 +107,6 @@ Partial Public Class MainForm
         End Get
         Set(value As String())
             CustomFilterFiles = value
-        End Set
-    End Property
-
-    Private Property lpszFilterGameList As String()
-        Get
-            Return CustomDatabaseNames
-        End Get
-        Set(value As String())
-            CustomDatabaseNames = value
-        End Set
-    End Property
-
-    Private Property gbHorizTableImage As Boolean
-        Get
-            Return DesktopMode
-        End Get
-        Set(value As Boolean)
-            DesktopMode = value
         End Set
     End Property
 
@@ -218,42 +146,6 @@ Partial Public Class MainForm
         End Set
     End Property
 
-    Private Property bHas70s As Boolean
-        Get
-            Return HasSevenDigit
-        End Get
-        Set(value As Boolean)
-            HasSevenDigit = value
-        End Set
-    End Property
-
-    Private Property bHas80s As Boolean
-        Get
-            Return HasEightDigit
-        End Get
-        Set(value As Boolean)
-            HasEightDigit = value
-        End Set
-    End Property
-
-    Private Property bHas90s As Boolean
-        Get
-            Return HasNineDigit
-        End Get
-        Set(value As Boolean)
-            HasNineDigit = value
-        End Set
-    End Property
-
-    Private Property bHas2000s As Boolean
-        Get
-            Return HasTwentyCode
-        End Get
-        Set(value As Boolean)
-            HasTwentyCode = value
-        End Set
-    End Property
-
     Private Property g_iWheelArtOption As Integer
         Get
             Return OverlayMode
@@ -290,57 +182,12 @@ Partial Public Class MainForm
         End Set
     End Property
 
-    Private Property iSaveDataVersion As Integer
-        Get
-            Return CacheVersion
-        End Get
-        Set(value As Integer)
-            CacheVersion = value
-        End Set
-    End Property
-
-    Private Property dtSaveDataDate As Date
-        Get
-            Return CacheDate
-        End Get
-        Set(value As Date)
-            CacheDate = value
-        End Set
-    End Property
-
-    Private Property bShowingFavorites As Boolean
-        Get
-            Return RequireTableVideo
-        End Get
-        Set(value As Boolean)
-            RequireTableVideo = value
-        End Set
-    End Property
-
     Private Property global_iNumFilesListed As Integer
         Get
             Return GameCount
         End Get
         Set(value As Integer)
             GameCount = value
-        End Set
-    End Property
-
-    Private Property g_iGLFileLoadIDX As Integer
-        Get
-            Return ProgressValue
-        End Get
-        Set(value As Integer)
-            ProgressValue = value
-        End Set
-    End Property
-
-    Private Property g_iGLFileLoadcount As Integer
-        Get
-            Return ProgressStep
-        End Get
-        Set(value As Integer)
-            ProgressStep = value
         End Set
     End Property
 
@@ -373,57 +220,12 @@ Partial Public Class MainForm
         End Set
     End Property
 
-    Private Property CurrentSystem As Integer
-        Get
-            Return SelectedIndex
-        End Get
-        Set(value As Integer)
-            SelectedIndex = value
-        End Set
-    End Property
-
-    Private Property TypeAddition As Integer
-        Get
-            Return MediaIndex
-        End Get
-        Set(value As Integer)
-            MediaIndex = value
-        End Set
-    End Property
-
     Private Property IMG_Popup As AnimatedLayer
         Get
             Return MainImage
         End Get
         Set(value As AnimatedLayer)
             MainImage = value
-        End Set
-    End Property
-
-    Private Property TEXTURE_BACKGROUND_LOADED As String
-        Get
-            Return CurrentDatabase
-        End Get
-        Set(value As String)
-            CurrentDatabase = value
-        End Set
-    End Property
-
-    Private Property TEXTURE_BACKGROUND_LOADED_VERTICAL As String
-        Get
-            Return CurrentUnderlay
-        End Get
-        Set(value As String)
-            CurrentUnderlay = value
-        End Set
-    End Property
-
-    Private Property TEXTURE_BACKGROUND_LOADED_HORIZ As String
-        Get
-            Return CurrentOverlay
-        End Get
-        Set(value As String)
-            CurrentOverlay = value
         End Set
     End Property
 
@@ -463,300 +265,12 @@ Partial Public Class MainForm
         End Set
     End Property
 
-    Private Property VBFDIC_INIT As Boolean
-        Get
-            Return UnderlayChecked
-        End Get
-        Set(value As Boolean)
-            UnderlayChecked = value
-        End Set
-    End Property
-
-    Private Property VBFDIC As Boolean
-        Get
-            Return UnderlayExists
-        End Get
-        Set(value As Boolean)
-            UnderlayExists = value
-        End Set
-    End Property
-
-    Private Property HFDIC_INIT As Boolean
-        Get
-            Return OverlayChecked
-        End Get
-        Set(value As Boolean)
-            OverlayChecked = value
-        End Set
-    End Property
-
-    Private Property HFDIC As Boolean
-        Get
-            Return OverlayExists
-        End Get
-        Set(value As Boolean)
-            OverlayExists = value
-        End Set
-    End Property
-
-    Private Property BGFadeCounter_Music As Integer
-        Get
-            Return UnderlayFrame
-        End Get
-        Set(value As Integer)
-            UnderlayFrame = value
-        End Set
-    End Property
-
-    Private Property BGFadeCounter_Music_Horiz As Integer
-        Get
-            Return OverlayFrame
-        End Get
-        Set(value As Integer)
-            OverlayFrame = value
-        End Set
-    End Property
-
-    Private Property MUSIC_BACKGROUND As AnimatedLayer
-        Get
-            Return UnderlayImage
-        End Get
-        Set(value As AnimatedLayer)
-            UnderlayImage = value
-        End Set
-    End Property
-
-    Private Property MUSIC_BACKGROUND_Horiz As AnimatedLayer
-        Get
-            Return OverlayImage
-        End Get
-        Set(value As AnimatedLayer)
-            OverlayImage = value
-        End Set
-    End Property
-
-    Private Property VideoMan As MediaPlayer
-        Get
-            Return LoaderWorker
-        End Get
-        Set(value As MediaPlayer)
-            LoaderWorker = value
-        End Set
-    End Property
-
-    Private Property VideoMan2 As MediaPlayer
-        Get
-            Return MediaWorker
-        End Get
-        Set(value As MediaPlayer)
-            MediaWorker = value
-        End Set
-    End Property
-
-    Private Property VideoMan3 As MediaPlayer
-        Get
-            Return DmdWorker
-        End Get
-        Set(value As MediaPlayer)
-            DmdWorker = value
-        End Set
-    End Property
-
-    Private Property dxTHREADPROC As Threading.Thread
-        Get
-            Return LoadThread
-        End Get
-        Set(value As Threading.Thread)
-            LoadThread = value
-        End Set
-    End Property
-
     Private Property PLImage As AnimatedLayer
         Get
             Return MusicImage
         End Get
         Set(value As AnimatedLayer)
             MusicImage = value
-        End Set
-    End Property
-
-    Private Property TEXTURE_BACKGROUND As AnimatedLayer
-        Get
-            Return LauncherImage
-        End Get
-        Set(value As AnimatedLayer)
-            LauncherImage = value
-        End Set
-    End Property
-
-    Private Property TEXTURE_BACKGROUND_Horiz As AnimatedLayer
-        Get
-            Return PowerImage
-        End Get
-        Set(value As AnimatedLayer)
-            PowerImage = value
-        End Set
-    End Property
-
-    Private Property BACKGROUND_IMAGE As AnimatedLayer
-        Get
-            Return SplashImage
-        End Get
-        Set(value As AnimatedLayer)
-            SplashImage = value
-        End Set
-    End Property
-
-    Private Property LastPlayedImages_DATA_COUNT As Integer
-        Get
-            Return GameEndedState
-        End Get
-        Set(value As Integer)
-            GameEndedState = value
-        End Set
-    End Property
-
-    Private Property OVERLAY_IMAGE As AnimatedLayer
-        Get
-            Return GameEndedImage
-        End Get
-        Set(value As AnimatedLayer)
-            GameEndedImage = value
-        End Set
-    End Property
-
-    Private Property STATIC_SELECTEDART As AnimatedLayer
-        Get
-            Return JoyLabel
-        End Get
-        Set(value As AnimatedLayer)
-            JoyLabel = value
-        End Set
-    End Property
-
-    Private Property STATIC_TEXTART As AnimatedLayer
-        Get
-            Return JoyLabel2
-        End Get
-        Set(value As AnimatedLayer)
-            JoyLabel2 = value
-        End Set
-    End Property
-
-    Private Property VIDEO_SELECTED As AnimatedLayer
-        Get
-            Return JoyLabelBack
-        End Get
-        Set(value As AnimatedLayer)
-            JoyLabelBack = value
-        End Set
-    End Property
-
-    Private Property VIDEO_UI As AnimatedLayer
-        Get
-            Return JoyLabelBack2
-        End Get
-        Set(value As AnimatedLayer)
-            JoyLabelBack2 = value
-        End Set
-    End Property
-
-    Private Property VIDEO_SELECTED_SUPPORT As AnimatedLayer
-        Get
-            Return JoyLabelBack3
-        End Get
-        Set(value As AnimatedLayer)
-            JoyLabelBack3 = value
-        End Set
-    End Property
-
-    Private Property LOADED_MARQUEE As AnimatedLayer
-        Get
-            Return NotesImage
-        End Get
-        Set(value As AnimatedLayer)
-            NotesImage = value
-        End Set
-    End Property
-
-    Private Property AUX_IMAGE_1 As AnimatedLayer
-        Get
-            Return DmdImage
-        End Get
-        Set(value As AnimatedLayer)
-            DmdImage = value
-        End Set
-    End Property
-
-    Private Property AUX_IMAGE_2 As AnimatedLayer
-        Get
-            Return DmdPicture
-        End Get
-        Set(value As AnimatedLayer)
-            DmdPicture = value
-        End Set
-    End Property
-
-    Private Property AUX_IMAGE_3 As AnimatedLayer
-        Get
-            Return TableImage
-        End Get
-        Set(value As AnimatedLayer)
-            TableImage = value
-        End Set
-    End Property
-
-    Private Property AUX_IMAGE_4 As AnimatedLayer
-        Get
-            Return PlayfieldImage
-        End Get
-        Set(value As AnimatedLayer)
-            PlayfieldImage = value
-        End Set
-    End Property
-
-    Private Property AUX_IMAGE_5 As AnimatedLayer
-        Get
-            Return InstructionsImage
-        End Get
-        Set(value As AnimatedLayer)
-            InstructionsImage = value
-        End Set
-    End Property
-
-    Private Property AUX_IMAGE_6 As AnimatedLayer
-        Get
-            Return JoyLabelBackRed
-        End Get
-        Set(value As AnimatedLayer)
-            JoyLabelBackRed = value
-        End Set
-    End Property
-
-    Private Property AUX_IMAGE_7 As AnimatedLayer
-        Get
-            Return JoyLabelBackYellow
-        End Get
-        Set(value As AnimatedLayer)
-            JoyLabelBackYellow = value
-        End Set
-    End Property
-
-    Private Property LOADED_NvramEXE As AnimatedLayer
-        Get
-            Return TurnImage
-        End Get
-        Set(value As AnimatedLayer)
-            TurnImage = value
-        End Set
-    End Property
-
-    Private Property EmulatorRunning As AnimatedLayer()
-        Get
-            Return EffectImages
-        End Get
-        Set(value As AnimatedLayer())
-            EffectImages = value
         End Set
     End Property
 

@@ -9,8 +9,8 @@ Partial Public Class MainForm
 
         Dim IsVisualPinballType As Boolean = False
         Dim IsFuturePinballType As Boolean = False
-        If ConfigStore.GetInt(Games(CurrentSystem).SystemSection, "SystemType", 0) = 1 Then IsVisualPinballType = True ' override specifically for Visual Pinball and Future Pinball
-        If ConfigStore.GetInt(Games(CurrentSystem).SystemSection, "SystemType", 0) = 2 Then IsFuturePinballType = True ' override specifically for Pinball X games
+        If ConfigStore.GetInt(Games(SelectedIndex).SystemSection, "SystemType", 0) = 1 Then IsVisualPinballType = True ' override specifically for Visual Pinball and Future Pinball
+        If ConfigStore.GetInt(Games(SelectedIndex).SystemSection, "SystemType", 0) = 2 Then IsFuturePinballType = True ' override specifically for Pinball X games
 
         Dim PopupFont As Font = Nothing
 
@@ -36,19 +36,19 @@ Partial Public Class MainForm
 
         ' The high score summary is read for Visual Pinball and Future Pinball system names, or
         ' for SystemType 1 or 2.
-        If (StringHelper2.ToLowerCase(Games(CurrentSystem).SystemSection) = "visualpinball" OrElse StringHelper2.ToLowerCase(Games(CurrentSystem).SystemSection) = "futurepinball" OrElse IsVisualPinballType = True) = True OrElse IsFuturePinballType = True Then
+        If (StringHelper2.ToLowerCase(Games(SelectedIndex).SystemSection) = "visualpinball" OrElse StringHelper2.ToLowerCase(Games(SelectedIndex).SystemSection) = "futurepinball" OrElse IsVisualPinballType = True) = True OrElse IsFuturePinballType = True Then
             ScoreFilePath = ""
 
             ' SystemType 2 reads from the Future Pinball folder unless the system name is
             ' visualpinball.
-            If StringHelper2.ToLowerCase(Games(CurrentSystem).SystemSection) = "visualpinball" OrElse IsVisualPinballType = True Then
+            If StringHelper2.ToLowerCase(Games(SelectedIndex).SystemSection) = "visualpinball" OrElse IsVisualPinballType = True Then
                 ScoreFilePath = AppPaths.ProgramDirectory & "\High Scores\Visual Pinball"
             Else
                 ScoreFilePath = AppPaths.ProgramDirectory & "\High Scores\Future Pinball"
             End If
 
             ' The file name is the trimmed ROM name plus ".txt".
-            ScoreFilePath &= "\" & AppPaths.HighScoreFileStem(Games(CurrentSystem).Rom) & ".txt"
+            ScoreFilePath &= "\" & AppPaths.HighScoreFileStem(Games(SelectedIndex).Rom) & ".txt"
 
             Try
                 If File_Exists(ScoreFilePath) = True Then
@@ -72,14 +72,14 @@ Partial Public Class MainForm
             End Try
         End If
 
-        Dim StatsSystemName As String = Games(CurrentSystem).SystemSection
+        Dim StatsSystemName As String = Games(SelectedIndex).SystemSection
         If StringHelper2.ToLowerCase(StatsSystemName) = StringHelper2.ToLowerCase("Pinball FX2") Then StatsSystemName = "PinballFX2"
         If StringHelper2.ToLowerCase(StatsSystemName) = StringHelper2.ToLowerCase("Pinball FX3") Then StatsSystemName = "PinballFX3"
         If StringHelper2.ToLowerCase(StatsSystemName) = StringHelper2.ToLowerCase("Pinball Arcade") Then StatsSystemName = "PinballArcade"
         ' This builds the stats key from the system and ROM with spaces replaced by underscores,
         ' before StatsSectionName is applied. The three named systems are first collapsed without spaces, so
         ' "Pinball FX3" with ROM "a b" becomes "PinballFX3_a_b".
-        Dim StatsSection As String = AppPaths.StatsSectionName(Replace(StatsSystemName & "_" & Games(CurrentSystem).Rom, " ", "_"))
+        Dim StatsSection As String = AppPaths.StatsSectionName(Replace(StatsSystemName & "_" & Games(SelectedIndex).Rom, " ", "_"))
 
         ' Play statistics are shown only when LastPlayed is set. A game with TimesPlayed but no
         ' LastPlayed shows none of them.
@@ -189,15 +189,15 @@ Partial Public Class MainForm
         End If
 
         ' game description/summary
-        If Games(CurrentSystem).Rating > 0 Then
+        If Games(SelectedIndex).Rating > 0 Then
             ' The description always goes first. A rating of -1 is shown as 0/5, and 0 or other
             ' non-positive values show no rating line.
-            InfoText = Games(CurrentSystem).Description & vbNewLine & "Rated " & Games(CurrentSystem).Rating.ToString & "/5" & vbNewLine & vbNewLine & vbNewLine & InfoText
+            InfoText = Games(SelectedIndex).Description & vbNewLine & "Rated " & Games(SelectedIndex).Rating.ToString & "/5" & vbNewLine & vbNewLine & vbNewLine & InfoText
         Else
-            If Games(CurrentSystem).Rating = -1 Then
-                InfoText = Games(CurrentSystem).Description & vbNewLine & "Rated " & (0).ToString & "/5" & vbNewLine & vbNewLine & vbNewLine & InfoText
+            If Games(SelectedIndex).Rating = -1 Then
+                InfoText = Games(SelectedIndex).Description & vbNewLine & "Rated " & (0).ToString & "/5" & vbNewLine & vbNewLine & vbNewLine & InfoText
             Else
-                InfoText = Games(CurrentSystem).Description & vbNewLine & vbNewLine & vbNewLine & InfoText
+                InfoText = Games(SelectedIndex).Description & vbNewLine & vbNewLine & vbNewLine & InfoText
             End If
         End If
 
@@ -254,7 +254,7 @@ Partial Public Class MainForm
 
         Dim ArtImage As Bitmap
         Try
-            ArtImage = New Bitmap(Games(CurrentSystem).MediaPaths(TypeAddition))
+            ArtImage = New Bitmap(Games(SelectedIndex).MediaPaths(MediaIndex))
         Catch
             ' If the art fails to load, this returns before anything is drawn, so the existing
             ' popup texture is left as it is.
@@ -350,21 +350,21 @@ Partial Public Class MainForm
     ''' </summary>
     Private Sub ReleaseResources()
 
-        If VideoMan IsNot Nothing Then
-            VideoMan.Dispose()
-            VideoMan = Nothing
+        If LoaderWorker IsNot Nothing Then
+            LoaderWorker.Dispose()
+            LoaderWorker = Nothing
         End If
-        If VideoMan2 IsNot Nothing Then
-            VideoMan2.Dispose()
-            VideoMan2 = Nothing
+        If MediaWorker IsNot Nothing Then
+            MediaWorker.Dispose()
+            MediaWorker = Nothing
         End If
-        If VideoMan3 IsNot Nothing Then
-            VideoMan3.Dispose()
-            VideoMan3 = Nothing
+        If DmdWorker IsNot Nothing Then
+            DmdWorker.Dispose()
+            DmdWorker = Nothing
         End If
         Dim WaitUnloadLoops As Integer = 0
-        If dxTHREADPROC IsNot Nothing Then
-            Do While dxTHREADPROC.IsAlive
+        If LoadThread IsNot Nothing Then
+            Do While LoadThread.IsAlive
                 Threading.Thread.Sleep(5)
                 WaitUnloadLoops += 1
                 ' The wait ends after about 1000 polls of 5 ms, roughly 5 seconds, even if the
@@ -375,9 +375,9 @@ Partial Public Class MainForm
             Loop
         End If
         ReleaseImage(PLImage)
-        ReleaseImage(TEXTURE_BACKGROUND)
-        ReleaseImage(TEXTURE_BACKGROUND_Horiz)
-        ReleaseImage(BACKGROUND_IMAGE)
+        ReleaseImage(LauncherImage)
+        ReleaseImage(PowerImage)
+        ReleaseImage(SplashImage)
         Dim Max1 As Integer = UBound(StillSlots)
         For SlotIndex As Integer = 0 To Max1
             ReleaseImage(StillSlots(SlotIndex))
@@ -387,29 +387,29 @@ Partial Public Class MainForm
             ReleaseImage(VideoFrameSlots(SlotIndex))
         Next
         ' The count is reset so that nothing treats the released slots as loaded.
-        LastPlayedImages_DATA_COUNT = 0
-        ReleaseImage(OVERLAY_IMAGE)
-        ReleaseImage(STATIC_SELECTEDART)
-        ReleaseImage(STATIC_TEXTART)
-        ReleaseImage(VIDEO_SELECTED)
-        ReleaseImage(VIDEO_UI)
-        ReleaseImage(VIDEO_SELECTED_SUPPORT)
-        ReleaseImage(LOADED_MARQUEE)
-        ReleaseImage(BACKGROUND_IMAGE)
-        ReleaseImage(AUX_IMAGE_1)
+        GameEndedState = 0
+        ReleaseImage(GameEndedImage)
+        ReleaseImage(JoyLabel)
+        ReleaseImage(JoyLabel2)
+        ReleaseImage(JoyLabelBack)
+        ReleaseImage(JoyLabelBack2)
+        ReleaseImage(JoyLabelBack3)
+        ReleaseImage(NotesImage)
+        ReleaseImage(SplashImage)
+        ReleaseImage(DmdImage)
         ReleaseImage(IMG_Popup)
-        ReleaseImage(TEXTURE_BACKGROUND)
-        ReleaseImage(AUX_IMAGE_2)
-        ReleaseImage(TEXTURE_BACKGROUND_Horiz)
+        ReleaseImage(LauncherImage)
+        ReleaseImage(DmdPicture)
+        ReleaseImage(PowerImage)
         ReleaseImage(PLImage)
-        ReleaseImage(AUX_IMAGE_3)
-        ReleaseImage(AUX_IMAGE_4)
-        ReleaseImage(AUX_IMAGE_5)
-        ReleaseImage(MUSIC_BACKGROUND_Horiz)
-        ReleaseImage(AUX_IMAGE_6)
-        ReleaseImage(AUX_IMAGE_7)
-        ReleaseImage(LOADED_NvramEXE)
-        ReleaseImage(MUSIC_BACKGROUND)
+        ReleaseImage(TableImage)
+        ReleaseImage(PlayfieldImage)
+        ReleaseImage(InstructionsImage)
+        ReleaseImage(OverlayImage)
+        ReleaseImage(JoyLabelBackRed)
+        ReleaseImage(JoyLabelBackYellow)
+        ReleaseImage(TurnImage)
+        ReleaseImage(UnderlayImage)
         ReleaseImage(VideoFrameSlots(0))
         ReleaseImage(VideoFrameSlots(1))
         ReleaseImage(VideoFrameSlots(2))
@@ -420,14 +420,14 @@ Partial Public Class MainForm
         Next
 
         ' Only this array is checked for Nothing before UBound is called.
-        If EmulatorRunning IsNot Nothing Then
-            Dim Max4 As Integer = UBound(EmulatorRunning)
+        If EffectImages IsNot Nothing Then
+            Dim Max4 As Integer = UBound(EffectImages)
             For SlotIndex As Integer = 0 To Max4
-                ReleaseImage(EmulatorRunning(SlotIndex))
+                ReleaseImage(EffectImages(SlotIndex))
             Next
         End If
 
-        ReleaseImage(LOADED_NvramEXE)
+        ReleaseImage(TurnImage)
 
     End Sub
     ''' <summary>
@@ -442,9 +442,9 @@ Partial Public Class MainForm
         If rebuildPaths = True Then
 
             ' Clearing these caches forces the next quick call to reload both layers.
-            TEXTURE_BACKGROUND_LOADED = ""
-            TEXTURE_BACKGROUND_LOADED_VERTICAL = ""
-            TEXTURE_BACKGROUND_LOADED_HORIZ = ""
+            CurrentDatabase = ""
+            CurrentUnderlay = ""
+            CurrentOverlay = ""
 
             Dim UnderlayFolder As String = AppPaths.ProgramDirectory & "\Media\System Underlays\"
             Dim OverlayFolder As String = AppPaths.ProgramDirectory & "\Media\System Overlays\"
@@ -491,13 +491,13 @@ Partial Public Class MainForm
         Else ' quick loading an image
             Dim SystemKey As String
 
-            If CurrentSystem < 0 Or CurrentSystem > UBound(Games) Then
+            If SelectedIndex < 0 Or SelectedIndex > UBound(Games) Then
                 Return False ' no valid game selected
             End If
 
-            SystemKey = StringHelper2.ToLowerCase(Games(CurrentSystem).SystemSection)
+            SystemKey = StringHelper2.ToLowerCase(Games(SelectedIndex).SystemSection)
 
-            If SystemKey = TEXTURE_BACKGROUND_LOADED Then
+            If SystemKey = CurrentDatabase Then
                 Return False ' already showing that music or image, we are done and don't need to reload anything
             End If
 
@@ -510,7 +510,7 @@ Partial Public Class MainForm
             Next
 
             ' Handle loading filler images, overlay + underlay
-            TEXTURE_BACKGROUND_LOADED = SystemKey
+            CurrentDatabase = SystemKey
 
             If MatchedDatabaseIndex < 0 Then
                 Return False
@@ -570,31 +570,31 @@ Partial Public Class MainForm
             If SystemsDB(MatchedDatabaseIndex).systemunderlay = "" Then
                 Dim UnderlayToLoad As String = UNDERLAY_DEFAULT
                 If DesktopMode = True Or (Not (DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) And DisplayConfig.ScreenRotate = 0) Then UnderlayToLoad = UNDERLAY_DEFAULT_HORIZ
-                ' The underlay goes into MUSIC_BACKGROUND and is tracked by
-                ' TEXTURE_BACKGROUND_LOADED_VERTICAL. Matching the cached path skips the reload.
-                If Not TEXTURE_BACKGROUND_LOADED_VERTICAL = UnderlayToLoad Then
-                    ReleaseImage(MUSIC_BACKGROUND)
-                    TEXTURE_BACKGROUND_LOADED_VERTICAL = UnderlayToLoad
+                ' The underlay goes into UnderlayImage and is tracked by
+                ' CurrentUnderlay. Matching the cached path skips the reload.
+                If Not CurrentUnderlay = UnderlayToLoad Then
+                    ReleaseImage(UnderlayImage)
+                    CurrentUnderlay = UnderlayToLoad
                     ' File existence is checked only once, for the first default underlay path
                     ' seen. Every later default underlay, including a switch between the vertical
-                    ' and horizontal defaults, reuses that cached result in VBFDIC.
-                    If VBFDIC_INIT = False Then
-                        VBFDIC_INIT = True
-                        If File_Exists(UnderlayToLoad) = True Then VBFDIC = True
+                    ' and horizontal defaults, reuses that cached result in UnderlayExists.
+                    If UnderlayChecked = False Then
+                        UnderlayChecked = True
+                        If File_Exists(UnderlayToLoad) = True Then UnderlayExists = True
                     End If
-                    If VBFDIC = True Then
+                    If UnderlayExists = True Then
                         ' The fade counter restarts with each new layer.
-                        BGFadeCounter_Music = 0
-                        MUSIC_BACKGROUND = New AnimatedLayer(UnderlayToLoad, Device)
+                        UnderlayFrame = 0
+                        UnderlayImage = New AnimatedLayer(UnderlayToLoad, Device)
                         ReturnValue = True
                     End If
                 End If
             Else
-                If Not TEXTURE_BACKGROUND_LOADED_VERTICAL = SystemsDB(MatchedDatabaseIndex).systemunderlay Then
-                    BGFadeCounter_Music = 0
-                    TEXTURE_BACKGROUND_LOADED_VERTICAL = SystemsDB(MatchedDatabaseIndex).systemunderlay
-                    ReleaseImage(MUSIC_BACKGROUND)
-                    MUSIC_BACKGROUND = New AnimatedLayer(SystemsDB(MatchedDatabaseIndex).systemunderlay, Device)
+                If Not CurrentUnderlay = SystemsDB(MatchedDatabaseIndex).systemunderlay Then
+                    UnderlayFrame = 0
+                    CurrentUnderlay = SystemsDB(MatchedDatabaseIndex).systemunderlay
+                    ReleaseImage(UnderlayImage)
+                    UnderlayImage = New AnimatedLayer(SystemsDB(MatchedDatabaseIndex).systemunderlay, Device)
                     ReturnValue = True
                 End If
             End If
@@ -602,28 +602,28 @@ Partial Public Class MainForm
             If SystemsDB(MatchedDatabaseIndex).systemoverlay = "" Then
                 Dim OverlayToLoad As String = OVERLAY_DEFAULT
                 If DesktopMode = True Or (Not (DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) And DisplayConfig.ScreenRotate = 0) Then OverlayToLoad = OVERLAY_DEFAULT_HORIZ
-                ' The overlay goes into MUSIC_BACKGROUND_Horiz and is tracked by
-                ' TEXTURE_BACKGROUND_LOADED_HORIZ.
-                If Not TEXTURE_BACKGROUND_LOADED_HORIZ = OverlayToLoad Then
-                    TEXTURE_BACKGROUND_LOADED_HORIZ = OverlayToLoad
-                    ReleaseImage(MUSIC_BACKGROUND_Horiz)
-                    ' The same one-time existence check as for the underlay, cached in HFDIC.
-                    If HFDIC_INIT = False Then
-                        HFDIC_INIT = True
-                        If File_Exists(OverlayToLoad) = True Then HFDIC = True
+                ' The overlay goes into OverlayImage and is tracked by
+                ' CurrentOverlay.
+                If Not CurrentOverlay = OverlayToLoad Then
+                    CurrentOverlay = OverlayToLoad
+                    ReleaseImage(OverlayImage)
+                    ' The same one-time existence check as for the underlay, cached in OverlayExists.
+                    If OverlayChecked = False Then
+                        OverlayChecked = True
+                        If File_Exists(OverlayToLoad) = True Then OverlayExists = True
                     End If
-                    If HFDIC = True Then
-                        BGFadeCounter_Music_Horiz = 0
-                        MUSIC_BACKGROUND_Horiz = New AnimatedLayer(OverlayToLoad, Device)
+                    If OverlayExists = True Then
+                        OverlayFrame = 0
+                        OverlayImage = New AnimatedLayer(OverlayToLoad, Device)
                         ReturnValue = True
                     End If
                 End If
             Else
-                If Not TEXTURE_BACKGROUND_LOADED_HORIZ = SystemsDB(MatchedDatabaseIndex).systemoverlay Then
-                    BGFadeCounter_Music_Horiz = 0
-                    TEXTURE_BACKGROUND_LOADED_HORIZ = SystemsDB(MatchedDatabaseIndex).systemoverlay
-                    ReleaseImage(MUSIC_BACKGROUND_Horiz)
-                    MUSIC_BACKGROUND_Horiz = New AnimatedLayer(SystemsDB(MatchedDatabaseIndex).systemoverlay, Device)
+                If Not CurrentOverlay = SystemsDB(MatchedDatabaseIndex).systemoverlay Then
+                    OverlayFrame = 0
+                    CurrentOverlay = SystemsDB(MatchedDatabaseIndex).systemoverlay
+                    ReleaseImage(OverlayImage)
+                    OverlayImage = New AnimatedLayer(SystemsDB(MatchedDatabaseIndex).systemoverlay, Device)
                     ReturnValue = True
                 End If
             End If

@@ -242,7 +242,7 @@ Partial Public Class MainForm
 
         LastCheckedDirectory = StringHelper.TrimmedText(StringHelper.InLowerCase(folderPath))
 
-        If (StringHelper.PartOfText(folderPath, 1, 2) <> "\\" And Not boolRetry) AndAlso StringHelper.PartOfText(folderPath, 2, 1) <> StringHelper.CharText(58).ToString Then
+        If (StringHelper.PartOfText(folderPath, 1, 2) <> "\\" And Not boolRetry) AndAlso StringHelper.PartOfText(folderPath, 2, 1) <> StringHelper.CharText(58) Then
             LastDirectoryAccessible = False
             Return LastDirectoryAccessible
         End If
@@ -374,7 +374,7 @@ Partial Public Class MainForm
         If PrivateFonts Is Nothing Then
             Exit Function
         End If
-        Return CType(PrivateFonts, System.Drawing.Text.FontCollection).Families(StringHelper.HighestIndex(CType(PrivateFonts, System.Drawing.Text.FontCollection).Families)).Name
+        Return PrivateFonts.Families(StringHelper.HighestIndex(PrivateFonts.Families)).Name
 
     End Function
 
@@ -479,8 +479,7 @@ Partial Public Class MainForm
                 ' always turned off below.
                 If RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\" & CurrentRom, "rol", 0) = 1 Then
                     If RotateDmd And ScreenInfo.Rotation <> AppPaths.DmdRotation Then
-                        Dim logEntry As String = "Setting ROR"
-                        LogMessage(logEntry)
+                        LogMessage("Setting ROR")
                         RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\" & CurrentRom, "ror", 1, True)
                         RegistryAccess.Setting(Options.RegistryHive.CurrentUser, "software\freeware\visual pinMAME\" & CurrentRom, "keepaspect", 0, True)
                     End If
@@ -740,7 +739,6 @@ Partial Public Class MainForm
             p.StartInfo.CreateNoWindow = True
             p.StartInfo.UseShellExecute = True
             p.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            p.StartInfo.CreateNoWindow = True
             p.Start()
 
             p.WaitForExit()
@@ -908,7 +906,7 @@ Partial Public Class MainForm
                 Dim intOffsetY As Integer
                 For intOffsetY = -2 To 2 Step 2
                     If intOffsetY <> 0 OrElse intOffsetX <> 0 Then
-                        target.DrawPixelText(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
+                        target.DrawPixelText(caption, x + intOffsetX, y + intOffsetY, fontSize, bold, outlineColor)
                     End If
                 Next intOffsetY
             Next intOffsetX
@@ -924,7 +922,7 @@ Partial Public Class MainForm
                     Dim intOffsetY As Integer
                     For intOffsetY = -4 To 4 Step 2
                         If intOffsetY <> 0 OrElse intOffsetX <> 0 OrElse ScreenInfo.GpuLevel = 0 AndAlso Not ScreenInfo.BasicRendering OrElse ScreenInfo.FullOutline Then
-                            target.DrawPixelText(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
+                            target.DrawPixelText(caption, x + intOffsetX, y + intOffsetY, fontSize, bold, outlineColor)
                         End If
                     Next intOffsetY
                 Next intOffsetX
@@ -937,7 +935,7 @@ Partial Public Class MainForm
                     Dim intOffsetY As Integer
                     For intOffsetY = -4 To 4 Step 4
                         If intOffsetY <> 0 OrElse intOffsetX <> 0 OrElse ScreenInfo.GpuLevel = 0 AndAlso Not ScreenInfo.BasicRendering OrElse ScreenInfo.FullOutline Then
-                            target.DrawPixelText(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
+                            target.DrawPixelText(caption, x + intOffsetX, y + intOffsetY, fontSize, bold, outlineColor)
                         End If
                     Next intOffsetY
                 Next intOffsetX
@@ -972,7 +970,7 @@ Partial Public Class MainForm
                 Dim intOffsetY As Integer
                 For intOffsetY = -2 To 2 Step 2
                     If intOffsetY <> 0 OrElse intOffsetX <> 0 Then
-                        target.DrawPixelTextAligned(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
+                        target.DrawPixelTextAligned(caption, x + intOffsetX, y + intOffsetY, fontSize, bold, outlineColor)
                     End If
                 Next intOffsetY
             Next intOffsetX
@@ -985,7 +983,7 @@ Partial Public Class MainForm
                     Dim intOffsetY As Integer
                     For intOffsetY = -4 To 4 Step 2
                         If intOffsetY <> 0 OrElse intOffsetX <> 0 OrElse ScreenInfo.GpuLevel = 0 AndAlso Not ScreenInfo.BasicRendering OrElse ScreenInfo.FullOutline Then
-                            target.DrawPixelTextAligned(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
+                            target.DrawPixelTextAligned(caption, x + intOffsetX, y + intOffsetY, fontSize, bold, outlineColor)
                         End If
                     Next intOffsetY
                 Next intOffsetX
@@ -996,7 +994,7 @@ Partial Public Class MainForm
                     Dim intOffsetY As Integer
                     For intOffsetY = -4 To 4 Step 2
                         If intOffsetY <> 0 OrElse intOffsetX <> 0 OrElse ScreenInfo.GpuLevel = 0 AndAlso Not ScreenInfo.BasicRendering OrElse ScreenInfo.FullOutline Then
-                            target.DrawPixelTextAligned(caption, CSng(x + intOffsetX), CSng(y + intOffsetY), fontSize, bold, outlineColor)
+                            target.DrawPixelTextAligned(caption, x + intOffsetX, y + intOffsetY, fontSize, bold, outlineColor)
                         End If
                     Next intOffsetY
                 Next intOffsetX

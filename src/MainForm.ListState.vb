@@ -15,14 +15,14 @@ Partial Public Class MainForm
 
     Private StatsStore As StatsStore = New StatsStore()
     ''' <summary>The stats file version read at the first load; version 1 files are rewritten as 2.</summary>
-    Private CacheVersion As Integer = 0
+    Private StatsFileVersion As Integer = 0
     ''' <summary>The date a game first seen now is recorded with: the stats file's last write time, or two years ago.</summary>
-    Private CacheDate As Date = Date.MinValue
+    Private StatsFileDate As Date = Date.MinValue
 
     ''' <summary>
     ''' Reads the play statistics of one entry of GameList, or of MasterGameList with fromMaster set:
     ''' TimesPlayed, LastPlayed (Date.MinValue when never played) and DateModified, the date the
-    ''' game was first listed. A game without that date gets CacheDate; with storeNew set, the date
+    ''' game was first listed. A game without that date gets StatsFileDate; with storeNew set, the date
     ''' and the description are written to the stats file, which the caller saves afterwards.
     ''' The section is the one the information panel reads: system section and ROM.
     ''' </summary>
@@ -52,9 +52,9 @@ Partial Public Class MainForm
         If Date.TryParse(StatsStore.ReadString(section, "DateAdded", ""), added) Then
             entry.DateModified = added
         Else
-            entry.DateModified = CacheDate
+            entry.DateModified = StatsFileDate
             If storeNew Then
-                StatsStore.WriteValue(section, "DateAdded", CacheDate.ToString("yyyy-MM-dd HH:mm:ss"))
+                StatsStore.WriteValue(section, "DateAdded", StatsFileDate.ToString("yyyy-MM-dd HH:mm:ss"))
                 If StatsStore.ReadString(section, "Description", "") = "" Then
                     StatsStore.WriteValue(section, "Description", entry.Description)
                 End If
@@ -74,11 +74,11 @@ Partial Public Class MainForm
 
     Private CurrentFilterText As String = ""
     Private CurrentSortKey As String = ""
-    Private OnlyAdded As Boolean = False
-    Private OnlyPlayed As Boolean = False
+    Private FavoritesOnly As Boolean = False
+    Private MostPlayedOnly As Boolean = False
     Private RecentlyPlayedOnly As Boolean = False
-    Private RecentlyModifiedOnly As Boolean = False
-    Private RotationFilter As Integer = 0
+    Private RecentlyAddedOnly As Boolean = False
+    Private SelectedRating As Integer = 0
     Private SystemFilter As String = ""
     Private FilterSettingsText As String = ""
     ''' <summary>The categories the category filter chooses from.</summary>

@@ -10,14 +10,14 @@ Partial Public Class MainForm
         sFilterSelAlt = ""
         sFilterSelection = ""
 
-        sLastYearFilter = sYearFilter
+        YearPrefixFilter = sYearFilter
         sLastManufacturerFilter = sManufacturerFilter
         sLastCategoryFilter = sCategoryFilter
-        bLastFavoritesOnly = bFavoritesOnly
-        bLastMostPlayed = bMostPlayed
+        FavoritesOnly = bFavoritesOnly
+        MostPlayedOnly = bMostPlayed
         bLastRecentlyPlayed = bRecentlyPlayed
-        bLastRecentlyAdded = bRecentlyAdded
-        iLastRatingFilter = iRatingFilter
+        RecentlyAddedOnly = bRecentlyAdded
+        SelectedRating = iRatingFilter
         sLastSystemSelection = sSystemSelection
         sLastFilterFile = sFilterFile
         bFiltersActive = True
@@ -50,7 +50,7 @@ Partial Public Class MainForm
                 ini = Nothing
             End If
         End If
-        sDoneSystems = ""
+        LastMessage = ""
 
         ' Body images are disposed before the array is discarded, because ReDim alone drops the
         ' references without releasing them.
@@ -307,9 +307,9 @@ Partial Public Class MainForm
                 If TextCompare.Compare(alSystem(databaseIndex).sSystemDisplayName, "", False) <> 0 Then
 
                     ' In Visual Basic, Not binds tighter than And, which binds tighter than Or.
-                    ' The horizontal video is used when gbHorizTableImage is set, or when neither
+                    ' The horizontal video is used when DesktopMode is set, or when neither
                     ' desktop mode is on and the first display orientation is 0.
-                    If gbHorizTableImage Or Not (DisplayConfig.DesktopMode Or DisplayConfig.ForceDesktop) And DisplayConfig.FirstDisplayOrientation = 0 Then
+                    If DesktopMode Or Not (DisplayConfig.DesktopMode Or DisplayConfig.ForceDesktop) And DisplayConfig.FirstDisplayOrientation = 0 Then
                         alSystem(databaseIndex).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Videos", "No Table_Horiz", "No Table_Horiz", ".mp4;.f4v", True)
                     Else
                         alSystem(databaseIndex).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Videos", "No Table", "No Table", ".mp4;.f4v", True)
@@ -320,7 +320,7 @@ Partial Public Class MainForm
                         ' The same orientation test as above decides which no-table still image to
                         ' use when no default video was found. Still images are tried as .apng and
                         ' then .png.
-                        If gbHorizTableImage Or Not (DisplayConfig.DesktopMode Or DisplayConfig.ForceDesktop) And DisplayConfig.FirstDisplayOrientation = 0 Then
+                        If DesktopMode Or Not (DisplayConfig.DesktopMode Or DisplayConfig.ForceDesktop) And DisplayConfig.FirstDisplayOrientation = 0 Then
                             alSystem(databaseIndex).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images", "No Table_Horiz", "No Table_Horiz", ".apng;.png", True)
                         Else
                             alSystem(databaseIndex).sTableVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images", "No Table", "No Table", ".apng;.png", True)
@@ -448,11 +448,11 @@ Partial Public Class MainForm
                         If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase("MFME"), False) <> 0 Then
                             If lastCustomListIndex < maxFilterDatabases Then
                                 lastCustomListIndex += 1
-                                ' lpszFilterGameList is written by index with no ReDim here. It
+                                ' CustomDatabaseNames is written by index with no ReDim here. It
                                 ' must already have room for index maxFilterDatabases before this
                                 ' runs. Filter INIs also advance the counter but never write to
                                 ' this array, so their indices stay Nothing here.
-                                lpszFilterGameList(lastCustomListIndex) = fileName
+                                CustomDatabaseNames(lastCustomListIndex) = fileName
                                 ShowStatus("Loading Custom Database: " & fileName)
                                 ReadGamelistFromXML(sCustomLoadFile, "MFME", "MFME", False, fileName, "MFME\" & fileName, True, True)
                             End If
@@ -490,7 +490,7 @@ Partial Public Class MainForm
                         If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase("Zaccaria"), False) <> 0 Then
                             If lastCustomListIndex < maxFilterDatabases Then
                                 lastCustomListIndex += 1
-                                lpszFilterGameList(lastCustomListIndex) = fileName
+                                CustomDatabaseNames(lastCustomListIndex) = fileName
                                 ShowStatus("Loading Custom Database: " & fileName)
                                 ReadGamelistFromXML(sCustomLoadFile, "Zaccaria", "Zaccaria", False, fileName, "Zaccaria\" & fileName, True, True)
                             End If
@@ -527,7 +527,7 @@ Partial Public Class MainForm
                         If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase("Pinball FX2"), False) <> 0 Then
                             If lastCustomListIndex < maxFilterDatabases Then
                                 lastCustomListIndex += 1
-                                lpszFilterGameList(lastCustomListIndex) = fileName
+                                CustomDatabaseNames(lastCustomListIndex) = fileName
                                 ShowStatus("Loading Custom Database: " & fileName)
                                 ReadGamelistFromXML(sCustomLoadFile, "Pinball FX2", "Pinball FX2", False, fileName, "Pinball FX2\" & fileName, True, True)
                             End If
@@ -564,7 +564,7 @@ Partial Public Class MainForm
                         If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase("Pinball FX3"), False) <> 0 Then
                             If lastCustomListIndex < maxFilterDatabases Then
                                 lastCustomListIndex += 1
-                                lpszFilterGameList(lastCustomListIndex) = fileName
+                                CustomDatabaseNames(lastCustomListIndex) = fileName
                                 ShowStatus("Loading Custom Database: " & fileName)
                                 ReadGamelistFromXML(sCustomLoadFile, "Pinball FX3", "Pinball FX3", False, fileName, "Pinball FX3\" & fileName, True, True)
                             End If
@@ -601,7 +601,7 @@ Partial Public Class MainForm
                         If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase("Pinball Arcade"), False) <> 0 Then
                             If lastCustomListIndex < maxFilterDatabases Then
                                 lastCustomListIndex += 1
-                                lpszFilterGameList(lastCustomListIndex) = fileName
+                                CustomDatabaseNames(lastCustomListIndex) = fileName
                                 ShowStatus("Loading Custom Database: " & fileName)
                                 ReadGamelistFromXML(sCustomLoadFile, "Pinball Arcade", "Pinball Arcade", False, fileName, "Pinball Arcade\" & fileName, True, True)
                             End If
@@ -642,7 +642,7 @@ Partial Public Class MainForm
                     If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase("Future Pinball"), False) <> 0 Then
                         If lastCustomListIndex < maxFilterDatabases Then
                             lastCustomListIndex += 1
-                            lpszFilterGameList(lastCustomListIndex) = fileName
+                            CustomDatabaseNames(lastCustomListIndex) = fileName
                             ShowStatus("Loading Custom Database: " & fileName)
                             ReadGamelistFromXML(sCustomLoadFile, "FuturePinball", "Future Pinball", False, fileName, "Future Pinball\" & fileName, True, True)
                         End If
@@ -681,7 +681,7 @@ Partial Public Class MainForm
                     If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase("Visual Pinball"), False) <> 0 Then
                         If lastCustomListIndex < maxFilterDatabases Then
                             lastCustomListIndex += 1
-                            lpszFilterGameList(lastCustomListIndex) = fileName
+                            CustomDatabaseNames(lastCustomListIndex) = fileName
                             ShowStatus("Loading Custom Database: " & fileName)
                             ReadGamelistFromXML(sCustomLoadFile, "VisualPinball", "Visual Pinball", False, fileName, "Visual Pinball\" & fileName, True, True)
                         End If
@@ -724,7 +724,7 @@ Partial Public Class MainForm
                                 If TextCompare.Compare(StringHelper2.ToLowerCase(fileName), StringHelper2.ToLowerCase(ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo")), False) <> 0 Then
                                     If lastCustomListIndex < maxFilterDatabases Then
                                         lastCustomListIndex += 1
-                                        lpszFilterGameList(lastCustomListIndex) = fileName
+                                        CustomDatabaseNames(lastCustomListIndex) = fileName
                                         ShowStatus("Loading Custom Database: " & fileName)
                                         Dim bVPOverride As Boolean = False
                                         Dim bFTOverride As Boolean = False
@@ -773,11 +773,11 @@ Partial Public Class MainForm
             ' Logs how long the initial database load took, measured in milliseconds with
             ' Environment.TickCount.
             ShowStatus("Initial load gamelist took: " & (Environment.TickCount - tickcount1).ToString & "ms")
-            ' This trims lpszFilterGameList to the shared counter. With no custom files the
+            ' This trims CustomDatabaseNames to the shared counter. With no custom files the
             ' counter is still -1 and the array becomes empty. Slots left Nothing by filter INIs
             ' are kept, and Array.Sort places them first.
-            ReDim Preserve lpszFilterGameList(lastCustomListIndex)
-            Array.Sort(lpszFilterGameList)
+            ReDim Preserve CustomDatabaseNames(lastCustomListIndex)
+            Array.Sort(CustomDatabaseNames)
 
             'show filtercats again, so we set the cur filter sel only once
             ShowFilterCats()
@@ -916,11 +916,11 @@ Partial Public Class MainForm
                             End If
                         End If
 
-                        ' Without gbHorizTableImage, the system video is searched in "Table
+                        ' Without DesktopMode, the system video is searched in "Table
                         ' Videos" in the order .mp4, .f4v, .avi, .apng, then the .png in "Table
                         ' Images". With it set, the same order is used in the Desktop folders. The
                         ' first file found wins.
-                        If Not gbHorizTableImage Then
+                        If Not DesktopMode Then
                             If FileExistsCached(AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos\- system -.mp4") Then
                                 gameList(lastKeptIndex).TableVideo = AppPaths.BasePath & "\Media\" & AppPaths.CleanFileName(gameList(lastKeptIndex).Description) & "\Table Videos\- system -.mp4"
                             Else
@@ -1294,17 +1294,17 @@ Partial Public Class MainForm
             Next
 
 
-            bHas70s = False
-            bHas80s = False
-            bHas90s = False
-            bHas2000s = False
+            HasSeventiesGame = False
+            HasEightiesGame = False
+            HasNinetiesGame = False
+            HasTwoThousandsGame = False
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 If StringHelper2.LengthOf(gameList(t).Year) = 4 Then
                     ' A decade flag is set from the third character of a four-character year:
                     ' "1978" gives "7", which marks the 70s, and so does any year such as 2075.
                     ' The 2000s flag checks instead that the first two characters are "20".
                     If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 3, 1), "7", False) = 0 Then
-                        bHas70s = True
+                        HasSeventiesGame = True
                         Exit For
                     End If
                 End If
@@ -1312,7 +1312,7 @@ Partial Public Class MainForm
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 If StringHelper2.LengthOf(gameList(t).Year) = 4 Then
                     If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 3, 1), "8", False) = 0 Then
-                        bHas80s = True
+                        HasEightiesGame = True
                         Exit For
                     End If
                 End If
@@ -1320,7 +1320,7 @@ Partial Public Class MainForm
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 If StringHelper2.LengthOf(gameList(t).Year) = 4 Then
                     If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 3, 1), "9", False) = 0 Then
-                        bHas90s = True
+                        HasNinetiesGame = True
                         Exit For
                     End If
                 End If
@@ -1328,7 +1328,7 @@ Partial Public Class MainForm
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 If StringHelper2.LengthOf(gameList(t).Year) = 4 Then
                     If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 1, 2), "20", False) = 0 Then
-                        bHas2000s = True
+                        HasTwoThousandsGame = True
                         Exit For
                     End If
                 End If
@@ -1403,13 +1403,13 @@ Partial Public Class MainForm
 
                 ShowStatus("Loading Game Statistics and Scores")
 
-                iSaveDataVersion = SaveData.GetInt("General", "Version", 1)
-                ' If the save file has no usable write time, dtSaveDataDate defaults to two years
+                StatsFileVersion = SaveData.GetInt("General", "Version", 1)
+                ' If the save file has no usable write time, StatsFileDate defaults to two years
                 ' before now.
-                dtSaveDataDate = StringHelper2.DateAddValue(DateInterval.Year, -2, StringHelper2.CurrentTime())
+                StatsFileDate = StringHelper2.DateAddValue(DateInterval.Year, -2, StringHelper2.CurrentTime())
                 If FileExists(SaveData.FilePath) Then
                     Dim statsFileInfo As New IO.FileInfo(SaveData.FilePath)
-                    If statsFileInfo.LastWriteTime <> Nothing Then dtSaveDataDate = statsFileInfo.LastWriteTime
+                    If statsFileInfo.LastWriteTime <> Nothing Then StatsFileDate = statsFileInfo.LastWriteTime
                 End If
                 ' Statistics and scores are filled into gameList before it is copied into the
                 ' cache. That way later calls get them from alSysGameList without reading them
@@ -1419,13 +1419,13 @@ Partial Public Class MainForm
                 Next
 
                 'increase version to cause all favs to removed if requested
-                If iSaveDataVersion < 2 Then
+                If StatsFileVersion < 2 Then
                     SaveData.SetInt("General", "Version", 2)
                     SaveData.Save()
                     SaveData.Load()
                     SaveData.IsDirty = True
                     SaveData.Save()
-                    iSaveDataVersion = 2
+                    StatsFileVersion = 2
                 Else
                     SaveData.Save()
                 End If
@@ -1465,9 +1465,9 @@ Partial Public Class MainForm
             End If
         End If
 
-        ' While bShowingFavorites is set, entries without a table video are dropped. If none
+        ' While RequireTableVideo is set, entries without a table video are dropped. If none
         ' remain, lastKeptIndex is -1 and the list becomes empty.
-        If bShowingFavorites Then
+        If RequireTableVideo Then
             If StringHelper2.BackwardsCompatibleArrayBound(gameList) > 0 Then
                 Dim tmpGameList() As GameEntry
                 ReDim tmpGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
@@ -1488,9 +1488,9 @@ Partial Public Class MainForm
         ' This count is taken before the padding below, so it is the number of real entries. When
         ' the list is empty it is 0.
         global_iNumFilesListed = StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1
-        ' A list with exactly one entry advances g_iGLFileLoadIDX by g_iGLFileLoadcount.
+        ' A list with exactly one entry advances ProgressValue by ProgressStep.
         If global_iNumFilesListed = 1 Then
-            g_iGLFileLoadIDX += g_iGLFileLoadcount
+            ProgressValue += ProgressStep
         End If
 
         If StringHelper2.BackwardsCompatibleArrayBound(gameList) >= 0 Then

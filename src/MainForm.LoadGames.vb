@@ -22,14 +22,14 @@ Partial Public Class MainForm
 
         CurrentFilterText = ""
         CurrentSortKey = ""
-        NameFilter = year_prefix
+        YearPrefixFilter = year_prefix
         ManufacturerFilter = manufacturer
         CategoryFilter = category
-        OnlyAdded = only_added
-        OnlyPlayed = only_played
+        FavoritesOnly = only_added
+        MostPlayedOnly = only_played
         RecentlyPlayedOnly = recently_played
-        RecentlyModifiedOnly = recently_modified
-        RotationFilter = rating_filter
+        RecentlyAddedOnly = recently_modified
+        SelectedRating = rating_filter
         SystemFilter = system_filter
         FilterSettingsText = custom_filter_ini
         ListLoaded = True
@@ -408,8 +408,7 @@ Partial Public Class MainForm
             ' Each new item is taken only while w < 700, so at most 701 are accepted in total and
             ' anything past that is skipped without a message.
             Dim w As Integer = -1
-            Dim custom_item_limit As Integer = 4
-            custom_item_limit = 700
+            Dim custom_item_limit As Integer = 700
             ReDim CustomFilterFiles(-1)
 
             'INI files - custom filter files
@@ -1220,34 +1219,34 @@ Partial Public Class MainForm
                     Exit For
                 End If
             Next
-            HasSevenDigit = False
-            HasEightDigit = False
-            HasNineDigit = False
-            HasTwentyCode = False
+            HasSeventiesGame = False
+            HasEightiesGame = False
+            HasNinetiesGame = False
+            HasTwoThousandsGame = False
             For game_index As Integer = 0 To UBound(GameList)
                 ' The decade flags look only at four-character years. The third character picks
                 ' the 1970s, 1980s or 1990s, and a "20" prefix marks the 2000s. For example,
-                ' "1987" sets HasEightDigit.
+                ' "1987" sets HasEightiesGame.
                 If Len(GameList(game_index).Year) = 4 AndAlso Mid(GameList(game_index).Year, 3, 1) = "7" Then
-                    HasSevenDigit = True
+                    HasSeventiesGame = True
                     Exit For
                 End If
             Next
             For game_index As Integer = 0 To UBound(GameList)
                 If Len(GameList(game_index).Year) = 4 AndAlso Mid(GameList(game_index).Year, 3, 1) = "8" Then
-                    HasEightDigit = True
+                    HasEightiesGame = True
                     Exit For
                 End If
             Next
             For game_index As Integer = 0 To UBound(GameList)
                 If Len(GameList(game_index).Year) = 4 AndAlso Mid(GameList(game_index).Year, 3, 1) = "9" Then
-                    HasNineDigit = True
+                    HasNinetiesGame = True
                     Exit For
                 End If
             Next
             For game_index As Integer = 0 To UBound(GameList)
                 If Len(GameList(game_index).Year) = 4 AndAlso Mid(GameList(game_index).Year, 1, 2) = "20" Then
-                    HasTwentyCode = True
+                    HasTwoThousandsGame = True
                     Exit For
                 End If
             Next
@@ -1319,14 +1318,14 @@ Partial Public Class MainForm
                 ' reads every database from disk again.
                 ReDim MasterGameList(UBound(GameList))
                 LogMessage("Loading Game Statistics and Scores")
-                CacheVersion = StatsStore.ReadInt("General", "Version", 1)
-                ' CacheDate defaults to two years before now. It is replaced by the stats file's
+                StatsFileVersion = StatsStore.ReadInt("General", "Version", 1)
+                ' StatsFileDate defaults to two years before now. It is replaced by the stats file's
                 ' last write time when that file exists.
-                CacheDate = DateAdd(DateInterval.Year, -2, Now)
+                StatsFileDate = DateAdd(DateInterval.Year, -2, Now)
                 If FileExists(StatsStore.FilePath) Then
                     Dim stats_info As New IO.FileInfo(StatsStore.FilePath)
                     If Date.Compare(stats_info.LastWriteTime, Date.MinValue) <> 0 Then
-                        CacheDate = stats_info.LastWriteTime
+                        StatsFileDate = stats_info.LastWriteTime
                     End If
                 End If
                 For game_index As Integer = 0 To UBound(GameList)
@@ -1335,13 +1334,13 @@ Partial Public Class MainForm
                 ' A stats store still at version 1 is stamped version 2 and written. It is then
                 ' reloaded and written again with IsDirty set. Once the version is 2 this branch
                 ' is skipped and the store is saved only once.
-                If CacheVersion < 2 Then
+                If StatsFileVersion < 2 Then
                     StatsStore.WriteInt("General", "Version", 2)
                     StatsStore.SaveToFile()
                     StatsStore.Load()
                     StatsStore.IsDirty = True
                     StatsStore.SaveToFile()
-                    CacheVersion = 2
+                    StatsFileVersion = 2
                 Else
                     StatsStore.SaveToFile()
                 End If

@@ -85,7 +85,7 @@ Partial Public Class MainForm
             ' Whatever LoadGamesFiltered leaves in LastMessage is replaced by the message from before the
             ' refresh.
             lsSavedMessage = LastMessage
-            LoadGamesFiltered(NameFilter, ManufacturerFilter, CategoryFilter)
+            LoadGamesFiltered(YearPrefixFilter, ManufacturerFilter, CategoryFilter)
             LastMessage = lsSavedMessage
             ' List position and progress restart at 0 before FindMatchPosition runs.
             ListPosition = 0
@@ -526,7 +526,7 @@ Partial Public Class MainForm
                                         Dim leftLogoDrawScale As Double
                                         ' For example, a 120 x 80 system logo with ribbonHeight 50
                                         ' scales by 0.625 to 75 x 50 and sits at the top left.
-                                        leftLogoDrawScale = CDbl(ribbonHeight) / CDbl(leftLogo.Height)
+                                        leftLogoDrawScale = ribbonHeight / leftLogo.Height
                                         G.DrawImage(leftLogo, 0, 0, Convert.ToInt32(leftLogo.Width * leftLogoDrawScale), Convert.ToInt32(leftLogo.Height * leftLogoDrawScale))
                                     End If
 

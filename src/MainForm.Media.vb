@@ -41,7 +41,7 @@ Partial Public Class MainForm
             ' 1080x1920 screen has ratio 0.75, so it is drawn 1080 wide and 810 high at y = 555.
             If AppArgs.IsCabinet Or AppArgs.IsVertical Or AppArgs.Rotation > 0 Then
                 Dim dAspectRatio As Double
-                dAspectRatio = CDbl(bmpSource.Height) / CDbl(bmpSource.Width)
+                dAspectRatio = bmpSource.Height / bmpSource.Width
                 If dAspectRatio < 1.3 Then
                     dImageWidth = bmpTemp.Width
                     dScaleWidth = bmpTemp.Width / bmpSource.Width
@@ -169,7 +169,7 @@ Partial Public Class MainForm
 
                 If Not MainHost.Screens.Backglass.workerThread Is Nothing Then
 
-                    ' The loop also waits on IsRendering, not only on the thread being alive.
+                    ' The loop also waits on workerBusy, not only on the thread being alive.
                     ' StopRequested is set again on every pass.
                     Do While MainHost.Screens.Backglass.workerThread.IsAlive Or MainHost.Screens.Backglass.workerBusy
 
@@ -318,7 +318,7 @@ Partial Public Class MainForm
 
         Call DisposeAndClear(UnderlayImage)
 
-        ' Indexes 0 to 2 are used directly here, so VideoFrames must hold at least three elements.
+        ' Indexes 0 to 2 are used directly here, so VideoFrameSlots must hold at least three elements.
         Call DisposeAndClear(VideoFrameSlots(0))
         Call DisposeAndClear(VideoFrameSlots(1))
         Call DisposeAndClear(VideoFrameSlots(2))
@@ -716,7 +716,6 @@ Partial Public Class MainForm
                 Player = New MediaPlayer
             Else
                 Player.Dispose()
-                Player = Nothing
                 Player = New MediaPlayer
             End If
 
@@ -1003,11 +1002,6 @@ Partial Public Class MainForm
 
             If Playlist.Count < 1 Then
 
-                Return
-            End If
-
-
-            If Playlist.Count < 1 Then
                 Return
             End If
 

@@ -24,7 +24,7 @@ Partial Public Class MainForm
         ScreenTextRenderer = New D3DTextRenderer(Font.Name, Device, Me, Font.Name, Font.Height, False, FontStyle.Regular)
 
         Dim started As Date = Now
-        LoadGamesFiltered(NameFilter, ManufacturerFilter, CategoryFilter)
+        LoadGamesFiltered(YearPrefixFilter, ManufacturerFilter, CategoryFilter)
         LogMessage(GameCount & " games loaded in " & CInt((Now - started).TotalMilliseconds) & " ms")
         RefreshOverlays(True)
         SelectedGamePosition = 0
@@ -489,7 +489,7 @@ Partial Public Class MainForm
         ConfigChanged = False
         ConfigReader.Load()
         ReDim MasterGameList(-1)
-        LoadGamesFiltered(NameFilter, ManufacturerFilter, CategoryFilter)
+        LoadGamesFiltered(YearPrefixFilter, ManufacturerFilter, CategoryFilter)
         LogMessage(GameCount & " games loaded after a change")
     End Sub
 

@@ -129,7 +129,7 @@ Public Class ListTests
                 ' Nothing in the program sets OverlayMode; the list is loaded again from the databases with it set.
                 form.MasterGameList = New GameEntry(-1) {}
                 form.OverlayMode = 3
-                CallMethod(form, "LoadGamesFiltered", form.NameFilter, form.ManufacturerFilter, form.CategoryFilter)
+                CallMethod(form, "LoadGamesFiltered", form.YearPrefixFilter, form.ManufacturerFilter, form.CategoryFilter)
                 Assert.Equal(ProgramFolder & "\Cache\Wheels\VisualPinballAcmeSpace Race (Acme 1980)3.png", form.GameList(4).ImageWheel)
                 Assert.EndsWith("Comet (Orbit 1985).gif", form.GameList(1).ImageWheel)
             End Sub)
