@@ -315,10 +315,6 @@ Partial Public Class MainForm
         LoadGamesFromXml(databaseFile, systemConfigSection, systemDisplayName, isCustomSystem, extraListName, menuPath, skipFolderScan, isExtraList)
     End Sub
 
-    Private Sub ReadGamelistFromKeymapperXML(ByVal databaseFile As String, ByVal systemConfigSection As String, ByVal systemDisplayName As String, ByVal isCustomSystem As Boolean, ByVal extraListName As String, ByVal menuPath As String)
-        LoadDatabaseFile(databaseFile, systemConfigSection, systemDisplayName, isCustomSystem, extraListName, menuPath)
-    End Sub
-
     Private Function CheckForMedia(ByVal folder As String, ByVal firstName As String, ByVal secondName As String, ByVal extensions As String, ByVal strict As Boolean) As String
         Return FindMediaItem(folder, firstName, secondName, extensions, strict)
     End Function
@@ -327,53 +323,12 @@ Partial Public Class MainForm
         Return IsAccessibleDirectory(folderPath)
     End Function
 
-    Private Function SearchItem(ByVal text As String, ByVal expression As String) As Boolean
-        Return MatchesSearchExpression(text, expression)
-    End Function
-
-    Private Sub DisposeImage(ByRef image As AnimatedLayer)
-        DisposeAndClear(image)
-    End Sub
-
     Private Sub ReleaseImage(ByRef image As AnimatedLayer)
         DisposeAndClear(image)
     End Sub
 
-    Private Function LoadBitmap(ByVal path As String) As Bitmap
-        Return LoadBitmapFile(path)
-    End Function
-
-    Private Sub CreateOverlayGameList(ByVal onlyTableVideos As Boolean)
-        MatchTableArtwork(onlyTableVideos)
-    End Sub
-
-    Private Sub ShowFilterCats()
-        WriteListOfXMLforWatcher()
-    End Sub
-
-    Private Sub GetDatesForGameFromDB(ByVal index As Integer, ByVal fromMaster As Boolean, ByVal storeNew As Boolean)
-        LoadGameStats(index, fromMaster, storeNew)
-    End Sub
-
-    Private Sub ForceWheelMediaToLoad()
-        SortListEntries()
-    End Sub
-
     Private Function FileExistsCached(ByVal filePath As String) As Boolean
         Return TryLoadDirectoryIndex(filePath)
-    End Function
-
-    Private Function File_Exists(ByVal path As String) As Boolean
-        Return FileExistsAt(path)
-    End Function
-
-    Private Function File_OpenText(ByVal path As String) As IO.StreamReader
-        Return OpenTextFile(path)
-    End Function
-
-    ''' <summary>A texture made from the bitmap; the bitmap may be disposed afterwards.</summary>
-    Private Function Image_Convert(ByVal image As Bitmap) As AnimatedLayer
-        Return CreateTexture(image)
     End Function
 
 #End Region
@@ -403,11 +358,6 @@ Partial Public Class MainForm
 
     <System.Runtime.InteropServices.DllImport("gdi32.dll")>
     Private Shared Function DeleteObject(ByVal hObject As IntPtr) As Boolean
-    End Function
-
-    ''' <summary>A layer holding a copy of the bitmap, made on the form's device.</summary>
-    Private Function StillImage(ByVal image As Bitmap) As AnimatedLayer
-        Return CreateTexture(image)
     End Function
 
     ''' <summary>Makes the render context again for the window's present size and rotation.</summary>

@@ -51,8 +51,8 @@ Partial Public Class MainForm
             ScoreFilePath &= "\" & AppPaths.HighScoreFileStem(Games(SelectedIndex).Rom) & ".txt"
 
             Try
-                If File_Exists(ScoreFilePath) = True Then
-                    Dim FSReader As System.IO.StreamReader = File_OpenText(ScoreFilePath)
+                If FileExistsAt(ScoreFilePath) = True Then
+                    Dim FSReader As System.IO.StreamReader = OpenTextFile(ScoreFilePath)
                     Dim FSContents As String = FSReader.ReadToEnd()
                     FSReader.Close()
 
@@ -142,7 +142,7 @@ Partial Public Class MainForm
         If InfoText = "" Then InfoText = "This game has not been played." & vbNewLine & vbNewLine & vbNewLine
 
         ' The most played list is shown only in vertical or list layouts, outside desktop mode.
-        If File_Exists(SaveData.FilePath) = True And DesktopMode = False And (DisplayConfig.ScreenRotate > 0 Or DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) Then
+        If FileExistsAt(SaveData.FilePath) = True And DesktopMode = False And (DisplayConfig.ScreenRotate > 0 Or DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) Then
             ' don't add most played list if the play database is not found or running in desktop mode.
             If Not SaveData.Sections Is Nothing Then
                 If SaveData.Sections.Count > 4 Then ' only show most played games if there are at least 5 games in the database
@@ -233,7 +233,7 @@ Partial Public Class MainForm
         BackBuffer.ResetDefaults()
 
         ' convert bitmap to texture
-        IMG_Popup = Image_Convert(img)
+        IMG_Popup = CreateTexture(img)
 
         ' release graphics/images
         img.Dispose()
@@ -325,7 +325,7 @@ Partial Public Class MainForm
 
         Try
             ReleaseImage(IMG_Popup)
-            IMG_Popup = Image_Convert(img)
+            IMG_Popup = CreateTexture(img)
         Catch ' image already was picked up or whatever, don't worry about it
             ' On conversion failure, everything is disposed and the popup is released before
             ' returning False.
@@ -460,26 +460,26 @@ Partial Public Class MainForm
                 SystemsDB(EntryIndex).systemunderlay = ""
                 SystemsDB(EntryIndex).systemoverlay = ""
                 ' handle loading background underlay image
-                If File_Exists(UnderlayFolder & SystemsDB(EntryIndex).systemname & ".gif") = True Then
+                If FileExistsAt(UnderlayFolder & SystemsDB(EntryIndex).systemname & ".gif") = True Then
                     SystemsDB(EntryIndex).systemunderlay = UnderlayFolder & SystemsDB(EntryIndex).systemname & ".gif"
                 Else
-                    If File_Exists(UnderlayFolder & SystemsDB(EntryIndex).systemname & ".apng") = True Then
+                    If FileExistsAt(UnderlayFolder & SystemsDB(EntryIndex).systemname & ".apng") = True Then
                         SystemsDB(EntryIndex).systemunderlay = UnderlayFolder & SystemsDB(EntryIndex).systemname & ".apng"
                     Else
-                        If File_Exists(UnderlayFolder & SystemsDB(EntryIndex).systemname & ".png") = True Then
+                        If FileExistsAt(UnderlayFolder & SystemsDB(EntryIndex).systemname & ".png") = True Then
                             SystemsDB(EntryIndex).systemunderlay = UnderlayFolder & SystemsDB(EntryIndex).systemname & ".png"
                         End If
                     End If
                 End If
 
                 ' handle loading background overlay image
-                If File_Exists(OverlayFolder & SystemsDB(EntryIndex).systemname & ".gif") = True Then
+                If FileExistsAt(OverlayFolder & SystemsDB(EntryIndex).systemname & ".gif") = True Then
                     SystemsDB(EntryIndex).systemoverlay = OverlayFolder & SystemsDB(EntryIndex).systemname & ".gif"
                 Else
-                    If File_Exists(OverlayFolder & SystemsDB(EntryIndex).systemname & ".apng") = True Then
+                    If FileExistsAt(OverlayFolder & SystemsDB(EntryIndex).systemname & ".apng") = True Then
                         SystemsDB(EntryIndex).systemoverlay = OverlayFolder & SystemsDB(EntryIndex).systemname & ".apng"
                     Else
-                        If File_Exists(OverlayFolder & SystemsDB(EntryIndex).systemname & ".png") = True Then
+                        If FileExistsAt(OverlayFolder & SystemsDB(EntryIndex).systemname & ".png") = True Then
                             SystemsDB(EntryIndex).systemoverlay = OverlayFolder & SystemsDB(EntryIndex).systemname & ".png"
                         End If
                     End If
@@ -519,10 +519,10 @@ Partial Public Class MainForm
             ' Defaults are resolved only once. If no gif or apng is found, the png path is stored
             ' even when that file does not exist.
             If OVERLAY_DEFAULT = "" Then ' Handle loading filler images, overlays + underlays
-                If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Overlay.gif") = True Then
+                If FileExistsAt(AppPaths.ProgramDirectory & "\Media\Images\Overlay.gif") = True Then
                     OVERLAY_DEFAULT = AppPaths.ProgramDirectory & "\Media\Images\Overlay.gif"
                 Else
-                    If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Overlay.apng") = True Then
+                    If FileExistsAt(AppPaths.ProgramDirectory & "\Media\Images\Overlay.apng") = True Then
                         OVERLAY_DEFAULT = AppPaths.ProgramDirectory & "\Media\Images\Overlay.apng"
                     Else
                         OVERLAY_DEFAULT = AppPaths.ProgramDirectory & "\Media\Images\Overlay.png"
@@ -531,10 +531,10 @@ Partial Public Class MainForm
             End If
 
             If UNDERLAY_DEFAULT = "" Then
-                If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Underlay.gif") = True Then
+                If FileExistsAt(AppPaths.ProgramDirectory & "\Media\Images\Underlay.gif") = True Then
                     UNDERLAY_DEFAULT = AppPaths.ProgramDirectory & "\Media\Images\Underlay.gif"
                 Else
-                    If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Underlay.apng") = True Then
+                    If FileExistsAt(AppPaths.ProgramDirectory & "\Media\Images\Underlay.apng") = True Then
                         UNDERLAY_DEFAULT = AppPaths.ProgramDirectory & "\Media\Images\Underlay.apng"
                     Else
                         UNDERLAY_DEFAULT = AppPaths.ProgramDirectory & "\Media\Images\Underlay.png"
@@ -544,10 +544,10 @@ Partial Public Class MainForm
 
             If DesktopMode = True Or (Not (DisplayConfig.ListOrientation = True Or DisplayConfig.ShowMediaOnDesktopWhenVerticalAndHorizontal = True) And DisplayConfig.ScreenRotate = 0) Then
                 If OVERLAY_DEFAULT_HORIZ = "" Then
-                    If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Overlay_Horiz.gif") = True Then
+                    If FileExistsAt(AppPaths.ProgramDirectory & "\Media\Images\Overlay_Horiz.gif") = True Then
                         OVERLAY_DEFAULT_HORIZ = AppPaths.ProgramDirectory & "\Media\Images\Overlay_Horiz.gif"
                     Else
-                        If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Overlay_Horiz.apng") = True Then
+                        If FileExistsAt(AppPaths.ProgramDirectory & "\Media\Images\Overlay_Horiz.apng") = True Then
                             OVERLAY_DEFAULT_HORIZ = AppPaths.ProgramDirectory & "\Media\Images\Overlay_Horiz.apng"
                         Else
                             OVERLAY_DEFAULT_HORIZ = AppPaths.ProgramDirectory & "\Media\Images\Overlay_Horiz.png"
@@ -555,10 +555,10 @@ Partial Public Class MainForm
                     End If
                 End If
                 If UNDERLAY_DEFAULT_HORIZ = "" Then
-                    If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Underlay_Horiz.gif") = True Then
+                    If FileExistsAt(AppPaths.ProgramDirectory & "\Media\Images\Underlay_Horiz.gif") = True Then
                         UNDERLAY_DEFAULT_HORIZ = AppPaths.ProgramDirectory & "\Media\Images\Underlay_Horiz.gif"
                     Else
-                        If File_Exists(AppPaths.ProgramDirectory & "\Media\Images\Underlay_Horiz.apng") = True Then
+                        If FileExistsAt(AppPaths.ProgramDirectory & "\Media\Images\Underlay_Horiz.apng") = True Then
                             UNDERLAY_DEFAULT_HORIZ = AppPaths.ProgramDirectory & "\Media\Images\Underlay_Horiz.apng"
                         Else
                             UNDERLAY_DEFAULT_HORIZ = AppPaths.ProgramDirectory & "\Media\Images\Underlay_Horiz.png"
@@ -580,7 +580,7 @@ Partial Public Class MainForm
                     ' and horizontal defaults, reuses that cached result in UnderlayExists.
                     If UnderlayChecked = False Then
                         UnderlayChecked = True
-                        If File_Exists(UnderlayToLoad) = True Then UnderlayExists = True
+                        If FileExistsAt(UnderlayToLoad) = True Then UnderlayExists = True
                     End If
                     If UnderlayExists = True Then
                         ' The fade counter restarts with each new layer.
@@ -610,7 +610,7 @@ Partial Public Class MainForm
                     ' The same one-time existence check as for the underlay, cached in OverlayExists.
                     If OverlayChecked = False Then
                         OverlayChecked = True
-                        If File_Exists(OverlayToLoad) = True Then OverlayExists = True
+                        If FileExistsAt(OverlayToLoad) = True Then OverlayExists = True
                     End If
                     If OverlayExists = True Then
                         OverlayFrame = 0

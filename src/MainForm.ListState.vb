@@ -184,10 +184,6 @@ Partial Public Class MainForm
 
 #Region "Media files"
 
-    Private Function FileExists(ByVal path As String) As Boolean
-        Return IO.File.Exists(path)
-    End Function
-
     ''' <summary>
     ''' The first file in folder named after tableName or gameName with one of the extensions
     ''' (";"-separated, each tried in order with both names), or "" when there is none or folder is
@@ -204,7 +200,7 @@ Partial Public Class MainForm
                 If name = "" Then Continue For
                 If strict Then
                     found = bareFolder & "\" & AppPaths.CleanFileName(name) & extension
-                    If FileExists(found) Then Return found
+                    If FileExistsAt(found) Then Return found
                 ElseIf TryFindFile(bareFolder, name, extension, found) Then
                     Return FileNameAsOnDisk(found)
                 End If

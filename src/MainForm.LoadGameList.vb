@@ -36,7 +36,7 @@ Partial Public Class MainForm
         ' An empty path skips the filter file, and so does a path whose file does not exist.
         ' Either way the match-all defaults above stay in force.
         If TextCompare.Compare(sFilterFile, "", False) <> 0 Then
-            If FileExists(sFilterFile) Then
+            If FileExistsAt(sFilterFile) Then
                 Dim ini As New IniFile(sFilterFile)
                 sFilterSystem = StringHelper2.ToLowerCase(ini.GetString("Filter", "System", ""))
                 iYearFrom = ini.GetInt("Filter", "Year_From", 0)
@@ -56,7 +56,7 @@ Partial Public Class MainForm
         ' references without releasing them.
         Dim lastGameIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(gameList)
         For i As Integer = 0 To lastGameIndex
-            DisposeImage(gameList(i).WheelBitmap)
+            DisposeAndClear(gameList(i).WheelBitmap)
         Next
         ReDim gameList(-1)
 
@@ -75,7 +75,7 @@ Partial Public Class MainForm
 
             'check database enabl flags and load
             If ToBool(ConfigStore.GetString("Zaccaria", "Enabled", "false")) Then
-                If FileExists(AppPaths.BasePath & "\Databases\Zaccaria\Zaccaria.xml") Then
+                If FileExistsAt(AppPaths.BasePath & "\Databases\Zaccaria\Zaccaria.xml") Then
                     ShowStatus("Loading Database: Zaccaria")
                     ReadGamelistFromXML(AppPaths.BasePath & "\Databases\Zaccaria\Zaccaria.xml", "Zaccaria", "Zaccaria", False, "", "Zaccaria\Zaccaria", True, False)
                     ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
@@ -86,25 +86,25 @@ Partial Public Class MainForm
                     ' The underlay is searched as .gif, then .apng, then .png, and the first file
                     ' found wins. When none exists, underlay_image is left unset. The overlay below
                     ' follows the same order.
-                    If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                    If FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                    ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                    ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
 
-                    If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                    If FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                    ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                    ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
                 End If
             End If
             If ToBool(ConfigStore.GetString("PinballFX2", "Enabled", "false")) Then
-                If FileExists(AppPaths.BasePath & "\Databases\Pinball FX2\Pinball FX2.xml") Then
+                If FileExistsAt(AppPaths.BasePath & "\Databases\Pinball FX2\Pinball FX2.xml") Then
                     ShowStatus("Loading Database: Pinball FX2")
                     ReadGamelistFromXML(AppPaths.BasePath & "\Databases\Pinball FX2\Pinball FX2.xml", "Pinball FX2", "Pinball FX2", False, "", "Pinball FX2\Pinball FX2", True, False)
                     ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
@@ -112,25 +112,25 @@ Partial Public Class MainForm
                     alSystem(newSystemIndex).sSystemDisplayName = "Pinball FX2"
                     alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("Pinball FX2")
 
-                    If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                    If FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                    ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                    ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
 
-                    If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                    If FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                    ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                    ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
                 End If
             End If
             If ToBool(ConfigStore.GetString("PinballFX3", "Enabled", "false")) Then
-                If FileExists(AppPaths.BasePath & "\Databases\Pinball FX3\Pinball FX3.xml") Then
+                If FileExistsAt(AppPaths.BasePath & "\Databases\Pinball FX3\Pinball FX3.xml") Then
                     ShowStatus("Loading Database: Pinball FX3")
                     ReadGamelistFromXML(AppPaths.BasePath & "\Databases\Pinball FX3\Pinball FX3.xml", "Pinball FX3", "Pinball FX3", False, "", "Pinball FX3\Pinball FX3", True, False)
                     ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
@@ -138,25 +138,25 @@ Partial Public Class MainForm
                     alSystem(newSystemIndex).sSystemDisplayName = "Pinball FX3"
                     alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("Pinball FX3")
 
-                    If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                    If FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                    ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                    ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
 
-                    If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                    If FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                    ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                    ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
                 End If
             End If
             If ToBool(ConfigStore.GetString("PinballArcade", "Enabled", "false")) Then
-                If FileExists(AppPaths.BasePath & "\Databases\Pinball Arcade\Pinball Arcade.xml") Then
+                If FileExistsAt(AppPaths.BasePath & "\Databases\Pinball Arcade\Pinball Arcade.xml") Then
                     ShowStatus("Loading Database: Pinball Arcade")
                     ReadGamelistFromXML(AppPaths.BasePath & "\Databases\Pinball Arcade\Pinball Arcade.xml", "Pinball Arcade", "Pinball Arcade", False, "", "Pinball Arcade\Pinball Arcade", True, False)
                     ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
@@ -164,19 +164,19 @@ Partial Public Class MainForm
                     alSystem(newSystemIndex).sSystemDisplayName = "Pinball Arcade"
                     alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("Pinball Arcade")
 
-                    If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                    If FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                    ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                    ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
 
-                    If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                    If FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                    ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                    ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
                 End If
@@ -184,9 +184,9 @@ Partial Public Class MainForm
             ' Future Pinball, Visual Pinball and MFME load when their Enabled key is missing.
             ' Zaccaria and the Pinball FX and Pinball Arcade systems load only when it is set.
             If ToBool(ConfigStore.GetString("FuturePinball", "Enabled", "true")) Then
-                If FileExists(AppPaths.BasePath & "\Databases\Future Pinball\Future Pinball.xml") Then
+                If FileExistsAt(AppPaths.BasePath & "\Databases\Future Pinball\Future Pinball.xml") Then
                     ShowStatus("Loading Database: Future Pinball")
-                    ReadGamelistFromKeymapperXML(AppPaths.BasePath & "\Databases\Future Pinball\Future Pinball.xml", "FuturePinball", "Future Pinball", False, "", "Future Pinball\Future Pinball")
+                    LoadDatabaseFile(AppPaths.BasePath & "\Databases\Future Pinball\Future Pinball.xml", "FuturePinball", "Future Pinball", False, "", "Future Pinball\Future Pinball")
                     ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
                     Dim newSystemIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
                     alSystem(newSystemIndex).sSystemDisplayName = "Future Pinball"
@@ -195,71 +195,71 @@ Partial Public Class MainForm
                     ' because later code looks things up by each of them.
                     alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("FuturePinball")
 
-                    If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                    If FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                    ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                    ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
 
-                    If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                    If FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                    ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                    ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
                 End If
             End If
             If ToBool(ConfigStore.GetString("VisualPinball", "Enabled", "true")) Then
-                If FileExists(AppPaths.BasePath & "\Databases\Visual Pinball\Visual Pinball.xml") Then
+                If FileExistsAt(AppPaths.BasePath & "\Databases\Visual Pinball\Visual Pinball.xml") Then
                     ShowStatus("Loading Database: Visual Pinball")
-                    ReadGamelistFromKeymapperXML(AppPaths.BasePath & "\Databases\Visual Pinball\Visual Pinball.xml", "VisualPinball", "Visual Pinball", False, "", "Visual Pinball\Visual Pinball")
+                    LoadDatabaseFile(AppPaths.BasePath & "\Databases\Visual Pinball\Visual Pinball.xml", "VisualPinball", "Visual Pinball", False, "", "Visual Pinball\Visual Pinball")
                     ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
                     Dim newSystemIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
                     alSystem(newSystemIndex).sSystemDisplayName = "Visual Pinball"
                     alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("VisualPinball")
 
-                    If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                    If FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                    ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                    ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
 
-                    If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                    If FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                    ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                    ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
                 End If
             End If
             If ToBool(ConfigStore.GetString("MFME", "Enabled", "true")) Then
-                If FileExists(AppPaths.BasePath & "\Databases\MFME\MFME.xml") Then
+                If FileExistsAt(AppPaths.BasePath & "\Databases\MFME\MFME.xml") Then
                     ShowStatus("Loading Database: MFME")
-                    ReadGamelistFromKeymapperXML(AppPaths.BasePath & "\Databases\MFME\MFME.xml", "MFME", "MFME", False, "", "MFME\MFME")
+                    LoadDatabaseFile(AppPaths.BasePath & "\Databases\MFME\MFME.xml", "MFME", "MFME", False, "", "MFME\MFME")
                     ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
                     Dim newSystemIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
                     alSystem(newSystemIndex).sSystemDisplayName = "MFME"
                     alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("MFME")
 
-                    If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                    If FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                    ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                    ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                    ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                         alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
 
-                    If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                    If FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                    ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                    ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                    ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                         alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                     End If
                 End If
@@ -269,9 +269,9 @@ Partial Public Class MainForm
             For systemNumber As Integer = 1 To 60 'MaxDBCount
                 If ToBool(ConfigStore.GetValue("System_" & systemNumber.ToString, "Enabled")) Then
                     If TextCompare.Compare(ConfigStore.GetString("System_" & systemNumber.ToString, "Name", ""), "", False) <> 0 Then
-                        If FileExists(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo") & "\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo") & ".xml") Then
+                        If FileExistsAt(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo") & "\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo") & ".xml") Then
                             ShowStatus("Loading Database: " & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", ""))
-                            ReadGamelistFromKeymapperXML(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "") & "\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "") & ".xml", "System_" & systemNumber.ToString, ConfigStore.GetValue("System_" & systemNumber.ToString, "Name"), True, "", ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "") & "\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", ""))
+                            LoadDatabaseFile(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "") & "\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "") & ".xml", "System_" & systemNumber.ToString, ConfigStore.GetValue("System_" & systemNumber.ToString, "Name"), True, "", ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "") & "\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", ""))
                             ReDim Preserve alSystem(StringHelper2.BackwardsCompatibleArrayBound(alSystem) + 1)
 
                             Dim newSystemIndex As Integer = StringHelper2.BackwardsCompatibleArrayBound(alSystem)
@@ -280,19 +280,19 @@ Partial Public Class MainForm
                             ' matching the system name passed to the reader above.
                             alSystem(newSystemIndex).sSectionName = StringHelper2.ToLowerCase("System_" & systemNumber.ToString)
 
-                            If FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                            If FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                                 alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                            ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                            ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                                 alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                            ElseIf FileExists(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                            ElseIf FileExistsAt(lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                                 alSystem(newSystemIndex).underlay_image = lpszSystemUnderlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                             End If
 
-                            If FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
+                            If FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif") Then
                                 alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".gif"
-                            ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
+                            ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng") Then
                                 alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".apng"
-                            ElseIf FileExists(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
+                            ElseIf FileExistsAt(lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png") Then
                                 alSystem(newSystemIndex).overlay_image = lpszSystemOverlayDir & alSystem(newSystemIndex).sSystemDisplayName & ".png"
                             End If
                         End If
@@ -332,10 +332,10 @@ Partial Public Class MainForm
                     ' field can hold a still image. When nothing is found the field stays empty.
                     alSystem(databaseIndex).sBackGlassVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Videos", "No Back Glass", "No Back Glass", ".mp4;.f4v", True)
                     If TextCompare.Compare(alSystem(databaseIndex).sBackGlassVideo, "", False) = 0 Then
-                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.apng") Then
+                        If FileExistsAt(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.apng") Then
                             alSystem(databaseIndex).sBackGlassVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.apng"
                         Else
-                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.png") Then
+                            If FileExistsAt(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.png") Then
                                 alSystem(databaseIndex).sBackGlassVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.png"
                             End If
                         End If
@@ -343,37 +343,37 @@ Partial Public Class MainForm
 
                     ' sBackGlassImage is set from the .png only, regardless of what the video
                     ' lookup above found.
-                    If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.png") Then
+                    If FileExistsAt(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.png") Then
                         alSystem(databaseIndex).sBackGlassImage = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Back Glass.png"
                     End If
 
                     alSystem(databaseIndex).sTopperVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Videos", "No Topper", "No Topper", ".mp4;.f4v", True)
                     If TextCompare.Compare(alSystem(databaseIndex).sTopperVideo, "", False) = 0 Then
-                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.apng") Then
+                        If FileExistsAt(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.apng") Then
                             alSystem(databaseIndex).sTopperVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.apng"
                         Else
-                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.png") Then
+                            If FileExistsAt(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.png") Then
                                 alSystem(databaseIndex).sTopperVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.png"
                             End If
                         End If
                     End If
 
-                    If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.png") Then
+                    If FileExistsAt(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.png") Then
                         alSystem(databaseIndex).sTopperImage = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No Topper.png"
                     End If
 
                     alSystem(databaseIndex).sDMDVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Videos", "No DMD", "No DMD", ".mp4;.f4v", True)
                     If TextCompare.Compare(alSystem(databaseIndex).sDMDVideo, "", False) = 0 Then
-                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.apng") Then
+                        If FileExistsAt(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.apng") Then
                             alSystem(databaseIndex).sDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.apng"
                         Else
-                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.png") Then
+                            If FileExistsAt(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.png") Then
                                 alSystem(databaseIndex).sDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.png"
                             End If
                         End If
                     End If
 
-                    If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.png") Then
+                    If FileExistsAt(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.png") Then
                         alSystem(databaseIndex).sDMDImage = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No DMD.png"
                     End If
 
@@ -381,10 +381,10 @@ Partial Public Class MainForm
                     ' and DMD videos.
                     alSystem(databaseIndex).sRealDMDVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Videos", "No real dmd", "No real dmd", ".mp4;.f4v;.avi", True)
                     If TextCompare.Compare(alSystem(databaseIndex).sRealDMDVideo, "", False) = 0 Then
-                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd.apng") Then
+                        If FileExistsAt(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd.apng") Then
                             alSystem(databaseIndex).sRealDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd.apng"
                         Else
-                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd.png") Then
+                            If FileExistsAt(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd.png") Then
                                 alSystem(databaseIndex).sRealDMDVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd.png"
                             End If
                         End If
@@ -392,10 +392,10 @@ Partial Public Class MainForm
 
                     alSystem(databaseIndex).sRealDMDColorVideo = CheckForMedia(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Videos", "No real dmd color", "No real dmd color", ".mp4;.f4v;.avi", True)
                     If TextCompare.Compare(alSystem(databaseIndex).sRealDMDColorVideo, "", False) = 0 Then
-                        If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd color.apng") Then
+                        If FileExistsAt(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd color.apng") Then
                             alSystem(databaseIndex).sRealDMDColorVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd color.apng"
                         Else
-                            If FileExists(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd color.png") Then
+                            If FileExistsAt(AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd color.png") Then
                                 alSystem(databaseIndex).sRealDMDColorVideo = AppPaths.BasePath & "\Media\" & alSystem(databaseIndex).sSystemDisplayName & "\Default Images\No real dmd color.png"
                             End If
                         End If
@@ -712,7 +712,7 @@ Partial Public Class MainForm
             For systemNumber As Integer = 1 To 60 'MaxDBCount
                 If ToBool(ConfigStore.GetValue("System_" & systemNumber.ToString, "Enabled")) Then
                     If TextCompare.Compare(ConfigStore.GetString("System_" & systemNumber.ToString, "Name", ""), "", False) <> 0 Then
-                        If FileExists(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo") & "\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo") & ".xml") Then
+                        If FileExistsAt(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo") & "\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo") & ".xml") Then
 
                             ' load the custom gamelists in the system db folder
                             Dim aCustomLoadFiles() As String = GetFilesMatching(AppPaths.BasePath & "\Databases\" & ConfigStore.GetString("System_" & systemNumber.ToString, "Name", "Galrivo"), "*.xml")
@@ -780,7 +780,7 @@ Partial Public Class MainForm
             Array.Sort(CustomDatabaseNames)
 
             'show filtercats again, so we set the cur filter sel only once
-            ShowFilterCats()
+            WriteListOfXMLforWatcher()
 
         Else
             ' On later calls the full list cached in alSysGameList is copied into gameList, and
@@ -817,11 +817,11 @@ Partial Public Class MainForm
                         ' short-circuit.
                         If (yearNumber >= iYearFrom And yearNumber <= iYearTo) OrElse (iYearFrom = 0 And iYearTo = 0) Then
                             ' A file, description, category or manufacturer pattern of "*" or
-                            ' empty matches everything. Otherwise SearchItem decides.
-                            If SearchItem(StringHelper2.ToLowerCase(tmpGameList(i).TableName), lpszFile) OrElse TextCompare.Compare(lpszFile, "*", False) = 0 OrElse TextCompare.Compare(lpszFile, "", False) = 0 Then
-                                If SearchItem(StringHelper2.ToLowerCase(tmpGameList(i).Description), lpszDescription) OrElse TextCompare.Compare(lpszDescription, "*", False) = 0 OrElse TextCompare.Compare(lpszDescription, "", False) = 0 Then
-                                    If SearchItem(StringHelper2.ToLowerCase(tmpGameList(i).classification), lpszCategory) OrElse TextCompare.Compare(lpszCategory, "*", False) = 0 OrElse TextCompare.Compare(lpszCategory, "", False) = 0 Then
-                                        If SearchItem(StringHelper2.ToLowerCase(tmpGameList(i).Manufacturer), lpszManufacturer) OrElse TextCompare.Compare(lpszManufacturer, "*", False) = 0 OrElse TextCompare.Compare(lpszManufacturer, "", False) = 0 Then
+                            ' empty matches everything. Otherwise MatchesSearchExpression decides.
+                            If MatchesSearchExpression(StringHelper2.ToLowerCase(tmpGameList(i).TableName), lpszFile) OrElse TextCompare.Compare(lpszFile, "*", False) = 0 OrElse TextCompare.Compare(lpszFile, "", False) = 0 Then
+                                If MatchesSearchExpression(StringHelper2.ToLowerCase(tmpGameList(i).Description), lpszDescription) OrElse TextCompare.Compare(lpszDescription, "*", False) = 0 OrElse TextCompare.Compare(lpszDescription, "", False) = 0 Then
+                                    If MatchesSearchExpression(StringHelper2.ToLowerCase(tmpGameList(i).classification), lpszCategory) OrElse TextCompare.Compare(lpszCategory, "*", False) = 0 OrElse TextCompare.Compare(lpszCategory, "", False) = 0 Then
+                                        If MatchesSearchExpression(StringHelper2.ToLowerCase(tmpGameList(i).Manufacturer), lpszManufacturer) OrElse TextCompare.Compare(lpszManufacturer, "*", False) = 0 OrElse TextCompare.Compare(lpszManufacturer, "", False) = 0 Then
                                             lastKeptIndex += 1
                                             gameList(lastKeptIndex) = tmpGameList(i)
                                         End If
@@ -1355,7 +1355,7 @@ Partial Public Class MainForm
 
                     lpszSystemOverlayLogoDir = AppPaths.BasePath & "\Media\System Overlay Logos\" & strCleanName & ".png"
                     If FileExistsCached(lpszSystemOverlayLogoDir) Then
-                        imageSystemOverlayLogoList(w) = LoadBitmap(lpszSystemOverlayLogoDir)
+                        imageSystemOverlayLogoList(w) = LoadBitmapFile(lpszSystemOverlayLogoDir)
 
                         Dim fileinfo1 As New IO.FileInfo(lpszSystemOverlayLogoDir)
                         filesizeSum += fileinfo1.Length
@@ -1381,7 +1381,7 @@ Partial Public Class MainForm
 
             ' The overlay list is built while the logo bitmaps are loaded, because they are
             ' disposed immediately after.
-            If matchArtwork Then CreateOverlayGameList(False)
+            If matchArtwork Then MatchTableArtwork(False)
 
             ' Each logo bitmap is disposed and its slot cleared, then the array is emptied. After
             ' this, no logo images stay in memory.
@@ -1407,7 +1407,7 @@ Partial Public Class MainForm
                 ' If the save file has no usable write time, StatsFileDate defaults to two years
                 ' before now.
                 StatsFileDate = StringHelper2.DateAddValue(DateInterval.Year, -2, StringHelper2.CurrentTime())
-                If FileExists(SaveData.FilePath) Then
+                If FileExistsAt(SaveData.FilePath) Then
                     Dim statsFileInfo As New IO.FileInfo(SaveData.FilePath)
                     If statsFileInfo.LastWriteTime <> Nothing Then StatsFileDate = statsFileInfo.LastWriteTime
                 End If
@@ -1415,7 +1415,7 @@ Partial Public Class MainForm
                 ' cache. That way later calls get them from alSysGameList without reading them
                 ' again.
                 For gameIndex As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                    GetDatesForGameFromDB(gameIndex, False, True)
+                    LoadGameStats(gameIndex, False, True)
                 Next
 
                 'increase version to cause all favs to removed if requested
@@ -1497,7 +1497,7 @@ Partial Public Class MainForm
             Dim boundBeforeDoubling As Integer = StringHelper2.BackwardsCompatibleArrayBound(gameList)
             ' Wheel media is forced to load before the padding. When this call runs, gameList
             ' holds only the real, unpadded entries.
-            ForceWheelMediaToLoad()
+            SortListEntries()
             ' Pads the wheel by doubling the list until its upper bound reaches 180, then doubles
             ' once more below. Each pass appends a copy of the whole current list, so entries
             ' repeat in their original order and index mod the real count maps back to the source

@@ -48,7 +48,7 @@ Partial Public Class MainForm
         Dim filt_theme As String = ""
         ' Every text value read here is lower-cased so it can be compared with the lower-cased
         ' game fields below. A missing file or path leaves the defaults above in place.
-        If custom_filter_ini <> "" AndAlso FileExists(custom_filter_ini) Then
+        If custom_filter_ini <> "" AndAlso FileExistsAt(custom_filter_ini) Then
             Dim Sett As New IniFile(custom_filter_ini)
             filt_system = LCase(Sett.ReadString("Filter", "System", ""))
             filt_year_from = Sett.ReadInt("Filter", "Year_From", 0)
@@ -100,7 +100,7 @@ Partial Public Class MainForm
                 ' A built-in system is registered only when its Enabled flag is on and its main
                 ' XML exists. Zaccaria, Pinball FX2, Pinball FX3 and Pinball Arcade default to
                 ' off. Future Pinball, Visual Pinball and MFME default to on.
-                If FileExists(AppPaths.AppPath & "\Databases\Zaccaria\Zaccaria.xml") Then
+                If FileExistsAt(AppPaths.AppPath & "\Databases\Zaccaria\Zaccaria.xml") Then
                     LogMessage("Loading Database: Zaccaria")
                     LoadGamesFromXml(AppPaths.AppPath & "\Databases\Zaccaria\Zaccaria.xml", "Zaccaria", "Zaccaria", False, "", "Zaccaria\Zaccaria", True, False)
                     ReDim Preserve Databases(UBound(Databases) + 1)
@@ -111,18 +111,18 @@ Partial Public Class MainForm
                     Databases(SysId).systemsectionname = LCase("Zaccaria")
                     ' Underlays and overlays are looked up in the order gif, apng, png, and the
                     ' first match wins. When none exists the field is left empty.
-                    If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
+                    If FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
-                    ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
+                    ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".apng"
-                    ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".png") Then
+                    ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".png") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".png"
                     End If
-                    If FileExists(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
+                    If FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".gif"
-                    ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
+                    ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".apng"
-                    ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".png") Then
+                    ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".png") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".png"
                     End If
                 End If
@@ -130,25 +130,25 @@ Partial Public Class MainForm
 
             'Pinball FX2
             If ParseBoolean(ConfigReader.ReadString("PinballFX2", "Enabled", "false")) Then
-                If FileExists(AppPaths.AppPath & "\Databases\Pinball FX2\Pinball FX2.xml") Then
+                If FileExistsAt(AppPaths.AppPath & "\Databases\Pinball FX2\Pinball FX2.xml") Then
                     LogMessage("Loading Database: Pinball FX2")
                     LoadGamesFromXml(AppPaths.AppPath & "\Databases\Pinball FX2\Pinball FX2.xml", "Pinball FX2", "Pinball FX2", False, "", "Pinball FX2\Pinball FX2", True, False)
                     ReDim Preserve Databases(UBound(Databases) + 1)
                     SysId = UBound(Databases)
                     Databases(SysId).systemname = "Pinball FX2"
                     Databases(SysId).systemsectionname = LCase("Pinball FX2")
-                    If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
+                    If FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
-                    ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
+                    ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".apng"
-                    ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".png") Then
+                    ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".png") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".png"
                     End If
-                    If FileExists(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
+                    If FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".gif"
-                    ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
+                    ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".apng"
-                    ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".png") Then
+                    ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".png") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".png"
                     End If
                 End If
@@ -156,25 +156,25 @@ Partial Public Class MainForm
 
             'Pinball FX3
             If ParseBoolean(ConfigReader.ReadString("PinballFX3", "Enabled", "false")) Then
-                If FileExists(AppPaths.AppPath & "\Databases\Pinball FX3\Pinball FX3.xml") Then
+                If FileExistsAt(AppPaths.AppPath & "\Databases\Pinball FX3\Pinball FX3.xml") Then
                     LogMessage("Loading Database: Pinball FX3")
                     LoadGamesFromXml(AppPaths.AppPath & "\Databases\Pinball FX3\Pinball FX3.xml", "Pinball FX3", "Pinball FX3", False, "", "Pinball FX3\Pinball FX3", True, False)
                     ReDim Preserve Databases(UBound(Databases) + 1)
                     SysId = UBound(Databases)
                     Databases(SysId).systemname = "Pinball FX3"
                     Databases(SysId).systemsectionname = LCase("Pinball FX3")
-                    If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
+                    If FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
-                    ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
+                    ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".apng"
-                    ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".png") Then
+                    ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".png") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".png"
                     End If
-                    If FileExists(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
+                    If FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".gif"
-                    ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
+                    ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".apng"
-                    ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".png") Then
+                    ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".png") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".png"
                     End If
                 End If
@@ -182,25 +182,25 @@ Partial Public Class MainForm
 
             'Pinball Arcade
             If ParseBoolean(ConfigReader.ReadString("PinballArcade", "Enabled", "false")) Then
-                If FileExists(AppPaths.AppPath & "\Databases\Pinball Arcade\Pinball Arcade.xml") Then
+                If FileExistsAt(AppPaths.AppPath & "\Databases\Pinball Arcade\Pinball Arcade.xml") Then
                     LogMessage("Loading Database: Pinball Arcade")
                     LoadGamesFromXml(AppPaths.AppPath & "\Databases\Pinball Arcade\Pinball Arcade.xml", "Pinball Arcade", "Pinball Arcade", False, "", "Pinball Arcade\Pinball Arcade", True, False)
                     ReDim Preserve Databases(UBound(Databases) + 1)
                     SysId = UBound(Databases)
                     Databases(SysId).systemname = "Pinball Arcade"
                     Databases(SysId).systemsectionname = LCase("Pinball Arcade")
-                    If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
+                    If FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
-                    ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
+                    ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".apng"
-                    ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".png") Then
+                    ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".png") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".png"
                     End If
-                    If FileExists(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
+                    If FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".gif"
-                    ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
+                    ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".apng"
-                    ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".png") Then
+                    ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".png") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".png"
                     End If
                 End If
@@ -208,7 +208,7 @@ Partial Public Class MainForm
 
             'Future Pinball
             If ParseBoolean(ConfigReader.ReadString("FuturePinball", "Enabled", "true")) Then
-                If FileExists(AppPaths.AppPath & "\Databases\Future Pinball\Future Pinball.xml") Then
+                If FileExistsAt(AppPaths.AppPath & "\Databases\Future Pinball\Future Pinball.xml") Then
                     LogMessage("Loading Database: Future Pinball")
                     LoadDatabaseFile(AppPaths.AppPath & "\Databases\Future Pinball\Future Pinball.xml", "FuturePinball", "Future Pinball", False, "", "Future Pinball\Future Pinball")
                     ReDim Preserve Databases(UBound(Databases) + 1)
@@ -218,18 +218,18 @@ Partial Public Class MainForm
                     ' is "Future Pinball" with one. The two must not be swapped. Visual Pinball
                     ' follows the same rule.
                     Databases(SysId).systemsectionname = LCase("FuturePinball")
-                    If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
+                    If FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
-                    ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
+                    ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".apng"
-                    ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".png") Then
+                    ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".png") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".png"
                     End If
-                    If FileExists(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
+                    If FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".gif"
-                    ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
+                    ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".apng"
-                    ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".png") Then
+                    ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".png") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".png"
                     End If
                 End If
@@ -237,25 +237,25 @@ Partial Public Class MainForm
 
             'Visual Pinball
             If ParseBoolean(ConfigReader.ReadString("VisualPinball", "Enabled", "true")) Then
-                If FileExists(AppPaths.AppPath & "\Databases\Visual Pinball\Visual Pinball.xml") Then
+                If FileExistsAt(AppPaths.AppPath & "\Databases\Visual Pinball\Visual Pinball.xml") Then
                     LogMessage("Loading Database: Visual Pinball")
                     LoadDatabaseFile(AppPaths.AppPath & "\Databases\Visual Pinball\Visual Pinball.xml", "VisualPinball", "Visual Pinball", False, "", "Visual Pinball\Visual Pinball")
                     ReDim Preserve Databases(UBound(Databases) + 1)
                     SysId = UBound(Databases)
                     Databases(SysId).systemname = "Visual Pinball"
                     Databases(SysId).systemsectionname = LCase("VisualPinball")
-                    If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
+                    If FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
-                    ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
+                    ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".apng"
-                    ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".png") Then
+                    ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".png") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".png"
                     End If
-                    If FileExists(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
+                    If FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".gif"
-                    ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
+                    ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".apng"
-                    ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".png") Then
+                    ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".png") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".png"
                     End If
                 End If
@@ -263,25 +263,25 @@ Partial Public Class MainForm
 
             'MFME
             If ParseBoolean(ConfigReader.ReadString("MFME", "Enabled", "true")) Then
-                If FileExists(AppPaths.AppPath & "\Databases\MFME\MFME.xml") Then
+                If FileExistsAt(AppPaths.AppPath & "\Databases\MFME\MFME.xml") Then
                     LogMessage("Loading Database: MFME")
                     LoadDatabaseFile(AppPaths.AppPath & "\Databases\MFME\MFME.xml", "MFME", "MFME", False, "", "MFME\MFME")
                     ReDim Preserve Databases(UBound(Databases) + 1)
                     SysId = UBound(Databases)
                     Databases(SysId).systemname = "MFME"
                     Databases(SysId).systemsectionname = LCase("MFME")
-                    If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
+                    If FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
-                    ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
+                    ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".apng"
-                    ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".png") Then
+                    ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".png") Then
                         Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".png"
                     End If
-                    If FileExists(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
+                    If FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".gif"
-                    ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
+                    ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".apng"
-                    ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".png") Then
+                    ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".png") Then
                         Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".png"
                     End If
                 End If
@@ -294,7 +294,7 @@ Partial Public Class MainForm
                 ' under Databases.
                 If ParseBoolean(ConfigReader.ReadValue("System_" & slot_number.ToString, "Enabled")) Then
                     If ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "") <> "" Then
-                        If FileExists(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff") & "\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff") & ".xml") Then
+                        If FileExistsAt(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff") & "\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff") & ".xml") Then
                             LogMessage("Loading Database: " & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", ""))
                             LoadDatabaseFile(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "") & "\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "") & ".xml", "System_" & slot_number.ToString, ConfigReader.ReadValue("System_" & slot_number.ToString, "Name"), True, "", ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "") & "\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", ""))
                             ReDim Preserve Databases(UBound(Databases) + 1)
@@ -303,18 +303,18 @@ Partial Public Class MainForm
                             ' For custom slots, systemsectionname is the lower-cased section name,
                             ' such as "system_5", not the system's display name.
                             Databases(SysId).systemsectionname = LCase("System_" & slot_number.ToString)
-                            If FileExists(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
+                            If FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".gif") Then
                                 Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".gif"
-                            ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
+                            ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".apng") Then
                                 Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".apng"
-                            ElseIf FileExists(Underlay_Folder & Databases(SysId).systemname & ".png") Then
+                            ElseIf FileExistsAt(Underlay_Folder & Databases(SysId).systemname & ".png") Then
                                 Databases(SysId).systemunderlay = Underlay_Folder & Databases(SysId).systemname & ".png"
                             End If
-                            If FileExists(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
+                            If FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".gif") Then
                                 Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".gif"
-                            ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
+                            ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".apng") Then
                                 Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".apng"
-                            ElseIf FileExists(Overlay_Folder & Databases(SysId).systemname & ".png") Then
+                            ElseIf FileExistsAt(Overlay_Folder & Databases(SysId).systemname & ".png") Then
                                 Databases(SysId).systemoverlay = Overlay_Folder & Databases(SysId).systemname & ".png"
                             End If
                         End If
@@ -350,53 +350,53 @@ Partial Public Class MainForm
                     ' and stays empty if none exists.
                     Databases(database_index).sysdefaultvideobg = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Videos", "No Back Glass", "No Back Glass", ".mp4;.f4v", True)
                     If Databases(database_index).sysdefaultvideobg = "" Then
-                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.apng") Then
+                        If FileExistsAt(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.apng") Then
                             Databases(database_index).sysdefaultvideobg = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.apng"
-                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.png") Then
+                        ElseIf FileExistsAt(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.png") Then
                             Databases(database_index).sysdefaultvideobg = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.png"
                         End If
                     End If
                     ' sysdefaultimagebg is set from the .png alone, whether or not a backglass
                     ' video was found above. The topper and DMD image fields below follow the same
                     ' rule.
-                    If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.png") Then Databases(database_index).sysdefaultimagebg = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.png"
+                    If FileExistsAt(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.png") Then Databases(database_index).sysdefaultimagebg = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Back Glass.png"
 
                     Databases(database_index).sysdefaultvideotopper = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Videos", "No Topper", "No Topper", ".mp4;.f4v", True)
                     If Databases(database_index).sysdefaultvideotopper = "" Then
-                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.apng") Then
+                        If FileExistsAt(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.apng") Then
                             Databases(database_index).sysdefaultvideotopper = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.apng"
-                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.png") Then
+                        ElseIf FileExistsAt(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.png") Then
                             Databases(database_index).sysdefaultvideotopper = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.png"
                         End If
                     End If
-                    If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.png") Then Databases(database_index).sysdefaultimagetopper = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.png"
+                    If FileExistsAt(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.png") Then Databases(database_index).sysdefaultimagetopper = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No Topper.png"
 
                     Databases(database_index).sysdefaultvideodmd = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Videos", "No DMD", "No DMD", ".mp4;.f4v", True)
                     If Databases(database_index).sysdefaultvideodmd = "" Then
-                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.apng") Then
+                        If FileExistsAt(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.apng") Then
                             Databases(database_index).sysdefaultvideodmd = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.apng"
-                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.png") Then
+                        ElseIf FileExistsAt(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.png") Then
                             Databases(database_index).sysdefaultvideodmd = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.png"
                         End If
                     End If
-                    If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.png") Then Databases(database_index).sysdefaultimagedmd = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.png"
+                    If FileExistsAt(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.png") Then Databases(database_index).sysdefaultimagedmd = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No DMD.png"
 
                     ' The real DMD defaults also accept .avi, which the table, backglass, topper
                     ' and DMD defaults do not.
                     Databases(database_index).sysdefaultvideodmdreal = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Videos", "No real dmd", "No real dmd", ".mp4;.f4v;.avi", True)
                     If Databases(database_index).sysdefaultvideodmdreal = "" Then
-                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd.apng") Then
+                        If FileExistsAt(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd.apng") Then
                             Databases(database_index).sysdefaultvideodmdreal = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd.apng"
-                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd.png") Then
+                        ElseIf FileExistsAt(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd.png") Then
                             Databases(database_index).sysdefaultvideodmdreal = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd.png"
                         End If
                     End If
 
                     Databases(database_index).sysdefaultvideodmdrealc = FindMediaItem(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Videos", "No real dmd color", "No real dmd color", ".mp4;.f4v;.avi", True)
                     If Databases(database_index).sysdefaultvideodmdrealc = "" Then
-                        If FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd color.apng") Then
+                        If FileExistsAt(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd color.apng") Then
                             Databases(database_index).sysdefaultvideodmdrealc = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd color.apng"
-                        ElseIf FileExists(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd color.png") Then
+                        ElseIf FileExistsAt(AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd color.png") Then
                             Databases(database_index).sysdefaultvideodmdrealc = AppPaths.AppPath & "\Media\" & Databases(database_index).systemname & "\Default Images\No real dmd color.png"
                         End If
                     End If
@@ -663,7 +663,7 @@ Partial Public Class MainForm
             For slot_number As Integer = 1 To 60
                 If ParseBoolean(ConfigReader.ReadValue("System_" & slot_number.ToString, "Enabled")) Then
                     If ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "") <> "" Then
-                        If FileExists(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff") & "\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff") & ".xml") Then
+                        If FileExistsAt(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff") & "\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff") & ".xml") Then
                             Dim custom_system_databases() As String = GetFilesMatching(AppPaths.AppPath & "\Databases\" & ConfigReader.ReadString("System_" & slot_number.ToString, "Name", "Dufff"), "*.xml")
                             For Each xml_file As String In custom_system_databases
                                 Dim database_name As String = IO.Path.GetFileNameWithoutExtension(xml_file)
@@ -1322,7 +1322,7 @@ Partial Public Class MainForm
                 ' StatsFileDate defaults to two years before now. It is replaced by the stats file's
                 ' last write time when that file exists.
                 StatsFileDate = DateAdd(DateInterval.Year, -2, Now)
-                If FileExists(StatsStore.FilePath) Then
+                If FileExistsAt(StatsStore.FilePath) Then
                     Dim stats_info As New IO.FileInfo(StatsStore.FilePath)
                     If Date.Compare(stats_info.LastWriteTime, Date.MinValue) <> 0 Then
                         StatsFileDate = stats_info.LastWriteTime

@@ -380,24 +380,24 @@ Partial Public Class MainForm
 
                 ' A .gif is preferred over .apng, and .apng over .png. If none exists the path
                 ' stays empty, which later means the default art is used.
-                If FileExists(sPathUnderlays + Databases(iDb).systemname + ".gif") Then
+                If FileExistsAt(sPathUnderlays + Databases(iDb).systemname + ".gif") Then
 
                     Databases(iDb).systemunderlay = sPathUnderlays + Databases(iDb).systemname + ".gif"
-                ElseIf FileExists(sPathUnderlays + Databases(iDb).systemname + ".apng") Then
+                ElseIf FileExistsAt(sPathUnderlays + Databases(iDb).systemname + ".apng") Then
 
                     Databases(iDb).systemunderlay = sPathUnderlays + Databases(iDb).systemname + ".apng"
-                ElseIf FileExists(sPathUnderlays + Databases(iDb).systemname + ".png") Then
+                ElseIf FileExistsAt(sPathUnderlays + Databases(iDb).systemname + ".png") Then
 
                     Databases(iDb).systemunderlay = sPathUnderlays + Databases(iDb).systemname + ".png"
                 End If
 
-                If FileExists(sPathOverlays + Databases(iDb).systemname + ".gif") Then
+                If FileExistsAt(sPathOverlays + Databases(iDb).systemname + ".gif") Then
 
                     Databases(iDb).systemoverlay = sPathOverlays + Databases(iDb).systemname + ".gif"
-                ElseIf FileExists(sPathOverlays + Databases(iDb).systemname + ".apng") Then
+                ElseIf FileExistsAt(sPathOverlays + Databases(iDb).systemname + ".apng") Then
 
                     Databases(iDb).systemoverlay = sPathOverlays + Databases(iDb).systemname + ".apng"
-                ElseIf FileExists(sPathOverlays + Databases(iDb).systemname + ".png") Then
+                ElseIf FileExistsAt(sPathOverlays + Databases(iDb).systemname + ".png") Then
 
                     Databases(iDb).systemoverlay = sPathOverlays + Databases(iDb).systemname + ".png"
                 End If
@@ -449,10 +449,10 @@ Partial Public Class MainForm
         ' Default paths are resolved once. If neither .gif nor .apng exists, the .png path is kept
         ' without checking it. Whether it exists is tested when it is first used.
         If DefaultOverlay = "" Then
-            If FileExists(AppPaths.BasePath + "\Media\Images\Overlay.gif") Then
+            If FileExistsAt(AppPaths.BasePath + "\Media\Images\Overlay.gif") Then
 
                 DefaultOverlay = AppPaths.BasePath + "\Media\Images\Overlay.gif"
-            ElseIf FileExists(AppPaths.BasePath + "\Media\Images\Overlay.apng") Then
+            ElseIf FileExistsAt(AppPaths.BasePath + "\Media\Images\Overlay.apng") Then
 
                 DefaultOverlay = AppPaths.BasePath + "\Media\Images\Overlay.apng"
             Else
@@ -462,10 +462,10 @@ Partial Public Class MainForm
         End If
 
         If DefaultUnderlay = "" Then
-            If FileExists(AppPaths.BasePath + "\Media\Images\Underlay.gif") Then
+            If FileExistsAt(AppPaths.BasePath + "\Media\Images\Underlay.gif") Then
 
                 DefaultUnderlay = AppPaths.BasePath + "\Media\Images\Underlay.gif"
-            ElseIf FileExists(AppPaths.BasePath + "\Media\Images\Underlay.apng") Then
+            ElseIf FileExistsAt(AppPaths.BasePath + "\Media\Images\Underlay.apng") Then
 
                 DefaultUnderlay = AppPaths.BasePath + "\Media\Images\Underlay.apng"
             Else
@@ -477,10 +477,10 @@ Partial Public Class MainForm
         If DesktopMode Or Not (AppArgs.IsCabinet Or AppArgs.IsVertical) And AppArgs.Rotation = 0 Then
 
             If DefaultOverlayHoriz = "" Then
-                If FileExists(AppPaths.BasePath + "\Media\Images\Overlay_Horiz.gif") Then
+                If FileExistsAt(AppPaths.BasePath + "\Media\Images\Overlay_Horiz.gif") Then
 
                     DefaultOverlayHoriz = AppPaths.BasePath + "\Media\Images\Overlay_Horiz.gif"
-                ElseIf FileExists(AppPaths.BasePath + "\Media\Images\Overlay_Horiz.apng") Then
+                ElseIf FileExistsAt(AppPaths.BasePath + "\Media\Images\Overlay_Horiz.apng") Then
 
                     DefaultOverlayHoriz = AppPaths.BasePath + "\Media\Images\Overlay_Horiz.apng"
                 Else
@@ -490,10 +490,10 @@ Partial Public Class MainForm
             End If
 
             If DefaultUnderlayHoriz = "" Then
-                If FileExists(AppPaths.BasePath + "\Media\Images\Underlay_Horiz.gif") Then
+                If FileExistsAt(AppPaths.BasePath + "\Media\Images\Underlay_Horiz.gif") Then
 
                     DefaultUnderlayHoriz = AppPaths.BasePath + "\Media\Images\Underlay_Horiz.gif"
-                ElseIf FileExists(AppPaths.BasePath + "\Media\Images\Underlay_Horiz.apng") Then
+                ElseIf FileExistsAt(AppPaths.BasePath + "\Media\Images\Underlay_Horiz.apng") Then
 
                     DefaultUnderlayHoriz = AppPaths.BasePath + "\Media\Images\Underlay_Horiz.apng"
                 Else
@@ -526,7 +526,7 @@ Partial Public Class MainForm
                 If Not UnderlayChecked Then
 
                     UnderlayChecked = True
-                    If FileExists(sDefaultPath) Then
+                    If FileExistsAt(sDefaultPath) Then
 
                         UnderlayExists = True
                     End If
@@ -548,7 +548,7 @@ Partial Public Class MainForm
 
                 CurrentUnderlay = Databases(iIndex).systemunderlay
                 Call DisposeAndClear(UnderlayImage)
-                ' Database paths were checked with FileExists during the reset, so they are loaded
+                ' Database paths were checked with FileExistsAt during the reset, so they are loaded
                 ' without another check.
                 UnderlayImage = New AnimatedLayer(Databases(iIndex).systemunderlay, Device)
 
@@ -574,7 +574,7 @@ Partial Public Class MainForm
                 If Not OverlayChecked Then
 
                     OverlayChecked = True
-                    If FileExists(sDefaultPath) Then
+                    If FileExistsAt(sDefaultPath) Then
                         OverlayExists = True
                     End If
                 End If

@@ -104,7 +104,7 @@ Partial Public Class MainForm
     Friend Function LoadCompanyLogo(ByVal key As String) As Bitmap
         For Each extension As String In New String() {".png", ".gif", ".jpg"}
             Dim file As String = AppPaths.BaseDirectory & "\Media\Company Logos\" & key & extension
-            If key <> "" AndAlso FileExists(file) Then Return LoadBitmapFile(file)
+            If key <> "" AndAlso FileExistsAt(file) Then Return LoadBitmapFile(file)
         Next
         Return Nothing
     End Function

@@ -16,9 +16,9 @@ Partial Public Class MainForm
         End If
         ' For example, C:\Tables\card.png with number 2 gives C:\Tables\card 2.png.
         Dim TargetFileName As String = TargetPath & Path.GetFileNameWithoutExtension(GameList(SelectedGameSelection).ImageInstructions) & " " & ForceImageNumber.ToString() & Path.GetExtension(GameList(SelectedGameSelection).ImageInstructions)
-        If FileExists(TargetFileName) = False Then
+        If FileExistsAt(TargetFileName) = False Then
             TargetFileName = TargetPath & Path.GetFileNameWithoutExtension(GameList(SelectedGameSelection).ImageInstructions) & ForceImageNumber.ToString() & Path.GetExtension(GameList(SelectedGameSelection).ImageInstructions)
-            If FileExists(TargetFileName) = False Then
+            If FileExistsAt(TargetFileName) = False Then
                 TargetFileName = GameList(SelectedGameSelection).ImageInstructions
                 ' Keeps the counter in step with the file actually shown.
                 ForceImageNumber = 0
@@ -38,7 +38,7 @@ Partial Public Class MainForm
                 ' under the card.
                 NewGraphics.Clear(Color.FromArgb(120, 0, 0, 0))
                 DisposeAndClear(InstructionShade)
-                InstructionShade = StillImage(newimg)
+                InstructionShade = CreateTexture(newimg)
                 newimg.Dispose()
                 NewGraphics.Dispose()
                 LastTableIndexLoaded = SelectedGameSelection
@@ -115,7 +115,7 @@ Partial Public Class MainForm
                         TargetFileName = Path.GetTempPath() & "\tmp_instructions.png"
                         LastTableIndexLoaded = SelectedGameSelection
                         DisposeAndClear(InstructionCard)
-                        InstructionCard = StillImage(imgNew)
+                        InstructionCard = CreateTexture(imgNew)
                         imgNew.Dispose()
                         imgNew = Nothing
                         SWFPlayer.ReleaseInterfaces()
@@ -125,7 +125,7 @@ Partial Public Class MainForm
                         Dim NewGraphics As Graphics = Graphics.FromImage(newimg)
                         NewGraphics.Clear(Color.FromArgb(120, 0, 0, 0))
                         DisposeAndClear(InstructionShade)
-                        InstructionShade = StillImage(newimg)
+                        InstructionShade = CreateTexture(newimg)
                         newimg.Dispose()
                         NewGraphics.Dispose()
                         newimg = Nothing
