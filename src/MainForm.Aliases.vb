@@ -11,78 +11,6 @@ Partial Public Class MainForm
 
     ' LoadGameList (MainForm.LoadGameList.vb) names of the list, filter and progress state.
 
-    Private Property sFilterSelAlt As String
-        Get
-            Return CurrentFilterText
-        End Get
-        Set(value As String)
-            CurrentFilterText = value
-        End Set
-    End Property
-
-    Private Property sFilterSelection As String
-        Get
-            Return CurrentSortKey
-        End Get
-        Set(value As String)
-            CurrentSortKey = value
-        End Set
-    End Property
-
-    Private Property sLastManufacturerFilter As String
-        Get
-            Return ManufacturerFilter
-        End Get
-        Set(value As String)
-            ManufacturerFilter = value
-        End Set
-    End Property
-
-    Private Property sLastCategoryFilter As String
-        Get
-            Return CategoryFilter
-        End Get
-        Set(value As String)
-            CategoryFilter = value
-        End Set
-    End Property
-
-    Private Property bLastRecentlyPlayed As Boolean
-        Get
-            Return RecentlyPlayedOnly
-        End Get
-        Set(value As Boolean)
-            RecentlyPlayedOnly = value
-        End Set
-    End Property
-
-    Private Property sLastSystemSelection As String
-        Get
-            Return SystemFilter
-        End Get
-        Set(value As String)
-            SystemFilter = value
-        End Set
-    End Property
-
-    Private Property sLastFilterFile As String
-        Get
-            Return FilterSettingsText
-        End Get
-        Set(value As String)
-            FilterSettingsText = value
-        End Set
-    End Property
-
-    Private Property bFiltersActive As Boolean
-        Get
-            Return ListLoaded
-        End Get
-        Set(value As Boolean)
-            ListLoaded = value
-        End Set
-    End Property
-
     Private Property alSysGameList As GameEntry()
         Get
             Return MasterGameList
@@ -110,93 +38,12 @@ Partial Public Class MainForm
         End Set
     End Property
 
-    Private Property bHasBally As Boolean
-        Get
-            Return HasBally
-        End Get
-        Set(value As Boolean)
-            HasBally = value
-        End Set
-    End Property
-
-    Private Property bHasGottlieb As Boolean
-        Get
-            Return HasGottlieb
-        End Get
-        Set(value As Boolean)
-            HasGottlieb = value
-        End Set
-    End Property
-
-    Private Property bHasWilliams As Boolean
-        Get
-            Return HasWilliams
-        End Get
-        Set(value As Boolean)
-            HasWilliams = value
-        End Set
-    End Property
-
-    Private Property bHasStern As Boolean
-        Get
-            Return HasStern
-        End Get
-        Set(value As Boolean)
-            HasStern = value
-        End Set
-    End Property
-
-    Private Property g_iWheelArtOption As Integer
-        Get
-            Return OverlayMode
-        End Get
-        Set(value As Integer)
-            OverlayMode = value
-        End Set
-    End Property
-
-    Private Property strSystemOverlayLogoNamesList As String()
-        Get
-            Return SystemNames
-        End Get
-        Set(value As String())
-            SystemNames = value
-        End Set
-    End Property
-
     Private Property imageSystemOverlayLogoList As Object
         Get
             Return OverlayImages
         End Get
         Set(value As Object)
             OverlayImages = value
-        End Set
-    End Property
-
-    Private Property DirWheelCacheMatchFiles As String
-        Get
-            Return WheelCacheFolder
-        End Get
-        Set(value As String)
-            WheelCacheFolder = value
-        End Set
-    End Property
-
-    Private Property global_iNumFilesListed As Integer
-        Get
-            Return GameCount
-        End Get
-        Set(value As Integer)
-            GameCount = value
-        End Set
-    End Property
-
-    Private Property smallGameList As GameEntry()
-        Get
-            Return DisplayList
-        End Get
-        Set(value As GameEntry())
-            DisplayList = value
         End Set
     End Property
 
@@ -265,25 +112,7 @@ Partial Public Class MainForm
         End Set
     End Property
 
-    Private Property PLImage As AnimatedLayer
-        Get
-            Return MusicImage
-        End Get
-        Set(value As AnimatedLayer)
-            MusicImage = value
-        End Set
-    End Property
-
     ' LoadInstructionImage (MainForm.Window.vb).
-
-    Private Property SelectedGameSelection As Integer
-        Get
-            Return SelectedIndex
-        End Get
-        Set(value As Integer)
-            SelectedIndex = value
-        End Set
-    End Property
 
     ''' <summary>The main settings (Config\<App>.ini).</summary>
     Private ReadOnly Property ConfigStore As ConfigStore

@@ -374,7 +374,7 @@ Partial Public Class MainForm
                 End If
             Loop
         End If
-        ReleaseImage(PLImage)
+        ReleaseImage(MusicImage)
         ReleaseImage(LauncherImage)
         ReleaseImage(PowerImage)
         ReleaseImage(SplashImage)
@@ -401,7 +401,7 @@ Partial Public Class MainForm
         ReleaseImage(LauncherImage)
         ReleaseImage(DmdPicture)
         ReleaseImage(PowerImage)
-        ReleaseImage(PLImage)
+        ReleaseImage(MusicImage)
         ReleaseImage(TableImage)
         ReleaseImage(PlayfieldImage)
         ReleaseImage(InstructionsImage)

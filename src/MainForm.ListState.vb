@@ -80,7 +80,7 @@ Partial Public Class MainForm
     Private RecentlyAddedOnly As Boolean = False
     Private SelectedRating As Integer = 0
     Private SystemFilter As String = ""
-    Private FilterSettingsText As String = ""
+    Private FilterFilePath As String = ""
     ''' <summary>The categories the category filter chooses from.</summary>
     Private Categories As CategoryEntry() = New CategoryEntry(-1) {}
     Private CurrentGameIndex As Integer = 0

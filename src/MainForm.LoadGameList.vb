@@ -7,20 +7,20 @@ Partial Public Class MainForm
 
         ' The previous selection is cleared and every argument is stored in the sLast fields, so
         ' the same filter set can be applied again later.
-        sFilterSelAlt = ""
-        sFilterSelection = ""
+        CurrentFilterText = ""
+        CurrentSortKey = ""
 
         YearPrefixFilter = sYearFilter
-        sLastManufacturerFilter = sManufacturerFilter
-        sLastCategoryFilter = sCategoryFilter
+        ManufacturerFilter = sManufacturerFilter
+        CategoryFilter = sCategoryFilter
         FavoritesOnly = bFavoritesOnly
         MostPlayedOnly = bMostPlayed
-        bLastRecentlyPlayed = bRecentlyPlayed
+        RecentlyPlayedOnly = bRecentlyPlayed
         RecentlyAddedOnly = bRecentlyAdded
         SelectedRating = iRatingFilter
-        sLastSystemSelection = sSystemSelection
-        sLastFilterFile = sFilterFile
-        bFiltersActive = True
+        SystemFilter = sSystemSelection
+        FilterFilePath = sFilterFile
+        ListLoaded = True
         Dim iYearFrom As Integer = 0
         ' Without a filter file the year range is 0 to 50000. A filter file missing Year_To uses
         ' 5000 instead.
@@ -1262,33 +1262,33 @@ Partial Public Class MainForm
         ' initial load
         If StringHelper2.BackwardsCompatibleArrayBound(alSysGameList) < 0 Then
 
-            bHasBally = False
-            bHasGottlieb = False
-            bHasWilliams = False
-            bHasStern = False
+            HasBally = False
+            HasGottlieb = False
+            HasWilliams = False
+            HasStern = False
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 ' These manufacturer flags are computed from the list as filtered so far, with BAK
                 ' files ignored. Each loop stops at the first hit.
                 If StringHelper2.InStrPos(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "bally") > 0 AndAlso Not gameList(t).Excluded Then
-                    bHasBally = True
+                    HasBally = True
                     Exit For
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 If StringHelper2.InStrPos(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "gottlieb") > 0 AndAlso Not gameList(t).Excluded Then
-                    bHasGottlieb = True
+                    HasGottlieb = True
                     Exit For
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 If StringHelper2.InStrPos(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "william") > 0 AndAlso Not gameList(t).Excluded Then
-                    bHasWilliams = True
+                    HasWilliams = True
                     Exit For
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 If StringHelper2.InStrPos(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "stern") > 0 AndAlso Not gameList(t).Excluded Then
-                    bHasStern = True
+                    HasStern = True
                     Exit For
                 End If
             Next
@@ -1335,20 +1335,20 @@ Partial Public Class MainForm
             Next
 
 
-            ReDim strSystemOverlayLogoNamesList(StringHelper2.BackwardsCompatibleArrayBound(alSystem))
+            ReDim SystemNames(StringHelper2.BackwardsCompatibleArrayBound(alSystem))
             ReDim imageSystemOverlayLogoList(StringHelper2.BackwardsCompatibleArrayBound(alSystem))
             Dim lpszSystemOverlayLogoDir As String
             Dim filesizeSum As Int64 = 0
             ' Overlay logos are loaded only for wheel art options 1 and 3. In all other cases
             ' filesizeSum stays 0.
-            If g_iWheelArtOption = 1 Or g_iWheelArtOption = 3 Then
+            If OverlayMode = 1 Or OverlayMode = 3 Then
                 For w As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(alSystem)
                     Dim strCleanName As String = StringHelper2.ToLowerCase(alSystem(w).sSystemDisplayName)
-                    strSystemOverlayLogoNamesList(w) = strCleanName
+                    SystemNames(w) = strCleanName
                     ' The logo arrays are capped at indices 0 to 50. The name for index 51 is
                     ' written and then trimmed away, and systems beyond that get no overlay logo.
                     If w > 50 Then
-                        ReDim Preserve strSystemOverlayLogoNamesList(50)
+                        ReDim Preserve SystemNames(50)
                         ReDim Preserve imageSystemOverlayLogoList(50)
                         Exit For
                     End If
@@ -1369,7 +1369,7 @@ Partial Public Class MainForm
             ' from the stored value, every wheel cache match file is deleted and the new sum is
             ' saved. A file that cannot be deleted is skipped.
             If filesizeSum <> ConfigStore.GetLong("Internal", "LastWheelCacheMatchSize2", 0L) Then
-                Dim filePaths() As String = GetAllFiles(DirWheelCacheMatchFiles)
+                Dim filePaths() As String = GetAllFiles(WheelCacheFolder)
                 For Each file2Delete As String In filePaths
                     Try
                         File.Delete(file2Delete)
@@ -1487,9 +1487,9 @@ Partial Public Class MainForm
 
         ' This count is taken before the padding below, so it is the number of real entries. When
         ' the list is empty it is 0.
-        global_iNumFilesListed = StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1
+        GameCount = StringHelper2.BackwardsCompatibleArrayBound(gameList) + 1
         ' A list with exactly one entry advances ProgressValue by ProgressStep.
-        If global_iNumFilesListed = 1 Then
+        If GameCount = 1 Then
             ProgressValue += ProgressStep
         End If
 
@@ -1502,7 +1502,7 @@ Partial Public Class MainForm
             ' once more below. Each pass appends a copy of the whole current list, so entries
             ' repeat in their original order and index mod the real count maps back to the source
             ' entry. With 3 entries the bound goes 2, 5, 11, 23, 47, 95, 191, and the extra pass
-            ' makes it 383, which is 384 entries. global_iNumFilesListed was set above, so it
+            ' makes it 383, which is 384 entries. GameCount was set above, so it
             ' still holds the real count of 3.
             While StringHelper2.BackwardsCompatibleArrayBound(gameList) < 180
                 boundBeforeDoubling = StringHelper2.BackwardsCompatibleArrayBound(gameList)
@@ -1533,7 +1533,7 @@ Partial Public Class MainForm
         End If
 
         'reinit
-        ReDim smallGameList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
+        ReDim DisplayList(StringHelper2.BackwardsCompatibleArrayBound(gameList))
 
     End Sub
 End Class

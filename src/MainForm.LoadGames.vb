@@ -31,7 +31,7 @@ Partial Public Class MainForm
         RecentlyAddedOnly = recently_modified
         SelectedRating = rating_filter
         SystemFilter = system_filter
-        FilterSettingsText = custom_filter_ini
+        FilterFilePath = custom_filter_ini
         ListLoaded = True
         ' These defaults apply when no custom filter file is given. filt_system then stays empty,
         ' so the custom filter block below is skipped and the year range and patterns are not

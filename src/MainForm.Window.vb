@@ -9,17 +9,17 @@ Partial Public Class MainForm
     ''' uses the table's own file.
     ''' </summary>
     Private Sub LoadInstructionImage(preload As Boolean)
-        If GameList(SelectedGameSelection).ImageInstructions = "" Then Return
-        Dim TargetPath As String = Path.GetDirectoryName(GameList(SelectedGameSelection).ImageInstructions)
+        If GameList(SelectedIndex).ImageInstructions = "" Then Return
+        Dim TargetPath As String = Path.GetDirectoryName(GameList(SelectedIndex).ImageInstructions)
         If (Strings.Right(TargetPath, 1) <> "\") Then
             TargetPath &= "\"
         End If
         ' For example, C:\Tables\card.png with number 2 gives C:\Tables\card 2.png.
-        Dim TargetFileName As String = TargetPath & Path.GetFileNameWithoutExtension(GameList(SelectedGameSelection).ImageInstructions) & " " & ForceImageNumber.ToString() & Path.GetExtension(GameList(SelectedGameSelection).ImageInstructions)
+        Dim TargetFileName As String = TargetPath & Path.GetFileNameWithoutExtension(GameList(SelectedIndex).ImageInstructions) & " " & ForceImageNumber.ToString() & Path.GetExtension(GameList(SelectedIndex).ImageInstructions)
         If FileExistsAt(TargetFileName) = False Then
-            TargetFileName = TargetPath & Path.GetFileNameWithoutExtension(GameList(SelectedGameSelection).ImageInstructions) & ForceImageNumber.ToString() & Path.GetExtension(GameList(SelectedGameSelection).ImageInstructions)
+            TargetFileName = TargetPath & Path.GetFileNameWithoutExtension(GameList(SelectedIndex).ImageInstructions) & ForceImageNumber.ToString() & Path.GetExtension(GameList(SelectedIndex).ImageInstructions)
             If FileExistsAt(TargetFileName) = False Then
-                TargetFileName = GameList(SelectedGameSelection).ImageInstructions
+                TargetFileName = GameList(SelectedIndex).ImageInstructions
                 ' Keeps the counter in step with the file actually shown.
                 ForceImageNumber = 0
             End If
@@ -41,7 +41,7 @@ Partial Public Class MainForm
                 InstructionShade = CreateTexture(newimg)
                 newimg.Dispose()
                 NewGraphics.Dispose()
-                LastTableIndexLoaded = SelectedGameSelection
+                LastTableIndexLoaded = SelectedIndex
                 DisposeAndClear(InstructionCard)
                 InstructionCard = New AnimatedLayer(TargetFileName, Device)
                 Exit Sub
@@ -113,7 +113,7 @@ Partial Public Class MainForm
                         PreImage = Nothing
                         imgNew.Save(Path.GetTempPath() & "\tmp_instructions.png", System.Drawing.Imaging.ImageFormat.Png)
                         TargetFileName = Path.GetTempPath() & "\tmp_instructions.png"
-                        LastTableIndexLoaded = SelectedGameSelection
+                        LastTableIndexLoaded = SelectedIndex
                         DisposeAndClear(InstructionCard)
                         InstructionCard = CreateTexture(imgNew)
                         imgNew.Dispose()
