@@ -13,7 +13,7 @@ Partial Public Class IniFile
     ''' </summary>
     Public Function GetInt(ByVal section As String, ByVal key As String, ByVal defaultValue As Integer) As Integer
         Dim value As String = Me.GetString(section, key, defaultValue.ToString())
-        If Not StringHelper.IsNumericText(value) Then
+        If Not IsNumeric(value) Then
             Return defaultValue
         Else
             Try
@@ -30,7 +30,7 @@ Partial Public Class IniFile
     ''' </summary>
     Public Function GetDouble(ByVal section As String, ByVal key As String, ByVal defaultValue As Double) As Double
         Dim value As String = Me.GetString(section, key, defaultValue.ToString())
-        If Not StringHelper.IsNumericText(value) Then
+        If Not IsNumeric(value) Then
             Return defaultValue
         Else
             Try
@@ -123,7 +123,7 @@ Partial Public Class IniFile
         Dim inserted As Boolean = False
         For lineIndex = 0 To StringHelper.HighestIndex(Lines) Step 1
             If lineIndex = startLine Then inSection = True
-            If Not inserted AndAlso inSection AndAlso ((lineIndex = StringHelper.HighestIndex(Lines)) OrElse (StringHelper.FirstCharacters(LineKeys(lineIndex), 1) = "[" AndAlso StringHelper.LastCharacters(LineKeys(lineIndex), 1) = "]")) Then
+            If Not inserted AndAlso inSection AndAlso ((lineIndex = StringHelper.HighestIndex(Lines)) OrElse (Left(LineKeys(lineIndex), 1) = "[" AndAlso Right(LineKeys(lineIndex), 1) = "]")) Then
                 inserted = True
                 newLines(newIndex) = (key & "=") & value
                 newIndex = newIndex + 1
@@ -143,10 +143,10 @@ Partial Public Class IniFile
         ReDim LineKeys(StringHelper.HighestIndex(newLines))
         Array.Copy(newLines, Lines, StringHelper.HighestIndex(newLines) + 1)
         For lineIndex = 0 To StringHelper.HighestIndex(Lines)
-            If StringHelper.FindPosition(Lines(lineIndex), "=") > 1 Then
-                LineKeys(lineIndex) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
+            If InStr(Lines(lineIndex), "=") > 1 Then
+                LineKeys(lineIndex) = Split(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToLower(), vbTab, ""), " ", ""), "=")(0) & "="
             Else
-                LineKeys(lineIndex) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(lineIndex), StringHelper.TabCharacter, "")))
+                LineKeys(lineIndex) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(lineIndex), vbTab, "")))
             End If
         Next
         ' Every section starting after the insertion point moves down one line, including the end
@@ -165,7 +165,7 @@ Partial Public Class IniFile
 
     Public Function GetLong(ByVal section As String, ByVal key As String, ByVal defaultValue As Long) As Long
         Dim value As String = Me.GetString(section, key, defaultValue.ToString())
-        If Not StringHelper.IsNumericText(value) Then
+        If Not IsNumeric(value) Then
             Return defaultValue
         Else
             Try
@@ -225,10 +225,10 @@ Partial Public Class IniFile
         ReDim LineKeys(StringHelper.HighestIndex(newLines))
         Array.Copy(newLines, Lines, StringHelper.HighestIndex(newLines) + 1)
         For lineIndex = 0 To StringHelper.HighestIndex(Lines) Step 1
-            If StringHelper.FindPosition(Lines(lineIndex), "=") > 1 Then
-                LineKeys(lineIndex) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
+            If InStr(Lines(lineIndex), "=") > 1 Then
+                LineKeys(lineIndex) = Split(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToLower(), vbTab, ""), " ", ""), "=")(0) & "="
             Else
-                LineKeys(lineIndex) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(lineIndex), StringHelper.TabCharacter, "")))
+                LineKeys(lineIndex) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(lineIndex), vbTab, "")))
             End If
         Next
         ' Sections are rescanned from scratch using the same rules as Load, and the end marker is
@@ -276,7 +276,7 @@ Partial Public Class IniFile
                 End If
                 text.Append(header & StringHelper.LineEnding)
                 For lineIndex = firstLine To lastLine Step 1
-                    If (StringHelper.FindPosition(LineKeys(lineIndex), "=") > 1) Then
+                    If (InStr(LineKeys(lineIndex), "=") > 1) Then
                         text.Append(Lines(lineIndex) & StringHelper.LineEnding)
                     End If
                 Next
@@ -295,18 +295,18 @@ Partial Public Class IniFile
     ''' </summary>
     Public Sub ParseText(ByVal text As String)
         Dim section As String = ""
-        Dim textLines As String() = StringHelper.SplitAt(text, StringHelper.LineEnding)
+        Dim textLines As String() = Split(text, StringHelper.LineEnding)
         For Each textLine As String In textLines
             Dim line As String = (" " & textLine).Trim()
-            If ((StringHelper.PartOfText(line, 1, 1) = "[") And (StringHelper.LastCharacters(line, 1) = "]")) Then
+            If ((Mid(line, 1, 1) = "[") And (Right(line, 1) = "]")) Then
                 section = StringHelper.ReplaceAll(StringHelper.ReplaceAll(line, "[", ""), "]", "")
             Else
                 If (section <> "") Then
-                    Dim equalsPos As Integer = StringHelper.FindPosition(line, "=")
+                    Dim equalsPos As Integer = InStr(line, "=")
                     If (equalsPos > 1) Then
-                        Dim key As String = StringHelper.PartOfText(line, 1, (equalsPos - 1)).Trim()
+                        Dim key As String = Mid(line, 1, (equalsPos - 1)).Trim()
                         Dim value As String = ""
-                        If (StringHelper.LengthOf(line) > equalsPos) Then value = StringHelper.TextFrom(line, (equalsPos + 1))
+                        If (Len(line) > equalsPos) Then value = Mid(line, (equalsPos + 1))
                         Me.SetString(section, key, value)
                     End If
                 End If
@@ -422,7 +422,7 @@ Partial Public Class IniFile
             If (Lines(lineIndex).IndexOf("=") > 0) Then
                 If Not section.Equals("") Then
                     Try
-                        ValueCache.Add(section & StringHelper.PartOfText(Lines(lineIndex), 1, StringHelper.FindPosition(Lines(lineIndex), "=") - 1).Trim().ToLower(), StringHelper.TextFrom(Lines(lineIndex), (StringHelper.FindPosition(Lines(lineIndex), "=") + 1)))
+                        ValueCache.Add(section & Mid(Lines(lineIndex), 1, InStr(Lines(lineIndex), "=") - 1).Trim().ToLower(), Mid(Lines(lineIndex), (InStr(Lines(lineIndex), "=") + 1)))
                     Catch
                         If rewrite Then
                             Lines(lineIndex) = ""

@@ -64,7 +64,7 @@ Partial Public Class IniFile
         Dim result As Integer
         Dim text As String
         text = ReadString(section, key, defaultValue.ToString())
-        If Not StringHelper.IsNumericText(text) Then
+        If Not IsNumeric(text) Then
             result = defaultValue
         Else
             Try
@@ -81,7 +81,7 @@ Partial Public Class IniFile
         Dim result As Double
         Dim text As String
         text = ReadString(section, key, defaultValue.ToString())
-        If Not StringHelper.IsNumericText(text) Then
+        If Not IsNumeric(text) Then
             result = defaultValue
         Else
             Try
@@ -222,7 +222,7 @@ Partial Public Class IniFile
                             ' AndAlso binds tighter than OrElse. The new pair therefore goes in
                             ' before the next section header, or before the final line when the
                             ' section runs to the end.
-                            If lineIndex = StringHelper.HighestIndex(Lines) OrElse TextCompare.Compare(StringHelper.FirstCharacters(LineKeys(lineIndex), 1), "[", False) = 0 AndAlso TextCompare.Compare(StringHelper.LastCharacters(LineKeys(lineIndex), 1), "]", False) = 0 Then
+                            If lineIndex = StringHelper.HighestIndex(Lines) OrElse TextCompare.Compare(Left(LineKeys(lineIndex), 1), "[", False) = 0 AndAlso TextCompare.Compare(Right(LineKeys(lineIndex), 1), "]", False) = 0 Then
                                 inserted = True
                                 newLines(target) = key & "=" & value
                                 target += 1
@@ -242,10 +242,10 @@ Partial Public Class IniFile
                 Array.Copy(newLines, Lines, StringHelper.HighestIndex(newLines) + 1)
 
                 For lineIndex As Integer = 0 To StringHelper.HighestIndex(Lines)
-                    If StringHelper.FindPosition(Lines(lineIndex), "=") > 1 Then
-                        LineKeys(lineIndex) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
+                    If InStr(Lines(lineIndex), "=") > 1 Then
+                        LineKeys(lineIndex) = Split(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(lineIndex).ToLower(), vbTab, ""), " ", ""), "=")(0) & "="
                     Else
-                        LineKeys(lineIndex) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(lineIndex), StringHelper.TabCharacter, "")))
+                        LineKeys(lineIndex) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(lineIndex), vbTab, "")))
                     End If
                 Next
 
@@ -276,7 +276,7 @@ Partial Public Class IniFile
         Dim result As Long
         Dim text As String
         text = ReadString(section, key, defaultValue.ToString())
-        If Not StringHelper.IsNumericText(text) Then
+        If Not IsNumeric(text) Then
             result = defaultValue
         Else
             Try
@@ -343,10 +343,10 @@ Partial Public Class IniFile
             Array.Copy(newLines, Lines, StringHelper.HighestIndex(newLines) + 1)
 
             For index = 0 To StringHelper.HighestIndex(Lines)
-                If StringHelper.FindPosition(Lines(index), "=") > 1 Then
-                    LineKeys(index) = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(index).ToLower(), StringHelper.TabCharacter, ""), " ", ""), "=")(0) & "="
+                If InStr(Lines(index), "=") > 1 Then
+                    LineKeys(index) = Split(StringHelper.ReplaceAll(StringHelper.ReplaceAll(Lines(index).ToLower(), vbTab, ""), " ", ""), "=")(0) & "="
                 Else
-                    LineKeys(index) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(index), StringHelper.TabCharacter, "")))
+                    LineKeys(index) = StringHelper.InLowerCase(StringHelper.TrimmedText(StringHelper.ReplaceAll(Lines(index), vbTab, "")))
                 End If
             Next
 
@@ -407,7 +407,7 @@ Partial Public Class IniFile
                 builder.Append(header & StringHelper.LineEnding)
 
                 For lineIndex As Integer = firstLine To lastLine
-                    If StringHelper.FindPosition(LineKeys(lineIndex), "=") > 1 Then
+                    If InStr(LineKeys(lineIndex), "=") > 1 Then
                         builder.Append(Lines(lineIndex) & StringHelper.LineEnding)
                     End If
                 Next
@@ -423,11 +423,11 @@ Partial Public Class IniFile
 
     Public Sub LoadFromText(ByVal text As String)
         Dim section As String = ""
-        For Each rawLine As String In StringHelper.SplitAt(text, StringHelper.LineEnding)
+        For Each rawLine As String In Split(text, StringHelper.LineEnding)
             Dim line As String = (" " & rawLine).Trim()
             ' A line counts as a header only when it starts with "[" and ends with "]". The
             ' brackets are stripped to get the name.
-            If TextCompare.Compare(StringHelper.PartOfText(line, 1, 1), "[", False) = 0 And TextCompare.Compare(StringHelper.LastCharacters(line, 1), "]", False) = 0 Then
+            If TextCompare.Compare(Mid(line, 1, 1), "[", False) = 0 And TextCompare.Compare(Right(line, 1), "]", False) = 0 Then
                 section = StringHelper.ReplaceAll(StringHelper.ReplaceAll(line, "[", ""), "]", "")
                 Continue For
             End If
@@ -435,14 +435,14 @@ Partial Public Class IniFile
             ' Pairs above the first header are ignored.
             If TextCompare.Compare(section, "", False) <> 0 Then
                 ' Search for equal sign.
-                Dim separator As Integer = StringHelper.FindPosition(line, "=")
+                Dim separator As Integer = InStr(line, "=")
                 ' A separator past position 1 means the key has at least one character.
                 If separator > 1 Then
-                    Dim key As String = StringHelper.PartOfText(line, 1, separator - 1).Trim()
+                    Dim key As String = Mid(line, 1, separator - 1).Trim()
                     Dim value As String = ""
 
-                    If StringHelper.LengthOf(line) > separator Then
-                        value = StringHelper.TextFrom(line, separator + 1)
+                    If Len(line) > separator Then
+                        value = Mid(line, separator + 1)
                     End If
 
                     ' Each pair goes through WriteValue, so existing keys are replaced and new
@@ -603,7 +603,7 @@ Partial Public Class IniFile
 
             ' Each pass turns a doubled separator into one, so two passes reduce a run of up to
             ' four to a single separator.
-            Lines = StringHelper.SplitAt(StringHelper.ReplaceAll(StringHelper.ReplaceAll(content, StringHelper.LineEnding & StringHelper.LineEnding, StringHelper.LineEnding), StringHelper.LineEnding & StringHelper.LineEnding, StringHelper.LineEnding), StringHelper.LineEnding)
+            Lines = Split(StringHelper.ReplaceAll(StringHelper.ReplaceAll(content, StringHelper.LineEnding & StringHelper.LineEnding, StringHelper.LineEnding), StringHelper.LineEnding & StringHelper.LineEnding, StringHelper.LineEnding), StringHelper.LineEnding)
             LineKeys = New String(StringHelper.HighestIndex(Lines)) {}
 
             For lineIndex As Integer = 0 To StringHelper.HighestIndex(Lines)
@@ -613,7 +613,7 @@ Partial Public Class IniFile
                     position += 1
                     ' LineKeys hold the lower-case key with all spaces removed plus "=", which is
                     ' the form UpdateExistingValue compares against.
-                    Dim parts As String() = Lines(lineIndex).ToLower().Replace(StringHelper.TabCharacter, "").Replace(" ", "").Split(New String() {"="}, StringSplitOptions.None)
+                    Dim parts As String() = Lines(lineIndex).ToLower().Replace(vbTab, "").Replace(" ", "").Split(New String() {"="}, StringSplitOptions.None)
                     LineKeys(lineIndex) = parts(0) & "="
 
                     ' Text after "=" is trimmed. A line ending in "=" keeps only the key and the
@@ -624,7 +624,7 @@ Partial Public Class IniFile
                         Lines(lineIndex) = Lines(lineIndex).Substring(0, position) & Lines(lineIndex).Substring(position).Trim()
                     End If
                 Else
-                    LineKeys(lineIndex) = Lines(lineIndex).Replace(StringHelper.TabCharacter, "").ToLower().Trim()
+                    LineKeys(lineIndex) = Lines(lineIndex).Replace(vbTab, "").ToLower().Trim()
                 End If
             Next
 
@@ -683,11 +683,11 @@ Partial Public Class IniFile
                 ' Pairs above the first header have no section and are not cached.
                 If Not section.Equals("") Then
                     Try
-                        entry = StringHelper.PartOfText(Lines(lineIndex), 1, StringHelper.FindPosition(Lines(lineIndex), "=") - 1).Trim().ToLower()
+                        entry = Mid(Lines(lineIndex), 1, InStr(Lines(lineIndex), "=") - 1).Trim().ToLower()
                         ' Dictionary.Add throws when the same key repeats within a section. In the
                         ' main settings files the later line is blanked and the file saved, so the
                         ' first value wins.
-                        ValueCache.Add(section & entry, StringHelper.TextFrom(Lines(lineIndex), StringHelper.FindPosition(Lines(lineIndex), "=") + 1))
+                        ValueCache.Add(section & entry, Mid(Lines(lineIndex), InStr(Lines(lineIndex), "=") + 1))
                     Catch ex As Exception
                         If isMainIni Then
                             Lines(lineIndex) = ""

@@ -734,9 +734,9 @@ Partial Public Class MainForm
 
                     ' Trailing line breaks are removed two characters at a time while the text is
                     ' longer than three characters; exactly three are then appended.
-                    If StringHelper.LengthOf(scores) > 3 Then
-                        Do While StringHelper.LengthOf(scores) > 3 And StringHelper.LastCharacters(scores, 2) = StringHelper.LineEnding
-                            scores = StringHelper.PartOfText(scores, 1, StringHelper.LengthOf(scores) - 2)
+                    If Len(scores) > 3 Then
+                        Do While Len(scores) > 3 And Strings.Right(scores, 2) = StringHelper.LineEnding
+                            scores = Mid(scores, 1, Len(scores) - 2)
                         Loop
                     End If
 
@@ -820,7 +820,7 @@ Partial Public Class MainForm
 
                 If playedFor <> "" Then
                     ' Drops the trailing ", ".
-                    playedFor = StringHelper.PartOfText(playedFor, 1, StringHelper.LengthOf(playedFor) - 2)
+                    playedFor = Mid(playedFor, 1, Len(playedFor) - 2)
                     info = info & "Played For: " & playedFor & StringHelper.LineEnding
                 End If
 
@@ -866,7 +866,7 @@ Partial Public Class MainForm
                         ' description. Array.Reverse then puts the highest first; equal counts
                         ' fall back to the description, in reverse order.
                         entries(entryCount) = "000000000000000000000" & timesPlayed.ToString
-                        entries(entryCount) = StringHelper.LastCharacters(entries(entryCount), 9) & "|-|" & description
+                        entries(entryCount) = Strings.Right(entries(entryCount), 9) & "|-|" & description
                     Next
 
                     ' entryCount is zero-based, so at least five played tables with a description
@@ -882,7 +882,7 @@ Partial Public Class MainForm
                         Dim rank As Integer = 0
 
                         Do
-                            info = info & (StringHelper.SplitAt(entries(rank), "|-|")(1)) & StringHelper.LineEnding
+                            info = info & (Split(entries(rank), "|-|")(1)) & StringHelper.LineEnding
                             rank += 1
                         Loop Until rank > 4
 

@@ -10,7 +10,7 @@ Partial Public Class MainForm
     ''' </summary>
     Public Function TryFindFile(ByVal folder As String, ByVal fileName As String, ByVal extension As String, ByRef foundPath As String) As Boolean
 
-        If StringHelper.LengthOf(fileName) < 4 Then
+        If Len(fileName) < 4 Then
             TryFindFile = False
             Exit Function
         End If
@@ -54,11 +54,11 @@ Partial Public Class MainForm
             If intEntryIndex >= 0 Then
                 ' The part after the NUL is the lowered on-disk name, so the returned file name is
                 ' lower case.
-                foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitAt(DirectoryEntries(intEntryIndex), StringHelper.CharText(0))(1)
+                foundPath = strDisplayPath & AppConstants.PathSeparator & Split(DirectoryEntries(intEntryIndex), Chr(0))(1)
                 TryFindFile = True
             ElseIf (Not intEntryIndex) <= StringHelper.HighestIndex(DirectoryEntries) Then
                 If DirectoryEntries(Not intEntryIndex).StartsWith(fileName, StringComparison.Ordinal) Then
-                    foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitAt(DirectoryEntries(Not intEntryIndex), StringHelper.CharText(0))(1)
+                    foundPath = strDisplayPath & AppConstants.PathSeparator & Split(DirectoryEntries(Not intEntryIndex), Chr(0))(1)
                     TryFindFile = True
                 Else
                     TryFindFile = False
@@ -97,7 +97,7 @@ Partial Public Class MainForm
                 ' removed, a NUL, then the lowered file name. Array.Sort and BinarySearch both use
                 ' the default string comparer and must stay matched; only the StartsWith test is
                 ' ordinal.
-                strSearchEntries(intCtr1) = StringHelper.ReplaceAll(Path.GetExtension(DirectoryEntries(intCtr1)), ".", "") & "|" & StringHelper.ReplaceAll(CleanTitle(Path.GetFileNameWithoutExtension(DirectoryEntries(intCtr1))), "the", "") & StringHelper.CharText(0) & DirectoryEntries(intCtr1)
+                strSearchEntries(intCtr1) = StringHelper.ReplaceAll(Path.GetExtension(DirectoryEntries(intCtr1)), ".", "") & "|" & StringHelper.ReplaceAll(CleanTitle(Path.GetFileNameWithoutExtension(DirectoryEntries(intCtr1))), "the", "") & Chr(0) & DirectoryEntries(intCtr1)
             Next intCtr1
             Array.Sort(strSearchEntries)
 
@@ -113,14 +113,14 @@ Partial Public Class MainForm
                 ' order as DirectoryKeys, and field 1 then gives the insertion index. For example,
                 ' keys added as "d:\b|" then "c:\a|" sort to ["c:\a|", "d:\b|"] and give
                 ' DirectoryOrder [1, 0].
-                DirectoryKeyOrder(intCtr1) = DirectoryKeys(intCtr1) & StringHelper.CharText(0) & "00" & intCtr1.ToString & StringHelper.CharText(0) & folder
+                DirectoryKeyOrder(intCtr1) = DirectoryKeys(intCtr1) & Chr(0) & "00" & intCtr1.ToString & Chr(0) & folder
             Next intCtr1
             ' Keys stay unique because one is added only after BinarySearch failed to find it.
             Array.Sort(DirectoryKeys)
             Array.Sort(DirectoryKeyOrder)
             ReDim DirectoryOrder(StringHelper.HighestIndex(DirectoryKeys))
             For intCtr1 = 0 To StringHelper.HighestIndex(DirectoryKeys)
-                DirectoryOrder(intCtr1) = Integer.Parse(StringHelper.SplitAt(DirectoryKeyOrder(intCtr1), StringHelper.CharText(0))(1))
+                DirectoryOrder(intCtr1) = Integer.Parse(Split(DirectoryKeyOrder(intCtr1), Chr(0))(1))
             Next intCtr1
 
 
@@ -133,11 +133,11 @@ Partial Public Class MainForm
             fileName = extension & "|" & StringHelper.ReplaceAll(CleanTitle(fileName), "the", "")
             Dim intEntryIndex As Integer = Array.BinarySearch(strSearchEntries, fileName)
             If intEntryIndex >= 0 Then
-                foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitAt(strSearchEntries(intEntryIndex), StringHelper.CharText(0))(1)
+                foundPath = strDisplayPath & AppConstants.PathSeparator & Split(strSearchEntries(intEntryIndex), Chr(0))(1)
                 TryFindFile = True
             ElseIf (Not intEntryIndex) <= StringHelper.HighestIndex(strSearchEntries) Then
                 If strSearchEntries(Not intEntryIndex).StartsWith(fileName, StringComparison.Ordinal) Then
-                    foundPath = strDisplayPath & AppConstants.PathSeparator & StringHelper.SplitAt(strSearchEntries(Not intEntryIndex), StringHelper.CharText(0))(1)
+                    foundPath = strDisplayPath & AppConstants.PathSeparator & Split(strSearchEntries(Not intEntryIndex), Chr(0))(1)
                     TryFindFile = True
                 Else
                     TryFindFile = False
@@ -194,7 +194,7 @@ Partial Public Class MainForm
         'Build search names array
         Dim strSearchEntries(StringHelper.HighestIndex(IndexedEntries)) As String
         For intCtr1 = 0 To StringHelper.HighestIndex(IndexedEntries)
-            strSearchEntries(intCtr1) = StringHelper.ReplaceAll(Path.GetExtension(IndexedEntries(intCtr1)), ".", "") & "|" & StringHelper.ReplaceAll(CleanTitle(Path.GetFileNameWithoutExtension(IndexedEntries(intCtr1))), "the", "") & StringHelper.CharText(0) & IndexedEntries(intCtr1)
+            strSearchEntries(intCtr1) = StringHelper.ReplaceAll(Path.GetExtension(IndexedEntries(intCtr1)), ".", "") & "|" & StringHelper.ReplaceAll(CleanTitle(Path.GetFileNameWithoutExtension(IndexedEntries(intCtr1))), "the", "") & Chr(0) & IndexedEntries(intCtr1)
         Next intCtr1
         Array.Sort(strSearchEntries)
 
@@ -206,13 +206,13 @@ Partial Public Class MainForm
         DirectoryKeys = CType(DirectoryKeyList.ToArray(GetType(String)), String())
         ReDim DirectoryKeyOrder(StringHelper.HighestIndex(DirectoryKeys))
         For intCtr1 = 0 To StringHelper.HighestIndex(DirectoryKeys)
-            DirectoryKeyOrder(intCtr1) = DirectoryKeys(intCtr1) & StringHelper.CharText(0) & "00" & intCtr1.ToString & StringHelper.CharText(0) & strFileDirectory
+            DirectoryKeyOrder(intCtr1) = DirectoryKeys(intCtr1) & Chr(0) & "00" & intCtr1.ToString & Chr(0) & strFileDirectory
         Next intCtr1
         Array.Sort(DirectoryKeys)
         Array.Sort(DirectoryKeyOrder)
         ReDim DirectoryOrder(StringHelper.HighestIndex(DirectoryKeys))
         For intCtr1 = 0 To StringHelper.HighestIndex(DirectoryKeys)
-            DirectoryOrder(intCtr1) = Integer.Parse(StringHelper.SplitAt(DirectoryKeyOrder(intCtr1), StringHelper.CharText(0))(1))
+            DirectoryOrder(intCtr1) = Integer.Parse(Split(DirectoryKeyOrder(intCtr1), Chr(0))(1))
         Next intCtr1
 
         'Get index for requested file
@@ -228,7 +228,7 @@ Partial Public Class MainForm
     ''' </summary>
     Private Function IsAccessibleDirectory(ByRef folderPath As String) As Boolean
 
-        If StringHelper.LengthOf(folderPath) < 2 Then
+        If Len(folderPath) < 2 Then
             LastCheckedDirectory = StringHelper.TrimmedText(StringHelper.InLowerCase(folderPath))
             LastDirectoryAccessible = False
             Return LastDirectoryAccessible
@@ -242,7 +242,7 @@ Partial Public Class MainForm
 
         LastCheckedDirectory = StringHelper.TrimmedText(StringHelper.InLowerCase(folderPath))
 
-        If (StringHelper.PartOfText(folderPath, 1, 2) <> "\\" And Not boolRetry) AndAlso StringHelper.PartOfText(folderPath, 2, 1) <> StringHelper.CharText(58) Then
+        If (Mid(folderPath, 1, 2) <> "\\" And Not boolRetry) AndAlso Mid(folderPath, 2, 1) <> Chr(58) Then
             LastDirectoryAccessible = False
             Return LastDirectoryAccessible
         End If
@@ -287,19 +287,19 @@ Partial Public Class MainForm
     Private Function TryMapNetworkDrive(ByVal drive As String) As Boolean
 
 
-        If StringHelper.LengthOf(drive) < 2 Then
+        If Len(drive) < 2 Then
             Return False
         End If
 
-        If StringHelper.PartOfText(drive, 2, 1) <> StringHelper.CharText(58) Then
+        If Mid(drive, 2, 1) <> Chr(58) Then
             Return False
 
         End If
 
-        drive = StringHelper.PartOfText(drive, 1, 1)
+        drive = Mid(drive, 1, 1)
 
 
-        If StringHelper.FindPosition(TriedDrives, "---0-|" & StringHelper.InLowerCase(drive) & "---0-|") > 0 Then
+        If InStr(TriedDrives, "---0-|" & StringHelper.InLowerCase(drive) & "---0-|") > 0 Then
             Return False
         End If
 
@@ -308,7 +308,7 @@ Partial Public Class MainForm
         TriedDrives &= "---0-|" & StringHelper.InLowerCase(drive) & "---0-|"
 
         ' The drive the application runs from is never remapped.
-        If StringHelper.InLowerCase(drive) = StringHelper.PartOfText(StringHelper.InLowerCase(AppPaths.AppDirectory), 1, 1) Then
+        If StringHelper.InLowerCase(drive) = Mid(StringHelper.InLowerCase(AppPaths.AppDirectory), 1, 1) Then
             Return False
         End If
 
@@ -316,7 +316,7 @@ Partial Public Class MainForm
 
 
         If strRemotePath <> "" Then
-            ConnectNetworkDrive(strRemotePath, StringHelper.TextToChar(drive), False, Nothing, Nothing)
+            ConnectNetworkDrive(strRemotePath, CChar(drive), False, Nothing, Nothing)
             Return True
         Else
             Return False
@@ -336,7 +336,7 @@ Partial Public Class MainForm
 
         'create the struct 
         driveResource.ResourceType = 1
-        driveResource.LocalName = StringHelper.CharToText(sDesiredDriveLetter) & ":"
+        driveResource.LocalName = CStr(sDesiredDriveLetter) & ":"
         driveResource.RemoteName = sNetworkPath
 
         'should we use persistent mappings? 
@@ -391,8 +391,8 @@ Partial Public Class MainForm
 
         While StringHelper.InLowerCase(text).Contains(strLowerFind)
             intPassCount += 1
-            Dim intMatchStart As Integer = StringHelper.FindPosition(StringHelper.InLowerCase(text), strLowerFind)
-            Dim strMatchedText As String = StringHelper.PartOfText(text, intMatchStart, strLowerFind.Length)
+            Dim intMatchStart As Integer = InStr(StringHelper.InLowerCase(text), strLowerFind)
+            Dim strMatchedText As String = Mid(text, intMatchStart, strLowerFind.Length)
             text = text.Replace(strMatchedText, replacement)
             If intPassCount > 5000 Then
                 Exit While
@@ -416,7 +416,7 @@ Partial Public Class MainForm
             LogWriter = File.AppendText(StringHelper.ReplaceAll(AppPaths.AppDirectory & "\LOG\log.txt", "\", AppConstants.PathSeparator))
 
             Dim tmeCurrent As DateTime = DateTime.Now
-            LogWriter.WriteLine(StringHelper.LastCharacters("0" & tmeCurrent.Hour.ToString, 2) & ":" & StringHelper.LastCharacters("0" & tmeCurrent.Minute.ToString, 2) & ":" & StringHelper.LastCharacters("0" & tmeCurrent.Second.ToString, 2) & "." & StringHelper.LastCharacters("0000" & Convert.ToInt32(Math.Floor(tmeCurrent.Millisecond / 10)).ToString, 2) & "  " & tmeCurrent.ToShortDateString() & ":  " & message)
+            LogWriter.WriteLine(Strings.Right("0" & tmeCurrent.Hour.ToString, 2) & ":" & Strings.Right("0" & tmeCurrent.Minute.ToString, 2) & ":" & Strings.Right("0" & tmeCurrent.Second.ToString, 2) & "." & Strings.Right("0000" & Convert.ToInt32(Math.Floor(tmeCurrent.Millisecond / 10)).ToString, 2) & "  " & tmeCurrent.ToShortDateString() & ":  " & message)
 
             LogWriter.Flush()
 
@@ -762,7 +762,7 @@ Partial Public Class MainForm
         SyncLock LogLock
 
             Try
-                For Each messageLine As String In StringHelper.SplitAt(message, StringHelper.LineEnding)
+                For Each messageLine As String In Split(message, StringHelper.LineEnding)
                     WriteLogLine(messageLine)
                 Next
                 Exit Sub
@@ -1012,7 +1012,7 @@ Partial Public Class MainForm
     ''' </summary>
     Private Function ParseHexColor(ByVal hex As String, ByVal fallback As Color) As Color
 
-        If StringHelper.LengthOf(hex) <> 8 Then
+        If Len(hex) <> 8 Then
             Return fallback
 
         End If
@@ -1022,9 +1022,9 @@ Partial Public Class MainForm
         Dim intB As Byte = 0
 
         Try
-            intR = StringHelper.ToByte("&H" & StringHelper.PartOfText(hex, 3, 2))
-            intG = StringHelper.ToByte("&H" & StringHelper.PartOfText(hex, 5, 2))
-            intB = StringHelper.ToByte("&H" & StringHelper.PartOfText(hex, 7, 2))
+            intR = StringHelper.ToByte("&H" & Mid(hex, 3, 2))
+            intG = StringHelper.ToByte("&H" & Mid(hex, 5, 2))
+            intB = StringHelper.ToByte("&H" & Mid(hex, 7, 2))
         Catch ex As Exception
             Return fallback
 
@@ -1037,7 +1037,7 @@ Partial Public Class MainForm
 
     Private Function ParseHexColorFallback(ByVal hex As String, ByVal fallback As Color) As Color
 
-        If StringHelper.LengthOf(hex) <> 8 Then
+        If Len(hex) <> 8 Then
             Return fallback
 
         End If
@@ -1047,9 +1047,9 @@ Partial Public Class MainForm
         Dim intB As Byte = 0
 
         Try
-            intR = StringHelper.ToByte("&H" & StringHelper.PartOfText(hex, 3, 2))
-            intG = StringHelper.ToByte("&H" & StringHelper.PartOfText(hex, 5, 2))
-            intB = StringHelper.ToByte("&H" & StringHelper.PartOfText(hex, 7, 2))
+            intR = StringHelper.ToByte("&H" & Mid(hex, 3, 2))
+            intG = StringHelper.ToByte("&H" & Mid(hex, 5, 2))
+            intB = StringHelper.ToByte("&H" & Mid(hex, 7, 2))
         Catch ex As Exception
             Return fallback
 

@@ -804,7 +804,7 @@ Partial Public Class MainForm
                     yearNumber = 0
                     ' A year that is not numeric, or fails to parse, counts as 0. It passes the
                     ' range only when the range includes 0 or both bounds are 0.
-                    If StringHelper2.IsNumber(tmpGameList(i).Year) Then
+                    If IsNumeric(tmpGameList(i).Year) Then
                         Try
                             yearNumber = Integer.Parse(tmpGameList(i).Year)
                         Catch
@@ -883,11 +883,11 @@ Partial Public Class MainForm
                         ' The short name is cut before a "(" or "[" that appears after position 2.
                         ' For example, "MFME [UK]" finds "[" at 6, keeps characters 1 to 5 and
                         ' trims them to "MFME".
-                        If StringHelper2.InStrPos(gameList(lastKeptIndex).ShortName, "(") > 2 Then
-                            gameList(lastKeptIndex).ShortName = StringHelper2.TrimPart(StringHelper2.MidPart(gameList(lastKeptIndex).ShortName, 1, StringHelper2.InStrPos(gameList(lastKeptIndex).ShortName, "(") - 1))
+                        If InStr(gameList(lastKeptIndex).ShortName, "(") > 2 Then
+                            gameList(lastKeptIndex).ShortName = Trim(Mid(gameList(lastKeptIndex).ShortName, 1, InStr(gameList(lastKeptIndex).ShortName, "(") - 1))
                         End If
-                        If StringHelper2.InStrPos(gameList(lastKeptIndex).ShortName, "[") > 2 Then
-                            gameList(lastKeptIndex).ShortName = StringHelper2.TrimPart(StringHelper2.MidPart(gameList(lastKeptIndex).ShortName, 1, StringHelper2.InStrPos(gameList(lastKeptIndex).ShortName, "[") - 1))
+                        If InStr(gameList(lastKeptIndex).ShortName, "[") > 2 Then
+                            gameList(lastKeptIndex).ShortName = Trim(Mid(gameList(lastKeptIndex).ShortName, 1, InStr(gameList(lastKeptIndex).ShortName, "[") - 1))
                         End If
 
                         If FileExistsCached(AppPaths.BasePath & "\Media\System Logos\" & AppPaths.CleanFileName(gameList(n).Description) & ".gif") Then
@@ -1069,7 +1069,7 @@ Partial Public Class MainForm
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                     If tmpGameList(i).TimesPlayed > 0 Then
                         lastKeptIndex += 1
-                        sortKeys(lastKeptIndex) = StringHelper2.RightPart("000000000000000000" & tmpGameList(i).TimesPlayed.ToString, 10) & "   " & i.ToString
+                        sortKeys(lastKeptIndex) = Strings.Right("000000000000000000" & tmpGameList(i).TimesPlayed.ToString, 10) & "   " & i.ToString
                     End If
                 Next
 
@@ -1090,7 +1090,7 @@ Partial Public Class MainForm
                     Dim sVals() As String
 
                     For i As Integer = 0 To lastKeptIndex
-                        sVals = StringHelper2.SplitAt(sortKeys(i), "   ") ' split the value
+                        sVals = Split(sortKeys(i), "   ") ' split the value
                         ' The three-space separator splits each key back into play time and source
                         ' index. The index picks the element to copy out of tmpGameList.
                         Array.Copy(tmpGameList, Integer.Parse(sVals(1)), gameList, i, 1)
@@ -1119,7 +1119,7 @@ Partial Public Class MainForm
                         ' The key is the year followed by two-digit month, day, hour, minute and
                         ' second. Being fixed-width with the year first, it sorts as text in time
                         ' order. A four-digit year is needed for that to hold.
-                        Dim sPlayedKey As String = dtPlayed.Year.ToString & StringHelper2.RightPart("0" & dtPlayed.Month.ToString, 2) & StringHelper2.RightPart("0" & dtPlayed.Day.ToString, 2) & StringHelper2.RightPart("0" & dtPlayed.Hour.ToString, 2) & StringHelper2.RightPart("0" & dtPlayed.Minute.ToString, 2) & StringHelper2.RightPart("0" & dtPlayed.Second.ToString, 2)
+                        Dim sPlayedKey As String = dtPlayed.Year.ToString & Strings.Right("0" & dtPlayed.Month.ToString, 2) & Strings.Right("0" & dtPlayed.Day.ToString, 2) & Strings.Right("0" & dtPlayed.Hour.ToString, 2) & Strings.Right("0" & dtPlayed.Minute.ToString, 2) & Strings.Right("0" & dtPlayed.Second.ToString, 2)
                         lastKeptIndex += 1
                         sortKeys(lastKeptIndex) = sPlayedKey & "   " & i.ToString
                     End If
@@ -1136,7 +1136,7 @@ Partial Public Class MainForm
                     ReDim gameList(lastKeptIndex)
                     Dim sVals() As String
                     For i As Integer = 0 To lastKeptIndex
-                        sVals = StringHelper2.SplitAt(sortKeys(i), "   ") ' split the value
+                        sVals = Split(sortKeys(i), "   ") ' split the value
                         Array.Copy(tmpGameList, Integer.Parse(sVals(1)), gameList, i, 1)
                     Next
 
@@ -1162,9 +1162,9 @@ Partial Public Class MainForm
                     If tmpGameList(i).DateModified <> Nothing And TextCompare.Compare(tmpGameList(i).Group, "", False) = 0 Then
                         ' The month difference is compared with 1.1, so a whole-number difference
                         ' of 0 or 1 months in either direction passes.
-                        If Math.Abs(StringHelper2.DateDiffValue(DateInterval.Month, tmpGameList(i).DateModified, StringHelper2.CurrentTime(), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)) < 1.1 Then
+                        If Math.Abs(DateDiff(DateInterval.Month, tmpGameList(i).DateModified, Now, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)) < 1.1 Then
                             Dim addedDate As Date = tmpGameList(i).DateModified
-                            Dim sAddedKey As String = addedDate.Year.ToString & StringHelper2.RightPart("0" & addedDate.Month.ToString, 2) & StringHelper2.RightPart("0" & addedDate.Day.ToString, 2) & StringHelper2.RightPart("0" & addedDate.Hour.ToString, 2) & StringHelper2.RightPart("0" & addedDate.Minute.ToString, 2) & StringHelper2.RightPart("0" & addedDate.Second.ToString, 2)
+                            Dim sAddedKey As String = addedDate.Year.ToString & Strings.Right("0" & addedDate.Month.ToString, 2) & Strings.Right("0" & addedDate.Day.ToString, 2) & Strings.Right("0" & addedDate.Hour.ToString, 2) & Strings.Right("0" & addedDate.Minute.ToString, 2) & Strings.Right("0" & addedDate.Second.ToString, 2)
                             lastKeptIndex += 1
                             sortKeys(lastKeptIndex) = sAddedKey & "   " & i.ToString
                         End If
@@ -1182,7 +1182,7 @@ Partial Public Class MainForm
                     ReDim gameList(lastKeptIndex)
                     Dim sVals() As String
                     For i As Integer = 0 To lastKeptIndex
-                        sVals = StringHelper2.SplitAt(sortKeys(i), "   ") ' split the value
+                        sVals = Split(sortKeys(i), "   ") ' split the value
                         Array.Copy(tmpGameList, Integer.Parse(sVals(1)), gameList, i, 1)
                     Next
 
@@ -1245,7 +1245,7 @@ Partial Public Class MainForm
                 For i As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(tmpGameList)
                     ' An entry passes when its own category equals the filter, or when its theme
                     ' is one of that category's subcategories.
-                    If TextCompare.Compare(StringHelper2.ToLowerCase(tmpGameList(i).Group), sCategoryFilter, False) = 0 OrElse StringHelper2.InStrPos(lpszCategoryThemeOverrideList, StringHelper2.ToLowerCase("||" & tmpGameList(i).Name) & "||") > 0 Then
+                    If TextCompare.Compare(StringHelper2.ToLowerCase(tmpGameList(i).Group), sCategoryFilter, False) = 0 OrElse InStr(lpszCategoryThemeOverrideList, StringHelper2.ToLowerCase("||" & tmpGameList(i).Name) & "||") > 0 Then
                         lastKeptIndex += 1
                         gameList(lastKeptIndex) = tmpGameList(i)
                     End If
@@ -1269,25 +1269,25 @@ Partial Public Class MainForm
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
                 ' These manufacturer flags are computed from the list as filtered so far, with BAK
                 ' files ignored. Each loop stops at the first hit.
-                If StringHelper2.InStrPos(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "bally") > 0 AndAlso Not gameList(t).Excluded Then
+                If InStr(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "bally") > 0 AndAlso Not gameList(t).Excluded Then
                     HasBally = True
                     Exit For
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.InStrPos(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "gottlieb") > 0 AndAlso Not gameList(t).Excluded Then
+                If InStr(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "gottlieb") > 0 AndAlso Not gameList(t).Excluded Then
                     HasGottlieb = True
                     Exit For
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.InStrPos(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "william") > 0 AndAlso Not gameList(t).Excluded Then
+                If InStr(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "william") > 0 AndAlso Not gameList(t).Excluded Then
                     HasWilliams = True
                     Exit For
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.InStrPos(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "stern") > 0 AndAlso Not gameList(t).Excluded Then
+                If InStr(StringHelper2.ToLowerCase(gameList(t).Manufacturer), "stern") > 0 AndAlso Not gameList(t).Excluded Then
                     HasStern = True
                     Exit For
                 End If
@@ -1299,35 +1299,35 @@ Partial Public Class MainForm
             HasNinetiesGame = False
             HasTwoThousandsGame = False
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.LengthOf(gameList(t).Year) = 4 Then
+                If Len(gameList(t).Year) = 4 Then
                     ' A decade flag is set from the third character of a four-character year:
                     ' "1978" gives "7", which marks the 70s, and so does any year such as 2075.
                     ' The 2000s flag checks instead that the first two characters are "20".
-                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 3, 1), "7", False) = 0 Then
+                    If TextCompare.Compare(Mid(gameList(t).Year, 3, 1), "7", False) = 0 Then
                         HasSeventiesGame = True
                         Exit For
                     End If
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.LengthOf(gameList(t).Year) = 4 Then
-                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 3, 1), "8", False) = 0 Then
+                If Len(gameList(t).Year) = 4 Then
+                    If TextCompare.Compare(Mid(gameList(t).Year, 3, 1), "8", False) = 0 Then
                         HasEightiesGame = True
                         Exit For
                     End If
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.LengthOf(gameList(t).Year) = 4 Then
-                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 3, 1), "9", False) = 0 Then
+                If Len(gameList(t).Year) = 4 Then
+                    If TextCompare.Compare(Mid(gameList(t).Year, 3, 1), "9", False) = 0 Then
                         HasNinetiesGame = True
                         Exit For
                     End If
                 End If
             Next
             For t As Integer = 0 To StringHelper2.BackwardsCompatibleArrayBound(gameList)
-                If StringHelper2.LengthOf(gameList(t).Year) = 4 Then
-                    If TextCompare.Compare(StringHelper2.MidPart(gameList(t).Year, 1, 2), "20", False) = 0 Then
+                If Len(gameList(t).Year) = 4 Then
+                    If TextCompare.Compare(Mid(gameList(t).Year, 1, 2), "20", False) = 0 Then
                         HasTwoThousandsGame = True
                         Exit For
                     End If
@@ -1406,7 +1406,7 @@ Partial Public Class MainForm
                 StatsFileVersion = SaveData.GetInt("General", "Version", 1)
                 ' If the save file has no usable write time, StatsFileDate defaults to two years
                 ' before now.
-                StatsFileDate = StringHelper2.DateAddValue(DateInterval.Year, -2, StringHelper2.CurrentTime())
+                StatsFileDate = DateAdd(DateInterval.Year, -2, Now)
                 If FileExistsAt(SaveData.FilePath) Then
                     Dim statsFileInfo As New IO.FileInfo(SaveData.FilePath)
                     If statsFileInfo.LastWriteTime <> Nothing Then StatsFileDate = statsFileInfo.LastWriteTime

@@ -625,7 +625,7 @@ Partial Public Class MainForm
 
             shortcut.Release()
 
-            sPath = "C:\" + CInt(StringHelper.RandomValue() * 30000.0F).ToString() + "\httpfilename.mp4"
+            sPath = "C:\" + CInt(Rnd() * 30000.0F).ToString() + "\httpfilename.mp4"
         End If
 
         Try
@@ -1038,11 +1038,11 @@ Partial Public Class MainForm
 
                 ' Playlist entries are "file||tag". An upper bound of 0 means there is no
                 ' separator, and the handler returns without playing anything.
-                If StringHelper.HighestIndex(StringHelper.SplitAt(Playlist(0).ToString, "||")) = 0 Then
+                If StringHelper.HighestIndex(Split(Playlist(0).ToString, "||")) = 0 Then
                     Return
                 End If
 
-                If StringHelper.TrimmedText(StringHelper.SplitAt(Playlist(0).ToString, "||")(1)) = "startup" Then
+                If StringHelper.TrimmedText(Split(Playlist(0).ToString, "||")(1)) = "startup" Then
 
                     If StartupState = 1 Then
 
@@ -1065,7 +1065,7 @@ Partial Public Class MainForm
                 PlaylistIndex = 0
             End If
 
-            If StringHelper.HighestIndex(StringHelper.SplitAt(Playlist(0).ToString, "||")) = 0 Then
+            If StringHelper.HighestIndex(Split(Playlist(0).ToString, "||")) = 0 Then
                 Return
             End If
 
@@ -1085,7 +1085,7 @@ Partial Public Class MainForm
 
             Try
 
-                If StringHelper.SplitAt(Playlist(PlaylistIndex).ToString, "||")(0) <> "" Then
+                If Split(Playlist(PlaylistIndex).ToString, "||")(0) <> "" Then
                     Do While IsBusy
 
 
@@ -1097,7 +1097,7 @@ Partial Public Class MainForm
 
                     OutputDevice.FreeStream(PreviousStream)
 
-                    CurrentStream = OutputDevice.CreateStream(OutputDevice.StreamSource.File, StringHelper.SplitAt(Playlist(PlaylistIndex).ToString, "||")(0), 0L, 0L, OutputDevice.StreamFlags.AutoFree)
+                    CurrentStream = OutputDevice.CreateStream(OutputDevice.StreamSource.File, Split(Playlist(PlaylistIndex).ToString, "||")(0), 0L, 0L, OutputDevice.StreamFlags.AutoFree)
                     If CurrentStream <> 0 Then
 
                         PlayStream(CurrentStream, 0)

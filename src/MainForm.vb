@@ -402,11 +402,11 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
         ' Spaces and the separator are removed from the text, and angle brackets and spaces from
         ' the needle. A plain containment test therefore ignores spacing before any position is
         ' worked out.
-        If xmlText.Replace(" ", "").Replace(StringHelper.TabCharacter, "").Contains(searchTag.Replace("<", "").Replace(">", "").Replace(" ", "")) = False Then
+        If xmlText.Replace(" ", "").Replace(vbTab, "").Contains(searchTag.Replace("<", "").Replace(">", "").Replace(" ", "")) = False Then
             Return 0
         Else
             If searchTag.Contains("<") = True Then
-                If xmlText.Replace(" ", "").Replace(StringHelper.TabCharacter, "").Contains(searchTag.Replace(">", "").Replace(" ", "")) = False Then
+                If xmlText.Replace(" ", "").Replace(vbTab, "").Contains(searchTag.Replace(">", "").Replace(" ", "")) = False Then
                     Return 0
                 End If
             End If

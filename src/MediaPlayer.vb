@@ -1289,7 +1289,7 @@ Public Class MediaPlayer
         Dim i As Int32 = 0
         Dim n As Int32 = 0
         Dim stepPosition As Int64 = 0L
-        If StringHelper.FindPosition(StringHelper.InLowerCase(desiredVMR9FileName), "http:") = 1 Then
+        If InStr(StringHelper.InLowerCase(desiredVMR9FileName), "http:") = 1 Then
           SetMuted(True)
           stepPosition = Position()
           ' This loop steps forward from the current position in fixed 17 s jumps (170,000,000

@@ -330,7 +330,7 @@ Partial Public Class PinballDmdForm
 
                                         While Not StopRequested
                                             ' 366 already exceeds 255, so the value passed to
-                                            ' StringHelper.g is 255 from the first frame.
+                                            ' AlphaFromInteger is 255 from the first frame.
                                             fadeAlpha = fadeAlpha + 366
                                             If fadeAlpha > 255 Then fadeAlpha = 255
                                             renderDevice.BeginFrame(True)

@@ -3,31 +3,6 @@
 ''' </summary>
 Public NotInheritable Class StringHelper
     Public Const LineEnding As String = vbCrLf
-    Public Const TabCharacter As String = vbTab
-
-    Public Shared Function FindPosition(ByVal text As String, ByVal find As String) As Integer
-        Return InStr(text, find)
-    End Function
-
-    Public Shared Function LengthOf(ByVal text As String) As Integer
-        Return Len(text)
-    End Function
-
-    Public Shared Function PartOfText(ByVal text As String, ByVal start As Integer, ByVal length As Integer) As String
-        Return Mid(text, start, length)
-    End Function
-
-    Public Shared Function TextFrom(ByVal text As String, ByVal start As Integer) As String
-        Return Mid(text, start)
-    End Function
-
-    Public Shared Function FirstCharacters(ByVal text As String, ByVal length As Integer) As String
-        Return Left(text, length)
-    End Function
-
-    Public Shared Function LastCharacters(ByVal text As String, ByVal length As Integer) As String
-        Return Right(text, length)
-    End Function
 
     Public Shared Function InLowerCase(ByVal text As String) As String
         Return LCase(text)
@@ -41,28 +16,8 @@ Public NotInheritable Class StringHelper
         Return Replace(text, find, replacement)
     End Function
 
-    Public Shared Function SplitAt(ByVal text As String, ByVal delimiter As String) As String()
-        Return Split(text, delimiter)
-    End Function
-
-    Public Shared Function IsNumericText(ByVal text As String) As Boolean
-        Return IsNumeric(text)
-    End Function
-
     Public Shared Function HighestIndex(ByVal items As Array) As Integer
         Return UBound(items)
-    End Function
-
-    Public Shared Function CharText(ByVal code As Integer) As Char
-        Return Chr(code)
-    End Function
-
-    Public Shared Function CharToText(ByVal character As Char) As String
-        Return CStr(character)
-    End Function
-
-    Public Shared Function TextToChar(ByVal text As String) As Char
-        Return CChar(text)
     End Function
 
     ''' <summary>One filter term matched with the Like operator, so "*" matches any text.</summary>
@@ -73,10 +28,6 @@ Public NotInheritable Class StringHelper
     ''' <summary>A Visual Basic number text such as "&amp;H33"; bad text throws.</summary>
     Public Shared Function ToByte(ByVal text As String) As Byte
         Return CByte(text)
-    End Function
-
-    Public Shared Function RandomValue() As Single
-        Return Rnd()
     End Function
 
     ''' <summary>A 0 to 255 alpha as the layers take it.</summary>
