@@ -383,8 +383,8 @@ ByVal bLongBytes As Int64, ByVal bLongSortValue As Int64, ByVal bBolFound As Boo
         ConfigChanged = True
     End Sub
 
-    Private Sub LoadDatabaseFile(ByVal databaseFile As String, ByVal systemConfigSection As String, ByVal systemDisplayName As String, ByVal addTable As Boolean, ByVal customMenuOption As String, ByVal databaseMenu As String)
-        Me.LoadGamesFromXml(databaseFile, systemConfigSection, systemDisplayName, addTable, customMenuOption, databaseMenu, False, False)
+    Private Sub LoadDatabaseFile(ByVal databaseFile As String, ByVal systemConfigSection As String, ByVal systemDisplayName As String, ByVal isCustomSystem As Boolean, ByVal extraListName As String, ByVal menuPath As String)
+        Me.LoadGamesFromXml(databaseFile, systemConfigSection, systemDisplayName, isCustomSystem, extraListName, menuPath, False, False)
     End Sub
 
     Private Function FindMatchIndex(ByVal xmlText As String, ByVal searchTag As String) As Integer
