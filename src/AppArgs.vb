@@ -28,7 +28,7 @@ Public NotInheritable Class DisplayConfig
     ''' <summary>The size of the render target.</summary>
     Public Shared RENDERWIDTH As Integer
     Public Shared RENDERHEIGHT As Integer
-    ''' <summary>The width of the display (AppArgs.a); the information text is scaled by it against 1920.</summary>
+    ''' <summary>The width of the display (AppArgs.DrawingWidth); the information text is scaled by it against 1920.</summary>
     Public Shared ReadOnly Property DisplayWidth As Integer
         Get
             Return AppArgs.DrawingWidth

@@ -7,7 +7,7 @@ Public NotInheritable Class Globals
     Private Sub New()
     End Sub
 
-    ''' <summary>Play through Media Foundation (AppConstants.at).</summary>
+    ''' <summary>Play through Media Foundation (AppConstants.MediaFoundationPlayback).</summary>
     Public Shared Property UseMediaFoundation As Boolean
         Get
             Return AppConstants.MediaFoundationPlayback
@@ -27,7 +27,7 @@ Public NotInheritable Class Globals
         End Set
     End Property
 
-    ''' <summary>Always use the sample grabber, whatever the device offers (AppConstants.as).</summary>
+    ''' <summary>Always use the sample grabber, whatever the device offers (AppConstants.SampleGrabberForced).</summary>
     Public Shared ReadOnly Property ForceSampleGrabber As Boolean
         Get
             Return AppConstants.SampleGrabberForced
